@@ -1,0 +1,244 @@
+Imports System.Data.OleDb
+
+Partial Module MainModule
+
+#Region "Database Handling"
+    Public Function CallsImport(ByVal conold As String, ByVal Test As Boolean) As Integer
+        ' Import the custom calls (CGroup = 8) and their moves from a Custom Call file into the current database
+        Dim oda, odb, odbm As OleDb.OleDbDataAdapter
+        Dim ds0, dsa, dsb As DataSet
+        Dim dr As DataRow
+        Dim TransferSQL As String
+        Dim NumCrit As Integer
+        Dim ocb As OleDb.OleDbCommandBuilder
+        Dim ImpDatabse As String
+        Dim Imp As Boolean
+        Dim Cdx, dcx As Integer
+        Dim Its As Integer
+        Dim Chg As Boolean
+        Dim MaxCallID As Integer
+        Dim CallName, ImpCallName, ImpFigure, ImpSquare, ImpDance As String
+        Dim NewSquare As String
+        Dim ImpCallID As Integer
+        Dim ImpMvID As Integer
+        Dim Rjx As Integer
+        Dim ocbm As OleDb.OleDbCommandBuilder
+        Dim conimp As OleDbConnection
+        Dim odam As OleDb.OleDbDataAdapter
+        Dim dsam As DataSet
+        Dim Errors As Integer
+        Dim C As Integer
+
+        ImpCallName = ""
+        ImpSquare = ""
+        ImpDance = ""
+        CallName = ""
+        NewSquare = ""
+        ImpFigure = ""
+        Imp = False
+        ImpDatabse = ""
+
+        dsb = New DataSet
+        dsa = New DataSet
+        ds0 = New DataSet
+        dsam = New DataSet
+        TransferSQL = ""
+        On Error GoTo gotall
+
+tryagain:
+        If conold = "" Then
+            Msg = "Please select a Dorbevio Custom Call file (.ccf) in the next window."
+            Main.CallMessage(1, 3, 2, "Import Custom Calls", "")
+            If MsgCode = 1 Then
+                Return 0
+            End If
+
+            ImpDatabse = OpenFile("ccf", "Custom Call")
+
+            If ImpDatabse = "" Then
+                Msg = "Nothing selected -Retry?"
+                Main.CallMessage(2, 12, 4, "Import Custom Calls", "")
+                If MsgCode = 3 Then
+                    Return 0
+                End If
+            Else
+                For C = 1 To Len(ImpDatabse)
+                    If Mid(ImpDatabse, C, 12) = "Custom Calls" Then
+                        If Right(ImpDatabse, 4) = ".ccf" Then
+                            Imp = True
+                            Exit For
+                        End If
+                    End If
+                Next C
+                If Not Imp Then
+                    Msg = "This is not a Dorbevio Custom Call File."
+                    Msg &= vbCrLf & vbCrLf & "Retry?"
+                    Main.CallMessage(2, 12, 4, "Import Custom Calls", "")
+                    If MsgCode = 3 Then
+                        Return 0
+                    End If
+                Else
+                    conold = "PROVIDER=Microsoft.Jet.OLEDB.4.0;" & "Data Source = " & ImpDatabse &
+                    ";Persist Security Info=True;Jet OLEDB:Database Password=" & DataPwd
+                End If
+            End If
+            If Not Imp Then
+                GoTo tryagain
+            End If
+        End If
+
+        conimp = New OleDbConnection
+        conimp.ConnectionString = conold
+        Cdx = -1
+        conimp.Open()
+        Cdx = 0
+
+        TransferSQL = "SELECT * FROM Calls WHERE CGroup = 8 AND VAR > -1 ORDER BY CallID ASC;"
+        odb = New OleDb.OleDbDataAdapter(TransferSQL, conold)
+        dsb = New DataSet
+        odb.Fill(dsb, "CustomCalls")
+
+        Its = dsb.Tables("CustomCalls").Rows.Count
+
+        If Test Then
+            Return Its
+        End If
+
+        'Open Current DB
+        TransferSQL = "SELECT * FROM Calls ORDER BY CallID ASC;"
+        oda = New OleDb.OleDbDataAdapter(TransferSQL, Connection)
+        dsa = New DataSet
+        oda.Fill(dsa, "CustomCalls")
+        ocb = New OleDb.OleDbCommandBuilder(oda)
+        ocb.QuotePrefix = "["
+        ocb.QuoteSuffix = "]"
+
+        TransferSQL = "SELECT * FROM Moves WHERE CallID > 700 AND CallID < 900 ORDER BY MvID ASC;"
+        odam = New OleDb.OleDbDataAdapter(TransferSQL, Connection)
+        dsam = New DataSet
+        odam.Fill(dsam, "Moves")
+        ocbm = New OleDb.OleDbCommandBuilder(odam)
+        ocbm.QuotePrefix = "["
+        ocbm.QuoteSuffix = "]"
+
+        For C = 0 To dsb.Tables("CustomCalls").Rows().Count - 1
+            ImpCallID = dsb.Tables("CustomCalls").Rows(C).Item(0)
+            ImpCallName = dsb.Tables("CustomCalls").Rows(C).Item(3).ToString
+            ImpSquare = dsb.Tables("CustomCalls").Rows(C).Item(4).ToString
+            ImpDance = dsb.Tables("CustomCalls").Rows(C).Item(15).ToString
+
+            Chg = False
+
+            For Rjx = 0 To dsa.Tables("CustomCalls").Rows.Count - 1
+                CallName = UCase(dsa.Tables("CustomCalls").Rows(Rjx).Item(3).ToString)
+                If Mid(CallName, 1, 1) = "%" Then CallName = Mid(CallName, 2)
+                NewSquare = UCase(dsa.Tables("CustomCalls").Rows(Rjx).Item(4).ToString)
+                If Mid(NewSquare, 1, 1) = "%" Then NewSquare = Mid(NewSquare, 2)
+                ImpFigure = UCase(dsa.Tables("CustomCalls").Rows(Rjx).Item(15).ToString)
+                If Mid(ImpFigure, 1, 1) = "%" Then ImpFigure = Mid(ImpFigure, 2)
+
+                If CallName = UCase(ImpCallName) And NewSquare = UCase(ImpSquare) And ImpFigure = UCase(ImpDance) Then
+                    Errors += 1
+                    GoTo reject
+                End If
+                If CallName = UCase(ImpCallName) And Not Mid(ImpCallName, 1, 1) = "%" Then
+                    ImpCallName = "%" & ImpCallName
+                    Chg = True
+                    dcx += 1
+                End If
+                If NewSquare = UCase(ImpSquare) And Not Mid(ImpSquare, 1, 1) = "%" Then
+                    ImpSquare = "%" & ImpSquare
+                    Chg = True
+                    dcx += 1
+                End If
+                If ImpFigure = UCase(ImpDance) And Not Mid(ImpDance, 1, 1) = "%" Then
+                    ImpDance = "%" & ImpDance
+                    Chg = True
+                    dcx += 1
+                End If
+            Next Rjx
+
+            'Find unused CallID from 701
+            MaxCallID = 701
+            For Rjx = 0 To dsa.Tables("CustomCalls").Rows.Count - 1
+                If CInt(dsa.Tables("CustomCalls").Rows(Rjx).Item(1)) = 8 Then
+                    If MaxCallID = CInt(dsa.Tables("CustomCalls").Rows(Rjx).Item(0)) Then MaxCallID = MaxCallID + 1
+                End If
+            Next Rjx
+
+            If MaxCallID > 899 Then
+                Msg = "Reached maximum number of 199 Custom Calls. Only " & NumCrit & " of " & Its & " calls could be added."
+                Main.CallMessage(1, 2, 2, "Import Custom Calls", "")
+
+                Exit For
+            Else
+                NumCrit += 1
+            End If
+
+            dr = dsa.Tables("CustomCalls").NewRow
+            dr.Item(0) = MaxCallID
+            For Rjx = 1 To 29 ' Skip Item(0)
+                dr.Item(Rjx) = dsb.Tables("CustomCalls").Rows(C).Item(Rjx)
+            Next Rjx
+            If Chg Then
+                dr.Item(3) = ImpCallName
+                dr.Item(4) = ImpSquare
+                dr.Item(15) = ImpDance
+            End If
+
+            dsa.Tables("CustomCalls").Rows.Add(dr)
+
+            TransferSQL = "SELECT * FROM Moves WHERE CallID = " & ImpCallID & " ORDER BY MvID ASC;"
+            odbm = New OleDb.OleDbDataAdapter(TransferSQL, conimp)
+            ds0 = New DataSet
+            odbm.Fill(ds0, "Moves")
+
+            For Rjx = 0 To ds0.Tables("Moves").Rows.Count - 1
+                ImpMvID = ds0.Tables("Moves").Rows(Rjx).Item(2)
+                dr = dsam.Tables("Moves").NewRow
+                dr.Item(0) = MaxCallID * 1000 + ImpMvID
+                dr.Item(1) = MaxCallID
+                dr.Item(2) = ImpMvID
+                dr.Item(3) = ds0.Tables("Moves").Rows(Rjx).Item(3).ToString
+                dr.Item(4) = ""
+                dr.Item(5) = False
+                dsam.Tables("Moves").Rows.Add(dr)
+            Next Rjx
+reject:
+        Next C
+
+        If dcx > 0 Then
+            Msg = dcx & " duplicate Custom Call names have been found. They have been prefixed with '%'."
+            Msg &= vbCrLf & vbCrLf & "You will need to clean up these names in Call Editor!"
+            Main.CallMessage(1, 2, 2, "Import Custom Calls", "")
+        End If
+
+        oda.Update(dsa, "CustomCalls")
+        odam.Update(dsam, "Moves")
+
+        If Imp Then
+            Msg = NumCrit & " Custom Calls have been imported."
+            If Errors > 0 Then
+                Msg &= vbCrLf & vbCrLf & Errors & " Custom Calls have been rejected because they appear to be duplicates of existing calls."
+            End If
+            Main.CallMessage(1, 2, 2, "Import Custom Calls", "")
+        End If
+
+        Return Cdx
+
+gotall:
+        If Cdx = -1 Then
+            Msg = "Could not open or find Custom Calls to transfer."
+            Main.CallMessage(3, 2, 2, "Import Custom Calls", "")
+            CallsImport = -1
+            Exit Function
+        Else
+            Cdx += 1
+            Resume Next
+        End If
+
+    End Function
+
+#End Region 'Database
+
+End Module

@@ -1,0 +1,6 @@
+Partial Public Class MainWindow
+
+    Inherits System.Windows.Window
+    Implements System.Windows.Markup.IComponentConnector
+
+End Class

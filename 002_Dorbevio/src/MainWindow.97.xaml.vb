@@ -1,0 +1,13 @@
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Shapes
+
+
+Partial Public Class MainWindow
+    Inherits Window
+
+#Region " -=-=-= Fields =-=-=- "
+
+#End Region
+
+End Class

@@ -1,0 +1,160 @@
+Imports System.Windows
+Imports System.Windows.Automation
+Imports System.Windows.Controls
+Imports System.Windows.Controls.Primitives
+Imports System.Windows.Ink
+Imports System.Windows.Markup
+Imports System.Windows.Media.Animation
+Imports System.Windows.Media.Effects
+Imports System.Windows.Media.Media3D
+Imports System.Windows.Media.TextFormatting
+Imports System.Windows.Shell
+Imports SharpGL
+Imports SharpGL.SceneGraph
+Imports SharpGL.SceneGraph.Assets
+Imports SharpGL.SceneGraph.Primitives
+Imports SharpGL.SceneGraph.Quadrics
+Imports SharpGL.SceneGraph.Shaders
+Imports SharpGL.VertexBuffers
+Imports SharpGL.WPF
+
+Partial Public Class MainWindow
+    Inherits System.Windows.Window
+    
+    Friend WithEvents BtCPManual As System.Windows.Controls.Button
+    
+    Friend WithEvents Label59 As System.Windows.Controls.Label
+    
+    Friend WithEvents GrdCombiMode As System.Windows.Controls.Grid
+    
+    Friend WithEvents BtCMClose As System.Windows.Controls.Button
+    
+    Friend WithEvents CombiLabel1 As System.Windows.Controls.Label
+    
+    Friend WithEvents CombiLabel2 As System.Windows.Controls.Label
+    
+    Friend WithEvents CMLabel1 As System.Windows.Controls.Label
+    
+    Friend WithEvents CMCodeLab1 As System.Windows.Controls.Label
+    
+    Friend WithEvents CMCodeLab2 As System.Windows.Controls.Label
+    
+    Friend WithEvents BtCMOK As System.Windows.Controls.Button
+    
+    Friend WithEvents CMCheck As System.Windows.Controls.CheckBox
+    
+    Friend WithEvents CMLimit1 As System.Windows.Controls.ComboBox
+    
+    Friend WithEvents CMLimit2 As System.Windows.Controls.ComboBox
+    
+    Friend WithEvents CMScroll1 As System.Windows.Controls.Slider
+    
+    Friend WithEvents CMScroll2 As System.Windows.Controls.Slider
+    
+    Friend WithEvents ScrollLab2 As System.Windows.Controls.Label
+    
+    Friend WithEvents ScrollLab1 As System.Windows.Controls.Label
+    
+    Friend WithEvents LstCMForms As System.Windows.Controls.ComboBox
+    
+    Friend WithEvents LstCMGroups As System.Windows.Controls.ComboBox
+    
+    Friend WithEvents ChkCMFlip As System.Windows.Controls.CheckBox
+    
+    Friend WithEvents GrdHexZForm As System.Windows.Controls.Grid
+    
+    Friend WithEvents Label2 As System.Windows.Controls.Label
+    
+    Friend WithEvents Label44 As System.Windows.Controls.Label
+    
+    Friend WithEvents Label46 As System.Windows.Controls.Label
+    
+    Friend WithEvents HexZFormLab5 As System.Windows.Controls.Label
+    
+    Friend WithEvents HexZFormLab4 As System.Windows.Controls.Label
+    
+    Friend WithEvents GrdManual As System.Windows.Controls.Grid
+    
+    Friend WithEvents WComForm As System.Windows.Controls.ComboBox
+    
+    Friend WithEvents WComGroup As System.Windows.Controls.ComboBox
+    
+    Friend WithEvents WLstCalls As System.Windows.Controls.ListBox
+    
+    Friend WithEvents WBtApply As System.Windows.Controls.Button
+    
+    Friend WithEvents WBtRemove As System.Windows.Controls.Button
+    
+    Friend WithEvents Label13 As System.Windows.Controls.Label
+    
+    Friend WithEvents WChkTarget As System.Windows.Controls.CheckBox
+    
+    Friend WithEvents WChkFlip As System.Windows.Controls.CheckBox
+    
+    Friend WithEvents Label15 As System.Windows.Controls.Label
+    
+    Friend WithEvents WNameBox As System.Windows.Controls.TextBox
+    
+    Friend WithEvents Label16 As System.Windows.Controls.Label
+    
+    Friend WithEvents WBeatBox As System.Windows.Controls.TextBox
+    
+    Friend WithEvents WBtOK As System.Windows.Controls.Button
+    
+    Friend WithEvents WBtCancel As System.Windows.Controls.Button
+    
+    Friend WithEvents WBtUndo As System.Windows.Controls.Button
+    
+    Friend WithEvents WBtPreview As System.Windows.Controls.Button
+    
+    Friend WithEvents WBtImport As System.Windows.Controls.Button
+    
+    Friend WithEvents GrdMode As System.Windows.Controls.Grid
+    
+    Friend WithEvents BtModeMan As System.Windows.Controls.Button
+    
+    Friend WithEvents BtModeAsym As System.Windows.Controls.Button
+    
+    Friend WithEvents BtModeClose As System.Windows.Controls.Button
+    
+    Friend WithEvents BtModeSquare As System.Windows.Controls.Button
+    
+    Friend WithEvents BtModeHex As System.Windows.Controls.Button
+    
+    Friend WithEvents BtMode2CP As System.Windows.Controls.Button
+    
+    Friend WithEvents Label32 As System.Windows.Controls.Label
+    
+    Friend WithEvents BtModeRev As System.Windows.Controls.Button
+    
+    Friend WithEvents Label22 As System.Windows.Controls.Label
+    
+    Friend WithEvents Label23 As System.Windows.Controls.Label
+    
+    Friend WithEvents Label24 As System.Windows.Controls.Label
+    
+    Friend WithEvents Label26 As System.Windows.Controls.Label
+    
+    Friend WithEvents Label39 As System.Windows.Controls.Label
+    
+    Friend WithEvents BtModeCom As System.Windows.Controls.Button
+    
+    Friend WithEvents Label58 As System.Windows.Controls.Label
+    
+    Friend WithEvents GrdLayout As System.Windows.Controls.Grid
+    
+    Friend WithEvents Label1 As System.Windows.Controls.Label
+    
+    Friend WithEvents OptIntro As System.Windows.Controls.RadioButton
+    
+    Friend WithEvents OptListMode As System.Windows.Controls.RadioButton
+    
+    Friend WithEvents OptLabelMode As System.Windows.Controls.RadioButton
+    
+    Friend WithEvents OptMini As System.Windows.Controls.RadioButton
+    
+    Friend WithEvents BtLayoutClose As System.Windows.Controls.Button
+    
+    Friend WithEvents GrdFloorOptions As System.Windows.Controls.Grid
+    
+End Class
