@@ -140,4 +140,19 @@ Partial Public Class BackupRestoreWindow
         End
     End Sub
 
+    Private Sub LastWorking()
+        Relist(Restore.LastWorking(crtdir))
+    End Sub
+
+    Private Sub AutoBackup(ByVal slot As String)
+        Relist(Restore.AutoBackup(crtdir, CInt(slot)))
+    End Sub
+
+    Private Sub Relist(ByVal outcome As String)
+        'list what the folder holds now, then tell the outcome
+        LstBackups.Items.Clear()
+        MainWindow_Loaded(Me, Nothing)
+        Message.Text = outcome
+    End Sub
+
 End Class
