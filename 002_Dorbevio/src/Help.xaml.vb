@@ -138,7 +138,7 @@ Err_:
 		' A source not listed here leaves the list empty and EndMark unchanged from the previous
 		' document.
 		Select Case source
-			Case "Help.oxps"
+			Case "Help.xps"
 				Help.Title = "Dorbevio Help"
 				' EndMark has to be text that appears near the end of this document, because the
 				' search in LstLinks_SelectionChanged starts from it. It must be changed whenever
