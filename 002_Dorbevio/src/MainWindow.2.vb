@@ -14,7 +14,6 @@ Partial Public Class MainWindow
     Private FlowInd As Integer
     Private WMoved As Boolean
 
-    Friend WithEvents GrdMain As System.Windows.Controls.Grid
     Friend WithEvents BtRoutRestore As System.Windows.Controls.Image
     Friend WithEvents LbBeats As System.Windows.Controls.Label
     Friend WithEvents BoxRoutine As System.Windows.Controls.TextBox

@@ -6,25 +6,7 @@ Imports System.Windows.Controls
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents GrdCTActives As Grid
     Friend WithEvents ChkRevFlip As CheckBox
-    Friend WithEvents GrdRevForm As Grid
-    Friend WithEvents ComRevTurns As ListBox
-    Friend WithEvents GrdHexFasr As Grid
-    Friend WithEvents HexRLab1 As Label
-    Friend WithEvents HexRLab2 As Label
-    Friend WithEvents HexRLab4 As Label
-    Friend WithEvents HexRLab3 As Label
-    Friend WithEvents HexFLab1 As Label
-    Friend WithEvents HexFLab0 As Label
-    Friend WithEvents HexFLab2 As Label
-    Friend WithEvents HexFLab3 As Label
-    Friend WithEvents HexRLab5 As Label
-    Friend WithEvents HexRLab6 As Label
-    Friend WithEvents HexRLab8 As Label
-    Friend WithEvents HexRLab7 As Label
-    Friend WithEvents ComHexBRot As ComboBox
-    Friend WithEvents ComHexGRot As ComboBox
     Friend WithEvents HexBLab1 As Label
     Friend WithEvents HexBLab2 As Label
     Friend WithEvents HexBLab3 As Label

@@ -24,7 +24,6 @@ Partial Class MainWindow
     Friend WithEvents HexSLab6 As System.Windows.Controls.Label
     Friend WithEvents HexSLab3 As System.Windows.Controls.Label
 
-    Friend WithEvents GrdExplore As System.Windows.Controls.Grid
     Friend WithEvents Label66 As System.Windows.Controls.Label
     Friend WithEvents StackPanel1 As System.Windows.Controls.StackPanel
     Friend WithEvents ChkExplore1 As System.Windows.Controls.CheckBox
@@ -62,7 +61,6 @@ Partial Class MainWindow
     Friend WithEvents OptMyForms As System.Windows.Controls.RadioButton
     Friend WithEvents ComMyArrs As System.Windows.Controls.ComboBox
     Friend WithEvents LbExploreID As System.Windows.Controls.Label
-    Friend WithEvents GrdRevMode As System.Windows.Controls.Grid
     Friend WithEvents GrdRevGen As System.Windows.Controls.Grid
     Friend WithEvents RevALab4 As System.Windows.Controls.Label
     Friend WithEvents RevALab3 As System.Windows.Controls.Label

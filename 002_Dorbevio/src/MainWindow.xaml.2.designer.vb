@@ -34,21 +34,8 @@ Partial Public Class MainWindow
     Friend WithEvents LabArr2 As System.Windows.Controls.Label
     Friend WithEvents LabForm As System.Windows.Controls.Label
     Friend WithEvents LabAct As System.Windows.Controls.Label
-    Friend WithEvents GrdModules As System.Windows.Controls.Grid
-    Friend WithEvents LstModules As System.Windows.Controls.ListBox
-    Friend WithEvents LstModPreview As System.Windows.Controls.ListBox
     Friend WithEvents BtModClose As System.Windows.Controls.Button
-    Friend WithEvents ChkModZero As System.Windows.Controls.CheckBox
-    Friend WithEvents ChkModSwap As System.Windows.Controls.CheckBox
-    Friend WithEvents BtModAppend As System.Windows.Controls.Button
-    Friend WithEvents BtModInsert As System.Windows.Controls.Button
-    Friend WithEvents ChkModConv As System.Windows.Controls.CheckBox
-    Friend WithEvents ChkModOut As System.Windows.Controls.CheckBox
-    Friend WithEvents OptModCustom As System.Windows.Controls.RadioButton
     Friend WithEvents OptModSamples As System.Windows.Controls.RadioButton
-    Friend WithEvents ChkModGen As System.Windows.Controls.CheckBox
-    Friend WithEvents ChkModOp As System.Windows.Controls.CheckBox
-    Friend WithEvents ChkModUp As System.Windows.Controls.CheckBox
     Friend WithEvents GrdSplit As System.Windows.Controls.Grid
     Friend WithEvents BtSPLClose As System.Windows.Controls.Button
     Friend WithEvents LbSPLEnds As System.Windows.Controls.Label
@@ -56,13 +43,10 @@ Partial Public Class MainWindow
     Friend WithEvents Label47 As System.Windows.Controls.Label
     Friend WithEvents Label50 As System.Windows.Controls.Label
     Friend WithEvents CheckBox1 As System.Windows.Controls.CheckBox
-    Friend WithEvents GrdVoiceOptions As System.Windows.Controls.Grid
     Friend WithEvents LbbVoiceOptions As System.Windows.Controls.Label
-    Friend WithEvents ChkVoiceOn As System.Windows.Controls.CheckBox
     Friend WithEvents ChkSpeakEnter As System.Windows.Controls.CheckBox
     Friend WithEvents ChkBeepOn As System.Windows.Controls.CheckBox
     Friend WithEvents LbVoiceHelp As System.Windows.Controls.Label
-    Friend WithEvents LbEditVoice As System.Windows.Controls.Label
     Friend WithEvents BtVoiceOptClose As System.Windows.Controls.Button
     Friend WithEvents ChkSpeakPlay As System.Windows.Controls.CheckBox
     Friend WithEvents Label3 As System.Windows.Controls.Label
@@ -73,7 +57,6 @@ Partial Public Class MainWindow
     Friend WithEvents LbMusic As System.Windows.Controls.Label
     Friend WithEvents TextBlock2 As System.Windows.Controls.TextBlock
     Friend WithEvents Label65 As System.Windows.Controls.Label
-    Friend WithEvents GrdInfo As System.Windows.Controls.Grid
     Friend WithEvents BtInfoClose As System.Windows.Controls.Button
     Friend WithEvents Label36 As System.Windows.Controls.Label
     Friend WithEvents LbInfVersion As System.Windows.Controls.Label

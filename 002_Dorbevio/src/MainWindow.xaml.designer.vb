@@ -25,14 +25,6 @@ Partial Public Class MainWindow
     
     Friend WithEvents Label59 As System.Windows.Controls.Label
     
-    Friend WithEvents GrdCombiMode As System.Windows.Controls.Grid
-    
-    Friend WithEvents BtCMClose As System.Windows.Controls.Button
-    
-    Friend WithEvents CombiLabel1 As System.Windows.Controls.Label
-    
-    Friend WithEvents CombiLabel2 As System.Windows.Controls.Label
-    
     Friend WithEvents CMLabel1 As System.Windows.Controls.Label
     
     Friend WithEvents CMCodeLab1 As System.Windows.Controls.Label
@@ -42,22 +34,6 @@ Partial Public Class MainWindow
     Friend WithEvents BtCMOK As System.Windows.Controls.Button
     
     Friend WithEvents CMCheck As System.Windows.Controls.CheckBox
-    
-    Friend WithEvents CMLimit1 As System.Windows.Controls.ComboBox
-    
-    Friend WithEvents CMLimit2 As System.Windows.Controls.ComboBox
-    
-    Friend WithEvents CMScroll1 As System.Windows.Controls.Slider
-    
-    Friend WithEvents CMScroll2 As System.Windows.Controls.Slider
-    
-    Friend WithEvents ScrollLab2 As System.Windows.Controls.Label
-    
-    Friend WithEvents ScrollLab1 As System.Windows.Controls.Label
-    
-    Friend WithEvents LstCMForms As System.Windows.Controls.ComboBox
-    
-    Friend WithEvents LstCMGroups As System.Windows.Controls.ComboBox
     
     Friend WithEvents ChkCMFlip As System.Windows.Controls.CheckBox
     
@@ -109,19 +85,9 @@ Partial Public Class MainWindow
     
     Friend WithEvents WBtImport As System.Windows.Controls.Button
     
-    Friend WithEvents GrdMode As System.Windows.Controls.Grid
-    
     Friend WithEvents BtModeMan As System.Windows.Controls.Button
     
-    Friend WithEvents BtModeAsym As System.Windows.Controls.Button
-    
     Friend WithEvents BtModeClose As System.Windows.Controls.Button
-    
-    Friend WithEvents BtModeSquare As System.Windows.Controls.Button
-    
-    Friend WithEvents BtModeHex As System.Windows.Controls.Button
-    
-    Friend WithEvents BtMode2CP As System.Windows.Controls.Button
     
     Friend WithEvents Label32 As System.Windows.Controls.Label
     
@@ -141,8 +107,6 @@ Partial Public Class MainWindow
     
     Friend WithEvents Label58 As System.Windows.Controls.Label
     
-    Friend WithEvents GrdLayout As System.Windows.Controls.Grid
-    
     Friend WithEvents Label1 As System.Windows.Controls.Label
     
     Friend WithEvents OptIntro As System.Windows.Controls.RadioButton
@@ -154,7 +118,5 @@ Partial Public Class MainWindow
     Friend WithEvents OptMini As System.Windows.Controls.RadioButton
     
     Friend WithEvents BtLayoutClose As System.Windows.Controls.Button
-    
-    Friend WithEvents GrdFloorOptions As System.Windows.Controls.Grid
     
 End Class

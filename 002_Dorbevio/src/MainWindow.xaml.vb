@@ -100,7 +100,6 @@ Partial Public Class MainWindow
     ''' fields in this class are set. The same holds for the Checked events of the check boxes and
     ''' radio buttons below.
     ''' </summary>
-    Friend WithEvents DrawScroll As Slider
     Friend WithEvents GrdOptions As Grid
     Friend WithEvents StkOptions As StackPanel
     Friend WithEvents Bord21 As Border
@@ -138,12 +137,10 @@ Partial Public Class MainWindow
     Friend WithEvents LbKeyAct As Label
     Friend WithEvents LbKeyCmd As Label
     Friend WithEvents LbActList As Label
-    Friend WithEvents TxtKey As TextBox
     Friend WithEvents LbVerify As Label
     Friend WithEvents TxtMatch As TextBox
     Friend WithEvents ChkLong As CheckBox
     Friend WithEvents TxtLong As TextBox
-    Friend WithEvents BtRandomCall As Button
     Friend WithEvents BtOutCalls As Button
     Friend WithEvents LbActCode As Label
     Friend WithEvents GrdRoutList As Grid
@@ -154,10 +151,8 @@ Partial Public Class MainWindow
     Friend WithEvents BordRemove As Border
     Friend WithEvents BtRemoveCall As Image
     Friend WithEvents BordModules As Border
-    Friend WithEvents BtModules As Image
     Friend WithEvents LbRoutine As Label
     Friend WithEvents LbTest As Label
-    Friend WithEvents BtRevCall As Button
     Friend WithEvents BtRoutExplore As Button
     Friend WithEvents GrdRoutCtrls As Grid
     Friend WithEvents Border5 As Border
@@ -175,7 +170,6 @@ Partial Public Class MainWindow
     Friend WithEvents GrdStack As Grid
     Friend WithEvents LstStack As ListBox
     Friend WithEvents BtClearStack As Button
-    Friend WithEvents LbStack As Label
     Friend WithEvents BtStackNext As Button
     Friend WithEvents GrdFormLists As Grid
     Friend WithEvents ComForms As ComboBox
@@ -190,7 +184,6 @@ Partial Public Class MainWindow
     Friend WithEvents MemberLabelThree As Label
     Friend WithEvents MemberLabelFour As Label
     Friend WithEvents ImgFasr As Image
-    Friend WithEvents LbCrams As Label
     Friend WithEvents LbHexCT As Label
     Friend WithEvents LbMYFlag As Label
     Friend WithEvents GrdFloor As Grid
@@ -298,7 +291,6 @@ Partial Public Class MainWindow
     Friend WithEvents Num25 As Label
     Friend WithEvents Num16 As Label
     Friend WithEvents Num26 As Label
-    Friend WithEvents View1 As OpenGLControl
     Friend WithEvents GrdFloorTop As Grid
     Friend WithEvents GrdFlow As Grid
     Friend WithEvents FlowLab1 As Label
@@ -533,11 +525,8 @@ Partial Public Class MainWindow
     Friend WithEvents CLabGen5 As Label
     Friend WithEvents CLabGen6 As Label
     Friend WithEvents CLabGen4 As Label
-    Friend WithEvents CLabGen3 As Label
-    Friend WithEvents CLabGen1 As Label
     Friend WithEvents CalcLabel379 As Label
     Friend WithEvents MinusSignStack1 As StackPanel
-    Friend WithEvents CLabGen2 As Label
     Friend WithEvents CalcLabel163 As Label
     Friend WithEvents CalcLabel514 As Label
     Friend WithEvents CalcLabel515 As Label
@@ -753,11 +742,8 @@ Partial Public Class MainWindow
     Friend WithEvents ColumnPanel27 As StackPanel
     Friend WithEvents DisplayLabel299 As Label
     Friend WithEvents DisplayLabel298 As Label
-    Friend WithEvents GrdExtra As Grid
     Friend WithEvents LstExtra As ListBox
     Friend WithEvents LabExtra As Label
-    Friend WithEvents GrdCustom As Grid
-    Friend WithEvents LstCustom As ListBox
     Friend WithEvents LabCustom As Label
     ''' <summary>
     ''' The full type name is needed here because System.Windows.Controls.Primitives is not
@@ -956,17 +942,8 @@ Partial Public Class MainWindow
     Friend WithEvents BtReset As Button
     Friend WithEvents BtNextCall As Button
     Friend WithEvents BtUndoCall As Button
-    Friend WithEvents LstWinCmds As ListBox
-    Friend WithEvents GrdListShadow As Grid
-    Friend WithEvents GrdOptionShadow As Grid
-    Friend WithEvents GrdFormShadow As Grid
-    Friend WithEvents GrdInputShadow As Grid
-    Friend WithEvents BrdExplFwd As Border
     Friend WithEvents ImgExploreFwd As Image
-    Friend WithEvents BrdExplBacK As Border
     Friend WithEvents ImgExploreBack As Image
-    Friend WithEvents GrdRoutShadow As Grid
-    Friend WithEvents GrdLabelShadow As Grid
     Friend WithEvents GrdChat As Grid
     Friend WithEvents ChatLab As Label
     Friend WithEvents ChatButton As Button
@@ -999,7 +976,6 @@ Partial Public Class MainWindow
     Friend WithEvents OptOff As Image
     Friend WithEvents OptOn As Image
     Friend WithEvents ImgUp As Image
-    Friend WithEvents ColGreen As Button
     Friend WithEvents ColRed As Button
     Friend WithEvents ColYellow As Button
     Friend WithEvents ImgPlusRed As Image
@@ -1027,7 +1003,6 @@ Partial Public Class MainWindow
     Friend WithEvents LbVoiceEnd As Label
     Friend WithEvents ImgVoicePause As Image
     Friend WithEvents ImgVoiceListen As Image
-    Friend WithEvents LbVoiceInput As Label
     Friend WithEvents GrdAsym1 As Grid
     Friend WithEvents YList As ListBox
     Friend WithEvents ZFormLabel As Label
@@ -1083,7 +1058,6 @@ Partial Public Class MainWindow
     Friend WithEvents Label30 As Label
     Friend WithEvents YReg0 As Label
     Friend WithEvents BtYFlip As Button
-    Friend WithEvents GrdCPMode As Grid
     Friend WithEvents Label33 As Label
     Friend WithEvents Bt2CPClose As Button
     Friend WithEvents LbCPInfo As Label
@@ -1094,29 +1068,15 @@ Partial Public Class MainWindow
     Friend WithEvents OptExtCheckers As RadioButton
     Friend WithEvents OptExt3D As RadioButton
     Friend WithEvents ChkExternal As CheckBox
-    Friend WithEvents GrdIcons As Grid
     Friend WithEvents GrdIcons1 As Grid
-    Friend WithEvents ILab2 As Label
-    Friend WithEvents ILab3 As Label
-    Friend WithEvents ILab4 As Label
     Friend WithEvents Label99 As Label
-    Friend WithEvents ILab1 As Label
-    Friend WithEvents ChkColBW As CheckBox
-    Friend WithEvents ChkColGray As CheckBox
     Friend WithEvents ImgScheme As Image
     Friend WithEvents ChkColNumbers As CheckBox
-    Friend WithEvents ILab5 As Label
-    Friend WithEvents LbScheme As Label
-    Friend WithEvents ChkColRnd As CheckBox
     Friend WithEvents BtRndColor As Button
     Friend WithEvents ChkColMark As CheckBox
     Friend WithEvents ChkIterate As CheckBox
     Friend WithEvents BtIconsClose As Button
-    Friend WithEvents BtSaveColors As Button
     Friend WithEvents BtDefaultColors As Button
-    Friend WithEvents BtRevertColors As Button
-    Friend WithEvents ChkReverse As CheckBox
-    Friend WithEvents ChkHeadsOnly As CheckBox
     Friend WithEvents GrdHexActives As Grid
     Friend WithEvents HexALab1 As Label
     Friend WithEvents HexALab2 As Label
@@ -1139,29 +1099,10 @@ Partial Public Class MainWindow
     Friend WithEvents HexSLab5 As Label
     Friend WithEvents HexSLab4 As Label
     Friend WithEvents Label10 As Label
-    Friend WithEvents HexCLab2 As Label
-    Friend WithEvents HexCLab7 As Label
-    Friend WithEvents HexCLab8 As Label
-    Friend WithEvents HexCLab3 As Label
-    Friend WithEvents HexCLab4 As Label
-    Friend WithEvents HexCLab5 As Label
-    Friend WithEvents HexCLab6 As Label
-    Friend WithEvents HexCLab11 As Label
-    Friend WithEvents HexCLab12 As Label
-    Friend WithEvents HexCLab9 As Label
-    Friend WithEvents HexCLab10 As Label
-    Friend WithEvents HexCLab0 As Label
-    Friend WithEvents HexCLab14 As Label
-    Friend WithEvents HexCLab13 As Label
-    Friend WithEvents HexCLab15 As Label
-    Friend WithEvents HexCLab20 As Label
     Friend WithEvents HexCLabC As Label
     Friend WithEvents HexArkLab1 As Label
-    Friend WithEvents HexCLab16 As Label
-    Friend WithEvents HexCLab1 As Label
     Friend WithEvents HexSLab1 As Label
     Friend WithEvents HexSLab2 As Label
-    Friend WithEvents HexCLab17 As Label
     Friend WithEvents GrdZActives As Grid
     Friend WithEvents RevTLab5 As Label
     Friend WithEvents RevTLab1 As Label
@@ -1172,25 +1113,18 @@ Partial Public Class MainWindow
     Friend WithEvents Label35 As Label
     Friend WithEvents RevBtClose As Button
     Friend WithEvents LstRevCalls As ListBox
-    Friend WithEvents GrdListOptions As Grid
     Friend WithEvents OptName As RadioButton
     Friend WithEvents OptKey As RadioButton
     Friend WithEvents OptKeyName As RadioButton
     Friend WithEvents OptVoiceCmd As RadioButton
-    Friend WithEvents ChkSmart As CheckBox
     Friend WithEvents BtOptClose As Button
     Friend WithEvents Label43 As Label
-    Friend WithEvents ChkExtend As CheckBox
     Friend WithEvents Label69 As Label
     Friend WithEvents OptRoutineName As RadioButton
     Friend WithEvents OptRoutineKey As RadioButton
     Friend WithEvents Label70 As Label
-    Friend WithEvents GrdCalls As Grid
     Friend WithEvents LbCalls As Label
     Friend WithEvents ChkMS As CheckBox
-    Friend WithEvents ChkCustom As CheckBox
-    Friend WithEvents ChkExtra As CheckBox
-    Friend WithEvents AdvanceCallsCheckBox As CheckBox
     Friend WithEvents ChkPLUS As CheckBox
     Friend WithEvents BtCallOptClose As Button
     Friend WithEvents Grid1 As Grid
@@ -1210,7 +1144,6 @@ Partial Public Class MainWindow
     Friend WithEvents BtCopyVoiceCalls As Button
     Friend WithEvents ChkOldProg As CheckBox
     Friend WithEvents TextBox1 As TextBox
-    Friend WithEvents GrdHelp As Grid
     Friend WithEvents LbHelp As Label
     Friend WithEvents LbHelpMS As Label
     Friend WithEvents BtToolOptClose As Button
@@ -1236,66 +1169,9 @@ Partial Public Class MainWindow
     Friend WithEvents Label6 As Label
     Friend WithEvents Label12 As Label
     Friend WithEvents Label19 As Label
-    Friend WithEvents Label42 As Label
-    Friend WithEvents Label45 As Label
-    Friend WithEvents Label48 As Label
-    Friend WithEvents LbInfEnd As Label
-    Friend WithEvents LbInfLast As Label
-    Friend WithEvents Label41 As Label
-    Friend WithEvents LbInfUser As Label
-    Friend WithEvents BtInfCopy As Button
-    Friend WithEvents LbInfSerial As Label
-    Friend WithEvents BoxInfApp As TextBox
-    Friend WithEvents BtInfGetCode As Button
-    Friend WithEvents Label14 As Label
-    Friend WithEvents GrdInfActivate As Grid
-    Friend WithEvents BoxInfTxt As TextBox
-    Friend WithEvents BoxACode As TextBox
-    Friend WithEvents GrdInfLicensed As Grid
-    Friend WithEvents BoxInfRenewalCode As TextBox
-    Friend WithEvents BoxInfRenewalText As TextBox
-    Friend WithEvents BoxKey As TextBox
-    Friend WithEvents InfoOkButton As Button
-    Friend WithEvents Label49 As Label
-    Friend WithEvents RevFloor As Canvas
-    Friend WithEvents RevRec1 As Rectangle
-    Friend WithEvents RevRec8 As Rectangle
-    Friend WithEvents RevRec2 As Rectangle
-    Friend WithEvents RevRec3 As Rectangle
-    Friend WithEvents RevRec4 As Rectangle
-    Friend WithEvents RevRec5 As Rectangle
-    Friend WithEvents RevRec6 As Rectangle
-    Friend WithEvents RevRec7 As Rectangle
-    Friend WithEvents RevBord1 As Border
-    Friend WithEvents ImageR1 As Image
-    Friend WithEvents RevBord2 As Border
-    Friend WithEvents ImageR2 As Image
-    Friend WithEvents RevBord3 As Border
-    Friend WithEvents ImageR3 As Image
-    Friend WithEvents RevBord4 As Border
-    Friend WithEvents ImageR4 As Image
-    Friend WithEvents RevBord5 As Border
-    Friend WithEvents ImageR5 As Image
-    Friend WithEvents RevBord6 As Border
-    Friend WithEvents ImageR6 As Image
-    Friend WithEvents RevBord7 As Border
-    Friend WithEvents ImageR7 As Image
-    Friend WithEvents RevBord8 As Border
-    Friend WithEvents ImageR8 As Image
-    Friend WithEvents GrdMsg As Grid
-    Friend WithEvents LbWait As Label
-    Friend WithEvents BoxBasic As TextBox
-    Friend WithEvents BtCloseWaitMsg As Button
-    Friend WithEvents ChkNoMsg As CheckBox
-    Friend WithEvents Label40 As Label
-    Friend WithEvents Label55 As Label
-    Friend WithEvents Label62 As Label
-    Friend WithEvents Label64 As Label
-    Friend WithEvents GrdHexShadow As Grid
     Friend WithEvents StkHexPlace As StackPanel
     Friend WithEvents Label81 As Label
     Friend WithEvents Label82 As Label
-    Friend WithEvents GrdData As Grid
     Friend WithEvents Rectangle1 As Rectangle
     Friend WithEvents Label8 As Label
     Friend WithEvents BtToolsClose As Button
@@ -1310,12 +1186,10 @@ Partial Public Class MainWindow
     Friend WithEvents ChkUpdate As CheckBox
     Friend WithEvents BtDatCalls As Button
     Friend WithEvents LbDatFromTo As Label
-    Friend WithEvents GrdListActs As Grid
     Friend WithEvents LstActs As ListBox
     Friend WithEvents BtCloseActs As Button
     Friend WithEvents Label11 As Label
     Friend WithEvents BtCopyActList As Button
-    Friend WithEvents GrdTools As Grid
     Friend WithEvents BtMonitorClose As Button
     Friend WithEvents Label17 As Label
     Friend WithEvents LbChatClient As Label
@@ -1326,7 +1200,6 @@ Partial Public Class MainWindow
     Friend WithEvents LbStartAuto As Label
     Friend WithEvents LbEditor As Label
     Friend WithEvents Label61 As Label
-    Friend WithEvents GrdLearn As Grid
     Friend WithEvents BtLearnClose As Button
     Friend WithEvents Label67 As Label
     Friend WithEvents LbMyEdit As Label
@@ -1338,24 +1211,11 @@ Partial Public Class MainWindow
     Friend WithEvents LbMyForms As Label
     Friend WithEvents ChkFlow As CheckBox
     Friend WithEvents Label63 As Label
-    Friend WithEvents GrdVar As Grid
     Friend WithEvents StkVar As StackPanel
     ''' <summary>
     ''' These twelve labels are separate fields, like the LLab labels above. Indexed access needs a
     ''' lookup built from them.
     ''' </summary>
-    Friend WithEvents VarLab1 As Label
-    Friend WithEvents VarLab2 As Label
-    Friend WithEvents VarLab3 As Label
-    Friend WithEvents VarLab4 As Label
-    Friend WithEvents VarLab5 As Label
-    Friend WithEvents VarLab6 As Label
-    Friend WithEvents VarLab7 As Label
-    Friend WithEvents VarLab8 As Label
-    Friend WithEvents VarLab9 As Label
-    Friend WithEvents VarLab10 As Label
-    Friend WithEvents VarLab11 As Label
-    Friend WithEvents VarLab12 As Label
     Friend WithEvents ToolBarTray1 As ToolBarTray
     Friend WithEvents ChatTxt As TextBox
     Friend WithEvents GrdRoll As Grid
@@ -1369,8 +1229,6 @@ Partial Public Class MainWindow
     Friend WithEvents BordMStop As Border
     Friend WithEvents BtRoutStop As Image
     Friend WithEvents BtFloorCopy As Button
-    Friend WithEvents GrdAllShadow As Grid
-    Friend WithEvents GrdAutoCall As Grid
     Friend WithEvents Label51 As Label
     Friend WithEvents AutoModUp As CheckBox
     Friend WithEvents BtAutoClose As Button
@@ -1380,49 +1238,32 @@ Partial Public Class MainWindow
     Friend WithEvents AutoModGo As CheckBox
     Friend WithEvents AutoModFlow As CheckBox
     Friend WithEvents Label9 As Label
-    Friend WithEvents AutoModCust As CheckBox
     Friend WithEvents TextBlock1 As TextBlock
-    Friend WithEvents AutoOptOnly As RadioButton
     Friend WithEvents AutoOptNo As RadioButton
     Friend WithEvents StkLbAuto As StackPanel
-    Friend WithEvents LbAutoOp As Label
-    Friend WithEvents LbAutoUp As Label
-    Friend WithEvents LbAutoOn As Label
-    Friend WithEvents LbAutoOut As Label
     Friend WithEvents Border2 As Border
-    Friend WithEvents Image9 As Image
     Friend WithEvents LbAutoReset As Label
-    Friend WithEvents AutoOptSel As RadioButton
     Friend WithEvents StackPanel10 As StackPanel
-    Friend WithEvents AutoNum As Slider
-    Friend WithEvents AutoModSamp As CheckBox
     Friend WithEvents StackPanel11 As StackPanel
     Friend WithEvents Label56 As Label
-    Friend WithEvents GrdRangeShadow As Grid
     Friend WithEvents Border3 As Border
     Friend WithEvents Image11 As Image
     Friend WithEvents Border4 As Border
     Friend WithEvents Image12 As Image
-    Friend WithEvents AutoRemLab As Label
-    Friend WithEvents AutoNumLab As Label
-    Friend WithEvents AutoOptStandard As CheckBox
     Friend WithEvents AutoLessPlus As CheckBox
     Friend WithEvents AutoLessA As CheckBox
     Friend WithEvents AutoPref As CheckBox
     Friend WithEvents AutoMyCalls As CheckBox
     Friend WithEvents AutoMyForms As CheckBox
-    Friend WithEvents GrdPref As Grid
     Friend WithEvents PrefEnter As TextBox
     Friend WithEvents PrefAdd As Button
     Friend WithEvents PrefClose As Button
     Friend WithEvents PrefRem As Button
     Friend WithEvents PrefList As ListBox
-    Friend WithEvents GrdMyCallsList As Grid
     Friend WithEvents MyCallsClose As Button
     Friend WithEvents AutoMyList As ListBox
     Friend WithEvents ComAutoMyCalls As ComboBox
     Friend WithEvents Label74 As Label
-    Friend WithEvents GrdMyFormsList As Grid
     Friend WithEvents MyFormsClose As Button
     Friend WithEvents AutoMyFormsList As ListBox
     Friend WithEvents ComAutoMyForms As ComboBox

@@ -17,7 +17,6 @@ Partial Public Class MainWindow
     Private FlowOn As Integer
     Private FlowCheck As Boolean
 
-    Friend WithEvents LstRoutine As System.Windows.Controls.ListBox
     Friend WithEvents MiniSpeedScroll As System.Windows.Controls.Slider
     Friend WithEvents MiniSpeed As System.Windows.Controls.Label
     Friend WithEvents FlowLab As System.Windows.Controls.Label
