@@ -48,7 +48,7 @@ Public Class DanceViewWindow
         If DDDFloor.Visibility <> Visibility.Visible Then DDDUpdate(View2, VScroll, HScroll)
     End Sub
 
-    Private Sub ViewInit(sender As SharpGL.WPF.OpenGLControl, args As SharpGL.OpenGLEventArgs)
+    Private Sub ViewInit(sender As Object, args As SharpGL.SceneGraph.OpenGLEventArgs)
         'initializes first view using GlTertiary
         Dim Light0 As Integer() = New Integer(3) {}
         On Error Resume Next
@@ -85,7 +85,7 @@ Public Class DanceViewWindow
         GlPrimary = GlTertiary
     End Sub
 
-    Private Sub ViewDraw(sender As SharpGL.WPF.OpenGLControl, args As SharpGL.OpenGLEventArgs)
+    Private Sub ViewDraw(sender As Object, args As SharpGL.SceneGraph.OpenGLEventArgs)
 
 
         On Error Resume Next

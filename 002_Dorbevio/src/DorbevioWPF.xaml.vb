@@ -433,7 +433,7 @@ ErrMsg:
         GetLicense(True, "")
     End Sub
 
-    Private Sub BtInfOK_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles BtInfOK.Click
+    Private Sub BtInfOK_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles InfoOkButton.Click
         On Error Resume Next
         BtInfOKClicked()
     End Sub

@@ -7,7 +7,6 @@ Partial Public Class MainWindow
     Inherits System.Windows.Window
 
 #Region "Declarations"
-    Public Shared CallArray As CallArray
 
 #End Region
 

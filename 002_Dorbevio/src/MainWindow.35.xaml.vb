@@ -13,7 +13,6 @@ Partial Public Class MainWindow
     '****************************************************************************************************************************************************
     '               FLOW VARIABLE DEFINITIONS
     '****************************************************************************************************************************************************
-    Public Shared ReadOnly Property CallArray As CallArray
 
     Private Sub FlowSetCalls(ByVal RStr As String)
         Dim frame As Integer

@@ -121,7 +121,7 @@ Partial Public Class MainWindow
         DrawScrollButtons()
     End Sub
 
-    Private Sub ViewInit(sender As OpenGLControl, args As OpenGLEventArgs)
+    Private Sub ViewInit(sender As Object, args As SharpGL.SceneGraph.OpenGLEventArgs)
         Dim LightVector(3) As Integer
 
         On Error Resume Next
@@ -169,7 +169,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub ViewDraw(sender As OpenGLControl, args As OpenGLEventArgs)
+    Private Sub ViewDraw(sender As Object, args As SharpGL.SceneGraph.OpenGLEventArgs)
 
         On Error Resume Next
 

@@ -2,7 +2,6 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports System.Windows.Media
-Imports SliderTest.Structures
 
 
 Partial Public Class MainWindow

@@ -63,7 +63,7 @@ Partial Public Class MainWindow
     ''' This holds a reference to OpenGLEventArgs after the event that created it has returned. It
     ''' stays Nothing until assigned.
     ''' </summary>
-    Dim glargs As OpenGLEventArgs
+    Dim glargs As SharpGL.SceneGraph.OpenGLEventArgs
     Dim VScroll As Integer
     Dim HScroll As Integer
     ''' <summary>
@@ -1035,6 +1035,7 @@ Partial Public Class MainWindow
     Friend WithEvents ZPlaneImage2 As Image
     Friend WithEvents ZPlaneImage3 As Image
     Friend WithEvents ZPlaneImage4 As Image
+    Friend WithEvents YZLab0 As Button
     Friend WithEvents GrdRegion As Grid
     Friend WithEvents BannerLabel2 As Label
     Friend WithEvents BannerLabel1 As Label

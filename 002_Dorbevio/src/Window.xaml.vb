@@ -1,7 +1,6 @@
 Imports System.Data.OleDb
 Imports System.Text.RegularExpressions 'Must add this to use Regular expressions
 Imports System.IO 'Must add this to work with files
-Imports WMPLib
 Imports System.Windows
 Imports System.Windows.Threading
 Imports SharpGL
