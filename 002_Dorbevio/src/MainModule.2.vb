@@ -190,7 +190,7 @@ t1:     Error1 = 2
 
             Call Main.CallMessage(3, 2, 2, "DatConnect", "")
             TestItem("old and new database not found")
-            Call ChangeBaseFile(TestMsg)
+            Call BaseFile.ChangeBaseFile(TestMsg)
             End
 
         ElseIf bDBase = False And bNewDBase = True Then
@@ -455,11 +455,11 @@ p2:     If bDBaseEx = True Then
             Help.ShowHelp("Help.xps", 0, "")
         End If
 
-        If TestMsg <> "" Then Call ChangeBaseFile(TestMsg)
+        If TestMsg <> "" Then Call BaseFile.ChangeBaseFile(TestMsg)
 
         Exit Sub
 
-p3:     Call ChangeBaseFile(TestMsg)
+p3:     Call BaseFile.ChangeBaseFile(TestMsg)
         Msg = "Dorbevio will close down and start the Restore program."
 
         Call Main.CallMessage(1, 2, 2, "DatConnect", "")

@@ -633,6 +633,7 @@ Module ExtensionMethods
     Public Sub EmptyMethod()
     End Sub
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Sub Refresh(ByVal uiElement As System.Windows.UIElement)
         ' Invoke is synchronous at Render priority, so pending work at that priority or higher
         ' runs before it returns. This lets the element repaint mid-method.

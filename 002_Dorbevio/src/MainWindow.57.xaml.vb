@@ -380,10 +380,10 @@ Err_:
                 WShowFrms(False, 0)
                 GetShadows("")
                 If Checkers = True Then
-                    Key2n = ReadBaseFile(crtdir & "FromCheckers.txt")
+                    Key2n = BaseFile.ReadBaseFile(crtdir & "FromCheckers.txt")
                     ' Only content longer than 114 characters is passed, cut to its first 114.
                     If Len(Key2n) > 114 Then
-                        ChangeBaseFile((Mid(Key2n, 1, 114)))
+                        BaseFile.ChangeBaseFile((Mid(Key2n, 1, 114)))
                     End If
                 End If
                 If CPMode = True Then GrdCPMode.Visibility = Visibility.Visible

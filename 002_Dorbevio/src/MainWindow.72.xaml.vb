@@ -116,11 +116,11 @@ L0:
                     n += 1
                 Loop Until n > 8
         End Select
-        ExtraData = ReadBaseFile(crtdir & "ToCheckers.txt")
+        ExtraData = BaseFile.ReadBaseFile(crtdir & "ToCheckers.txt")
         If Len(ExtraData) > 1 Then CheckColor = Mid(ExtraData, 1, 2)
         If Len(ExtraData) > 114 Then Block = Mid(ExtraData, 115)
         k = CheckColor & ExtraDataPer8 & Block
-        ChangeBaseFile(k)
+        BaseFile.ChangeBaseFile(k)
 
     End Sub
 

@@ -287,7 +287,7 @@ Partial Public Class MainWindow2
                 Trim$(Txt3.Text) = "" And Trim$(Txt4.Text) = "" And _
                 Trim$(Txt5.Text) = "" And Trim$(Txt6.Text) = "" Then
                 Msg = "Need at least one alias to replace default command!"
-                CallMessage(1, 2, 2, "Voice Edit Commands", "")
+                Main.CallMessage(1, 2, 2, "Voice Edit Commands", "")
                 ' Unchecking is undone because the command would have no spoken form at all.
                 IsBlocked = True : ChkEnable.IsChecked = True : IsBlocked = False
                 Exit Sub
@@ -339,7 +339,7 @@ Partial Public Class MainWindow2
 
         If Confirm Then
             Msg = "Save changes to '" & CommandNames(0) & "'?"
-            CallMessage(2, 13, 4, "Voice Save Command", "")
+            Main.CallMessage(2, 13, 4, "Voice Save Command", "")
             ' A reply of 1 keeps the edits pending, 2 goes on to save, and 3 discards by clearing
             ' the flag only.
             Select Case MsgCode
@@ -361,14 +361,14 @@ Partial Public Class MainWindow2
             If CItem <> "" Then
                 If Len(CItem) < 3 Then
                     Msg = "A command must have at least 3 characters"
-                    CallMessage(1, 2, 2, "Voice Save Command", "")
+                    Main.CallMessage(1, 2, 2, "Voice Save Command", "")
                     Return 5
                 End If
                 ' M starts at 0, so an alias equal to the command name in Txt0 is also rejected.
                 For M As Integer = 0 To 6
                     If Nbr <> M And Items(M).ToLower = CItem.ToLower Then
                         Msg = "'" & CItem & "' already exists in this command"
-                        CallMessage(1, 2, 2, "Voice Save Command", "")
+                        Main.CallMessage(1, 2, 2, "Voice Save Command", "")
                         Return 5
                     End If
                 Next
@@ -390,7 +390,7 @@ Partial Public Class MainWindow2
             For M As Integer = 0 To Dset.Tables("Patter").Rows.Count - 1
                 If Dset.Tables("Patter").Rows(M).Item(1).ToString.ToLower = CItem.ToLower Then
                     Msg = "'" & CItem & "' already exists as patter"
-                    CallMessage(1, 2, 2, "Voice Save Command", "")
+                    Main.CallMessage(1, 2, 2, "Voice Save Command", "")
                     Return 5
                 End If
             Next
@@ -408,7 +408,7 @@ Partial Public Class MainWindow2
             For M As Integer = 0 To Dset.Tables("Patter").Rows.Count - 1
                 If Dset.Tables("Patter").Rows(M).Item(1).ToString.ToLower = CItem.ToLower Then
                     Msg = "This phrase already exists as a mini-module."
-                    CallMessage(1, 2, 2, "Voice Save Command", "")
+                    Main.CallMessage(1, 2, 2, "Voice Save Command", "")
                     Return 5
                 End If
             Next
@@ -441,7 +441,7 @@ Partial Public Class MainWindow2
                         Else
                             Msg = "'" & CItem & "' already exists in " & Dset.Tables("Calls").Rows(Row).Item(2).ToString
                         End If
-                        CallMessage(1, 2, 2, "Voice Save Command", "")
+                        Main.CallMessage(1, 2, 2, "Voice Save Command", "")
                         Return 5
                     End If
                 Next
@@ -466,7 +466,7 @@ Partial Public Class MainWindow2
             Dapt.Update(Dset, "Calls")
         Catch ex As Exception
             Msg = "Could not save command"
-            CallMessage(1, 2, 2, "Voice Save Command", "")
+            Main.CallMessage(1, 2, 2, "Voice Save Command", "")
             RestoreCommandNames()
             Return 3
         End Try
