@@ -33,6 +33,7 @@ Partial Public Class MainWindow
         Dim MvID As Integer
         Dim FormNo As Integer
         Dim LVLForm As Boolean
+        Dim _isLoaded, _hasFocus As Boolean
         Dim ActTurn(8), ActFace(8), ExFace(8) As Integer
         Dim TurnDir(8), ExX(8), ExY(8) As Integer
 

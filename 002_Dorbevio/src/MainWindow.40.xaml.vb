@@ -174,6 +174,8 @@ L1:
         Dim Adapter As OleDbDataAdapter
         Dim FlowCde As New DataSet
         Dim Builder As OleDbCommandBuilder
+        Static _isEnabled As Boolean
+        Static _lastCount, _pendingCount, _totalCount As Integer
 
         On Error GoTo L2
         Exit Sub
@@ -598,6 +600,7 @@ L2:
 
     Private Sub SetVisibility(ByVal Reset As Boolean)
 
+        Static _keyOffset As Integer
         On Error Resume Next
 
 

@@ -19,6 +19,7 @@ Partial Public Class MainWindow
         On Error Resume Next
         Dim MCz, MCx, CX, SFx, SFy, FLx, FGx, N, l, fs, z, i As Integer
         Dim PrevForm, FirstForm As Integer
+        Dim _codeIndex, _stepIndex, _arrowIndex As Integer
         Dim SQLx As String
         Dim DSQL As OleDb.OleDbDataAdapter
         If CPMode Then

@@ -294,7 +294,7 @@ Partial Public Class MainWindow
         ' Font size scales with height from a base of 11. For example, ActualHeight 780 against
         ' MainHeight 520 gives 16.5, which is truncated to 16.
         Me.FontSize = CInt(Int(11 * Me.ActualHeight / MainHeight))
-        If RoutOpened > 0 Then RoutSize()
+        If RoutOpened > 0 Then Routines.RoutSize()
         If IsNothing(MP3Player) = False Then
             If MP3Player.IsVisible Then MP3Player.Resize()
         End If
