@@ -310,7 +310,7 @@ ZNext:
                         If AutoMode > 0 Then
                             GetFormation()  'initialize with first setform
                         Else
-                            Dispatcher.Invoke(New ExDelegate(AddressOf GetFormation))
+                            Dispatcher.Invoke(New ExDelegate(AddressOf RequestFormation))
                         End If
                 End Select
             Case 0, 1

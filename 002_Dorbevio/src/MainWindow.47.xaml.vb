@@ -422,6 +422,29 @@ FinishZ:
         Resume Next
     End Sub
 
+    ''' <summary>
+    ''' The Z-mode twin of HexGetFormation and HexCTGetFormation. The dancers at frame CallLen are
+    ''' identified by HexZInitMode against the zone's formation (HexSLab4 or HexSLab5 by HexMode),
+    ''' which a nonzero CTEnd (the call's end form, or minus the target form) replaces. With
+    ''' MsgCode 3333 nothing changes and the reply is 4444 when the zone already stands in it.
+    ''' </summary>
+    Public Sub HexZGetFormation()
+        Dim Lab As System.Windows.Controls.Label, ZLab As System.Windows.Controls.Label
+
+        On Error Resume Next
+        Lab = GrdMain.FindName("HexSLab" & HexMode)
+        ZLab = GrdMain.FindName("HexZFormLab" & HexMode)
+        If MsgCode = 3333 Then
+            If Val(Mid(ZLab.Tag.ToString, 1, 3)) = Val(Lab.Uid.ToString) Then MsgCode = 4444
+            Exit Sub
+        End If
+        UpdateVTags()
+        If CTEnd <> 0 Then Lab.Uid = Format(Math.Abs(CTEnd), "000")
+        HexZInitMode()
+        ' HexZInitMode leaves the Z modes when the floor does not match.
+        If HexMode > 3 Then HexZStarted = True
+    End Sub
+
     REM ---------------------------------------------------------------------------------
 
 End Class

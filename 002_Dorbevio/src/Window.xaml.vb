@@ -25,6 +25,13 @@ Partial Public Class MainWindow
     Friend WithEvents ChkOverflow As System.Windows.Controls.CheckBox
     Friend WithEvents SpeedScroll As System.Windows.Controls.Slider
 
+    ''' <summary>
+    ''' GetFormation in the Sub form that ExDelegate takes, for Dispatcher.Invoke in ExStart.
+    ''' </summary>
+    Private Sub RequestFormation()
+        GetFormation()
+    End Sub
+
     Private Function GetFormation() As Boolean
         Dim skipArrange As Boolean
         Dim flipTries As Integer
