@@ -10,14 +10,9 @@ Partial Public Class MainWindow2
     Friend WithEvents Label18 As Label
     Friend WithEvents Label19 As Label
     Friend WithEvents Label20 As Label
-    Friend WithEvents OptMod4 As RadioButton
-    Friend WithEvents OptMod3 As RadioButton
-    Friend WithEvents OptMod2 As RadioButton
-    Friend WithEvents OptMod5 As RadioButton
     Friend WithEvents TextBox8 As TextBox
     Friend WithEvents Label21 As Label
     Friend WithEvents Label22 As Label
-    Friend WithEvents GrdPatter As Grid
     Friend WithEvents Label23 As Label
     Friend WithEvents TextBox2 As TextBox
 

@@ -18,12 +18,6 @@ Partial Public Class MainWindow2
     Private ModInd As Integer
     Private IsNewMod As Boolean
 
-    Friend WithEvents OptMod1 As System.Windows.Controls.RadioButton
-    Friend WithEvents ComModActs As System.Windows.Controls.ComboBox
-    Friend WithEvents ComModCalls As System.Windows.Controls.ComboBox
-    Friend WithEvents LstModules As System.Windows.Controls.ListBox
-    Friend WithEvents LstPatter As System.Windows.Controls.ListBox
-
     ''' <summary>
     ''' Returns 1 and shows a warning when every word of ATxt is matched by a command in columns 2
     ''' to 8, either alone or inside a run of consecutive words. Returns 0 otherwise, including for

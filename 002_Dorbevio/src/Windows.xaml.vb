@@ -9,30 +9,6 @@ Imports System.Windows.Controls
 Partial Public Class MainWindow2
     Inherits System.Windows.Window
 
-    Friend WithEvents WinVoice As MainWindow2
-    Friend WithEvents GrdWinVoice As Grid
-    Friend WithEvents StkMenu As StackPanel
-    Friend WithEvents BordLarger As Border
-    Friend WithEvents ImgLarger As Image
-    Friend WithEvents BordSmaller As Border
-    Friend WithEvents ImgSmaller As Image
-    Friend WithEvents ChkOnTop As CheckBox
-    Friend WithEvents BordListen As Border
-    Friend WithEvents ImgListen As Image
-    Friend WithEvents LbCommand As Label
-    Friend WithEvents ChkToEditor As CheckBox
-    Friend WithEvents ChkShowAlias As CheckBox
-    Friend WithEvents BtCloseEditor As Button
-    Friend WithEvents Txt0 As TextBox
-    Friend WithEvents Txt1 As TextBox
-    Friend WithEvents Txt2 As TextBox
-    Friend WithEvents Txt4 As TextBox
-    Friend WithEvents Txt5 As TextBox
-    Friend WithEvents Txt3 As TextBox
-    Friend WithEvents Txt6 As TextBox
-    Friend WithEvents Label1 As Label
-    Friend WithEvents Label2 As Label
-    Friend WithEvents ChkEnable As CheckBox
     Friend WithEvents Label3 As Label
     Friend WithEvents Label4 As Label
     Friend WithEvents Label5 As Label
