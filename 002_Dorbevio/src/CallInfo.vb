@@ -14,7 +14,7 @@ Public Class CallInfo
     Public Fld8 As Boolean      ' HexZ
     Public Fld9 As String       ' Key
     Public Fld10 As Integer     ' Gen
-    Public Fld11 As Boolean     ' selected
+    Public Fld11 As Boolean     ' in My Calls
     Public Fld12 As String      ' Flow
     Public Fld13 As String      ' Standard
 
