@@ -100,40 +100,6 @@ Partial Public Class MainWindow
     ''' fields in this class are set. The same holds for the Checked events of the check boxes and
     ''' radio buttons below.
     ''' </summary>
-    Friend WithEvents GrdOptions As Grid
-    Friend WithEvents StkOptions As StackPanel
-    Friend WithEvents Bord21 As Border
-    Friend WithEvents MenResize As Image
-    Friend WithEvents BordLayout As Border
-    Friend WithEvents MenLayout As Image
-    Friend WithEvents BordFloor As Border
-    Friend WithEvents MenFloor As Image
-    Friend WithEvents BordIcons As Border
-    Friend WithEvents MenIcons As Image
-    Friend WithEvents BordCalls As Border
-    Friend WithEvents MenCalls As Image
-    Friend WithEvents BordListOptions As Border
-    Friend WithEvents MenListOptions As Image
-    Friend WithEvents BordMode As Border
-    Friend WithEvents MenCallMode As Image
-    Friend WithEvents BordVoice As Border
-    Friend WithEvents MenVoice As Image
-    Friend WithEvents BordChoreo As Border
-    Friend WithEvents MenPlayer As Image
-    Friend WithEvents BordTools As Border
-    Friend WithEvents MenTools As Image
-    Friend WithEvents BordLearn As Border
-    Friend WithEvents MenLearn As Image
-    Friend WithEvents BordData As Border
-    Friend WithEvents MenData As Image
-    Friend WithEvents BordHelp As Border
-    Friend WithEvents MenHelp As Image
-    Friend WithEvents BordInfo As Border
-    Friend WithEvents MenInfo As Image
-    Friend WithEvents IntroMsg As Label
-    Friend WithEvents Border11 As Border
-    Friend WithEvents MenCloseAll As Image
-    Friend WithEvents GrdInput As Grid
     Friend WithEvents LbKeyAct As Label
     Friend WithEvents LbKeyCmd As Label
     Friend WithEvents LbActList As Label
@@ -143,7 +109,6 @@ Partial Public Class MainWindow
     Friend WithEvents TxtLong As TextBox
     Friend WithEvents BtOutCalls As Button
     Friend WithEvents LbActCode As Label
-    Friend WithEvents GrdRoutList As Grid
     Friend WithEvents BtRoutOpen As Button
     Friend WithEvents Border1 As Border
     Friend WithEvents BordInsert As Border
@@ -154,7 +119,6 @@ Partial Public Class MainWindow
     Friend WithEvents LbRoutine As Label
     Friend WithEvents LbTest As Label
     Friend WithEvents BtRoutExplore As Button
-    Friend WithEvents GrdRoutCtrls As Grid
     Friend WithEvents Border5 As Border
     Friend WithEvents BtRoutTop As Image
     Friend WithEvents Border8 As Border
@@ -186,7 +150,6 @@ Partial Public Class MainWindow
     Friend WithEvents ImgFasr As Image
     Friend WithEvents LbHexCT As Label
     Friend WithEvents LbMYFlag As Label
-    Friend WithEvents GrdFloor As Grid
     Friend WithEvents Floor As Canvas
     ''' <summary>
     ''' Through the System.Windows.Shapes import, Rectangle, Line and Ellipse here are WPF shape
@@ -750,7 +713,6 @@ Partial Public Class MainWindow
     ''' imported. The field also has the same name as its type.
     ''' </summary>
     Friend WithEvents Popup As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents GrdList As Grid
     Friend WithEvents ScrlList As ScrollViewer
     Friend WithEvents StkList As StackPanel
     ''' <summary>
@@ -938,7 +900,6 @@ Partial Public Class MainWindow
     Friend WithEvents LLab178 As Label
     Friend WithEvents LLab179 As Label
     Friend WithEvents LLab180 As Label
-    Friend WithEvents GrdReset As Grid
     Friend WithEvents BtReset As Button
     Friend WithEvents BtNextCall As Button
     Friend WithEvents BtUndoCall As Button
