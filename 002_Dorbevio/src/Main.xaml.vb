@@ -142,6 +142,7 @@ Partial Public Class MainWindow2
         Dim Name As String = Mid(btn.Name, 3)
         Select Case Name
             Case "ShowAll"
+            Case "Save" : SaveOK()
             Case "Clear"
                 ScrlTimer.Stop()
                 Result = SaveCommand(True)

@@ -298,7 +298,7 @@ Partial Public Class MainWindow
                     Sleep(2000)
                     TestItem("CCC")
                 End If
-            Case "EditVoice"
+            Case "EditVoice", "EditVoice2"
                 ' Voice is started first if it is not loaded, before the editor is requested.
                 If Not VoiceLoaded Then VoiceMode(2)
                 ToWinVoice("editor")

@@ -44,17 +44,11 @@ Partial Public Class MainWindow
     Friend WithEvents Label50 As System.Windows.Controls.Label
     Friend WithEvents CheckBox1 As System.Windows.Controls.CheckBox
     Friend WithEvents LbbVoiceOptions As System.Windows.Controls.Label
-    Friend WithEvents ChkSpeakEnter As System.Windows.Controls.CheckBox
-    Friend WithEvents ChkBeepOn As System.Windows.Controls.CheckBox
     Friend WithEvents LbVoiceHelp As System.Windows.Controls.Label
     Friend WithEvents BtVoiceOptClose As System.Windows.Controls.Button
-    Friend WithEvents ChkSpeakPlay As System.Windows.Controls.CheckBox
     Friend WithEvents Label3 As System.Windows.Controls.Label
     Friend WithEvents Label7 As System.Windows.Controls.Label
-    Friend WithEvents SpkSlider As System.Windows.Controls.Slider
-    Friend WithEvents ComSpkVoice As System.Windows.Controls.ComboBox
     Friend WithEvents Label60 As System.Windows.Controls.Label
-    Friend WithEvents LbMusic As System.Windows.Controls.Label
     Friend WithEvents TextBlock2 As System.Windows.Controls.TextBlock
     Friend WithEvents Label65 As System.Windows.Controls.Label
     Friend WithEvents BtInfoClose As System.Windows.Controls.Button

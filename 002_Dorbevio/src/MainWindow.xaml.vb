@@ -958,12 +958,6 @@ Partial Public Class MainWindow
     Friend WithEvents Image10 As Image
     Friend WithEvents ImgRunning As Image
     Friend WithEvents ImgPaused As Image
-    Friend WithEvents Beeper As Rectangle
-    Friend WithEvents GrdVoiceInput As Grid
-    Friend WithEvents LbWinCmds As Label
-    Friend WithEvents LbVoiceEnd As Label
-    Friend WithEvents ImgVoicePause As Image
-    Friend WithEvents ImgVoiceListen As Image
     Friend WithEvents GrdAsym1 As Grid
     Friend WithEvents YList As ListBox
     Friend WithEvents ZFormLabel As Label

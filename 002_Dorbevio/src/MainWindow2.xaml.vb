@@ -448,7 +448,7 @@ Errorhandler:
 
             Select Case VoiceModule.ModEdit
 
-                Case 1
+                Case 2
 
                     Dim Indx As Integer = LstPatter.SelectedIndex
 
@@ -471,7 +471,7 @@ Errorhandler:
 
                     End If
 
-                Case 2
+                Case 1
 
             End Select
 

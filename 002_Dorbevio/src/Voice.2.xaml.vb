@@ -128,9 +128,10 @@ Partial Public Class MainWindow2
 
         For i = 0 To Generic.Tables("Patter").Rows.Count - 1
             L = Generic.Tables("Patter").Rows(i)(1).ToString
-            ' RecCnt is the row index in ID order, taken before the optional A-Z sort.
+            ' RecCnt is the row index in ID order, taken before the optional A-Z sort. The item
+            ' keeps the phrase's ID, which SavePatter and DeletePatter look up.
             If L = Trim(TxtMod.Text) Then RecCnt = i ' set record index for Patter just added
-            Patters.Add(New ListItem(i, "True", L))
+            Patters.Add(New ListItem(CInt(Generic.Tables("Patter").Rows(i)(0)), "True", L))
         Next
 
         If ChkAZ.IsChecked Then Patters.Sort()
@@ -204,7 +205,7 @@ Partial Public Class MainWindow2
         If PtrChanged = False Then Exit Function 'nothing to do
         If LstPatter.SelectedIndex > -1 Then
             OldName = CType(LstPatter.Items(IndxP), ListItem).ListItemNme
-            ElemID = CType(LstModules.Items(IndxP), ListItem).ListItemID
+            ElemID = CType(LstPatter.Items(IndxP), ListItem).ListItemID
         Else
             IsNew = True
         End If

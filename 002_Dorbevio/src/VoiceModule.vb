@@ -29,9 +29,9 @@ Module VoiceModule
     Public VoiceCmd As String           'Preset Command if Editor is opening
 
     ''' <summary>
-    ''' Indexed by command ID, which covers IDs 0 to 1500.
+    ''' Indexed by command ID, which covers IDs 0 to 1700 (modules reach 1700).
     ''' </summary>
-    Public CmdNames(1500) As String
+    Public CmdNames(1700) As String
 
     Public Function ToWinVoice(ByVal txt As String) As Integer
 
@@ -107,6 +107,12 @@ err_ToWinVoice:
         recognizer.SetInputToDefaultAudioDevice()
         TestItem("Recognizer: " & recognizer.RecognizerInfo.Name)
 
+        ' A restart after "end" comes here again: the handlers are taken off first, so that each
+        ' is attached once.
+        RemoveHandler recognizer.SpeechDetected, AddressOf recognizer_SpeechDetected
+        RemoveHandler recognizer.SpeechRecognitionRejected, AddressOf recognizer_SpeechRecognitionRejected
+        RemoveHandler recognizer.SpeechRecognized, AddressOf recognizer_SpeechRecognized
+
         AddHandler recognizer.SpeechDetected, _
         AddressOf recognizer_SpeechDetected
 
@@ -153,6 +159,7 @@ err_InitVoice:
         Dim ErrAtID As String = "0"
         Dim ErrID As Integer
         Dim Mode As String = ""
+        Dim Cult As CultureInfo = Thread.CurrentThread.CurrentCulture
 
         System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-IN")
 
@@ -241,6 +248,7 @@ err_InitVoice:
         For i As Integer = 0 To VoiceWindow.LstModules.Items.Count - 1
             ActID = CType(VoiceWindow.LstModules.Items(i), ListItem).ListItemID 'No SubCommands
             ActName = CType(VoiceWindow.LstModules.Items(i), ListItem).ListItemNme
+            CmdNames(ActID) = ActName
             Dim ModuleCall As New SrgsGrammar.SrgsItem(0, 1, ActName)
             ModuleCall.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out = " & ActID))
             callfull.Add(ModuleCall)
@@ -251,8 +259,8 @@ err_InitVoice:
         For i As Integer = 0 To VoiceWindow.LstPatter.Items.Count - 1
             ActName = CType(VoiceWindow.LstPatter.Items(i), ListItem).ListItemNme
             Dim aftercall As New SrgsGrammar.SrgsItem(0, 1, ActName)
-            ' Patter phrases all return 0. GetSemanticValue stops at ID 0, so a patter phrase only
-            ' fills the utterance and sends no command.
+            ' Patter phrases all return 0, so a patter phrase only fills the utterance and sends no
+            ' command; in the editor's patter list GetSemanticValue selects it.
             aftercall.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out = 0"))
             after.Add(aftercall)
         Next i
@@ -386,6 +394,9 @@ err_InitVoice:
 
         ID = 9
         recognizer.RecognizeAsync(RecognizeMode.Multiple)
+        ' The grammars are loaded: the thread gets its culture back, so that dates in MM/dd/yyyy
+        ' (VerDate, the licence and update dates) are still read month first.
+        Thread.CurrentThread.CurrentCulture = Cult
         TestItem("Errors in Load Commands: " & ErrAtID)
 
         If Not ErrAtID = "0" Then
@@ -590,7 +601,8 @@ Err_LoadCommands:
         Dim I As Integer
         Dim ID As Integer = GetSemanticID(semtag, e5)
 
-        If ID = 0 Then Exit Sub
+        ' ID 0 goes on only for a patter phrase (af1), which the editor selects below.
+        If ID = 0 And semtag <> "af1" Then Exit Sub
 
         nme = e5.Result.Text.ToUpper
         Dim cmd As String = CmdNames(ID).ToUpper
@@ -631,16 +643,18 @@ Err_LoadCommands:
                     VoiceWindow.LbCommand.Content = VoiceWindow.LbCommand.Content.ToString & Semantic & " "
                     Select Case ID
                         ' Outside edit mode, IDs from 1400 to 1500 are not forwarded to the main
-                        ' window.
+                        ' window; those that the voice window takes outside edit mode go there.
                         Case Is < 1400, Is > 1500
                             Main.VoiceCmdReceived(ID, cmd)
                         Case 1401 To 1406, 1452 To 1453
+                            VoiceWindow.WindowCommand(ID, cmd)
                     End Select
                 Case True
                     Select Case ID
                         Case 1400 To 1499 ' AREA COMMANDS
-                        ' Area commands 1400 to 1499 are ignored in edit mode. Everything else
-                        ' goes to the main window unless "to editor" is checked.
+                            ' Area commands 1400 to 1499 go to the voice window. Everything else
+                            ' goes to the main window unless "to editor" is checked.
+                            VoiceWindow.WindowCommand(ID, cmd)
                         Case Else
                             ' ROUTE COMMANDS
                             If VoiceWindow.ChkToEditor.IsChecked = False Then

@@ -183,7 +183,7 @@ Partial Public Class MainWindow2
 
             Case Is = 1423
 
-                Buttons("BtPatter", New RoutedEventArgs())
+                Buttons(BtPatter, New RoutedEventArgs())
 
             Case Is = 1424
 
@@ -291,32 +291,32 @@ Partial Public Class MainWindow2
 
             Case Is = 1443
 
-                Buttons("BtClear", New RoutedEventArgs())
+                Buttons(BtClear, New RoutedEventArgs())
 
             Case Is = 1444
 
-                ImgClick("ImgSelect", New RoutedEventArgs())
+                ImgClick(ImgSelect, New RoutedEventArgs())
 
             Case Is = 1445
 
                 ' The voice command cannot press the update button while it is disabled.
                 If BtUpdate.IsEnabled Then
 
-                    Buttons("BtUpdate", New RoutedEventArgs())
+                    Buttons(BtUpdate, New RoutedEventArgs())
 
                 End If
 
             Case Is = 1446
 
-                Buttons("BtAddMod", New RoutedEventArgs())
+                Buttons(BtAddMod, New RoutedEventArgs())
 
             Case Is = 1447
 
-                Buttons("BtDeleteMod", New RoutedEventArgs())
+                Buttons(BtDeleteMod, New RoutedEventArgs())
 
             Case Is = 1448
 
-                Buttons("BtCloseMod", New RoutedEventArgs())
+                Buttons(BtCloseMod, New RoutedEventArgs())
 
             Case Is = 1449
 
@@ -341,19 +341,19 @@ Partial Public Class MainWindow2
             Case Is = 1452, 1453, 1454
             Case Is = 1455
 
-                ImgClick("ImgDown", New RoutedEventArgs())
+                ImgClick(ImgDown, New RoutedEventArgs())
 
             Case Is = 1456
 
-                ImgClick("ImgUp", New RoutedEventArgs())
+                ImgClick(ImgUp, New RoutedEventArgs())
 
             Case Is = 1457
 
-                Buttons("BtPatter", New RoutedEventArgs())
+                Buttons(BtPatter, New RoutedEventArgs())
 
             Case Is = 1458
 
-                Buttons("BtModules", New RoutedEventArgs())
+                Buttons(BtModules, New RoutedEventArgs())
 
             Case Is = 1459
             Case Is = 1460
