@@ -531,6 +531,7 @@ ErrorHandler:
 
 
     Public Class ListItem
+        Implements IComparable(Of ListItem)
         Public ListItemID As Integer
         Public ListItemTag As String
         Public ListItemNme As String
@@ -546,6 +547,13 @@ ErrorHandler:
         ''' </summary>
         Public Overrides Function ToString() As String
             Return Me.ListItemNme
+        End Function
+
+        ''' <summary>
+        ''' Sort() orders the items A-Z by ListItemNme, ignoring case.
+        ''' </summary>
+        Public Function CompareTo(other As ListItem) As Integer Implements IComparable(Of ListItem).CompareTo
+            Return String.Compare(Me.ListItemNme, other.ListItemNme, True)
         End Function
     End Class
 

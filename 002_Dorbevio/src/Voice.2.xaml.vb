@@ -128,15 +128,15 @@ Partial Public Class MainWindow2
 
         For i = 0 To Generic.Tables("Patter").Rows.Count - 1
             L = Generic.Tables("Patter").Rows(i)(1).ToString
-            ' RecCnt is the row index in ID order, taken before the optional A-Z sort. The item
-            ' keeps the phrase's ID, which SavePatter and DeletePatter look up.
-            If L = Trim(TxtMod.Text) Then RecCnt = i ' set record index for Patter just added
+            ' The item keeps the phrase's ID, which SavePatter and DeletePatter look up.
             Patters.Add(New ListItem(CInt(Generic.Tables("Patter").Rows(i)(0)), "True", L))
         Next
 
         If ChkAZ.IsChecked Then Patters.Sort()
 
         For i = 0 To Patters.Count - 1
+            ' RecCnt is the list index, taken after the optional A-Z sort.
+            If Patters(i).ListItemNme = Trim(TxtMod.Text) Then RecCnt = i ' set record index for Patter just added
             LstPatter.Items.Add(Patters(i))
         Next
 
@@ -450,13 +450,13 @@ Partial Public Class MainWindow2
             ' The first 21 characters of a module name are codes; the shown name starts after
             ' them. The full string is kept as the item tag.
             TxtMdl = L.Substring(21)
-            If TxtMdl = Trim(TxtMod.Text) Then RecCnt = i
             Modules.Add(New ListItem(Code, L, TxtMdl))
         Next
 
         If ChkAZ.IsChecked Then Modules.Sort()
 
         For i = 0 To Modules.Count - 1
+            If Modules(i).ListItemNme = Trim(TxtMod.Text) Then RecCnt = i
             LstModules.Items.Add(Modules(i))
         Next
 
