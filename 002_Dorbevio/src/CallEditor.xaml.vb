@@ -2411,7 +2411,7 @@ L0:
         DanceProg = ""
 
         'Reset values on ExFrame.
-        For EndID = 271 To 213
+        For EndID = 213 To 271
             For i = 0 To 8
                 ExFrames(EndID, i, 0) = 0
                 ExFrames(EndID, i, 1) = 0

@@ -537,7 +537,8 @@ ext:    Select Case Error1
         tx = ""
         ' GetResponse throws on a failed request, and x1 catches it, so the StatusDescription test
         ' only filters other successful replies.
-        request = WebRequest.Create("http://www.updates.example/date.htm")
+        ' The page's address is the app setting UpdatePage (App.config).
+        request = WebRequest.Create(If(System.Configuration.ConfigurationManager.AppSettings("UpdatePage"), "http://www.updates.example/date.htm"))
         response = CType(request.GetResponse(), HttpWebResponse)
         If response.StatusDescription = "OK" Then
             responseStream = response.GetResponseStream()

@@ -96,13 +96,13 @@ SS:
         Sx = OpenFile("cvf", "Voice")
         If Sx = "" Then Exit Sub
         ' The file must start with the header written by VoiceExport.
-        If Mid(Sx, 1, 20) <> "DORBEVIO VOICE FILE" Then
+        If Mid(Sx, 1, 19) <> "DORBEVIO VOICE FILE" Then
             Msg = "This is not a Dorbevio Voice File."
             Main.CallMessage(1, 2, 2, "Import Voice Commands", "")
             Exit Sub
         End If
         ' All * to , - * character causes string export to fail because of an * is used for a Regex character
-        For A = 53 To Len(Sx)
+        For A = 52 To Len(Sx)
             If Mid(Sx, A, 1) = "*" Then
                 Mid(Sx, A, 1) = ","
             End If
@@ -148,7 +148,7 @@ SS:
             CX = 0 : TT = 1500
         End If
         If CG Then
-            For VV = 53 To Len(Sx) 'add/replace voice alias
+            For VV = 52 To Len(Sx) 'add/replace voice alias
                 If Mid(Sx, VV, 1) = "#" Then
                     ' Import reads exactly four digits, matching Format(CID, "0000") for IDs up to
                     ' 9999.
@@ -258,7 +258,7 @@ SJ:
                     End If
                 Next
             End If
-            For VV = 53 To Len(Sx)
+            For VV = 52 To Len(Sx)
                 If Mid(Sx, VV, 1) = "%" Then
                     'Patter not in rule list
                     For A = VV + 1 To Len(Sx)
@@ -306,7 +306,7 @@ FF:
                 End If
             Next
         End If
-        For VV = 53 To Len(Sx)
+        For VV = 52 To Len(Sx)
             If Mid(Sx, VV, 1) = "$" Then 'import mimi module
                 For A = VV + 1 To Len(Sx)
                     If Mid(Sx, A, 1) = "[" Then
@@ -404,9 +404,8 @@ SP:
                 Return False
             End If
         End If
-        ' The header is 49 characters plus the digits of Version, plus any UserName length over
-        ' 15. The scans from 53 skip it only while Version has at most four digits and UserName at
-        ' most 15 characters.
+        ' The header is 48 characters plus the digits of Version (51 for Version 200), plus any
+        ' UserName length over 15. VoiceImport's scans start at 52, right after it.
         VP = "DORBEVIO VOICE FILE/" & Version & "/" & UserName.PadRight(15) & "/" & Format(Today, "MM/dd/yyyy") & "/"
         PP = "SELECT * FROM Calls WHERE CGroup <> 9 AND Gen < 2 AND Var > -1 ORDER BY CallID;"
         CA = New OleDbDataAdapter(PP, Connection)
@@ -499,8 +498,8 @@ SP:
                 End If
             End If
         Next
-        ' With a four-digit Version an empty export is just the 53-character header, and any
-        ' section adds at least three characters, so under 55 means nothing was found.
+        ' With Version 200 an empty export is just the 51-character header, and any section adds
+        ' at least four characters, so under 55 means nothing was found.
         If Len(VP) < 55 Then
             If Not Auto Then
                 Msg = "Nothing to export."

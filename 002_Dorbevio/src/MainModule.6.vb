@@ -507,10 +507,10 @@ ErrEnd:
     End Function
     Public Sub TestItem(txt As String)
         On Error Resume Next
-        ' An empty txt or an empty TestMsg clears the clipboard. "RRR" resets the collected text,
-        ' "CCC" copies it, and anything else is appended as a line.
+        ' An empty txt clears the clipboard; with an empty TestMsg nothing is collected or copied.
+        ' "RRR" resets the collected text, "CCC" copies it, and anything else is appended as a line.
         If txt = "" Or TestMsg = "" Then
-            Clipboard.Clear()
+            If txt = "" Then Clipboard.Clear()
             Return
         End If
         Select Case txt

@@ -488,8 +488,10 @@ ErrorHandler:
                 SpeedScroll.IsEnabled = False
 
                 ' Suffix 1 is the host-to-client channel and suffix 2 the client-to-host channel.
-                HostToClient = "https://relay.example/prod/dancefloors/" & Cod & "1/command"
-                ClientToHost = "https://relay.example/prod/dancefloors/" & Cod & "2/command"
+                ' The relay's address is the app setting RelayAddress (App.config).
+                Dim Relay As String = If(System.Configuration.ConfigurationManager.AppSettings("RelayAddress"), "https://relay.example/prod/dancefloors/")
+                HostToClient = Relay & Cod & "1/command"
+                ClientToHost = Relay & Cod & "2/command"
                 ' The timestamp only needs to match when it is read back; it has ten characters,
                 ' with a 12-hour hour.
                 PRes = Format(Now, "MMddyyhhmm")
