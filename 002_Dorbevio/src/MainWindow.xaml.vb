@@ -905,20 +905,7 @@ Partial Public Class MainWindow
     Friend WithEvents BtUndoCall As Button
     Friend WithEvents ImgExploreFwd As Image
     Friend WithEvents ImgExploreBack As Image
-    Friend WithEvents GrdChat As Grid
-    Friend WithEvents ChatLab As Label
-    Friend WithEvents ChatButton As Button
-    Friend WithEvents ChatSync As Button
     Friend WithEvents Label57 As Label
-    ''' <summary>
-    ''' WPF makes radio buttons mutually exclusive by GroupName, or by shared parent when no
-    ''' GroupName is set. Moving one of these to another panel can break that grouping.
-    ''' </summary>
-    Friend WithEvents OptChatNone As RadioButton
-    Friend WithEvents OptChatConfirm As RadioButton
-    Friend WithEvents OptChatFull As RadioButton
-    Friend WithEvents OptChatCalls As RadioButton
-    Friend WithEvents LbChatPerm As Label
     Friend WithEvents GrdImages As Grid
     Friend WithEvents ImgCombi As Image
     Friend WithEvents ImgCheckers As Image
@@ -945,10 +932,6 @@ Partial Public Class MainWindow
     Friend WithEvents ImgMinusRed As Image
     Friend WithEvents ImgMinusGreen As Image
     Friend WithEvents ImgSmaller As Image
-    Friend WithEvents ImgMan2 As Image
-    Friend WithEvents ImgMan1 As Image
-    Friend WithEvents ImgMan4 As Image
-    Friend WithEvents ImgMan3 As Image
     Friend WithEvents ImgMan5 As Image
     Friend WithEvents ImgMan7 As Image
     Friend WithEvents ImgMan6 As Image
@@ -1137,30 +1120,14 @@ Partial Public Class MainWindow
     Friend WithEvents Rectangle1 As Rectangle
     Friend WithEvents Label8 As Label
     Friend WithEvents BtToolsClose As Button
-    Friend WithEvents BtDatBase As Button
-    Friend WithEvents BtDatVoice As Button
-    Friend WithEvents BtDatRoutines As Button
-    Friend WithEvents OptDatImport As RadioButton
-    Friend WithEvents OptDatExport As RadioButton
-    Friend WithEvents BtUpdate As Button
-    Friend WithEvents BtRestore As Button
-    Friend WithEvents BtBackup As Button
-    Friend WithEvents ChkUpdate As CheckBox
-    Friend WithEvents BtDatCalls As Button
-    Friend WithEvents LbDatFromTo As Label
     Friend WithEvents LstActs As ListBox
     Friend WithEvents BtCloseActs As Button
     Friend WithEvents Label11 As Label
     Friend WithEvents BtCopyActList As Button
     Friend WithEvents BtMonitorClose As Button
     Friend WithEvents Label17 As Label
-    Friend WithEvents LbChatClient As Label
-    Friend WithEvents LbChatHelp As Label
-    Friend WithEvents LbChatEnd As Label
-    Friend WithEvents LbChatHost As Label
     Friend WithEvents LbChecker As Label
     Friend WithEvents LbStartAuto As Label
-    Friend WithEvents LbEditor As Label
     Friend WithEvents Label61 As Label
     Friend WithEvents BtLearnClose As Button
     Friend WithEvents Label67 As Label
@@ -1179,7 +1146,6 @@ Partial Public Class MainWindow
     ''' lookup built from them.
     ''' </summary>
     Friend WithEvents ToolBarTray1 As ToolBarTray
-    Friend WithEvents ChatTxt As TextBox
     Friend WithEvents GrdRoll As Grid
     Friend WithEvents BtRollNext As Button
     Friend WithEvents TxtRollCode As TextBox
