@@ -14,12 +14,6 @@ Partial Public Class MainWindow
     Private FlowInd As Integer
     Private WMoved As Boolean
 
-    Friend WithEvents BtRoutRestore As System.Windows.Controls.Image
-    Friend WithEvents LbBeats As System.Windows.Controls.Label
-    Friend WithEvents BoxRoutine As System.Windows.Controls.TextBox
-    Friend WithEvents LbRoutMsg As System.Windows.Controls.Label
-    Friend WithEvents BtRoutPrompt As System.Windows.Controls.Image
-    Friend WithEvents BtRoutSave As System.Windows.Controls.Button
     Friend WithEvents LstTest As System.Windows.Controls.ListBox
 
     Public Sub WriteRoutine(ByVal MvID As Integer, ByVal Code As String)

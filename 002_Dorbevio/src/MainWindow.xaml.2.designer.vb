@@ -34,8 +34,6 @@ Partial Public Class MainWindow
     Friend WithEvents LabArr2 As System.Windows.Controls.Label
     Friend WithEvents LabForm As System.Windows.Controls.Label
     Friend WithEvents LabAct As System.Windows.Controls.Label
-    Friend WithEvents BtModClose As System.Windows.Controls.Button
-    Friend WithEvents OptModSamples As System.Windows.Controls.RadioButton
     Friend WithEvents GrdSplit As System.Windows.Controls.Grid
     Friend WithEvents BtSPLClose As System.Windows.Controls.Button
     Friend WithEvents LbSPLEnds As System.Windows.Controls.Label

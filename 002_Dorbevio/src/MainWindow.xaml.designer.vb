@@ -109,13 +109,9 @@ Partial Public Class MainWindow
     
     Friend WithEvents Label1 As System.Windows.Controls.Label
     
-    Friend WithEvents OptIntro As System.Windows.Controls.RadioButton
     
-    Friend WithEvents OptListMode As System.Windows.Controls.RadioButton
     
-    Friend WithEvents OptLabelMode As System.Windows.Controls.RadioButton
     
-    Friend WithEvents OptMini As System.Windows.Controls.RadioButton
     
     Friend WithEvents BtLayoutClose As System.Windows.Controls.Button
     

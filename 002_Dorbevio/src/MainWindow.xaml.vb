@@ -109,28 +109,13 @@ Partial Public Class MainWindow
     Friend WithEvents TxtLong As TextBox
     Friend WithEvents BtOutCalls As Button
     Friend WithEvents LbActCode As Label
-    Friend WithEvents BtRoutOpen As Button
     Friend WithEvents Border1 As Border
-    Friend WithEvents BordInsert As Border
-    Friend WithEvents BtInsertCall As Image
-    Friend WithEvents BordRemove As Border
-    Friend WithEvents BtRemoveCall As Image
-    Friend WithEvents BordModules As Border
-    Friend WithEvents LbRoutine As Label
     Friend WithEvents LbTest As Label
-    Friend WithEvents BtRoutExplore As Button
     Friend WithEvents Border5 As Border
-    Friend WithEvents BtRoutTop As Image
     Friend WithEvents Border8 As Border
-    Friend WithEvents BtRoutRun As Image
     Friend WithEvents Border9 As Border
-    Friend WithEvents BtRoutFwd As Image
     Friend WithEvents Border10 As Border
-    Friend WithEvents BtRoutBack As Image
     Friend WithEvents Border6 As Border
-    Friend WithEvents BtRoutClear As Button
-    Friend WithEvents BtRoutCopy As Button
-    Friend WithEvents BtRoutCrop As Button
     Friend WithEvents GrdStack As Grid
     Friend WithEvents LstStack As ListBox
     Friend WithEvents BtClearStack As Button
@@ -149,7 +134,6 @@ Partial Public Class MainWindow
     Friend WithEvents MemberLabelFour As Label
     Friend WithEvents ImgFasr As Image
     Friend WithEvents LbHexCT As Label
-    Friend WithEvents LbMYFlag As Label
     Friend WithEvents Floor As Canvas
     ''' <summary>
     ''' Through the System.Windows.Shapes import, Rectangle, Line and Ellipse here are WPF shape
@@ -267,10 +251,6 @@ Partial Public Class MainWindow
     Friend WithEvents BtViewW As Button
     Friend WithEvents BtViewE As Button
     Friend WithEvents LbCopyRight As Label
-    Friend WithEvents GrdApp As Grid
-    Friend WithEvents AppList As ListBox
-    Friend WithEvents BtModAfter As Button
-    Friend WithEvents LbAppCall As Label
     Friend WithEvents GrdActives As Grid
     Friend WithEvents AppLabelOne As Label
     Friend WithEvents AppLabelTwo As Label
@@ -903,8 +883,6 @@ Partial Public Class MainWindow
     Friend WithEvents BtReset As Button
     Friend WithEvents BtNextCall As Button
     Friend WithEvents BtUndoCall As Button
-    Friend WithEvents ImgExploreFwd As Image
-    Friend WithEvents ImgExploreBack As Image
     Friend WithEvents GrdChat As Grid
     Friend WithEvents ChatLab As Label
     Friend WithEvents ChatButton As Button
@@ -929,18 +907,14 @@ Partial Public Class MainWindow
     Friend WithEvents ImgArrowW As Image
     Friend WithEvents ImgList As Image
     Friend WithEvents ImgLabels As Image
-    Friend WithEvents ImgCheck As Image
-    Friend WithEvents ImgBlank As Image
     Friend WithEvents ImgRight As Image
     Friend WithEvents ImgLeft As Image
     Friend WithEvents ImgDown As Image
     Friend WithEvents OptOff As Image
     Friend WithEvents OptOn As Image
     Friend WithEvents ImgUp As Image
-    Friend WithEvents ColRed As Button
     Friend WithEvents ColYellow As Button
     Friend WithEvents ImgPlusRed As Image
-    Friend WithEvents ImgLarger As Image
     Friend WithEvents ImgPlusGreen As Image
     Friend WithEvents ImgMinusRed As Image
     Friend WithEvents ImgMinusGreen As Image
@@ -1164,13 +1138,6 @@ Partial Public Class MainWindow
     Friend WithEvents Label61 As Label
     Friend WithEvents BtLearnClose As Button
     Friend WithEvents Label67 As Label
-    Friend WithEvents LbMyEdit As Label
-    Friend WithEvents ChkMyCalls As CheckBox
-    Friend WithEvents ChkMyForms As CheckBox
-    Friend WithEvents OptMyHide As RadioButton
-    Friend WithEvents OptMyShow As RadioButton
-    Friend WithEvents LbMyCalls As Label
-    Friend WithEvents LbMyForms As Label
     Friend WithEvents ChkFlow As CheckBox
     Friend WithEvents Label63 As Label
     Friend WithEvents StkVar As StackPanel
@@ -1188,8 +1155,6 @@ Partial Public Class MainWindow
     Friend WithEvents BtRollX As Button
     Friend WithEvents LbRollID As Label
     Friend WithEvents BtRollStart As Button
-    Friend WithEvents BordMStop As Border
-    Friend WithEvents BtRoutStop As Image
     Friend WithEvents BtFloorCopy As Button
     Friend WithEvents Label51 As Label
     Friend WithEvents AutoModUp As CheckBox
