@@ -92,8 +92,6 @@ Partial Public Class MainWindow
     Dim LastRoll As Integer
     Dim LastRollActs As String
 
-    Friend WithEvents BtSlidePrev As Button
-    Friend WithEvents BtSlideNext As Button
     ''' <summary>
     ''' A WPF Slider raises ValueChanged whenever Value changes, including when its starting value
     ''' is applied as the window is built. A handler can therefore run before later controls and
@@ -254,18 +252,6 @@ Partial Public Class MainWindow
     Friend WithEvents Num25 As Label
     Friend WithEvents Num16 As Label
     Friend WithEvents Num26 As Label
-    Friend WithEvents GrdFloorTop As Grid
-    Friend WithEvents GrdFlow As Grid
-    Friend WithEvents FlowLab1 As Label
-    Friend WithEvents FlowLab2 As Label
-    Friend WithEvents FlowLab3 As Label
-    Friend WithEvents FlowLab4 As Label
-    Friend WithEvents FlowCallLab1 As Label
-    Friend WithEvents FlowCallLab2 As Label
-    Friend WithEvents BtViewN As Button
-    Friend WithEvents BtViewS As Button
-    Friend WithEvents BtViewW As Button
-    Friend WithEvents BtViewE As Button
     Friend WithEvents LbCopyRight As Label
     Friend WithEvents GrdApp As Grid
     Friend WithEvents AppList As ListBox
@@ -921,8 +907,6 @@ Partial Public Class MainWindow
     Friend WithEvents LbChatPerm As Label
     Friend WithEvents GrdImages As Grid
     Friend WithEvents ImgCombi As Image
-    Friend WithEvents ImgCheckers As Image
-    Friend WithEvents ImgDDD As Image
     Friend WithEvents ImgArrowS As Image
     Friend WithEvents ImgArrowN As Image
     Friend WithEvents ImgArrowE As Image
@@ -1024,21 +1008,11 @@ Partial Public Class MainWindow
     Friend WithEvents Bt2CPClose As Button
     Friend WithEvents LbCPInfo As Label
     Friend WithEvents Label31 As Label
-    Friend WithEvents OptCheckers As RadioButton
-    Friend WithEvents Opt3D As RadioButton
     Friend WithEvents BtFloorClose As Button
-    Friend WithEvents OptExtCheckers As RadioButton
-    Friend WithEvents OptExt3D As RadioButton
-    Friend WithEvents ChkExternal As CheckBox
     Friend WithEvents GrdIcons1 As Grid
     Friend WithEvents Label99 As Label
-    Friend WithEvents ImgScheme As Image
-    Friend WithEvents ChkColNumbers As CheckBox
-    Friend WithEvents BtRndColor As Button
-    Friend WithEvents ChkColMark As CheckBox
     Friend WithEvents ChkIterate As CheckBox
     Friend WithEvents BtIconsClose As Button
-    Friend WithEvents BtDefaultColors As Button
     Friend WithEvents GrdHexActives As Grid
     Friend WithEvents HexALab1 As Label
     Friend WithEvents HexALab2 As Label
@@ -1158,7 +1132,6 @@ Partial Public Class MainWindow
     Friend WithEvents LbChatHelp As Label
     Friend WithEvents LbChatEnd As Label
     Friend WithEvents LbChatHost As Label
-    Friend WithEvents LbChecker As Label
     Friend WithEvents LbStartAuto As Label
     Friend WithEvents LbEditor As Label
     Friend WithEvents Label61 As Label
@@ -1171,7 +1144,6 @@ Partial Public Class MainWindow
     Friend WithEvents OptMyShow As RadioButton
     Friend WithEvents LbMyCalls As Label
     Friend WithEvents LbMyForms As Label
-    Friend WithEvents ChkFlow As CheckBox
     Friend WithEvents Label63 As Label
     Friend WithEvents StkVar As StackPanel
     ''' <summary>

@@ -16,14 +16,7 @@ Partial Public Class MainWindow
     Private FlowOn As Integer
     Private FlowCheck As Boolean
 
-    Friend WithEvents MiniSpeedScroll As System.Windows.Controls.Slider
-    Friend WithEvents MiniSpeed As System.Windows.Controls.Label
-    Friend WithEvents FlowLab As System.Windows.Controls.Label
-    Friend WithEvents FlowOverFlag As System.Windows.Shapes.Ellipse
-    Friend WithEvents LbSpeed As System.Windows.Controls.Label
     Friend WithEvents GrdAsym As System.Windows.Controls.Grid
-    Friend WithEvents ChkOverflow As System.Windows.Controls.CheckBox
-    Friend WithEvents SpeedScroll As System.Windows.Controls.Slider
 
     ''' <summary>
     ''' GetFormation in the Sub form that ExDelegate takes, for Dispatcher.Invoke in ExStart.
