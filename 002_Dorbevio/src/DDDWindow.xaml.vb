@@ -64,11 +64,11 @@ Public Class DanceViewWindow
         Light0(1) = 10
         Light0(2) = 10
         Light0(3) = 1                      'enable number 0 light (white)
-        GlTertiary.Light(OpenGL.GL_LIGHT0, OpenGL.GL_POSITION, Light0(0)) 'change light # 0 to position 10,10,10
+        GlTertiary.Light(OpenGL.GL_LIGHT0, OpenGL.GL_POSITION, Light0) 'change light # 0 to position 10,10,10
         Light0(0) = -1
         Light0(1) = -1
         Light0(2) = -1                  'third array light value
-        GlTertiary.Light(OpenGL.GL_LIGHT0, OpenGL.GL_SPOT_DIRECTION, Light0(0)) 'Setup the spot direction
+        GlTertiary.Light(OpenGL.GL_LIGHT0, OpenGL.GL_SPOT_DIRECTION, Light0) 'Setup the spot direction
         GlTertiary.Light(OpenGL.GL_LIGHT0, OpenGL.GL_SPOT_CUTOFF, 40)  'cutoff!
         GlTertiary.Light(OpenGL.GL_LIGHT0, OpenGL.GL_SPOT_EXPONENT, 4) 'exponent
 
@@ -89,10 +89,8 @@ Public Class DanceViewWindow
 
 
         On Error Resume Next
-
-
-
-
+        ' Each frame redraws the display lists that DDDUpdate compiled into this view's context.
+        If View2.IsVisible And GlPrimary Is args.OpenGL Then DDDDraw(View2, VScroll, HScroll)
     End Sub
 
     Sub DDDSquare()
@@ -118,7 +116,7 @@ Public Class DanceViewWindow
         Dim C2 As Integer
         For DN = 1 To DcNum
 
-            If CPMode = True Then
+            If Main.ChkHeadsOnly.IsChecked Or CPMode = True Then
                 ' Each dancer adds 8 characters: id, facing, X, Y, two digits each; these dancers
                 ' get facing 00 at position 99,99.
                 Select Case ExDancer(DN)

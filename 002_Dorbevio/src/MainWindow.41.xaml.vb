@@ -102,7 +102,7 @@ Partial Public Class MainWindow
                     LstRoutine.SelectedIndex = LbIndex + 1
                     DrawScroll.Value = DrawScroll.Minimum
                 End If
-            Case Is < (SliderMax) / 5 * 100
+            Case Is < SliderMax * 5 / 100
                 If LbIndex > 2 Then
                     LstRoutine.SelectedIndex = LbIndex - 1
                     DrawScroll.Value = SliderMax
@@ -144,11 +144,11 @@ Partial Public Class MainWindow
         LightVector(3) = 1
         ' W = 1 makes light 0 a positional light at (10,10,10). OpenGL transforms GL_POSITION
         ' by the modelview matrix current at this call.
-        GlSecondary.Light(OpenGL.GL_LIGHT0, OpenGL.GL_POSITION, LightVector(0))
+        GlSecondary.Light(OpenGL.GL_LIGHT0, OpenGL.GL_POSITION, LightVector)
         LightVector(0) = -1
         LightVector(1) = -1
         LightVector(2) = -1
-        GlSecondary.Light(OpenGL.GL_LIGHT0, OpenGL.GL_SPOT_DIRECTION, LightVector(0))
+        GlSecondary.Light(OpenGL.GL_LIGHT0, OpenGL.GL_SPOT_DIRECTION, LightVector)
         ' Spot cone half-angle of 40° with falloff exponent 4, pointed along (-1,-1,-1).
         GlSecondary.Light(OpenGL.GL_LIGHT0, OpenGL.GL_SPOT_CUTOFF, 40)
         GlSecondary.Light(OpenGL.GL_LIGHT0, OpenGL.GL_SPOT_EXPONENT, 4)
@@ -172,6 +172,8 @@ Partial Public Class MainWindow
     Private Sub ViewDraw(sender As Object, args As SharpGL.SceneGraph.OpenGLEventArgs)
 
         On Error Resume Next
+        ' Each frame redraws the display lists that DDDUpdate compiled into this view's context.
+        If View1.IsVisible And GlPrimary Is args.OpenGL Then DDDDraw(View1, VScroll, HScroll)
 
     End Sub
 
