@@ -259,6 +259,10 @@ Partial Public Class MainWindow
         AutoModOp.IsEnabled = Mode : AutoModUp.IsEnabled = Mode : AutoModGo.IsEnabled = Mode : AutoModOut.IsEnabled = Mode
     End Sub
 
+    Private Sub Image9_MouseDown(sender As Object, e As Input.MouseButtonEventArgs) Handles Image9.MouseDown
+        AutoStopStart()
+    End Sub
+
     Private Sub AutoStopStart()
         On Error Resume Next
         Select Case Image9.Tag.ToString

@@ -497,7 +497,7 @@ skip:
 
     End Sub
 
-    Private Sub LabExtraClick()
+    Private Sub LabExtraClick(sender As Object, e As RoutedEventArgs)
 
         On Error Resume Next
         If ChkCustom.IsChecked Then
@@ -507,7 +507,7 @@ skip:
 
     End Sub
 
-    Private Sub LabCustomClick()
+    Private Sub LabCustomClick(sender As Object, e As RoutedEventArgs)
 
         On Error Resume Next
         If ChkExtra.IsChecked Then

@@ -229,6 +229,7 @@ E0:
             Spt = CallArray(L).Fld0
             Lab = GrdMain.FindName("CLab" & Spt)
             If Not IsNothing(Lab) Then
+                Lab.Content = CallArray(L).Fld3
                 Lab.ToolTip = CallArray(L).Fld4
                 Lab.Background = Brushes.Transparent
                 Select Case C

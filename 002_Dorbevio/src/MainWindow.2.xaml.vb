@@ -83,6 +83,15 @@ Partial Public Class MainWindow
 
     Public Sub New()
         InitializeComponent()
+        ' The actives labels also answer to ALab<slot>, the slot being their Tag, and the call
+        ' labels that the code uses by their own names also answer to CLab<call>.
+        For Each Lab As Label In GrdActives.Children
+            RegisterName("ALab" & Lab.Tag.ToString, Lab)
+        Next
+        For Each Lab As Label In {ControlLabel5, ControlLabel168, ControlLabel171, SecondaryLabel37, SecondaryLabel112,
+                                  SecondaryLabel449, SecondaryLabel473, CalcLabel379, ContentLabel448, ContentLabel450, ContentLabel459}
+            RegisterName("CLab" & Mid(Lab.Name, Lab.Name.IndexOfAny("0123456789".ToCharArray) + 1), Lab)
+        Next
     End Sub
 
     ''' <summary>

@@ -13,7 +13,6 @@ Partial Public Class MainWindow
     Dim TObject As Label
     Dim CallEditor As CallEditorWindow
 
-    Friend WithEvents Numbers As Canvas
     Friend WithEvents FrameImageOne As Image
     Friend WithEvents FrameImageTwo As Image
     Friend WithEvents FrameImageThree As Image

@@ -39,9 +39,9 @@ Partial Public Class MainWindow
 
         On Error Resume Next
         Dim LBl As Label = e.Source
-        ' The action number follows the first four characters of the label name, so "ALab12" gives
-        ' 12. The string is converted implicitly to Integer.
-        act = Mid(LBl.Name, 5)
+        ' The action number is the label's Tag, the n of the ALab<n> name it is also registered
+        ' under, so ALab12 gives 12. The string is converted implicitly to Integer.
+        act = LBl.Tag
         ' When Chat is 2, every action except 20 goes to ChatActClick and is not applied here.
         If Chat = 2 And Not act = 20 Then
             ChatActClick(act)
@@ -192,7 +192,7 @@ ENDIT:
         If Chat = 2 Then
             ' In Chat 2 the click is sent and not applied here. The message is "FF", the group
             ' letter, the number, the user name padded to 15 characters and "XYZ".
-            ChatSend("FF" & Mid(LName, 1, 1) & Mid(LName, 5) & UserName.PadRight(15) & "XYZ")
+            ChatSend("FF" & Mid(LName, 1, 1) & Right(LName, 1) & UserName.PadRight(15) & "XYZ")
             Return
         End If
         Select Case Mid(LName, 1, 1)
@@ -205,11 +205,11 @@ ENDIT:
                 FasrClick(Mid(LName, 4, 1), Mid(LName, 8), True)
             Case Else
                 If Chat = 1 Then
-                    ChatSend("FF" & Mid(LName, 1, 1) & Mid(LName, 5) & UserName.PadRight(15) & "XYZ")
+                    ChatSend("FF" & Mid(LName, 1, 1) & Right(LName, 1) & UserName.PadRight(15) & "XYZ")
                 End If
-                ' Square labels carry the letter at position 1 and the number from position 5, so
-                ' "SLab4" gives "S" and 4.
-                FasrClick(Mid(LName, 1, 1), Mid(LName, 5), True)
+                ' Square labels carry the letter at position 1 and the number as the last
+                ' character, so "SLab4" gives "S" and 4 and "RowLabel3" gives "R" and 3.
+                FasrClick(Mid(LName, 1, 1), Right(LName, 1), True)
 
         End Select
 

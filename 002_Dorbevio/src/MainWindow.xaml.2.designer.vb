@@ -4,36 +4,6 @@ Partial Public Class MainWindow
     Friend WithEvents Label27 As System.Windows.Controls.Label
     Friend WithEvents Label28 As System.Windows.Controls.Label
     Friend WithEvents Label29 As System.Windows.Controls.Label
-    Friend WithEvents BLab1 As System.Windows.Controls.Label
-    Friend WithEvents BLab3 As System.Windows.Controls.Label
-    Friend WithEvents BLab4 As System.Windows.Controls.Label
-    Friend WithEvents BLab2 As System.Windows.Controls.Label
-    Friend WithEvents GLab1 As System.Windows.Controls.Label
-    Friend WithEvents GLab3 As System.Windows.Controls.Label
-    Friend WithEvents GLab4 As System.Windows.Controls.Label
-    Friend WithEvents GLab2 As System.Windows.Controls.Label
-    Friend WithEvents SLab1 As System.Windows.Controls.Label
-    Friend WithEvents SLab2 As System.Windows.Controls.Label
-    Friend WithEvents SLab3 As System.Windows.Controls.Label
-    Friend WithEvents SLab4 As System.Windows.Controls.Label
-    Friend WithEvents WLab1 As System.Windows.Controls.Label
-    Friend WithEvents WLab4 As System.Windows.Controls.Label
-    Friend WithEvents WLab5 As System.Windows.Controls.Label
-    Friend WithEvents WLab8 As System.Windows.Controls.Label
-    Friend WithEvents WLab3 As System.Windows.Controls.Label
-    Friend WithEvents WLab2 As System.Windows.Controls.Label
-    Friend WithEvents WLab7 As System.Windows.Controls.Label
-    Friend WithEvents WLab6 As System.Windows.Controls.Label
-    Friend WithEvents StatusLabel5 As System.Windows.Controls.Label
-    Friend WithEvents StatusLabel0 As System.Windows.Controls.Label
-    Friend WithEvents LabArr1 As System.Windows.Controls.Label
-    Friend WithEvents LabArr6 As System.Windows.Controls.Label
-    Friend WithEvents LabArr5 As System.Windows.Controls.Label
-    Friend WithEvents LabArr4 As System.Windows.Controls.Label
-    Friend WithEvents LabArr3 As System.Windows.Controls.Label
-    Friend WithEvents LabArr2 As System.Windows.Controls.Label
-    Friend WithEvents LabForm As System.Windows.Controls.Label
-    Friend WithEvents LabAct As System.Windows.Controls.Label
     Friend WithEvents BtModClose As System.Windows.Controls.Button
     Friend WithEvents OptModSamples As System.Windows.Controls.RadioButton
     Friend WithEvents GrdSplit As System.Windows.Controls.Grid
