@@ -39,8 +39,8 @@ Partial Public Class MainWindow
         End If
 
         If Ind <> 5 Then
-            ' Image9 starts with Tag "0" in the XAML, so options 0 to 4 and 6 do nothing until
-            ' that tag changes.
+            ' Image9 holds Tag "0" while the auto caller is paused (AutoStopStart), and options
+            ' 0 to 4 and 6 then do nothing.
             If Image9.Tag.ToString = "0" Then Exit Sub
             ' Any highlighted option is cleared first so only one stays selected. The test
             ' compares by reference against the brush MarkLab assigns.
