@@ -13,7 +13,6 @@ Partial Public Class MainWindow
     Dim TObject As Label
     Dim CallEditor As CallEditorWindow
 
-    Friend WithEvents Numbers As Canvas
 
     ''' <summary>
     ''' Picks the figure image: 1 gives ImgManM, 2 gives ImgManF, any other value gives ImgMan0.
