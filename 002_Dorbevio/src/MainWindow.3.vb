@@ -6,19 +6,6 @@ Imports System.Windows.Controls
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents ChkRevFlip As CheckBox
-    Friend WithEvents HexBLab1 As Label
-    Friend WithEvents HexBLab2 As Label
-    Friend WithEvents HexBLab3 As Label
-    Friend WithEvents HexBLab4 As Label
-    Friend WithEvents HexBLab5 As Label
-    Friend WithEvents HexBLab6 As Label
-    Friend WithEvents HexGLab1 As Label
-    Friend WithEvents HexGLab2 As Label
-    Friend WithEvents HexGLab3 As Label
-    Friend WithEvents HexGLab4 As Label
-    Friend WithEvents HexGLab5 As Label
-    Friend WithEvents HexGLab6 As Label
 
     ''' <summary>
     ''' Maps 1..64 to four digits d1 d2 d3 d4 with i-1 = (d1-1) + 2(d2-1) + 4(d3-1) + 16(d4-1). The

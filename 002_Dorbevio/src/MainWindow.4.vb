@@ -14,21 +14,6 @@ Partial Public Class MainWindow
     Dim CallEditor As CallEditorWindow
 
     Friend WithEvents Numbers As Canvas
-    Friend WithEvents FrameImageOne As Image
-    Friend WithEvents FrameImageTwo As Image
-    Friend WithEvents FrameImageThree As Image
-    Friend WithEvents FrameImageFour As Image
-    Friend WithEvents FrameImageFive As Image
-    Friend WithEvents FrameImageSix As Image
-    Friend WithEvents FrameImageSeven As Image
-    Friend WithEvents FrameImageEight As Image
-    Friend WithEvents FrameImageNine As Image
-    Friend WithEvents FrameImageTen As Image
-    Friend WithEvents FrameImageEleven As Image
-    Friend WithEvents FrameImageTwelve As Image
-    Friend WithEvents ImgMan0 As Image
-    Friend WithEvents ImgManM As Image
-    Friend WithEvents ImgManF As Image
 
     ''' <summary>
     ''' Picks the figure image: 1 gives ImgManM, 2 gives ImgManF, any other value gives ImgMan0.
@@ -51,70 +36,70 @@ Partial Public Class MainWindow
 
         Select Case Show
             Case False
-                FrameImageOne.Visibility = Visibility.Hidden
-                FrameImageTwo.Visibility = Visibility.Hidden
-                FrameImageThree.Visibility = Visibility.Hidden
-                FrameImageFour.Visibility = Visibility.Hidden
-                FrameImageFive.Visibility = Visibility.Hidden
-                FrameImageSix.Visibility = Visibility.Hidden
-                FrameImageSeven.Visibility = Visibility.Hidden
-                FrameImageEight.Visibility = Visibility.Hidden
-                FrameImageNine.Visibility = Visibility.Hidden
-                FrameImageTen.Visibility = Visibility.Hidden
-                FrameImageEleven.Visibility = Visibility.Hidden
-                FrameImageTwelve.Visibility = Visibility.Hidden
+                Frm1.Visibility = Visibility.Hidden
+                Frm2.Visibility = Visibility.Hidden
+                Frm3.Visibility = Visibility.Hidden
+                Frm4.Visibility = Visibility.Hidden
+                Frm5.Visibility = Visibility.Hidden
+                Frm6.Visibility = Visibility.Hidden
+                Frm7.Visibility = Visibility.Hidden
+                Frm8.Visibility = Visibility.Hidden
+                Frm9.Visibility = Visibility.Hidden
+                Frm10.Visibility = Visibility.Hidden
+                Frm11.Visibility = Visibility.Hidden
+                Frm12.Visibility = Visibility.Hidden
 
             Case True
 
-                FrameImageOne.Visibility = Visibility.Visible
-                FrameImageOne.Source = SrcD.Source
+                Frm1.Visibility = Visibility.Visible
+                Frm1.Source = SrcD.Source
                 ' The tag is cleared here and written again as "xxxxyyyy" when a formation is
                 ' placed; WSnap reads it in that form.
-                FrameImageOne.Tag = ""
+                Frm1.Tag = ""
 
-                FrameImageTwo.Visibility = Visibility.Visible
-                FrameImageTwo.Source = SrcD.Source
-                FrameImageTwo.Tag = ""
+                Frm2.Visibility = Visibility.Visible
+                Frm2.Source = SrcD.Source
+                Frm2.Tag = ""
 
-                FrameImageThree.Visibility = Visibility.Visible
-                FrameImageThree.Source = SrcD.Source
-                FrameImageThree.Tag = ""
+                Frm3.Visibility = Visibility.Visible
+                Frm3.Source = SrcD.Source
+                Frm3.Tag = ""
 
-                FrameImageFour.Visibility = Visibility.Visible
-                FrameImageFour.Source = SrcD.Source
-                FrameImageFour.Tag = ""
+                Frm4.Visibility = Visibility.Visible
+                Frm4.Source = SrcD.Source
+                Frm4.Tag = ""
 
-                FrameImageFive.Visibility = Visibility.Visible
-                FrameImageFive.Source = SrcD.Source
-                FrameImageFive.Tag = ""
+                Frm5.Visibility = Visibility.Visible
+                Frm5.Source = SrcD.Source
+                Frm5.Tag = ""
 
-                FrameImageSix.Visibility = Visibility.Visible
-                FrameImageSix.Source = SrcD.Source
-                FrameImageSix.Tag = ""
+                Frm6.Visibility = Visibility.Visible
+                Frm6.Source = SrcD.Source
+                Frm6.Tag = ""
 
-                FrameImageSeven.Visibility = Visibility.Visible
-                FrameImageSeven.Source = SrcD.Source
-                FrameImageSeven.Tag = ""
+                Frm7.Visibility = Visibility.Visible
+                Frm7.Source = SrcD.Source
+                Frm7.Tag = ""
 
-                FrameImageEight.Visibility = Visibility.Visible
-                FrameImageEight.Source = SrcD.Source
-                FrameImageEight.Tag = ""
+                Frm8.Visibility = Visibility.Visible
+                Frm8.Source = SrcD.Source
+                Frm8.Tag = ""
 
                 ' HexMode -1 means the square floor throughout this file; any other value means
                 ' hex.
                 If HexMode > -1 Then
 
-                    FrameImageNine.Visibility = Visibility.Visible
-                    FrameImageNine.Source = SrcD.Source
+                    Frm9.Visibility = Visibility.Visible
+                    Frm9.Source = SrcD.Source
 
-                    FrameImageTen.Visibility = Visibility.Visible
-                    FrameImageTen.Source = SrcD.Source
+                    Frm10.Visibility = Visibility.Visible
+                    Frm10.Source = SrcD.Source
 
-                    FrameImageEleven.Visibility = Visibility.Visible
-                    FrameImageEleven.Source = SrcD.Source
+                    Frm11.Visibility = Visibility.Visible
+                    Frm11.Source = SrcD.Source
 
-                    FrameImageTwelve.Visibility = Visibility.Visible
-                    FrameImageTwelve.Source = SrcD.Source
+                    Frm12.Visibility = Visibility.Visible
+                    Frm12.Source = SrcD.Source
 
                 End If
 
@@ -431,21 +416,21 @@ WEx:    Resume Next
 
         'checks if target is near a position and snaps it to it.
         'get positions of forms
-        If FrameImageOne.Visibility = Visibility.Hidden Then Return False
+        If Frm1.Visibility = Visibility.Hidden Then Return False
 
-        Dx(1) = CInt(Mid(FrameImageOne.Tag.ToString, 1, 4)) : Dy(1) = CInt(Mid(FrameImageOne.Tag.ToString, 5, 4))
-        Dx(2) = CInt(Mid(FrameImageTwo.Tag.ToString, 1, 4)) : Dy(2) = CInt(Mid(FrameImageTwo.Tag.ToString, 5, 4))
-        Dx(3) = CInt(Mid(FrameImageThree.Tag.ToString, 1, 4)) : Dy(3) = CInt(Mid(FrameImageThree.Tag.ToString, 5, 4))
-        Dx(4) = CInt(Mid(FrameImageFour.Tag.ToString, 1, 4)) : Dy(4) = CInt(Mid(FrameImageFour.Tag.ToString, 5, 4))
-        Dx(5) = CInt(Mid(FrameImageFive.Tag.ToString, 1, 4)) : Dy(5) = CInt(Mid(FrameImageFive.Tag.ToString, 5, 4))
-        Dx(6) = CInt(Mid(FrameImageSix.Tag.ToString, 1, 4)) : Dy(6) = CInt(Mid(FrameImageSix.Tag.ToString, 5, 4))
-        Dx(7) = CInt(Mid(FrameImageSeven.Tag.ToString, 1, 4)) : Dy(7) = CInt(Mid(FrameImageSeven.Tag.ToString, 5, 4))
-        Dx(8) = CInt(Mid(FrameImageEight.Tag.ToString, 1, 4)) : Dy(8) = CInt(Mid(FrameImageEight.Tag.ToString, 5, 4))
+        Dx(1) = CInt(Mid(Frm1.Tag.ToString, 1, 4)) : Dy(1) = CInt(Mid(Frm1.Tag.ToString, 5, 4))
+        Dx(2) = CInt(Mid(Frm2.Tag.ToString, 1, 4)) : Dy(2) = CInt(Mid(Frm2.Tag.ToString, 5, 4))
+        Dx(3) = CInt(Mid(Frm3.Tag.ToString, 1, 4)) : Dy(3) = CInt(Mid(Frm3.Tag.ToString, 5, 4))
+        Dx(4) = CInt(Mid(Frm4.Tag.ToString, 1, 4)) : Dy(4) = CInt(Mid(Frm4.Tag.ToString, 5, 4))
+        Dx(5) = CInt(Mid(Frm5.Tag.ToString, 1, 4)) : Dy(5) = CInt(Mid(Frm5.Tag.ToString, 5, 4))
+        Dx(6) = CInt(Mid(Frm6.Tag.ToString, 1, 4)) : Dy(6) = CInt(Mid(Frm6.Tag.ToString, 5, 4))
+        Dx(7) = CInt(Mid(Frm7.Tag.ToString, 1, 4)) : Dy(7) = CInt(Mid(Frm7.Tag.ToString, 5, 4))
+        Dx(8) = CInt(Mid(Frm8.Tag.ToString, 1, 4)) : Dy(8) = CInt(Mid(Frm8.Tag.ToString, 5, 4))
         If HexMode > -1 Then
-            Dx(9) = CInt(Mid(FrameImageNine.Tag.ToString, 1, 4)) : Dy(9) = CInt(Mid(FrameImageNine.Tag.ToString, 5, 4))
-            Dx(10) = CInt(Mid(FrameImageTen.Tag.ToString, 1, 4)) : Dy(10) = CInt(Mid(FrameImageTen.Tag.ToString, 5, 4))
-            Dx(11) = CInt(Mid(FrameImageEleven.Tag.ToString, 1, 4)) : Dy(11) = CInt(Mid(FrameImageEleven.Tag.ToString, 5, 4))
-            Dx(12) = CInt(Mid(FrameImageTwelve.Tag.ToString, 1, 4)) : Dy(12) = CInt(Mid(FrameImageTwelve.Tag.ToString, 5, 4))
+            Dx(9) = CInt(Mid(Frm9.Tag.ToString, 1, 4)) : Dy(9) = CInt(Mid(Frm9.Tag.ToString, 5, 4))
+            Dx(10) = CInt(Mid(Frm10.Tag.ToString, 1, 4)) : Dy(10) = CInt(Mid(Frm10.Tag.ToString, 5, 4))
+            Dx(11) = CInt(Mid(Frm11.Tag.ToString, 1, 4)) : Dy(11) = CInt(Mid(Frm11.Tag.ToString, 5, 4))
+            Dx(12) = CInt(Mid(Frm12.Tag.ToString, 1, 4)) : Dy(12) = CInt(Mid(Frm12.Tag.ToString, 5, 4))
         End If
 
         'check distance

@@ -99,7 +99,7 @@ Partial Public Class MainWindow
             WNameBox.Text = CrtName
 
             If FormID = 0 Then
-                If FrameImageOne.Visibility = Visibility.Visible Then
+                If Frm1.Visibility = Visibility.Visible Then
                     FormID = CInt(WComForm.Tag.ToString)
                 End If
             End If

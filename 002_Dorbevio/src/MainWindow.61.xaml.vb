@@ -141,10 +141,11 @@ Partial Public Class MainWindow
         Dim tg As String : tg = ""
         On Error GoTo L0
         lb = sender
-        t1 = lb.Name
+        ' The region labels RegionLabel0-2 are read as YRLab0-2.
+        t1 = Replace(lb.Name, "RegionLabel", "YRLab")
         ' The first five characters of a label name pick its kind, and the rest of the name is its
         ' index.
-        If Len(t1) > 5 Then tagindex = CInt(Mid(lb.Name, 6))
+        If Len(t1) > 5 Then tagindex = CInt(Mid(t1, 6))
         Select Case Mid(t1, 1, 5)
 
             Case "YRLab"
@@ -155,20 +156,20 @@ Partial Public Class MainWindow
                         YRegLab.Content = CStr(YRegNum(tg))
                         YRegLab.Tag = ""
                     Case 1
-                        BannerLabel1.Background = GetColor(2)
-                        YRegLab.Tag = BannerLabel1.Uid
-                        YRegLab.Content = BannerLabel1.Content.ToString
+                        YBLab1.Background = GetColor(2)
+                        YRegLab.Tag = YBLab1.Uid
+                        YRegLab.Content = YBLab1.Content.ToString
                     Case 2
-                        BannerLabel9.Background = GetColor(2)
-                        YRegLab.Tag = BannerLabel9.Uid
-                        YRegLab.Content = BannerLabel9.Content.ToString
+                        YBLab9.Background = GetColor(2)
+                        YRegLab.Tag = YBLab9.Uid
+                        YRegLab.Content = YBLab9.Content.ToString
                 End Select
                 relay = True
             Case "YReg0"
                 val = CInt(YReg0.Content.ToString) + 1
                 ' The arrangement number wraps from 6 back to 1.
                 If val > 6 Then val = 1
-                YFind.Content = CStr(val)
+                YReg0.Content = CStr(val)
                 tg = GetArrTag(val)
                 YRegLab.Content = CStr(YRegNum(tg))
                 YRegLab.Tag = ""

@@ -402,9 +402,9 @@ S:
     Private Sub ZLabels(sender As Object, e As MouseButtonEventArgs)
         On Error Resume Next
         Dim Img As Image = sender
-        ' The plane index is taken from the image name after its fifth character, e.g. "YZLab3"
-        ' gives 3. A double click is passed on as mode 2.
-        Dim ind As Integer = Mid(Img.Name, 6)
+        ' The plane index is the last character of the image name, e.g. "ZPlaneImage3" gives 3
+        ' and "YZLab6" gives 6. A double click is passed on as mode 2.
+        Dim ind As Integer = Right(Img.Name, 1)
         If e.ClickCount = 2 Then
             YZLabClick(ind, 2)
         Else
@@ -469,7 +469,7 @@ S:
                         ZPlaneImage2.Visibility = Visibility.Visible
                         ZPlaneImage3.Visibility = Visibility.Visible
                         ZPlaneImage4.Visibility = Visibility.Visible
-                        Dim Lab1 As Image = GrdAsym.FindName("YZLab" & ind)
+                        Dim Lab1 As Image = GrdAsym.FindName("ZPlaneImage" & ind)
                         Lab1.Visibility = Visibility.Hidden
                         ZFormLabel.Background = GetColor(2)
                         MFormLabel.Background = Brushes.Lavender

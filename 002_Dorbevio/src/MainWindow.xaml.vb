@@ -233,15 +233,6 @@ Partial Public Class MainWindow
     Friend WithEvents Circ10 As Rectangle
     Friend WithEvents Circ11 As Rectangle
     Friend WithEvents Circ12 As Rectangle
-    Friend WithEvents WLine0 As Line
-    Friend WithEvents WLine1 As Line
-    Friend WithEvents ZLine0 As Line
-    Friend WithEvents ZLine1 As Line
-    Friend WithEvents ZLine2 As Line
-    Friend WithEvents ZLine3 As Line
-    Friend WithEvents ZLine4 As Line
-    Friend WithEvents ZLine5 As Line
-    Friend WithEvents ZLine6 As Line
     Friend WithEvents Num11 As Label
     Friend WithEvents Num21 As Label
     Friend WithEvents Num24 As Label
@@ -945,10 +936,6 @@ Partial Public Class MainWindow
     Friend WithEvents ImgMinusRed As Image
     Friend WithEvents ImgMinusGreen As Image
     Friend WithEvents ImgSmaller As Image
-    Friend WithEvents ImgMan2 As Image
-    Friend WithEvents ImgMan1 As Image
-    Friend WithEvents ImgMan4 As Image
-    Friend WithEvents ImgMan3 As Image
     Friend WithEvents ImgMan5 As Image
     Friend WithEvents ImgMan7 As Image
     Friend WithEvents ImgMan6 As Image
@@ -965,20 +952,6 @@ Partial Public Class MainWindow
     Friend WithEvents ImgVoicePause As Image
     Friend WithEvents ImgVoiceListen As Image
     Friend WithEvents GrdAsym1 As Grid
-    Friend WithEvents YList As ListBox
-    Friend WithEvents ZFormLabel As Label
-    Friend WithEvents MFormLabel As Label
-    Friend WithEvents ZModeLabel As Label
-    Friend WithEvents YActLab0 As Label
-    Friend WithEvents YActLab3 As Label
-    Friend WithEvents YActLab1 As Label
-    Friend WithEvents YActLab4 As Label
-    Friend WithEvents YActLab7 As Label
-    Friend WithEvents YActLab6 As Label
-    Friend WithEvents YActLab5 As Label
-    Friend WithEvents YActLab8 As Label
-    Friend WithEvents YActLab2 As Label
-    Friend WithEvents YZMCheck As CheckBox
     Friend WithEvents ZoneButton0 As Button
     Friend WithEvents Label52 As Label
     Friend WithEvents Label53 As Label
@@ -986,18 +959,10 @@ Partial Public Class MainWindow
     Friend WithEvents BaseSettingLabel As Label
     Friend WithEvents Label54 As Label
     Friend WithEvents GrdYShadow As Grid
-    Friend WithEvents YClose As Button
-    Friend WithEvents YSetup As Image
     Friend WithEvents ZoneImage5 As Image
     Friend WithEvents ZoneImage6 As Image
     Friend WithEvents ZoneImage7 As Image
     Friend WithEvents ZoneImage8 As Image
-    Friend WithEvents ZPlaneImage1 As Image
-    Friend WithEvents ZPlaneImage2 As Image
-    Friend WithEvents ZPlaneImage3 As Image
-    Friend WithEvents ZPlaneImage4 As Image
-    Friend WithEvents YZLab0 As Button
-    Friend WithEvents GrdRegion As Grid
     Friend WithEvents BannerLabel2 As Label
     Friend WithEvents BannerLabel1 As Label
     Friend WithEvents BannerLabel3 As Label
@@ -1010,19 +975,8 @@ Partial Public Class MainWindow
     Friend WithEvents BannerLabel9 As Label
     Friend WithEvents BannerLabel11 As Label
     Friend WithEvents BannerLabel12 As Label
-    Friend WithEvents RegionLabel1 As Label
-    Friend WithEvents RegionLabel0 As Label
-    Friend WithEvents RegionLabel2 As Label
-    Friend WithEvents YScroll1 As Button
-    Friend WithEvents YScroll0 As Button
-    Friend WithEvents YRegLab As Label
-    Friend WithEvents YFind As Label
     Friend WithEvents Label30 As Label
-    Friend WithEvents YReg0 As Label
-    Friend WithEvents BtYFlip As Button
     Friend WithEvents Label33 As Label
-    Friend WithEvents Bt2CPClose As Button
-    Friend WithEvents LbCPInfo As Label
     Friend WithEvents Label31 As Label
     Friend WithEvents OptCheckers As RadioButton
     Friend WithEvents Opt3D As RadioButton
@@ -1039,42 +993,10 @@ Partial Public Class MainWindow
     Friend WithEvents ChkIterate As CheckBox
     Friend WithEvents BtIconsClose As Button
     Friend WithEvents BtDefaultColors As Button
-    Friend WithEvents GrdHexActives As Grid
-    Friend WithEvents HexALab1 As Label
-    Friend WithEvents HexALab2 As Label
-    Friend WithEvents HexALab5 As Label
-    Friend WithEvents HexALab6 As Label
-    Friend WithEvents HexALab7 As Label
-    Friend WithEvents HexALab8 As Label
-    Friend WithEvents HexALab11 As Label
-    Friend WithEvents HexALab12 As Label
-    Friend WithEvents HexALab9 As Label
-    Friend WithEvents HexALab10 As Label
-    Friend WithEvents HexALab0 As Label
-    Friend WithEvents HexALab14 As Label
-    Friend WithEvents HexALab13 As Label
-    Friend WithEvents HexALab15 As Label
-    Friend WithEvents HexALab20 As Label
-    Friend WithEvents HexArkLab0 As Label
-    Friend WithEvents HexALab3 As Label
-    Friend WithEvents HexALab4 As Label
-    Friend WithEvents HexSLab5 As Label
-    Friend WithEvents HexSLab4 As Label
     Friend WithEvents Label10 As Label
     Friend WithEvents HexCLabC As Label
-    Friend WithEvents HexArkLab1 As Label
-    Friend WithEvents HexSLab1 As Label
-    Friend WithEvents HexSLab2 As Label
-    Friend WithEvents GrdZActives As Grid
-    Friend WithEvents RevTLab5 As Label
-    Friend WithEvents RevTLab1 As Label
     Friend WithEvents Label20 As Label
-    Friend WithEvents RevALab1 As Label
-    Friend WithEvents RevALab2 As Label
-    Friend WithEvents RevTLab2 As Label
     Friend WithEvents Label35 As Label
-    Friend WithEvents RevBtClose As Button
-    Friend WithEvents LstRevCalls As ListBox
     Friend WithEvents OptName As RadioButton
     Friend WithEvents OptKey As RadioButton
     Friend WithEvents OptKeyName As RadioButton

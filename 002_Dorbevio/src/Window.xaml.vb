@@ -21,7 +21,6 @@ Partial Public Class MainWindow
     Friend WithEvents FlowLab As System.Windows.Controls.Label
     Friend WithEvents FlowOverFlag As System.Windows.Shapes.Ellipse
     Friend WithEvents LbSpeed As System.Windows.Controls.Label
-    Friend WithEvents GrdAsym As System.Windows.Controls.Grid
     Friend WithEvents ChkOverflow As System.Windows.Controls.CheckBox
     Friend WithEvents SpeedScroll As System.Windows.Controls.Slider
 
