@@ -16,7 +16,6 @@ Partial Public Class MainWindow
     Private FlowOn As Integer
     Private FlowCheck As Boolean
 
-    Friend WithEvents GrdAsym As System.Windows.Controls.Grid
 
     ''' <summary>
     ''' GetFormation in the Sub form that ExDelegate takes, for Dispatcher.Invoke in ExStart.
