@@ -263,7 +263,7 @@ On Error Resume Next
         KeyVal = KeyInterop.VirtualKeyFromKey(e.Key)
 
         If GrdInfo.Visibility = Windows.Visibility.Visible Then
-            If KeyVal = 13 And Len(BoxKey.Text) > 0 Then BtInfOKClicked()
+            If KeyVal = 13 And Len(BoxKey.Text) > 0 Then BtInfOKClicked() : e.Handled = True
             Exit Sub
         Else
             ' Any key cancels speech still waiting for the previous entry.

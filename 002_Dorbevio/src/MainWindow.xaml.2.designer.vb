@@ -57,12 +57,8 @@ Partial Public Class MainWindow
     Friend WithEvents LbMusic As System.Windows.Controls.Label
     Friend WithEvents TextBlock2 As System.Windows.Controls.TextBlock
     Friend WithEvents Label65 As System.Windows.Controls.Label
-    Friend WithEvents BtInfoClose As System.Windows.Controls.Button
     Friend WithEvents Label36 As System.Windows.Controls.Label
-    Friend WithEvents LbInfVersion As System.Windows.Controls.Label
     Friend WithEvents Label37 As System.Windows.Controls.Label
-    Friend WithEvents LbInfYear As System.Windows.Controls.Label
     Friend WithEvents Label38 As System.Windows.Controls.Label
-    Friend WithEvents LbInfStart As System.Windows.Controls.Label
 
 End Class

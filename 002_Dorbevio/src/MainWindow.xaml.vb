@@ -108,7 +108,6 @@ Partial Public Class MainWindow
     Friend WithEvents ChkLong As CheckBox
     Friend WithEvents TxtLong As TextBox
     Friend WithEvents BtOutCalls As Button
-    Friend WithEvents LbActCode As Label
     Friend WithEvents BtRoutOpen As Button
     Friend WithEvents Border1 As Border
     Friend WithEvents BordInsert As Border
@@ -1106,15 +1105,8 @@ Partial Public Class MainWindow
     Friend WithEvents BtCopyVoiceCalls As Button
     Friend WithEvents ChkOldProg As CheckBox
     Friend WithEvents TextBox1 As TextBox
-    Friend WithEvents LbHelp As Label
-    Friend WithEvents LbHelpMS As Label
     Friend WithEvents BtToolOptClose As Button
-    Friend WithEvents LbHelpA As Label
-    Friend WithEvents LbHelpPLUS As Label
     Friend WithEvents Label25 As Label
-    Friend WithEvents LbHelpLicense As Label
-    Friend WithEvents LbHelpVoice As Label
-    Friend WithEvents LbHelpIntro As Label
     Friend WithEvents GrdFasr As Grid
     Friend WithEvents Label4 As Label
     Friend WithEvents RowLabel1 As Label
@@ -1180,14 +1172,6 @@ Partial Public Class MainWindow
     ''' </summary>
     Friend WithEvents ToolBarTray1 As ToolBarTray
     Friend WithEvents ChatTxt As TextBox
-    Friend WithEvents GrdRoll As Grid
-    Friend WithEvents BtRollNext As Button
-    Friend WithEvents TxtRollCode As TextBox
-    Friend WithEvents BtRollTest As Button
-    Friend WithEvents BtRollSave As Button
-    Friend WithEvents BtRollX As Button
-    Friend WithEvents LbRollID As Label
-    Friend WithEvents BtRollStart As Button
     Friend WithEvents BordMStop As Border
     Friend WithEvents BtRoutStop As Image
     Friend WithEvents BtFloorCopy As Button

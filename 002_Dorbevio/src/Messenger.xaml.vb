@@ -62,6 +62,7 @@ Partial Public Class MessengerWindow
         MsgCode = False
         Me.Hide()
         ResetState()
+        e.Handled = True
     End Select
   End Sub
 
