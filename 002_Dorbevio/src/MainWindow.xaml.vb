@@ -456,15 +456,8 @@ Partial Public Class MainWindow
     Friend WithEvents BtCallOptClose As Button
     Friend WithEvents OptCopyCallsAZ As RadioButton
     Friend WithEvents TextBox1 As TextBox
-    Friend WithEvents LbHelp As Label
-    Friend WithEvents LbHelpMS As Label
     Friend WithEvents BtToolOptClose As Button
-    Friend WithEvents LbHelpA As Label
-    Friend WithEvents LbHelpPLUS As Label
     Friend WithEvents Label25 As Label
-    Friend WithEvents LbHelpLicense As Label
-    Friend WithEvents LbHelpVoice As Label
-    Friend WithEvents LbHelpIntro As Label
     Friend WithEvents StkHexPlace As StackPanel
     Friend WithEvents Label81 As Label
     Friend WithEvents Label82 As Label
@@ -483,14 +476,6 @@ Partial Public Class MainWindow
     ''' lookup built from them.
     ''' </summary>
     Friend WithEvents ToolBarTray1 As ToolBarTray
-    Friend WithEvents GrdRoll As Grid
-    Friend WithEvents BtRollNext As Button
-    Friend WithEvents TxtRollCode As TextBox
-    Friend WithEvents BtRollTest As Button
-    Friend WithEvents BtRollSave As Button
-    Friend WithEvents BtRollX As Button
-    Friend WithEvents LbRollID As Label
-    Friend WithEvents BtRollStart As Button
     Friend WithEvents Label51 As Label
     Friend WithEvents Label71 As Label
     Friend WithEvents Label9 As Label
