@@ -102,7 +102,7 @@ Partial Public Class MainWindow
             TX = DS.Tables("Options").Rows(7).Item(1).ToString 'gets PrefList
             ' PrefList is stored as three-digit call numbers, each followed by a space, such as
             ' "001 002 ". This matches the format written on save.
-            For N2 = 1 To Len(TX) - 4 Step 4 'each call is three numbers + a space
+            For N2 = 1 To Len(TX) - 3 Step 4 'each call is three numbers + a space
                 Dd = Mid(TX, N2, 3)
                 PrefList.Items.Add(New ListItem(Dd, "", CallArray(Dd).Fld3))
             Next

@@ -99,13 +99,11 @@ Partial Public Class MainWindow
     ''' radio buttons below.
     ''' </summary>
     Friend WithEvents Border1 As Border
-    Friend WithEvents LbTest As Label
     Friend WithEvents Border5 As Border
     Friend WithEvents Border8 As Border
     Friend WithEvents Border9 As Border
     Friend WithEvents Border10 As Border
     Friend WithEvents Border6 As Border
-    Friend WithEvents LbHexCT As Label
     ''' <summary>
     ''' Through the System.Windows.Shapes import, Rectangle, Line and Ellipse here are WPF shape
     ''' elements, not drawing structures. They can be placed on a Canvas and positioned with its
@@ -446,7 +444,6 @@ Partial Public Class MainWindow
     Friend WithEvents BtFloorClose As Button
     Friend WithEvents GrdIcons1 As Grid
     Friend WithEvents Label99 As Label
-    Friend WithEvents ChkIterate As CheckBox
     Friend WithEvents BtIconsClose As Button
     Friend WithEvents Label10 As Label
     Friend WithEvents HexCLabC As Label
