@@ -12,7 +12,6 @@ Partial Public Class MainWindow
     Friend WithEvents Label50 As System.Windows.Controls.Label
     Friend WithEvents CheckBox1 As System.Windows.Controls.CheckBox
     Friend WithEvents LbbVoiceOptions As System.Windows.Controls.Label
-    Friend WithEvents LbVoiceHelp As System.Windows.Controls.Label
     Friend WithEvents BtVoiceOptClose As System.Windows.Controls.Button
     Friend WithEvents Label3 As System.Windows.Controls.Label
     Friend WithEvents Label7 As System.Windows.Controls.Label
