@@ -41,6 +41,7 @@ Partial Public Class MainWindow
             FormatMainGrid(0, 19)
             GrdMems.Visibility = Visibility.Visible
             Grid.SetRow(LbVoiceInput, 3)
+            Grid.SetRowSpan(GrdActives, 2)
             Grid.SetRow(GrdFloor, 5)
             Grid.SetRow(GrdRoutCtrls, 17)
             Grid.SetRow(GrdReset, 18)
@@ -134,8 +135,12 @@ Partial Public Class MainWindow
                 BtModules.Visibility = Visibility.Hidden
                 StackOnOff(True)
                 GrdList.Visibility = Visibility.Visible
+                GrdGen2.Visibility = Visibility.Hidden
+                MsGrid.Visibility = Visibility.Hidden
                 GrdMems.Visibility = Visibility.Hidden
                 Grid.SetRow(LbVoiceInput, 2)
+                ' The voice input takes row 2 here, so the actives keep to row 1.
+                Grid.SetRowSpan(GrdActives, 1)
                 Grid.SetRow(GrdFloor, 3)
                 Grid.SetRow(GrdRoutCtrls, 15)
                 Grid.SetRow(GrdReset, 16)
