@@ -255,11 +255,14 @@ Partial Public Class MainWindow
                 Grid.SetRow(GrdRoutList, 1)
                 ' Rows are removed from the highest index down so that each RemoveAt still finds
                 ' its target. This needs at least 15 row definitions, and the four rows come back
-                ' through the Add calls when Mini is left.
-                GrdRoutList.RowDefinitions.RemoveAt(14)
-                GrdRoutList.RowDefinitions.RemoveAt(13)
-                GrdRoutList.RowDefinitions.RemoveAt(12)
-                GrdRoutList.RowDefinitions.RemoveAt(11)
+                ' through the Add calls when Mini is left. A layout pass that stays in Mini (a floor
+                ' change) leaves them alone.
+                If LastMode <> 3 Then
+                    GrdRoutList.RowDefinitions.RemoveAt(14)
+                    GrdRoutList.RowDefinitions.RemoveAt(13)
+                    GrdRoutList.RowDefinitions.RemoveAt(12)
+                    GrdRoutList.RowDefinitions.RemoveAt(11)
+                End If
                 Grid.SetRowSpan(GrdRoutList, 11)
                 Grid.SetRowSpan(LstRoutine, 14)
                 BtRoutExplore.Visibility = Visibility.Hidden
