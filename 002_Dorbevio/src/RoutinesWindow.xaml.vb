@@ -127,10 +127,14 @@ Partial Public Class RoutinesWindow
     End Sub
 
     Private Sub LstRout_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs) Handles LstRout.SelectionChanged
+        Dim ModID As Integer
         On Error Resume Next
         If IsBlocked Or LstRout.SelectedIndex = -1 Then Exit Sub
+        ' The click is read first: saving a pending rename lists the routines again and reselects
+        ' the one in the preview.
+        ModID = CType(LstRout.SelectedItem, ListItem).ListItemID
         If EditCleared() Then
-            LoadRoutine(CType(LstRout.SelectedItem, ListItem).ListItemID, False)
+            LoadRoutine(ModID, False)
             Exit Sub
         End If
         ' A cancelled prompt puts the selection back on the routine still in the preview.
@@ -339,12 +343,17 @@ CleanUp:
     ''' <summary>
     ''' Appending and inserting replay the previewed calls through the main window's AppMod, from
     ''' its module preview. Only square routines that start in the formation the main routine has
-    ''' at that point are replayed.
+    ''' at that point are replayed, and, as the Modules panel lists them, only when every record
+    ''' but the last has "." at character 4 and no "C" at character 19 (no manual, asymmetric,
+    ''' Z-mode or combination calls).
     ''' </summary>
     Private Function SetModPreview(ByVal LInd As Integer) As Boolean
         Dim Rows As ItemCollection = LstRoutPreview.Items
         On Error GoTo NotSet
         If HexMode <> -1 Or LInd < 2 Or Rows.Count < 4 Then GoTo NotSet
+        For L As Integer = 1 To Rows.Count - 4
+            If Mid(CType(Rows(L), ListItem).ListItemTag, 4, 1) <> "." Or Mid(CType(Rows(L), ListItem).ListItemTag, 19, 1) = "C" Then GoTo NotSet
+        Next
         If Mid(CType(Main.LstRoutine.Items(LInd - 1), ListItem).ListItemTag, 5, 3) <> Mid(CType(Rows(1), ListItem).ListItemTag, 5, 3) Then
             Msg = "This routine starts from another formation than the main window's routine at that point."
             Main.CallMessage(1, 2, 2, "Routines", "")

@@ -2,10 +2,12 @@
 ' Dorbevio starts from the Tools panel (LbChecker) out of its own folder. The original program can't
 ' be had; this one is written from Dorbevio's side of the exchange (WriteCheckers, WFromCheckers,
 ' ManOn and CloseAll in MainWindow) and keeps to the same two files beside the program:
-' - ToCheckers.txt, written by Dorbevio: 2 characters of colour, the colours of the eight dancers
-'   (ICol 1-8, 2 characters each), then 12 characters a dancer: x and y (4 digits each), the dancer
-'   (11-14 boys, 21-24 girls) and the facing (0-31, 2 digits each); 114 characters in all.
-'   Dorbevio writes into it only when it exists, so this program makes it ("11") when it is missing.
+' - ToCheckers.txt, written by Dorbevio: 2 characters that Dorbevio keeps from what the file held
+'   (not read here), the dancer colours ICol 1-8 (2 characters each, for dancers 11, 21, 12, 22 ...
+'   24), then 12 characters a dancer: x and y (4 digits each), the dancer (11-14 boys, 21-24 girls)
+'   and the facing (0-31, 2 digits each); 114 characters in all. Dorbevio writes into it only when it
+'   exists, so this program makes it ("11") when it is missing. Its start log goes into the same
+'   file; a file that is not a position is passed over.
 ' - FromCheckers.txt, read by Dorbevio's manual mode (Import): the record that the moves started
 '   from as a 114-character header, then 12 characters a dancer in the same form.
 ' The board shows the dancers of the last record; drag a dancer to move it, right-click it to turn
@@ -25,6 +27,9 @@ Public Class CheckersForm
     Private WithEvents Poll As New Timer With {.Interval = 500}
     ' The last record read from ToCheckers.txt, cut to its 114 characters.
     Private Header As String = ""
+    ' The time ToCheckers.txt was written when that record was read: a new write of the same record
+    ' (Dorbevio putting the board back after Cancel in manual mode) is read again.
+    Private Written As Date
     Private X(8), Y(8), Dancer(8), Facing(8), Col(8) As Integer
     Private Drag As Integer
     Private ReadOnly Nose As New Pen(Color.Black, 3)
@@ -42,13 +47,14 @@ Public Class CheckersForm
     End Sub
 
     Private Sub Poll_Tick(sender As Object, e As EventArgs) Handles Poll.Tick
-        Dim Rec As String
+        Dim Rec As String, Stamp As Date
         If Drag > 0 Then Exit Sub
         Try
+            Stamp = File.GetLastWriteTimeUtc(Folder & "ToCheckers.txt")
+            If Stamp = Written Then Exit Sub
             Rec = File.ReadAllText(Folder & "ToCheckers.txt")
-            If Rec.Length < 114 OrElse Rec.Substring(0, 114) = Header Then Exit Sub
+            If Rec.Length < 114 OrElse Not Rec.Substring(2, 112).All(AddressOf Char.IsDigit) Then Exit Sub
             Rec = Rec.Substring(0, 114)
-            If Not Rec.All(AddressOf Char.IsDigit) Then Exit Sub
             For n = 1 To 8
                 Col(n) = CInt(Rec.Substring(n * 2, 2))
                 X(n) = CInt(Rec.Substring(6 + n * 12, 4))
@@ -57,6 +63,7 @@ Public Class CheckersForm
                 Facing(n) = CInt(Rec.Substring(16 + n * 12, 2))
             Next
             Header = Rec
+            Written = Stamp
         Catch ex As IOException
             ' A record that Dorbevio is writing just now is read at the next tick.
             Exit Sub
@@ -90,7 +97,9 @@ Public Class CheckersForm
         For n = 1 To 8
             Dim cx As Single = CSng((X(n) + 300) * u), cy As Single = CSng((Y(n) + 300) * u)
             Dim c As Color = Color.LightGray, t As Double = -Facing(n) * Math.PI / 16
-            If Col(n) >= 21 And Col(n) <= 36 Then c = Color.FromArgb(255, Color.FromArgb(Colours(Col(n) - 21)))
+            ' Colours go by dancer as on Dorbevio's floor: 11 the first, 21 the second ... 24 the eighth.
+            Dim k As Integer = 2 * (Dancer(n) Mod 10) - 2 + Dancer(n) \ 10
+            If k >= 1 And k <= 8 AndAlso Col(k) >= 21 And Col(k) <= 36 Then c = Color.FromArgb(255, Color.FromArgb(Colours(Col(k) - 21)))
             Using b As New SolidBrush(c)
                 ' Boys (11-14) are squares and girls (21-24) circles, as on Dorbevio's floor.
                 If Dancer(n) \ 10 = 1 Then g.FillRectangle(b, cx - r, cy - r, 2 * r, 2 * r) Else g.FillEllipse(b, cx - r, cy - r, 2 * r, 2 * r)
