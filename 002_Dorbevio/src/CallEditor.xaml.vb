@@ -230,6 +230,7 @@ Public Class CallEditorWindow
                 MoveData.Tables("Call").Rows(0).Delete()
                 Cb = New OleDb.OleDbCommandBuilder(MoveAdapter)
                 MoveAdapter.Update(MoveData, "Call")
+                Main.LoadCallArray()
                 LoadCalls()
             Case Else
                 'One or more moves from a single call

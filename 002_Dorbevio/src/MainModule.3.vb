@@ -561,6 +561,15 @@ LOOPMANMOVE:
 
 SKIPVOICE:
 
+        '---------------------------------------------------------------Custom calls
+        If TransferCustom = True Then
+            Msg = "Do you want to transfer Custom Calls?"
+            Main.CallMessage(2, 12, 4, "GetCustomData", "")
+        End If
+        If TransferCustom = False Or MsgCode <> 3 Then
+            If CallsImport(ConnString, False) <> 0 Then CustomProblems = CustomProblems + 1
+        End If
+
 NEWVOICES:
 
         '---------------------------------------------------------------Voices

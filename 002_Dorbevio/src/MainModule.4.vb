@@ -215,6 +215,7 @@ reject:
 
         oda.Update(dsa, "CustomCalls")
         odam.Update(dsam, "Moves")
+        Main.LoadCallArray()
 
         If Imp Then
             Msg = NumCrit & " Custom Calls have been imported."

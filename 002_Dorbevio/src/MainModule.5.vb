@@ -42,15 +42,16 @@ Partial Module MainModule
         Dim PX As DataSet = New DataSet()
         Dim CP As DataSet = New DataSet()
         On Error Resume Next
+SS:
         Main.CallMessage(1, 3, 10, "Import Voice Commands", "")
         If MsgCode = 1 Then Exit Sub
         ' Msg holds the choice: character 1 is "1" for replace, characters 2 to 4 flag alias,
         ' patter and modules.
         If Mid(Msg, 2, 3) = "000" Then
-SS:
             Msg = "Nothing selected -Retry?"
             Main.CallMessage(2, 12, 4, "Import Voice Commands", "")
             If MsgCode = 3 Then Exit Sub
+            GoTo SS
         End If
         Dim CG As Boolean = False
         Dim TX As Boolean = False
@@ -307,7 +308,7 @@ FF:
             Next
         End If
         For VV = 52 To Len(Sx)
-            If Mid(Sx, VV, 1) = "$" Then 'import mimi module
+            If Mid(Sx, VV, 1) = "$" And EX Then 'import mimi module
                 For A = VV + 1 To Len(Sx)
                     If Mid(Sx, A, 1) = "[" Then
                         For PT = A + 1 To Len(Sx)

@@ -95,6 +95,7 @@ Partial Public Class MainWindow
 
         ColorScheme += 1
         If ColorScheme > 6 Then ColorScheme = 1
+        ColorRotation = 1
         ' Shown as scheme*10 + rotation, e.g. scheme 3 and rotation 2 show "32".
         LbScheme.Content = CStr((ColorScheme * 10) + ColorRotation)
         ' Rebuilds the scheme from its defaults, then returns to the normal view through ILab1.

@@ -312,8 +312,6 @@ Partial Public Class MainWindow
         If Chat > 0 Then
             ChatClose()
         End If
-        If My.Computer.FileSystem.FileExists(crtdir & "Callbase2InstBack.dat") Then My.Computer.FileSystem.DeleteFile(crtdir & "Callbase2InstBack.dat")
-        If My.Computer.FileSystem.FileExists(crtdir & "Dorbevio2InstBack.exe") Then My.Computer.FileSystem.DeleteFile(crtdir & "Dorbevio2InstBack.exe")
         ' This is set before the helper windows close, so MainWindow_Closing returns at once
         ' while it is True.
         ShutDown = True

@@ -287,6 +287,10 @@ Partial Public Class MainWindow
             MainTimer.Start()
         End If
     End Sub
+    Private Sub Window_MouseDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
+        ' A left press on the window's own background (GrdMain, not a control on it) moves the window.
+        If e.ChangedButton = System.Windows.Input.MouseButton.Left And e.OriginalSource Is GrdMain Then DragMove()
+    End Sub
     Private Sub FormatMainGrid(ByVal col As Integer, ByVal row As Integer)
         On Error Resume Next
 

@@ -447,7 +447,6 @@ LCExcept:
         End Select
         Dim da As OleDb.OleDbDataAdapter = New OleDb.OleDbDataAdapter(sql, Connection)
         da.Fill(ris, "Moves")
-        If ris.Tables("Moves").Rows.Count = 0 Then Exit Sub                 'No records available
         For i = 0 To ris.Tables("Moves").Rows.Count - 1
             DRec = ris.Tables("Moves").Rows(i)(3).ToString()
             c = CInt(ris.Tables("Moves").Rows(i)(2))                             'FormID value (from 'Moves' table)

@@ -60,7 +60,7 @@ Partial Public Class MainWindow2
     Private Sub WinVoice_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         On Error Resume Next
         AddHandler ScrlTimer.Tick, AddressOf ScrlTimer_Tick
-        ScrlTimer.Interval = New TimeSpan(0, 0, 0, 500)
+        ScrlTimer.Interval = New TimeSpan(0, 0, 0, 0, 500)
         ClearModFields()
     End Sub
     Private Sub WinVoice_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles Me.PreviewKeyDown

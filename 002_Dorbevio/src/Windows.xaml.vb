@@ -64,6 +64,7 @@ Partial Public Class MainWindow2
                 ' Opens the editor only when it is not already open.
                 If Not EditMode Then
 
+                    ShowWinVoice(True)
                     OpenEditor(True)
 
                 End If
