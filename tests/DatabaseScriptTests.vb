@@ -48,4 +48,30 @@ Public Class DatabaseScriptTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub EveryMoveIsKeyedByItsCallAndStartAndEndsInAFormationThatExists()
+        Dim forms = Rows("Formations").Select(Function(r) CInt(r(0))).ToList()
+
+        For Each mv In Rows("Moves")
+            Assert.Equal(CInt(mv(1)) * 1000 + CInt(mv(2)), CInt(mv(0)))
+            Assert.StartsWith("'" & CInt(mv(2)).ToString("000"), mv(3))
+            For Each blk As Match In Regex.Matches(mv(3), "[X#]\d{4}(\d{3})")
+                Assert.Contains(CInt(blk.Groups(1).Value), forms)
+            Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub EveryRoutineNamesCallsAndFormationsThatExist()
+        Dim calls = Rows("Calls").Select(Function(r) CInt(r(0))).Concat({0}).ToList()
+        Dim forms = Rows("Formations").Select(Function(r) CInt(r(0))).ToList()
+
+        For Each code In Rows("Modules").Select(Function(r) r(4)).Concat(Rows("PlayMods").Select(Function(r) r(5)))
+            For Each rec As Match In Regex.Matches(code, "M(\d{3})\.(\d{3})")
+                Assert.Contains(CInt(rec.Groups(1).Value), calls)
+                Assert.Contains(CInt(rec.Groups(2).Value), forms)
+            Next
+        Next
+    End Sub
+
 End Class
