@@ -71,7 +71,7 @@ Partial Public Class MainWindow2
 
             Case Is = 1404
 
-                OpenEditor(False)
+                CloseEditor()
 
             Case Is = 1405
 
