@@ -74,4 +74,14 @@ Public Class DatabaseScriptTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub EveryCallTheCodeReadsByNumberHasARowWithAName()
+        ' The generic labels and their spoken texts (ListCalls, LoadCallLabels), and the auto caller's way out.
+        Dim names = Rows("Calls").ToDictionary(Function(r) CInt(r(0)), Function(r) r(4))
+
+        For Each id In Enumerable.Range(981, 7).Concat(Enumerable.Range(1001, 7)).Concat({1011, 1012, 1013, 5, 48, 168})
+            Assert.True(names.ContainsKey(id) AndAlso names(id) <> "NULL", id.ToString())
+        Next
+    End Sub
+
 End Class
