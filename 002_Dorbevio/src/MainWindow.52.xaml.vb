@@ -199,6 +199,13 @@ Partial Public Class MainWindow
         Call GetActives(FormID)
         Call SetActsFromCode(CTCode)
         OkCode = GetTurn(id, FormID)
+        ' A refused turn, or a stored move that the CT call plays from the twelve, puts the saved
+        ' dancers back first.
+        If OkCode = 0 Or OkCode > 1000 Then
+            For i As Integer = 1 To 12
+                VLeft(i) = CTVLeft(i) : VTop(i) = CTVTop(i) : VTag(i) = CTVTag(i) : ExDancer(i) = CTExDancer(i)
+            Next
+        End If
         ' 0 aborts and codes above 1000 are passed back as they are. Any other code carries on,
         ' and CTEnd keeps it.
         Select Case OkCode

@@ -428,6 +428,7 @@ Partial Public Class MainWindow
                     Routines.OptSelectHex.IsEnabled = False
                     HexMode = -1
                     CrtMode = 0
+                    CTArr = 0
                     DcNum = 8
                     HexMRun = False
                     BtModeHex.BorderBrush = Media.Brushes.LightGray
