@@ -18,6 +18,14 @@ Public Class DatabaseScriptTests
         Return Regex.Matches(list, "'(?:[^']|'')*'|[^,\s][^,]*").Cast(Of Match)().Select(Function(m) m.Value.Trim()).ToArray()
     End Function
 
+    Private Shared Function Key(cells As IEnumerable(Of String)) As String
+        ' As FindForm builds it: each dancer as x, y and facing in two digits, sorted; Key1 adds up
+        ' the three of each of the first four, Key2 lists their facings.
+        Dim sorted = cells.Select(Function(c) c.Substring(1, 2) & c.Substring(5, 2) & c.Substring(9, 2)).OrderBy(Function(c) c, StringComparer.Ordinal).Take(4).ToList()
+        Return String.Concat(sorted.Select(Function(c) (CInt(c.Substring(0, 2)) + CInt(c.Substring(2, 2)) + CInt(c.Substring(4, 2))).ToString("000"))) &
+            String.Concat(sorted.Select(Function(c) c.Substring(4, 2)))
+    End Function
+
     Private Shared Function Rows(table As String) As List(Of String())
         Return Regex.Matches(Script, "^INSERT INTO \[" & table & "\] \((.*?)\) VALUES \((.*)\);$", RegexOptions.Multiline).
             Cast(Of Match)().Select(Function(m) Values(m.Groups(2).Value)).ToList()
@@ -82,6 +90,30 @@ Public Class DatabaseScriptTests
         For Each id In Enumerable.Range(981, 7).Concat(Enumerable.Range(1001, 7)).Concat({1011, 1012, 1013, 5, 48, 168})
             Assert.True(names.ContainsKey(id) AndAlso names(id) <> "NULL", id.ToString())
         Next
+    End Sub
+
+    <Fact>
+    Public Sub EveryFormationIsFoundByItsKeysAndFaceRightOrLeftFromHomeEndsInOne()
+        Dim forms = Rows("Formations")
+        Dim keys = forms.Select(Function(r) r(50).Trim("'"c) & r(51).Trim("'"c)).ToList()
+
+        For Each r In forms
+            Assert.Equal(r(50).Trim("'"c) & r(51).Trim("'"c), Key(r.Skip(1).Take(8)))
+        Next
+        ' FCR turns every dancer a quarter right (facing -8 of 32), FCL a quarter left; FCR twice.
+        Dim home = forms.First(Function(r) r(0) = "2").Skip(1).Take(8).ToList()
+        For Each turn In {-8, 8, -16}
+            Assert.Contains(Key(home.Select(Function(c) c.Substring(0, 9) & ((CInt(c.Substring(9, 2)) + turn + 32) Mod 32).ToString("00"))), keys)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub NoSpokenTextIsOnForTwoCallsOfTheVoiceList()
+        ' LoadCommands puts the Spk of each call that the voice window lists, and SpkCheck leaves on, in the grammar.
+        Dim spoken = Rows("Calls").Where(Function(r) r(1) <> "9" AndAlso CInt(r(8)) < 2 AndAlso CInt(r(6)) > -1 AndAlso r(15) <> "NULL" AndAlso r(16) = "True").
+            Select(Function(r) r(15).ToLower()).ToList()
+
+        Assert.Equal(spoken.Distinct().Count(), spoken.Count)
     End Sub
 
 End Class
