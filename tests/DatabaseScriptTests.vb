@@ -70,6 +70,16 @@ Public Class DatabaseScriptTests
     End Sub
 
     <Fact>
+    Public Sub EveryTurnOfAMoveGivesItsSignAsTheHexagonReadsIt()
+        ' HexExMacroT takes a plain turn's amount only after a + or -, and the B, G, I and O turns.
+        For Each mv In Rows("Moves")
+            For Each turn As Match In Regex.Matches(mv(3), "T(.)")
+                Assert.Contains(turn.Groups(1).Value, "+-BGIO")
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub EveryRoutineNamesCallsAndFormationsThatExist()
         Dim calls = Rows("Calls").Select(Function(r) CInt(r(0))).Concat({0}).ToList()
         Dim forms = Rows("Formations").Select(Function(r) CInt(r(0))).ToList()

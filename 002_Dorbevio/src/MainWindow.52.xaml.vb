@@ -41,7 +41,7 @@ Partial Public Class MainWindow
             CTExDancer(i) = ExDancer(i)
         Next
         Select Case HexMode
-            Case 2                      'Random Places
+            Case 2, 3                   'Random Places
                 'Alter Dancer Lefts/Tops to represent directions
                 For i As Integer = 1 To 8
                     ' The first eight entries of CTIndices choose which of the twelve saved
