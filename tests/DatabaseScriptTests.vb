@@ -107,8 +107,8 @@ Public Class DatabaseScriptTests
         Dim forms = Rows("Formations")
         Dim keys = forms.Select(Function(r) r(50).Trim("'"c) & r(51).Trim("'"c)).ToList()
 
-        For Each r In forms
-            Assert.Equal(r(50).Trim("'"c) & r(51).Trim("'"c), Key(r.Skip(1).Take(8)))
+        For i = 0 To forms.Count - 1
+            Assert.Equal(keys(i), Key(forms(i).Skip(1).Take(8)))
         Next
         ' FCR turns every dancer a quarter right (facing -8 of 32), FCL a quarter left; FCR twice.
         Dim home = forms.First(Function(r) r(0) = "2").Skip(1).Take(8).ToList()
