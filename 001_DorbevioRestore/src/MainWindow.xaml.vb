@@ -75,6 +75,7 @@ Partial Public Class BackupRestoreWindow
         If nme = "" Then
             Message.Text = "No Backup selected."
             Message.Foreground = Brushes.Red
+            Exit Sub
         End If
         Message.Foreground = Brushes.Black
         If nme = "Last Working" Then
