@@ -287,7 +287,7 @@ NoAct2:
         Dim Lprog = IsLoad
         IsLoad = True
         N = GetWriteSpot()
-        If N < 2 Then Return
+        If N < 2 Then IsLoad = Lprog : Return
         ' The routine step takes the beats of the longer call.
         If L1 > L2 Then
             CrtBeats = L1
@@ -338,7 +338,7 @@ Err:
                 Al = CType(CMLimit1.Items(CMLimit1.SelectedIndex), ListItem).ListItemNme
                 AN = CombiLabel1.Content.ToString
             Case 2
-                Al = CType(CMLimit1.Items(CMLimit2.SelectedIndex), ListItem).ListItemNme
+                Al = CType(CMLimit2.Items(CMLimit2.SelectedIndex), ListItem).ListItemNme
                 AN = CombiLabel2.Content.ToString
         End Select
         If AN = "" Then Return ""
