@@ -27,9 +27,9 @@ Partial Public Class MainWindow
                     If Dta <> Rp Then
                         Msg = Nm & vbNewLine & vbNewLine & "Your Dorbevio version is " & VerDate & ". The Client version is " & Mid(txt, 6, 10) & "."
                         Msg &= " To ensure compatibility, all participants should update to the latest version and reconnect."
+                        CallMessage(3, 2, 2, "Version Conflict", "")
+                        Exit Sub
                     End If
-                    CallMessage(3, 2, 2, "Version Conflict", "")
-                    Exit Sub
                 End If
                 If ChkSmart.IsChecked = True Then TxLn = 100
                 TxLn += CInt(Mid(CallGroups, 1, 1)) + CInt(Mid(CallGroups, 2, 1)) * 2 + CInt(Mid(CallGroups, 3, 1)) * 4 + CInt(Mid(CallGroups, 4, 1)) * 8 + CInt(Mid(CallGroups, 7, 1)) * 64
@@ -84,7 +84,7 @@ Partial Public Class MainWindow
                 End Select
 
             Case "FF"                              'CHANGE FASR
-                If Permission = 2 And ClientPermission("Command from " & Trim(Mid(txt, 7, 15)) & vbNewLine & "Change FASR") = False Then Exit Sub
+                If Permission = 2 And ClientPermission("Command from " & Trim(Mid(txt, 5, 15)) & vbNewLine & "Change FASR") = False Then Exit Sub
                 FasrClick(Mid(txt, 3, 1), CInt(Mid(txt, 4, 1)), True)
 
             Case "LL"                                                'LOAD ROUTINE
