@@ -113,7 +113,7 @@ Partial Public Class MainWindow2
                 ListCommands()
             Case "CallsAll"
                 If OptCallsAll.IsChecked = False Or IsBlocked = True Then Exit Sub
-                IsBlocked = True : OptTypeAll.IsChecked = True : IsBlocked = False
+                IsBlocked = True : OptTypeCalls.IsChecked = True : IsBlocked = False
                 SelList = "11110011001000"
                 LbType.Content = "ALL CALLS"
                 ListCommands()
@@ -261,14 +261,15 @@ Partial Public Class MainWindow2
         ' Any failing statement is skipped and the loop continues with the next one.
         On Error GoTo Skip
 
-        ' With a pending edit, a SaveCommand result below 3 restores the option buttons and
-        ' abandons the rebuild. Only a result of 3 or more goes on to rebuild the list.
+        ' With a pending edit, a SaveCommand result above 3 restores the option buttons and
+        ' abandons the rebuild. A result of 2 has already rebuilt the list; 1 and 3 go on to rebuild it.
         If CmdChanged = True Then
             Result = SaveCommand(True)
-            If Result < 3 Then
+            If Result > 3 Then
                 GetOptions(True)
                 Exit Sub
             End If
+            If Result = 2 Then Exit Sub
         End If
 
 
