@@ -293,8 +293,10 @@ p1:     If My.Computer.FileSystem.FileExists((crtdir + "Callbase2Backup1.dat")) 
             sConnect = "PROVIDER=Microsoft.Jet.OLEDB.4.0;Mode=Read;Data Source = " + crtdir + "Callbase2Backup1.dat;Persist Security Info=True;Jet OLEDB:Database Password=" + DataPwd
             Dim conOld As New OleDbConnection
             conOld.ConnectionString = sConnect
+            Error1 = 2
             MsgCode = 0
             conOld.Open()
+            Error1 = 6
             If MsgCode <> 999 Then
 
                 Dim dssOld As New DataSet
@@ -588,12 +590,17 @@ ext:    Select Case Error1
 
             End If
 
+        Else
+            response.Close()
         End If
 
 
         Exit Function
 
 x1:
+        If sr IsNot Nothing Then sr.Close()
+        If responseStream IsNot Nothing Then responseStream.Close()
+        If response IsNot Nothing Then response.Close()
         Exit Function
 
 
