@@ -28,6 +28,7 @@ Partial Module MainModule
         Dim dsam As DataSet
         Dim Errors As Integer
         Dim C As Integer
+        Dim Found As Boolean
 
         ImpCallName = ""
         ImpSquare = ""
@@ -101,6 +102,7 @@ tryagain:
         Its = dsb.Tables("CustomCalls").Rows.Count
 
         If Test Then
+            conimp.Close()
             Return Its
         End If
 
@@ -160,11 +162,17 @@ tryagain:
 
             'Find unused CallID from 701
             MaxCallID = 701
-            For Rjx = 0 To dsa.Tables("CustomCalls").Rows.Count - 1
-                If CInt(dsa.Tables("CustomCalls").Rows(Rjx).Item(1)) = 8 Then
-                    If MaxCallID = CInt(dsa.Tables("CustomCalls").Rows(Rjx).Item(0)) Then MaxCallID = MaxCallID + 1
-                End If
-            Next Rjx
+            Do
+                Found = False
+                For Rjx = 0 To dsa.Tables("CustomCalls").Rows.Count - 1
+                    If CInt(dsa.Tables("CustomCalls").Rows(Rjx).Item(1)) = 8 Then
+                        If MaxCallID = CInt(dsa.Tables("CustomCalls").Rows(Rjx).Item(0)) Then
+                            MaxCallID = MaxCallID + 1
+                            Found = True
+                        End If
+                    End If
+                Next Rjx
+            Loop While Found
 
             If MaxCallID > 899 Then
                 Msg = "Reached maximum number of 199 Custom Calls. Only " & NumCrit & " of " & Its & " calls could be added."
@@ -219,12 +227,14 @@ reject:
 
         If Imp Then
             Msg = NumCrit & " Custom Calls have been imported."
+            If Cdx > 0 Then Msg &= vbCrLf & vbCrLf & Cdx & " errors occurred; some Custom Calls may not have been saved."
             If Errors > 0 Then
                 Msg &= vbCrLf & vbCrLf & Errors & " Custom Calls have been rejected because they appear to be duplicates of existing calls."
             End If
             Main.CallMessage(1, 2, 2, "Import Custom Calls", "")
         End If
 
+        conimp.Close()
         Return Cdx
 
 gotall:
