@@ -97,11 +97,13 @@ Partial Module MainModule
         ' Calls are written before their moves.
         ccmdapt.Update(ccmdset, "CustomCalls")
         mmoapt.Update(addmvset, "Moves")
+        conNew.Close()
         Return RowCount
 Exch:
         If LastCallID = -1 Then
             Msg = "Could not create new file for exporting Custom Calls."
             Main.CallMessage(1, 2, 2, "Export Custom Calls", "")
+            If conNew IsNot Nothing Then conNew.Close()
             Return 0
         Else
             LastCallID = LastCallID + 1
@@ -160,8 +162,8 @@ TryError:
         path = crtdir & "Archive"
         nwrite = True
         On Error GoTo CheckNm
-Chk:
         filename = filename & "." & ext
+Chk:
         ' nwrite turns False when the file already existed, so the saved message appears only for
         ' new files. With Overwrite True, the existing file is replaced without asking.
         If File.Exists(path & "\" & filename) Then
@@ -194,7 +196,7 @@ CheckNm:
         Msg = "Cannot save " & type & " File. Make sure, the file name does not contain illegal characters."
         Msg = Msg & vbNewLine & vbNewLine & "Retry?"
         Main.CallMessage(4, 12, 4, "SaveFile", "")
-        If MsgCode = 4 Then GoTo Chk
+        If MsgCode = 4 Then Resume Chk
         Return False
     End Function
     ''' <summary>
