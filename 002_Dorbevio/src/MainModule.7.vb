@@ -90,19 +90,19 @@ Partial Module MainModule
                     ' at y minus RadSpc, 8 at x minus, 16 at y plus and 24 at x plus. sx and sy
                     ' carry a +300 offset that ddx and ddy remove.
                     Select Case tst(i)
-                        Case 0, 2, 4, 6
+                        Case 0 To 7
                             Rad = tst(i) / 16 * Math.PI - Step1Rad
                             sx(i) = CInt(Int(Step1 + RadSpc(i) * Math.Sin(Rad) * -1)) + 300
                             sy(i) = CInt(Int(Step1B + RadSpc(i) * Math.Cos(Rad) * -1)) + 300
-                        Case 8, 10, 12, 14
+                        Case 8 To 15
                             Rad = (tst(i) - 8) / 16 * Math.PI - Step1Rad
                             sx(i) = CInt(Int(Step1 + RadSpc(i) * Math.Cos(Rad) * -1)) + 300
                             sy(i) = CInt(Int(Step1B + RadSpc(i) * Math.Sin(Rad))) + 300
-                        Case 16, 18, 20, 22
+                        Case 16 To 23
                             Rad = (tst(i) - 16) / 16 * Math.PI - Step1Rad
                             sx(i) = CInt(Int(Step1 + RadSpc(i) * Math.Sin(Rad))) + 300
                             sy(i) = CInt(Int(Step1B + RadSpc(i) * Math.Cos(Rad))) + 300
-                        Case 24, 26, 28, 30
+                        Case 24 To 31
                             Rad = (tst(i) - 24) / 16 * Math.PI - Step1Rad
                             sx(i) = CInt(Int(Step1 + RadSpc(i) * Math.Cos(Rad))) + 300
                             sy(i) = CInt(Int(Step1B + RadSpc(i) * Math.Sin(Rad) * -1)) + 300
@@ -302,19 +302,19 @@ Partial Module MainModule
             If ShellAct(i) = True Then
                 Tst(i) = ExFrames(Step0, i, 2)
                 Select Case Tst(i)
-                    Case 0, 2, 4, 6
+                    Case 0 To 7
                         Rad = Tst(i) / 16 * Math.PI - DRad
                         Influx(i) = LineVec * Math.Sin(Rad) * -1 / Steps
                         Inflys(i) = LineVec * Math.Cos(Rad) * -1 / Steps
-                    Case 8, 10, 12, 14
+                    Case 8 To 15
                         Rad = (Tst(i) - 8) / 16 * Math.PI - DRad
                         Influx(i) = LineVec * Math.Cos(Rad) * -1 / Steps
                         Inflys(i) = LineVec * Math.Sin(Rad) / Steps
-                    Case 16, 18, 20, 22
+                    Case 16 To 23
                         Rad = (Tst(i) - 16) / 16 * Math.PI - DRad
                         Influx(i) = LineVec * Math.Sin(Rad) / Steps
                         Inflys(i) = LineVec * Math.Cos(Rad) / Steps
-                    Case 24, 26, 28, 30
+                    Case 24 To 31
                         Rad = (Tst(i) - 24) / 16 * Math.PI - DRad
                         Influx(i) = LineVec * Math.Cos(Rad) / Steps
                         Inflys(i) = LineVec * Math.Sin(Rad) * -1 / Steps
