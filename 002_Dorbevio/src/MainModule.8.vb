@@ -297,7 +297,7 @@ bug:    Resume Next
         ' Int floors, so 8 over 3 frames gives 2 per frame (6 in all) and -8 gives -3 (-9 in all).
         atf = CInt(Int(loops / n))
         If tf = 3 Then
-            For l = 1 To 12
+            For l = 0 To 12
                 VY(l) = CInt(Mid(VTag(l), 3, 2))
             Next
         End If
