@@ -30,9 +30,14 @@ Partial Friend Module MainModule
         Dim CColP As Integer
         Dim CRowP As Integer
 
-        ' CPair is read here as one-digit column and row dancer numbers, whatever DcNum is set to.
-        CColP = Mid(CPair, 1, 1)
-        CRowP = Mid(CPair, 2, 1)
+        ' CPair holds two-digit column and row dancer numbers with DcNum 12, one-digit otherwise.
+        If DcNum = 12 Then
+            CColP = Mid(CPair, 1, 2)
+            CRowP = Mid(CPair, 3, 2)
+        Else
+            CColP = Mid(CPair, 1, 1)
+            CRowP = Mid(CPair, 2, 1)
+        End If
         ' The opposite dancer is half the count on, wrapped: with DcNum 8, dancer 3 pairs with 7,
         ' and 6 pairs with 10 - 8 = 2.
         ColO = CColP + CInt(DcNum / 2)
@@ -257,6 +262,7 @@ Partial Friend Module MainModule
 
         Next i
         DDDDraw(View, VScroll, HScroll)
+        GlPrimary.DeleteQuadric(OType)
         Exit Sub
 
 ' Skips the failing statement and carries on with the rest of the string.
