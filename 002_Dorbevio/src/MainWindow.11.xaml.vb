@@ -342,7 +342,7 @@ E0:
 
         ' A LightSalmon save button marks unsaved changes. If MySaveList returns 1, the previous
         ' index kept in Uid is restored under IsLoad so the handler does not reload a list.
-        If BtMySave.Background Is Brushes.LightSalmon And Not ComMyLists.Uid = "0" Then
+        If BtMySave.Background Is Brushes.LightSalmon And Not ComMyLists.Uid = "" Then
             If MySaveList(CurrentMode) = 1 Then
                 IsLoad = True
                 ComMyLists.SelectedIndex = CType(ComMyLists.Uid, Integer)
