@@ -289,7 +289,7 @@ L0:
         LabCode(6) = "ARKY 2"
         LabDis(6) = "CPL.#1 GIRLS, CPL.#2 BOYS"
 
-        NormArr = 1
+        If Full Then NormArr = 1
         ' An empty or "0" Rev reuses ArrCode, so each arrangement gets its own label.
         If Arang = "" Or Arang = "0" Then Arang = V
         For Vi = 1 To 6
