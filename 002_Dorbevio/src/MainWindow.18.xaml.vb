@@ -94,7 +94,7 @@ Partial Public Class MainWindow
         LstRoutine.Items.Clear()
         ' MStr is "M000." or "M000H" followed by the stored part of MState, so characters 6 to 8
         ' are MState characters 5 to 7. For example "M000.012..." gives formation 12.
-        Frm = CInt(Mid(MStr, 6, 3))
+        Frm = CInt(Mid(MStr, 6, 3)) : IsHex = (HexMode > -1)
         If CPMode Then
             ATmp = "2-COUPLE FORMATION"
         Else
@@ -387,8 +387,8 @@ L0:         Rand = Math.Floor(ComFGroups.Items.Count * Rnd()) : ItemID = CType(C
         ' Walks backwards from RMax through the six backup slots; a negative slot number wraps to
         ' the top of the ring (-1 becomes 5). The first non-empty slot whose calls differ from the
         ' current list is loaded.
-        For n = RMax To RMax - 5 Step -1
-            If n < 0 Then n = n + 6
+        For FTmp = RMax To RMax - 5 Step -1
+            n = FTmp : If n < 0 Then n = n + 6
             If BackList(n).Count > 0 And RoutIsBacked(n) <= -1 Then
                 If Chat = 2 Then
                     ItemTag = ""
@@ -483,7 +483,7 @@ L0:         Rand = Math.Floor(ComFGroups.Items.Count * Rnd()) : ItemID = CType(C
 
         Lin = LstRoutine.SelectedIndex
         If Lin > -1 Then
-            If Mid(CType(LstRoutine.Items.Item(Lin), ListItem).ListItemNme.ToString, 1, 2) = "MN" Or Mid(CType(LstRoutine.Items.Item(Lin - 1), ListItem).ListItemNme.ToString, 1, 5) = "  [TO] " Then
+            If Mid(CType(LstRoutine.Items.Item(Lin), ListItem).ListItemNme.ToString, 1, 2) = "MN" Or Mid(CType(LstRoutine.Items.Item(Lin - 1), ListItem).ListItemNme.ToString, 1, 7) = "  [TO] " Then
                 DrawScroll.Maximum = 0 : DDDWindow.DDDScroll.Maximum = 0 : GoTo L1
             End If
         End If
