@@ -200,7 +200,11 @@ L1:
                 CC = LstRoutine.Items.Item(MI).ListItemTag
                 ' A match needs "." at char 4 and chars 1-3 equal to alt as a number, so "001."
                 ' counts for alt 1.
-                If Mid(CC, 4, 1) = "." And CInt(Mid(CC, 1, 3)) = alt Then NoCounts += 1
+                If Mid(CC, 4, 1) = "." And CInt(Mid(CC, 1, 3)) = alt Then
+                    NoCounts += 1
+                Else
+                    Exit For
+                End If
             End If
         Next
         If NoCounts = 0 Then Exit Sub
