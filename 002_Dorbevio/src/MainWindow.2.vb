@@ -150,12 +150,14 @@ FixList:   '-------------------------------------Return Calls
         ' If the write spot is below 2, including -1 for an empty list with no selection, nothing
         ' is written.
         If WriteInd < 2 Then
+            IsLoad = blst
             Exit Sub
         End If
         FlowInd = WriteInd
 
         If MvName = "[X]" Then 'does not write incomplete routine to consecutive spots
             If CType(LstRoutine.Items(WriteInd - 1), ListItem).ListItemNme = MvName Then
+                IsLoad = blst
                 Exit Sub
             End If
         Else   'Adds [A] [B] [M] before move name according to zmode
