@@ -74,7 +74,7 @@ Partial Public Class MainWindow
         SX = ""
 
         On Error Resume Next
-        If Exec > 0 Or RMode > 0 Or MRun = True Or MLoad = True Then
+        If Exec > 0 Or RMode > 0 Or MRun = True Or MLoad = True Or LstRoutine.SelectedIndex < 2 Then
             Return
         End If
 
