@@ -105,9 +105,9 @@ Partial Public Class MainWindow
         If MsgCode = 1 Then Return 0
         WorkString = Trim(Messenger.BoxRoutName.Text)
         If Messenger.OptRoutSave.IsChecked = True Then
-            ' Like treats the current title as a pattern, so wildcard characters in it also match.
+            ' The name is compared with the current title as plain text.
             ' A changed name turns the save into "save as".
-            If Not WorkString Like BoxRoutine.Text Then
+            If WorkString <> BoxRoutine.Text Then
                 Msg = "Going to save as a new Routine, named" & vbNewLine & vbNewLine & WorkString
                 CallMessage(2, 3, 2, "Save Routine", "")
                 If MsgCode = 1 Then Return 0
