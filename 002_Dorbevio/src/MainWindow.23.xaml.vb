@@ -139,7 +139,7 @@ Partial Public Class MainWindow
                 ' An ID filter applies only when exactly one of Sample and Custom is ticked.
                 ' With both or neither ticked, every ID passes.
                 If (AutoMode > 0) And (AutoModSamp.IsChecked = True) And (AutoModCust.IsChecked = False) Then
-                    ModStr = ModStr & " AND ModID < 99 "
+                    ModStr = ModStr & " AND ModID < -99 "
                 End If
 
                 If (AutoMode > 0) And (AutoModCust.IsChecked = True) And (AutoModSamp.IsChecked = False) Then
@@ -240,8 +240,8 @@ Partial Public Class MainWindow
                 End If
             End If
 
-            ' Swap is not reset per row, so a null column 7 leaves the previous row's value in
-            ' place (0 for the first row).
+            ' Swap is reset per row, so a null column 7 reads as 0.
+            Swap = 0
             If Not IsDBNull(Mdb.Tables("Mods").Rows(Temp)(7)) Then
                 Swap = CInt(Mdb.Tables("Mods").Rows(Temp)(7))
             End If
