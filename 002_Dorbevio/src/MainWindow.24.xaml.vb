@@ -62,7 +62,7 @@ Partial Public Class MainWindow
         ModFormName = GetFormName(LastForm, False)
         ' Form names are read as two 20-character fields, trimmed and joined by one space.
         ModFormName = Trim(Mid(ModFormName, 1, 20)) & " " & Trim(Mid(ModFormName, 21, 20))
-        TagString = Trim(Mid(ModFormName, 1, 20)) & Space(1) & Trim(Mid(ModFormName, 21, 20))
+        TagString = ModFormName
         ModList.Add(New ListItem(0, "", TagString))
         ReviseArr(LastForm, False)
 
