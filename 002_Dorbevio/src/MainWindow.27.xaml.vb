@@ -21,8 +21,8 @@ Partial Public Class MainWindow
     Handles LstActs.SelectionChanged
 
 On Error Resume Next
-        ' When the selection is cleared, SelectedIndex is -1 and the failed lookup is passed over
-        ' by On Error Resume Next.
+        ' When the selection is cleared, SelectedIndex is -1 and no lookup is made.
+        If LstActs.SelectedIndex < 0 Then Exit Sub
         If SetActsFromCmd(CType(LstActs.Items(LstActs.SelectedIndex), MainModule.ListItem).ListItemID) = False Then VBeep(1)
 
     End Sub
@@ -203,14 +203,15 @@ Ext:
         'CONVERT DIGIT TO NUMBER WORD
 
 On Error Resume Next
-        For inx = 1 To Len(txt)
+        inx = 1
+        Do While inx <= Len(txt)
             ltr = Asc(Mid(txt, inx, 1))
             Select Case ltr
                 Case 49 To 56
                     ' A digit followed by a slash is read as a three-character fraction. "1/2 tag"
                     ' becomes "half tag", because reading from inx + 4 skips the space after the
                     ' fraction.
-                    If Len(txt) > inx + 1 AndAlso (Asc(Mid(txt, inx + 1, 1)) = 47 And IsNumeric(Asc(Mid(txt, inx + 2, 1)))) Then
+                    If Len(txt) > inx + 1 AndAlso (Asc(Mid(txt, inx + 1, 1)) = 47 And IsNumeric(Mid(txt, inx + 2, 1))) Then
                         temp = Mid(txt, 1, inx - 1) & NumToWord(Mid(txt, inx, 3))
                         If Len(txt) > inx + 2 Then temp = temp & " " & Mid(txt, inx + 4)
                         txt = temp : inx += 3
@@ -220,7 +221,8 @@ On Error Resume Next
                         txt = Mid(txt, 1, inx - 1) & NumToWord(Mid(txt, inx, 1)) & Mid(txt, inx + 1)
                     End If
             End Select
-        Next inx
+            inx += 1
+        Loop
 
         Return txt
 
