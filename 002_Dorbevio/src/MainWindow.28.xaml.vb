@@ -215,7 +215,7 @@ Lbl:
                         KeyID = Mid(KeyList(I), 83, 8)
                         Key = Int(KeyID / 1000)
                         If Key > 999 Then
-                            If Key > 97000000 Then VBeep(6)
+                            If KeyID > 97000000 Then VBeep(6)
                             Key = Key - (Int(Key / 1000) * 1000)
                         End If
 
@@ -407,7 +407,7 @@ Lbl:
                         Exit Sub
                     Else
                         MvID = LCall
-                        CrtName = CLabGen12.ToolTip.ToString
+                        CrtName = CLabGen13.ToolTip.ToString
                         LastCall = 993
                     End If
 
