@@ -199,6 +199,7 @@ L0:
                             For x = z + 1 To Len(ClStr) + 1
                                 If Mid(ClStr, x, 1) = "X" Or Mid(ClStr, x, 1) = "#" Or x = Len(ClStr) + 1 Then
                                     CallEditor.BtFractionalize.Tag = Format(MvID - CallID * 1000, "000") & Mid(ClStr, z, x - z - 1) & "Z"
+                                    Exit For
                                 End If
                             Next
                             RunOn(False)
