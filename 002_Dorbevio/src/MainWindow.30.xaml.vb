@@ -135,7 +135,7 @@ ClearL:
                             Case Is > 4000
                                 For RedP = 1 To 4
                                     If Mid(CallAct(xm), RedP, 1) = "5" Then CPair = CPair & RedP : CCPair = CCPair & ExDancer(RedP)
-                                    If Mid(CallAct(xm), RedP, 1) = "6" Then CPair = CPair & RedP + 4 : CCPair = CCPair & ExDancer(RedP)
+                                    If Mid(CallAct(xm), RedP, 1) = "6" Then CPair = CPair & RedP + 4 : CCPair = CCPair & ExDancer(RedP + 4)
                                 Next RedP
                                 ' In custom-move modes, the first and last pair members whose
                                 ' CMActs digit is not this mode are listed in CMBlock.
@@ -259,7 +259,7 @@ ClearL:
             End If
 
             ' A call whose steps recorded no flow is still counted once with 0.
-            If FlowOn = 1 And Not xa Then FlowCtOver(CallAct(xm), 0)
+            If FlowOn = 1 And Not xa And CallAct(xm) <> "" Then FlowCtOver(CallAct(xm), 0)
 NextCall:
         Next xm
 
