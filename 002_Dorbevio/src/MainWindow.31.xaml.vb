@@ -112,8 +112,8 @@ Partial Public Class MainWindow
         If ZMode = 5 Or ZMode = 6 Then 'it is an atom call
             ' Example: a fraction of 6 with CallLen 12 gives MvPtr 6; a fraction of 12 keeps the
             ' whole call.
-            If ZMode = 5 And Not CInt(Mid(CMActs, 9, 2)) = 12 Then MvPtr = Int(CInt(Mid(CMActs, 9, 2)) / CallLen * 12) ' no easy out as a 12th move
-            If ZMode = 6 And Not CInt(Mid(CMActs, 11, 2)) = 12 Then MvPtr = Int(CInt(Mid(CMActs, 11, 2)) / CallLen * 12)
+            If ZMode = 5 And Not CInt(Mid(CMActs, 9, 2)) = 12 Then MvPtr = Int(CInt(Mid(CMActs, 9, 2)) * CallLen / 12) ' no easy out as a 12th move
+            If ZMode = 6 And Not CInt(Mid(CMActs, 11, 2)) = 12 Then MvPtr = Int(CInt(Mid(CMActs, 11, 2)) * CallLen / 12)
             If MvPtr < CallInd(c) Then
                 ' The trailing Z ends the last segment; each segment opens with a move letter and
                 ' ends with a three-digit step count.
