@@ -109,6 +109,7 @@ Partial Public Class MainWindow
                                         WayFlag = True
                                     End If
                                 End If
+                                If WayFlag = True Then Exit For
                             End If
                         Next
                         If WayFlag = True Then
@@ -524,8 +525,8 @@ EndFormGood:
             ExFrames(CallLen + 4, i, 2) = ExFrames(CallLen, i, 2)
             For j = CallLen + 1 To CallLen + 3
                 ExFrames(j, i, 2) = ExFrames(CallLen, i, 2)
-                ExFrames(j, i, 0) = ExFrames(j - 1, i, 0) + CInt(Fix(ExFrames(CallLen + 4, i, 0) - ExFrames(CallLen, i, 0)) / CallLen)
-                ExFrames(j, i, 1) = ExFrames(j - 1, i, 1) + CInt(Fix(ExFrames(CallLen + 4, i, 1) - ExFrames(CallLen, i, 1)) / CallLen)
+                ExFrames(j, i, 0) = ExFrames(j - 1, i, 0) + CInt(Fix(ExFrames(CallLen + 4, i, 0) - ExFrames(CallLen, i, 0)) / 4)
+                ExFrames(j, i, 1) = ExFrames(j - 1, i, 1) + CInt(Fix(ExFrames(CallLen + 4, i, 1) - ExFrames(CallLen, i, 1)) / 4)
             Next
         Next
 
