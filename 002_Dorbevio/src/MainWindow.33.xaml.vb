@@ -311,7 +311,7 @@ NextZ:
                                     Angle = PI + Angle
                             End Select
 
-                        Case Is > 0
+                        Case Is >= 0
                             Select Case X
                                 Case Is < 2500
                                     Angle = PI + Angle
@@ -331,6 +331,7 @@ NextZ:
                     If Angle1 > PI * 2 Then Angle1 = Angle1 - (PI * 2)
 
                     Angle2 = Abs(Angle1 - Angle)
+                    If Angle2 > PI Then Angle2 = (PI * 2) - Angle2
 
                     If Angle2 > PI / 2 Then Angle2 = PI - Angle2
 
@@ -347,6 +348,7 @@ NextZ:
                     ' ST compares the angle to the dancer's direction turned eight steps (a
                     ' quarter) one way. X2, below, compares it to eight steps the other way.
                     ST = Abs(Angle1 - Angle)
+                    If ST > PI Then ST = (PI * 2) - ST
 
                     'Determine in or out
 
@@ -360,6 +362,7 @@ NextZ:
                     If Angle1 > PI * 2 Then Angle1 = Angle1 - (PI * 2)
 
                     X2 = Abs(Angle1 - Angle)
+                    If X2 > PI Then X2 = (PI * 2) - X2
 
                     ' With Out = False, the quarter turn closest to the computed angle wins. With
                     ' Out = True, the farthest wins. Ties leave 0.
@@ -480,7 +483,7 @@ NextR:
                 GoTo NextL
             End If
             '-----------------------------------
-            tstr = EX(1 + L) & EX(2 + L)
+            tstr = EX(1 + L).ToString("00") & EX(2 + L).ToString("00")
 
             DR = VLeft(EX(1 + L))
             RUT = VTop(EX(1 + L))
@@ -500,7 +503,7 @@ NextR:
                 Case 24 To 31
                     If RUT < Z Then GoTo KeepOrder
             End Select
-            tstr = EX(2 + L) & EX(1 + L)
+            tstr = EX(2 + L).ToString("00") & EX(1 + L).ToString("00")
 KeepOrder:
 
             '-----------------------------------
@@ -512,8 +515,8 @@ KeepOrder:
             W = 0.5 * Math.Sqrt(((DL - DR) ^ 2) + (Z - RUT) ^ 2)
             '------------------------
             '-----------------------
-            AX = Mid(tstr, 1, 1)
-            XMod = Mid(tstr, 2, 1)
+            AX = Mid(tstr, 1, 2)
+            XMod = Mid(tstr, 3, 2)
             ' ZMod and R are the opposite dancers, Temp2 slots ahead with wrap. For example, with
             ' 8 dancers, slot 7 maps to 3.
             ZMod = AX + Temp2
