@@ -462,15 +462,15 @@ Partial Public Class MainWindow
                         Else
                             hands &= "1"
                         End If
-                    End If
-                    If FormID = 27 Or FormID = 29 Or num = 42 Or num = 59 Then
+                    ElseIf FormID = 27 Or FormID = 29 Or num = 42 Or num = 59 Then
                         If letter = "X" Then
                             hands &= "1"
                         Else
                             hands &= "2"
                         End If
+                    Else
+                        hands &= "1"
                     End If
-                    hands &= "1"
                 Case Else
                     hands &= "1"
             End Select
@@ -500,7 +500,7 @@ Partial Public Class MainWindow
                 Case "J", "K", "L", "X"
                     actives = GetIndexOfActives(FormID, 11)
                 Case "M", "N", "O", "Y"
-                    actives = GetIndexOfActives(FormID, 11)
+                    actives = GetIndexOfActives(FormID, 12)
                 Case "P", "Q", "R"
                     actives = GetIndexOfActives(FormID, 17)
                 Case "S", "T", "U"
