@@ -100,7 +100,7 @@ Partial Public Class MainWindow
                 TxtMsg = "OK if timed carefully"
                 Return -2
             Case "040089", "041088"
-                Err2 = "awkward move"
+                TxtMsg = "awkward move"
                 Return -4
         End Select
 
