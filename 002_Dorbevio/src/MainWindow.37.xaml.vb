@@ -137,7 +137,7 @@ Private Function FlowAnalyze() As String
                 ' Dancer i uses characters 2i - 1 and 2i. For example, dancer 3 uses characters 5
                 ' and 6.
                 altkey1 = Mid(key1, i * 2 - 1, 2)
-                If Mid(altkey1, 1, 1) <> "*" And Mid(altkey1, 2, 1) <> "*" Then
+                If Mid(altkey1, 1, 1) <> "*" And Mid(altkey1, 2, 1) <> "*" And Mid(altkey1, 2, 1) <> "T" Then
                     key2 = key2 & altkey1
                 Else
                     'twirl code  ex. "F*0","F*-","F*+"
@@ -154,7 +154,7 @@ Private Function FlowAnalyze() As String
                         altkey1 = "**"
                         ' Starting at -1 puts the first pre-incremented sample at index 0.
                         k = -1
-                        If a < 8 Then tplen = a
+                        If a < 8 Then tplen = a Else tplen = 8
 
                         'load rel twirl dancers posn data into array
                         Dim tpdancer As Integer
@@ -165,7 +165,7 @@ Private Function FlowAnalyze() As String
                                 ' Frames from 0 belong to the first call and frames from 9 to the
                                 ' second. The result arrays hold at most 9 samples, indexes 0 to
                                 ' 8.
-                                For j = (8 - tplen) To tplen
+                                For j = (8 - tplen) To 8
                                     k = k + 1
                                     colresult(k) = FlowFrames(j, i, 0) + 300
                                     rowresult(k) = FlowFrames(j, i, 1) + 300
