@@ -333,8 +333,8 @@ WEx:    Resume Next
             Canvas.SetLeft(TObject, X - TINLeft)
             Canvas.SetTop(TObject, Y - TINTop)
 
+            WChanged = True
         End If
-        WChanged = True
 
     End Sub
     Private Sub WUp(sender As Object, e As MouseButtonEventArgs)
@@ -374,6 +374,7 @@ WEx:    Resume Next
         Lft = e.GetPosition(Numbers).X
         Top = e.GetPosition(Numbers).Y
         ' TObject is the label stored by WDown.
+        If TObject Is Nothing Then Exit Sub
         T2 = CInt(TObject.Tag.ToString)
         MLeft = Lft - TINLeft
         MTop = Top - TINTop
