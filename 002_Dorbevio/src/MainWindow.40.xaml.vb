@@ -359,7 +359,7 @@ L2:
                         Fr = Fp
                     Case Else
                         If Fg > Fp Then
-                            If Fg - Fp < 7 Then
+                            If Fg - Fp < 16 Then
                                 Fr = Int((Fp + Fg) / 2)
                             Else
                                 ' A large gap crosses the 0/32 boundary, so 32 is added before
@@ -367,7 +367,7 @@ L2:
                                 Fr = Int((Fp + Fg + 32) / 2)
                             End If
                         Else
-                            If Fp - Fg < 7 Then
+                            If Fp - Fg < 16 Then
                                 Fr = Int((Fp + Fg) / 2)
 
                             Else
