@@ -288,11 +288,11 @@ SkipCall:
             Case 17 : Act = False : ChkRevFlip.IsEnabled = True
         End Select
         If ChkRevFlip.Tag.ToString <> "" Then FlpTag = CInt(ChkRevFlip.Tag.ToString)
-        ' Only whether Sda is even or odd matters below. Any negative result becomes 3, the
-        ' rotated case.
+        ' Only whether Sda is even or odd matters below. A negative result is wrapped into 0 to
+        ' 3, keeping its parity.
         Sda = FlpTag - flp
         If ChkRevFlip.IsChecked Then Sda -= 1 ' if we want the form the other way round
-        If Sda < 0 Then Sda = 3
+        If Sda < 0 Then Sda = ((Sda Mod 4) + 4) Mod 4
         ' Same packing as MvID: 12034 draws form 34.
         If ID > 999 Then ID -= Int(ID / 1000) * 1000 ' For reverse calls
         ' Heading rows carry ID 0. They clear the floor instead of querying.
