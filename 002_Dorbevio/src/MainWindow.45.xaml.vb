@@ -417,15 +417,15 @@ ErExit:
                 ' collects the NameLab indices of the selected ones, and a group whose tag holds
                 ' the same digits becomes AltActs.
                 If Not (HexACol(11) = 1 And HexACol(12) = 1) And Scan = 0 Then
-                    For GCnt = 11 To 12
-                        If HexACol(GCnt) = 2 Then
-                            For AC = 1 To 6
+                    For AC = 1 To 6
+                        For GCnt = 11 To 12
+                            If HexACol(GCnt) = 2 Then
                                 If NameLab(AC) = GCnt - 10 Then
                                     rtnd = rtnd & AC
                                 End If
-                            Next AC
-                        End If
-                    Next
+                            End If
+                        Next
+                    Next AC
                     If rtnd <> "" Then
                         For SCnt = 2 To 6
                             If HexACol(SCnt) <> 0 Then
@@ -572,6 +572,7 @@ ErExit:
         For i = 0 To 15
             If HexACol(i) = 2 Then HexACol(i) = 1
         Next
+        If HexACol(20) = 2 Then HexACol(20) = 1
         ' Keeps the first character and zeroes the other three.
         ActCode = Mid(ActCode, 1, 1) & "000"
         AltActs = 0
