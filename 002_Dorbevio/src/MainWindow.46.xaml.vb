@@ -49,9 +49,9 @@ Partial Public Class MainWindow
                                 ' GenType 5 keeps NameLab value 1 and GenType 6 keeps NameLab
                                 ' value 2.
                                 If NameLab(i) <> GenType - 4 Then ActMark(i) = 0
-                            Case 7, 8
+                            Case 1, 2, 7, 8
                                 'Select Actives with same or complement position
-                                TagInd = GenType + 2
+                                If GenType < 3 Then TagInd = GenType + 6 Else TagInd = GenType + 2
                                 MaxLen = Len(HexATag(TagInd))
                                 For RotLen = 1 To MaxLen
                                     DInd = CInt(Mid$(HexATag(TagInd), RotLen, 1))
@@ -480,8 +480,8 @@ L0:
                     Select Case Mid$(Zeef$, 54, 2)
                         Case "L+" : Xot = Xot
                         Case "L-" : Xot = Xot * -1
-                        Case "T+" : Xob = Xot
-                        Case "T-" : Xob = Xot * -1
+                        Case "T+" : Xob = Xot : Xot = 0
+                        Case "T-" : Xob = Xot * -1 : Xot = 0
                     End Select
                 End If
                 dsZeeForms = New DataSet
