@@ -46,8 +46,8 @@ Partial Public Class MainWindow
         wSQL = ""
 
         ' Any runtime error here (no row returned, a non-numeric field given to CInt, an index out
-        ' of range) jumps to FinishZ, and Resume Next carries on at the statement after the one
-        ' that failed, so later steps run with whatever values were already set.
+        ' of range) jumps to FinishZ, which beeps, leaves zoom mode and hides the view, as the
+        ' no-match cases below do.
         On Error GoTo FinishZ
 
         For i = 0 To 8
@@ -305,7 +305,7 @@ Partial Public Class MainWindow
 
             ' When two arrangements match in view 5, the smaller of the first two numbers is used.
             If ViewType = 5 And tagAL <> "" Then
-                If CInt(Mid(tagAL, 1, 1)) < CInt(Mid(tagAL, 2, 1)) Then
+                If Len(tagAL) = 1 OrElse CInt(Mid(tagAL, 1, 1)) < CInt(Mid(tagAL, 2, 1)) Then
                     wCTArr = CInt(Mid(tagAL, 1, 1))
                 Else
                     wCTArr = CInt(Mid(tagAL, 2, 1))
@@ -419,7 +419,10 @@ Partial Public Class MainWindow
 
         Exit Sub
 FinishZ:
-        Resume Next
+        VBeep(1)
+        HexMode = 0
+        GrdZActives.Visibility = Visibility.Hidden
+        GrdHexZForm.Visibility = Visibility.Hidden
     End Sub
 
     ''' <summary>
