@@ -136,9 +136,9 @@ Partial Public Class MainWindow
             Caller = GetWriteSpot()
         End If
 
-        If Caller < 2 Then Exit Sub
+        If Caller < 2 Then IsLoad = OldLoad : Exit Sub
 
-        LstRoutine.Items.Add(New ListItem(CrtBeats, "", AName))
+        LstRoutine.Items.Insert(Caller, New ListItem(CrtBeats, "", AName))
 
 
         LbBeats.Content = GetRoutineBeats(LstRoutine.Items.Count - 1)
@@ -322,7 +322,6 @@ LabelExit:
                             Ans1 = Mid(HexZFormLab5.Tag.ToString, 1, 21).PadRight(21)
                         Else
                             Ans1 = Space(21)
-                            Ans = Ans & Ans1
 
                         End If
 
