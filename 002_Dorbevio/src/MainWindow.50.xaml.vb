@@ -314,7 +314,7 @@ gotit:
             Exit Sub
         End If
 
-        For x = 3 To 16
+        For x = 2 To 16
             If HexACol(x) = 2 Then      'reset antis
                 HexACol(x) = 1
             End If
