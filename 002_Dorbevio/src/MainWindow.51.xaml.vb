@@ -418,8 +418,8 @@ NextCheck:
         'Set Array Index code for CT8array for rotation change of flipped dancers
         CTArr = 0
         ' The facing-group pattern of the eight dancers picks a code, and CTArr becomes the first
-        ' position in column 22 holding that digit, or stays 0. An unmatched pattern leaves Diff
-        ' at 9 from the loop above.
+        ' position in column 22 holding that digit, or stays 0. An unmatched pattern sets Diff
+        ' to 9.
         Select Case FoundIt(0)
             Case "12121212"
                 Diff = 1
@@ -433,6 +433,8 @@ NextCheck:
                 Diff = 3
             Case "21122112"
                 Diff = 4
+            Case Else
+                Diff = 9
         End Select
         For Dx = 1 To 6
             If CInt(Mid(CTArray, Dx, 1)) = Diff Then
