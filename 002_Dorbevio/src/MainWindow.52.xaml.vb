@@ -84,6 +84,8 @@ Partial Public Class MainWindow
                         Else
                             DS = CInt(Mid(ZdatA, 6, 2)) * 100
                         End If
+                        ZHexFormName = HexZFormLab4.Tag.ToString
+                        Rotat = Mid(ZHexFormName, 5, 1)
                         Select Case Rotat
                             Case 0, 2
                                 Z = X
@@ -94,8 +96,6 @@ Partial Public Class MainWindow
                         End Select
 
                         ZSql = "OUT8 " & ZSql
-                        ZHexFormName = HexZFormLab4.Tag.ToString
-                        Rotat = Mid(ZHexFormName, 5, 1)
                         FormID = Mid(ZdatA, 1, 3)
 
                         For i As Integer = 1 To 8
@@ -171,7 +171,7 @@ Partial Public Class MainWindow
                             ' Only slots CTSp and CTDn, and their opposites four on, are filled
                             ' from the formation columns. Characters 1-4 give left, 5-8 give top
                             ' and 9-10 give the facing code.
-                            If ns = CTSp Or ns = (CTSp + 4) Or ns = CTDn Or ns = (CTDn + 4) Then
+                            If ns = CTSp Or ns = (((CTSp + 3) Mod 8) + 1) Or ns = CTDn Or ns = (((CTDn + 3) Mod 8) + 1) Then
                                 SgData = CTFormsDs.Tables("Forms").Rows(0).Item(ns).ToString
                                 CiZ4 = Mid(SgData, 9, 2)
 
@@ -238,7 +238,7 @@ Partial Public Class MainWindow
                         Else
                             ExFrames(CT4 + 100, h, 0) = (ExFrames(CT4, h, 0) + Z) + 1000
                         End If
-                        If ExFrames(CT4, h, 1) + 1000 < 2500 Then
+                        If ExFrames(CT4, h, 1) < 2500 Then
                             ExFrames(CT4 + 100, h, 1) = (ExFrames(CT4, h, 1) - DT) + 1000
                         Else
                             ExFrames(CT4 + 100, h, 1) = (ExFrames(CT4, h, 1) + DT) + 1000
