@@ -409,7 +409,7 @@ Rts:    Resume Next
                                         End If
                                     End If
 
-                                    EndNum = EndNum + Len(CallStr(Calib)) + 8
+                                    EndNum = CallCnt
                                     Exit For
                                 End If
 
