@@ -196,10 +196,12 @@ HaveForm:
                 For Y = 1 To 12
                     If CmdPri(Y) > 0 Then
                         Select Case CmdPri(Y)
-                            ' Each frame turns a dancer 2 of the 32 facing steps. Four frames make
-                            ' a quarter turn (8), and eight frames make a half turn (16).
-                            Case 1, 3 : K = ExFrames(Z - 1, Y, 2) + 2
-                            Case 2, 4 : K = ExFrames(Z - 1, Y, 2) - 2
+                            ' A half-turn dancer turns 2 of the 32 facing steps each frame, so eight
+                            ' frames make a half turn (16). A quarter turn (8) is spread over the call.
+                            Case 1 : K = ExFrames(Z - 1, Y, 2) + 8 \ CallLen
+                            Case 3 : K = ExFrames(Z - 1, Y, 2) + 2
+                            Case 2 : K = ExFrames(Z - 1, Y, 2) - 8 \ CallLen
+                            Case 4 : K = ExFrames(Z - 1, Y, 2) - 2
                         End Select
                         If K > 31 Then K -= 32
                         If K < 0 Then K += 32
@@ -247,8 +249,8 @@ HaveForm:
                     ' Frames CallLen+1 to CallLen+3 slide each dancer from its position at frame
                     ' CallLen toward the database end position at frame CallLen+4, while the
                     ' facing stays fixed.
-                    ExFrames(L, X, 2) = ExFrames(CallLen, X, 2) : ExFrames(L, X, 0) = ExFrames(L - 1, X, 0) + CInt(Fix(ExFrames(CallLen + 4, X, 0) - ExFrames(CallLen, X, 0)) / CallLen)
-                    ExFrames(L, X, 1) = ExFrames(L - 1, X, 1) + CInt(Fix(ExFrames(CallLen + 4, X, 1) - ExFrames(CallLen, X, 1)) / CallLen)
+                    ExFrames(L, X, 2) = ExFrames(CallLen, X, 2) : ExFrames(L, X, 0) = ExFrames(L - 1, X, 0) + CInt(Fix(ExFrames(CallLen + 4, X, 0) - ExFrames(CallLen, X, 0)) / 4)
+                    ExFrames(L, X, 1) = ExFrames(L - 1, X, 1) + CInt(Fix(ExFrames(CallLen + 4, X, 1) - ExFrames(CallLen, X, 1)) / 4)
                 Next
             Next
         End If
@@ -261,9 +263,9 @@ HaveForm:
                 ActCols(X) = CInt(Mid(HexRollStr, 9, 2))
                 Select Case DB
                     Case False : RotCts(1) = CInt(Mid(HexRollStr, 1, 4)) : FEnd1(1) = CInt(Mid(HexRollStr, 5, 4))
-                    Case True : RotCts(1) = CInt(Mid(HexRollStr, 5, 4)) : FEnd1(1) = 6400 - CInt(Mid(HexRollStr, 1, 4)) : K += 8 : If K > 31 Then K -= 32
+                    Case True : RotCts(1) = CInt(Mid(HexRollStr, 5, 4)) : FEnd1(1) = 6400 - CInt(Mid(HexRollStr, 1, 4)) : ActCols(X) += 8 : If ActCols(X) > 31 Then ActCols(X) -= 32
                 End Select
-                ExFrames(CallLen, DPtr(X), 2) = K
+                ExFrames(CallLen, X, 2) = ActCols(DPtr(X))
             Next
             ExComplete(12)
         End If
