@@ -256,6 +256,7 @@ Partial Public Class MainWindow
                     TAng = Math.PI * (2 - (TPt - 8) / 16)
                     If TAng > Math.PI * 2 Then TAng = TAng - 2 * Math.PI
                     Rot = Math.Abs(TAng - CAng)
+                    If Rot > Math.PI Then Rot = 2 * Math.PI - Rot
 
                     ' Not using pointing outside of the clock
                     If Rot > Math.PI / 2 Then Rot = Math.PI - Rot
@@ -272,6 +273,7 @@ Partial Public Class MainWindow
                     TAng = Math.PI * (2 - (TPt - 8) / 16)
                     If TAng > Math.PI * 2 Then TAng = TAng - 2 * Math.PI
                     DifP = Math.Abs(TAng - CAng)
+                    If DifP > Math.PI Then DifP = 2 * Math.PI - DifP
 
                     ' Reading optimum angle for -1 offset
                     TPt = CType(Mid(VTag(CTIn(I)), 3, 2), Integer) - 8
@@ -279,6 +281,7 @@ Partial Public Class MainWindow
                     TAng = Math.PI * (2 - (TPt - 8) / 16)
                     If TAng > Math.PI * 2 Then TAng = TAng - 2 * Math.PI
                     DifM = Math.Abs(TAng - CAng)
+                    If DifM > Math.PI Then DifM = 2 * Math.PI - DifM
 
                     ' Out False picks whichever quarter turn is nearer the dancer's angle, and Out
                     ' True the farther; on a tie TPl is left as it was.
