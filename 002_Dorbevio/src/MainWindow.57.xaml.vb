@@ -106,7 +106,7 @@ RetryAll:
                         Exit Select
                     End If
                     If AsCpl = True Then
-                        Key0an = "SELECT * FROM HexForms WHERE Key1='" & Key1n & "' AND FGroup=1 OR FGroup=3 OR FGroup=6 OR FGroup=7 OR FGroup=16;"
+                        Key0an = "SELECT * FROM HexForms WHERE Key1='" & Key1n & "' AND (FGroup=1 OR FGroup=3 OR FGroup=6 OR FGroup=7 OR FGroup=16);"
                     Else
                         Key0an = "SELECT * FROM HexForms WHERE Key1='" & Key1n & "';"
                     End If
@@ -330,6 +330,8 @@ NextI1:
         ' open rerun would start turned or with tolerance.
         If EndID > 0 Then
             EndID = 0
+            Key1s = ""
+            Key1r = ""
             Ort = False
             fc = 0
             DistanceLimit = 600
