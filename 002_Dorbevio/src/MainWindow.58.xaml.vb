@@ -403,7 +403,7 @@ ErrFound:
         On Error Resume Next
 
         For DnrNumb = 1 To DcNum
-            Retrn &= Format(CInt(Int(ExFrames(269, DnrNumb, 0) / 100)), "00") & Format(CInt(Int(ExFrames(269, DnrNumb, 1)) / 100), "00") & Format(ExFrames(269, DnrNumb, 2), "00")
+            Retrn &= Format(CInt(Int(ExFrames(269, DnrNumb, 0) / 100)), "00") & Format(CInt(Int(ExFrames(269, DnrNumb, 1) / 100)), "00") & Format(ExFrames(269, DnrNumb, 2), "00")
         Next DnrNumb
 
         Return Retrn
