@@ -24,6 +24,7 @@ Partial Public Class MainWindow
         Dim WFlSht As Integer = 5000
         Dim WFrms As Integer = 4
         Dim CallSQL As String = ""
+        Dim DupID As Integer = 0
 
         ' Any runtime error resumes at the next statement, so a failed step leaves its target
         ' values as they were and the routine carries on.
@@ -91,6 +92,7 @@ Partial Public Class MainWindow
                                 IsBeats = 0
                             Case 4
                                 IsGender = True
+                                DupID = CType(WLstCalls.Items(IdNum), ListItem).ListItemID
                         End Select
                     End If
                 Next
@@ -332,9 +334,8 @@ L19:
             Dim NeRow As DataRow
 
             If IsGender Then
-                ' This takes the currently selected list item's ID, not the index where the
-                ' duplicate name was found.
-                CallSQL = "SELECT * FROM ManMoves WHERE ID = " & CType(WLstCalls.Items(WLstCalls.SelectedIndex), ListItem).ListItemID & ";"
+                ' This takes the ID of the list item where the duplicate name was found.
+                CallSQL = "SELECT * FROM ManMoves WHERE ID = " & DupID & ";"
             Else
                 CallSQL = "SELECT * FROM ManMoves;"
             End If
@@ -345,7 +346,7 @@ L19:
             ' The command builder supplies the insert and update commands that Update needs.
             cb = New OleDbCommandBuilder(AdpCall)
 
-            ' The duplicate-overwrite path edits the first row returned for the selected list
+            ' The duplicate-overwrite path edits the first row returned for the duplicate list
             ' item. Otherwise a new row is appended.
             If IsGender Then
                 CRow = CallPick.Tables("Manual").Rows(0)
