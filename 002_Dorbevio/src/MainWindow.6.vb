@@ -61,6 +61,8 @@ Partial Public Class MainWindow
         Static _lastText As String = ""
         Static _currentText As String = ""
         Static StatusText As String = ""
+        Static _pendingGroup As Integer = 0
+        Static _pendingIndex As Integer = 0
         Dim NowFn As String = "00000000"
         Dim ThisFn As String = ""
         Dim SendFn As String = ""
@@ -73,7 +75,7 @@ Partial Public Class MainWindow
         ' The second pass of a flow-checked call jumps straight to Vizzy and works on the
         ' candidate picked on the previous pass.
         If FlowCheck = True And AutoModFlow.IsChecked = True Then
-            FlowCheck = False : GoTo Vizzy
+            FlowCheck = False : FGx = _pendingGroup : _codeIndex = _pendingIndex : GoTo Vizzy
         Else
             IsMod = False : FlowCheck = False
         End If
@@ -278,7 +280,7 @@ Thong:  If _pendingItems.Count = 0 Then
         fs = 0
         If _pendingItems.Count = 0 Then GoTo Thong
         Randomize()
-        _codeIndex = CInt((_pendingItems.Count - 1) * Rnd())
+        _codeIndex = CInt(Int(_pendingItems.Count * Rnd()))
         MCx = _pendingItems.Item(_codeIndex).ListItemID
         SFy = CInt(Mid$(_pendingItems.Item(_codeIndex).ListItemTag, 1, 3))
         FGx = CInt(Mid$(_pendingItems.Item(_codeIndex).ListItemTag, 4, 2))
@@ -329,6 +331,8 @@ Thong:  If _pendingItems.Count = 0 Then
                     ' resumes at Vizzy to queue it.
                     If FlowOn > 0 And AutoModFlow.IsChecked = True Then
                         FlowCheck = True
+                        _pendingGroup = FGx
+                        _pendingIndex = _codeIndex
                         MCx = (MCz * 1000) + _stepIndex
                         ActCode = StatusText
                         _currentText = Format$(PrevForm, "0000") & Format$(FirstForm, "0000") & Format$(MCz, "0000")
