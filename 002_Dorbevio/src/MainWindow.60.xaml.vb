@@ -212,8 +212,8 @@ Partial Public Class MainWindow
                     If NewShort = NewTmpName Then
                         NewShort = Space(3) & NewCaller
                     Else
-                        NewShort = NewShort & " " & NewCaller
                         NewTmpName = NewShort
+                        NewShort = NewShort & " " & NewCaller
                     End If
                 End If
             End If
