@@ -34,8 +34,7 @@ Partial Public Class MainWindow
         Dim ds As New DataSet
         Dim Cnt As Integer
         Dim V As Integer
-        ' Any failing statement is skipped and execution continues with the next one, so later
-        ' steps can run on values that were never set.
+        ' Any failing statement ends the call, which then reports failure.
         On Error GoTo S
         Dim ZO As Integer = ZMode
         ' A paired call takes two passes. The first (CMCall = 0) runs only the Z side and returns
@@ -396,7 +395,7 @@ Partial Public Class MainWindow
         ExStart()
         Return True
 S:
-        Resume Next
+        Return False
     End Function
 
     Private Sub ZLabels(sender As Object, e As MouseButtonEventArgs)
