@@ -373,8 +373,8 @@ Partial Public Class MainWindow
                 Next
             Case 3
                 For Cnt = 1 To 8
-                    ' The two 300 offsets make this x + y < 4400. Check 7 subtracts them, giving x
-                    ' + y > 5600.
+                    ' The two 300 offsets make this x + y < 4400. Check 7 is the mirror, giving x
+                    ' + y > 4400.
                     If ShAct(Cnt) > 0 And ExFrames(CallLen, Cnt, 0) + 300 + ExFrames(CallLen, Cnt, 1) + 300 < 5000 Then Return 1
                 Next
             Case 4
@@ -406,7 +406,7 @@ Partial Public Class MainWindow
                 Next
             Case 7
                 For Cnt = 1 To 8
-                    If ShAct(Cnt) > 0 And ExFrames(CallLen, Cnt, 0) - 300 + ExFrames(CallLen, Cnt, 1) - 300 > 5000 Then Return 1
+                    If ShAct(Cnt) > 0 And ExFrames(CallLen, Cnt, 0) + 300 + ExFrames(CallLen, Cnt, 1) + 300 > 5000 Then Return 1
                 Next
             Case 8
                 For Cnt = 1 To 8
@@ -471,17 +471,16 @@ Partial Public Class MainWindow
                 BaseMove = CallArray(Ind).Fld4
                 If Mid(BaseMove, 1, 1) <> "#" Then BaseMove = "#" & BaseMove
                 BaseMove = [Call] & BaseMove
-                Inst.Add(BaseMove.PadRight(24) & ID)
+                Inst.Add(BaseMove.PadRight(24) & vbTab & ID)
             End If
         Next
         ' Sorting the whole padded string puts every "#" entry (fitting moves) ahead of every
         ' "..." entry, since "#" sorts before ".".
         Inst.Sort()
         For Rw = 0 To Inst.Count - 1
-            ' The label occupies the first 24 characters and the ID starts at character 25, so
-            ' this read-back only works for labels of at most 24 characters; PadRight never
-            ' truncates a longer one.
-            YList.Items.Add(New ListItem(CInt(Mid(Inst(Rw), 25)), "", Trim(Mid(Inst(Rw), 1, 24))))
+            ' The label is padded to at least 24 characters and the ID follows the last tab, so
+            ' labels of any length are read back whole.
+            YList.Items.Add(New ListItem(CInt(Mid(Inst(Rw), InStrRev(Inst(Rw), vbTab) + 1)), "", Trim(Mid(Inst(Rw), 1, InStrRev(Inst(Rw), vbTab) - 1))))
         Next
         ' In ZMode 3, entries are checked again against MForm when it differs from ZForm.
         If ZMode = 3 Then If MForm <> ZForm Then ZYCalls()
