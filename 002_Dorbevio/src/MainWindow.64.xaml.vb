@@ -358,7 +358,7 @@ jmp1:
         Ds = New OleDbDataAdapter(VarCode, Connection)
         Ds.Fill(Dss, "Forms")
 
-        For FirstPos = 0 To 4
+        For FirstPos = 0 To 3
             For k = 0 To Dss.Tables("Forms").Rows.Count - 1
                 ' Rows whose column 33 is 0 are tried only unturned and at one quarter turn.
                 If FirstPos > 1 And CInt(Dss.Tables("Forms").Rows(k).Item(33)) = 0 Then Continue For
