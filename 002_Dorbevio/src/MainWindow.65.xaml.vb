@@ -161,7 +161,7 @@ Partial Public Class MainWindow
             Case "026-027-2-0"
                 TmpForm = 190
                 TmpFlip = 0
-            Case "026-27-2-1"
+            Case "026-027-2-1"
                 TmpForm = 189
                 TmpFlip = 2
             Case "027-026-1-0"
@@ -331,7 +331,7 @@ NextArr:
         ExStart()
         Return True
 FallOut:
-        Resume Next
+        Return False
     End Function
     ''' <summary>
     ''' Returns the slot whose VTag starts with the dancer number ind, or 0 when none does.
