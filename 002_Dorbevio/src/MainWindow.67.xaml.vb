@@ -260,7 +260,7 @@ NextW:      Next
                             YOpen(4)
                             YRegLab.Content = ""
                         Case Else
-                            YGet(MForm, Temp, 3)
+                            YOpen(5) : YGet(MForm, Temp, 3)
                     End Select
                     Flipped = MFlip : ZSt2 = MForm
                 Case 2
