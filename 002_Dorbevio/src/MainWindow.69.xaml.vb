@@ -164,8 +164,8 @@ Partial Public Class MainWindow
                 End If
 L2:
             End If
-            ' Any non-empty motion skips the rebuild at L3.
-            If motion <> "" Then GoTo L7
+            ' A non-empty roll skips the rebuild at L3.
+            If roll <> "" Then GoTo L7
 
 L3:
             roll = ""
@@ -477,6 +477,7 @@ L7:
             End Select
             typ = FindForm(GenForm, AXS, end1, False, Index)
 
+            Flip = False
             If FlipCode > -1 Then
                 If FlipCode = 1 Then
                     Flip = True
@@ -583,13 +584,13 @@ L8:
                         ExFrames(CallLen + 4, vd, 1) = FormTop(RAct(x))
                         ExFrames(CallLen + 4, vd, 2) = ExFrames(CallLen, vd, 2)
                         ' Frames CallLen+1..CallLen+3 step toward the end spot by delta /
-                        ' CallLen, truncated toward zero. The last frame is set exactly, so
-                        ' truncation never accumulates. Example with CallLen 4 and a move of
+                        ' 4, truncated toward zero. The last frame is set exactly, so
+                        ' truncation never accumulates. Example with a move of
                         ' 1000: +250, +500, +750, then 1000.
                         For a = CallLen + 1 To CallLen + 3
                             ExFrames(a, vd, 2) = ExFrames(CallLen, vd, 2)
-                            ExFrames(a, vd, 0) = (ExFrames(a - 1, vd, 0)) + Fix((ExFrames(CallLen + 4, vd, 0) - ExFrames(CallLen, vd, 0)) / CallLen)
-                            ExFrames(a, vd, 1) = (ExFrames(a - 1, vd, 1)) + Fix((ExFrames(CallLen + 4, vd, 1) - ExFrames(CallLen, vd, 1)) / CallLen)
+                            ExFrames(a, vd, 0) = (ExFrames(a - 1, vd, 0)) + Fix((ExFrames(CallLen + 4, vd, 0) - ExFrames(CallLen, vd, 0)) / 4)
+                            ExFrames(a, vd, 1) = (ExFrames(a - 1, vd, 1)) + Fix((ExFrames(CallLen + 4, vd, 1) - ExFrames(CallLen, vd, 1)) / 4)
                         Next
                     End If
                 Next
