@@ -905,8 +905,8 @@ ENDIT:
                                     ' Girl Selected - Pop all Boys Out
 
                                     If ActCol(9) = 2 Or ActCol(10) = 2 Then
-                                        ActCol(9) = 1
-                                        ActCol(10) = 1
+                                        If Not ActCol(9) = 0 Then ActCol(9) = 1
+                                        If Not ActCol(10) = 0 Then ActCol(10) = 1
                                     End If
                                     ActCol(11) = 1
                                     ActCol(12) = 1
@@ -921,7 +921,7 @@ ENDIT:
                                 ActCol(14) = 1
 
                                 For i = 7 To 16
-                                    ActCol(i) = 1
+                                    If Not ActCol(i) = 0 Then ActCol(i) = 1
                                 Next i
 
                                 ActCol(ix) = 2
