@@ -260,9 +260,9 @@ Partial Public Class MainWindow
                                     ind = Val - 4
                                 Case 29, 47
                                     ind = Val - 5
-                                Case 35
+                                Case 35, 42
                                     ind = Val - 6
-                                Case 15, 24, 42, 54, 63
+                                Case 15, 24, 54, 63
                                     ind = Val - 7
                             End Select
                     End Select
