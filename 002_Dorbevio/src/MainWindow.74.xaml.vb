@@ -346,7 +346,7 @@ L0:
                     Exit Sub
             End Select
             Ind = Mid$(chk, 3, 3)
-            If Ind <= LastListSeq Then                         ' If not higher index than last executed, reject it
+            If (Ind <= LastListSeq And LastListSeq - Ind < 500) Or (Ind - LastListSeq > 500 And LastListSeq >= 0) Then   ' If not newer than last executed, allowing for the loop from 990 back to 0, reject it
                 ChatLab.Background = GetColor(6)
                 ChatList.RemoveAt(0)
             Else
@@ -355,11 +355,7 @@ L0:
         Loop
 
         ' Found a command to process
-        If LastListSeq > 990 Then                  ' Index loops from 990 back to 0, so catch and reset above 990
-            LastListSeq = -1
-        Else
-            LastListSeq = Ind
-        End If
+        LastListSeq = Ind
 
         ' Continue Processing Chat Command
         ChatLab.Background = GetColor(5)
@@ -458,7 +454,7 @@ L0:
                 Mid$(chk, 1, Len(cmd)) = cmd
                 cmd = chk & UserName.PadRight(15)
                 If Chat = 1 Then
-                    If Right(LastSent, 3) = "YZ" Then
+                    If Right(LastSent, 2) = "YZ" Then
                     Else
                         Select Case Len(LastSent)
                             Case 30, 60
