@@ -54,7 +54,7 @@ Partial Public Class MainWindow
                     Exit Function
                 End If
             End If
-            If Pref = False Then                'As these next two checks are against " preferences", skip if rolled before
+            If Pref = False And calltag <> "" Then                'As these next two checks are against " preferences", skip if rolled before
                 ' Count - 2 - backid below 3 covers the newest four lines, e.g. indexes 16 to 19
                 ' of 20. A Plus call (Fld1 = 2) is blocked if another call of the same level is
                 ' that close. Calls 138 and 390 are exempt.
