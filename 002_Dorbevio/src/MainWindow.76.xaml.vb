@@ -465,6 +465,7 @@ CheckPosition:
                 ' and Flipped 1 give 4, which selects "915011".
                 First = First + BPlace + Flipped
                 If First > 4 Then First = First - 4
+                If First < 1 Then First = First + 4
                 Return (Seq(First))
             Case 12
                 Seq(0) = "914011"
@@ -475,6 +476,7 @@ CheckPosition:
                 ' and selects "902011".
                 First = BPlace - Flipped
                 If First < 0 Then First = First + 4
+                If First > 3 Then First = First - 4
                 Return (Seq(First))
         End Select
         ' Any other FormID gives an empty string.
@@ -601,6 +603,7 @@ ErrorHandler:
                         ' looked up as "1111".
                         Mid(ActCheck, 1, 1) = CStr(SelAct - 1)
                         SquMove = GetMove(M)
+                        Newest = 0
                         ' The GetMove text is scanned for "X" followed by the four-character act
                         ' code and then a three-digit value.
                         For SelAct = 1 To Len(SquMove)
