@@ -86,6 +86,7 @@ AutoSwitchStart:
             For j = 1 To Len(Temp)
                 If CInt(Mid(Temp, j, 1)) = i Then Return True
             Next j
+            Return False
         End If
         Return True
     End Function
@@ -192,7 +193,7 @@ AutoSwitchStart:
                             'Correct for Offset
                             If Mid(CallAct(VarID), j, 1) = "6" Then
                                 CPair += CStr(j + 4)
-                                CCPair += CStr(ExDancer(j))
+                                CCPair += CStr(ExDancer(j + 4))
                             End If
                         Next j
                         'We Have to do This Now because it Hasn't been Done Yet
@@ -387,7 +388,7 @@ AutoSilentCall3:
                 If ErrorCount < 3 Then
                     ' When any spot is unmatched, the whole match is retried with the next ArrID,
                     ' at most three more times, so starting from 0 all four rotations are tried.
-                    ErrorCount += 1 : ArrID += 1 : GoTo AutoSilentCall3
+                    ErrorCount += 1 : ArrID = (ArrID + 1) Mod 4 : GoTo AutoSilentCall3
                 Else
                     Return -1
                 End If
