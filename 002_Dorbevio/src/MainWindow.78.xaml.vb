@@ -137,6 +137,7 @@ EH:     VBeep(0)
         Dim i As Integer, j As Integer, k As Integer
         Dim newform As String
         Dim car As String = ""
+        Dim forced As Boolean = False
         newform = "1300"
         On Error Resume Next
         car = Mid(ActCode, 1, 1)
@@ -179,8 +180,9 @@ AC1:        ActCode = newform
             SetActMark(0)
         End If
         ' With fewer than 11 KeyList entries, the 300 arrangement is forced and reapplied through
-        ' AC1.
-        If KeyList.Count < 11 Then
+        ' AC1, once only.
+        If KeyList.Count < 11 AndAlso Not forced Then
+            forced = True
             newform = car & "300"
             GoTo AC1
         End If
