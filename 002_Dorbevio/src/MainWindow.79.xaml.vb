@@ -295,6 +295,7 @@ Partial Public Class MainWindow
 
     Private Sub BtRollSave_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles BtRollSave.Click
 
+        On Error Resume Next
         RollData(TxtRollCode.Tag.ToString, "", TxtRollCode.Text)
 
         VBeep(4)
@@ -368,9 +369,9 @@ Partial Public Class MainWindow
                 If MvID = LastRoll Then
                     If LastRollActs = "" Then
                         ' Resuming from a move with no acts recorded means that move is finished,
-                        ' so the row after it is taken instead.
-                        i = i + 1
-                        MvID = RDD.Tables("Moves").Rows(i)(0)
+                        ' so the next qualifying row is taken instead.
+                        LastRoll = 0
+                        Continue For
                     Else
                     End If
                 Else
@@ -443,7 +444,7 @@ Partial Public Class MainWindow
 
         Exit Sub
 L1:
-        VBeep(0) : Stop : Resume Next
+        VBeep(0) : Resume Next
     End Sub
 
     Private Function RollData(ByVal MvID As Integer, ByVal XActs As String, ByVal XCode As String) As String
