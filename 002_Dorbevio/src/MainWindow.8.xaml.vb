@@ -103,9 +103,6 @@ Partial Public Class MainWindow
                 Next j
             End If
         End If
-        ' TxtTag1 and FormID stay 0 in split mode; MarkExceptions returns at once in that mode
-        ' anyway.
-        MarkExceptions(TxtTag1, FormID)
         For j = 1 To 4
             Select Case md
                 Case 0
@@ -116,6 +113,9 @@ Partial Public Class MainWindow
                     Mid$(FlowActMark, j, 1) = SplSuit(j)
             End Select
         Next j
+        ' TxtTag1 and FormID stay 0 in split mode; MarkExceptions returns at once in that mode
+        ' anyway.
+        MarkExceptions(TxtTag1, FormID)
 
         If md > 0 Then Exit Sub
 
@@ -476,7 +476,7 @@ DirDone:
                     If AltActs > 0 Then
                         CrtActName = CrtActName + ActShort(AltActs) + " "
                     Else
-                        CrtActName = CrtActName + ActShort(CrtPos) + " "
+                        CrtActName = CrtActName + ActShort(AutoTag) + " "
                     End If
                 Else
                     CrtActName = CrtActName + ActShort(AutoTag) + " "
