@@ -73,6 +73,7 @@ A1:         For Idc = 0 To KeyList.Count - 1
                         Case 2 'E/W
                             If Mid(ForFlags, Idc + 2, 1) <> "3" Then GoTo NextForm
                     End Select
+                    If Not IsNumeric(Mid(ForFlags, Idc + 1, 4)) Or Not IsNumeric(Mid(ForFlags, Idc + 5, 3)) Then GoTo NextForm
                     MainModule.EndForm = CInt(Mid(ForFlags, Idc + 5, 3))
                     ' Only end forms 1 to 998 count as this same formation. Values 0 and 999 are
                     ' kept.
@@ -300,8 +301,8 @@ Oki:                    If ReturnID = True Then Return FgIDX 'Just Return the fo
                     Select Case Display
                         ' If a side is not matched as stored, the same formation row is tried once
                         ' more with the dancer coordinates inverted.
-                        Case 1 : If NeedFrameLeft(0) <= 0 And FType = 0 Then FType = 1 : GoTo 385
-                        Case 2 : If NeedFrameTop(0) <= 0 And FType = 0 Then FType = 1 : GoTo 385
+                        Case 1 : If NeedFrameLeft(0) <= 0 And FType = 0 And Not (Mode = 0 And NeedFrameTop(0) <= 0) Then FType = 1 : GoTo 385
+                        Case 2 : If (NeedFrameTop(0) <= 0 Or NeedFrameLeft(0) <= 0) And FType = 0 Then FType = 1 : GoTo 385
                     End Select
                 End If
 Nah2:       Next
