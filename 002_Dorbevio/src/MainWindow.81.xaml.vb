@@ -465,11 +465,11 @@ FoundIt:
                         ExFrames(CallLen, SchTolTag(SchSort), 1) = SchDY(SchSort) + ShiftY
                         ExFrames(CallLen, SchTolTag(SchSort + 4), 1) = SchDY(SchSort + 4) + ShiftY * -1
                     Case 1
-                        ' For a rotated match the shift is remapped as X = 5000 - old Y and Y =
-                        ' old X before use.
+                        ' For a rotated match the shift is remapped as X = old Y and Y =
+                        ' -old X before use.
                         ArrChk = ShiftY
-                        ShiftY = ShiftX
-                        ShiftX = 5000 - ArrChk
+                        ShiftY = ShiftX * -1
+                        ShiftX = ArrChk
                         ExFrames(CallLen, SchTolTag(SchSort), 0) = SchDX(SchSort) + ShiftX
                         ExFrames(CallLen, SchTolTag(SchSort + 4), 0) = SchDX(SchSort + 4) + ShiftX * -1
                         ExFrames(CallLen, SchTolTag(SchSort), 1) = SchDY(SchSort) + ShiftY
