@@ -35,6 +35,7 @@ Partial Public Class MainWindow
             ActCol(1) = 0
             ActCol(AltHdTag) = 2
             AcX2 = 1
+            CodeX = 1
             AltActs = 1
         End If
         If ActCol(2) = 2 And AltSdTag > 0 Then
@@ -163,7 +164,7 @@ Partial Public Class MainWindow
         If CrtMode = 15 Then
         End If
 
-        ' Restores the slot moved above. Slot 1 or 2 is active again, the alternate slot drops to
+        ' Restores the slots moved above. Slot 1 or 2 is active again, the alternate slot drops to
         ' 1, and its tag is copied into slot 1 or 2.
         If AcX2 > 0 Then
             ActCol(AcX2) = 2
@@ -172,6 +173,9 @@ Partial Public Class MainWindow
             Else
                 ActCol(AltSdTag) = 1 : ActTag(2) = ActTag(AltSdTag)
             End If
+        End If
+        If CodeX = 1 And AcX2 = 2 Then
+            ActCol(1) = 2 : ActCol(AltHdTag) = 1 : ActTag(1) = ActTag(AltHdTag)
         End If
 
         If CPMode Then
