@@ -108,6 +108,7 @@ Public Class PlayerWindow
             Exit Sub
         End If
         Do
+            SelMCode = MList.SelectedIndex
             If SelMCode < (MList.Items.Count - 1) Then
                 DemOK = 0
                 ' AutoMode is set to 9 before selecting so that ModShow skips its layout message
