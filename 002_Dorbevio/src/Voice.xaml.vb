@@ -151,15 +151,15 @@ Partial Public Class MainWindow2
             Exit Sub
         End If
 
-        ' Zero means no prefix match has been recorded. It leaves the command list without a
+        ' -1 means no prefix match has been recorded. It leaves the command list without a
         ' selection.
-        Dim FirstIndx = 0
+        Dim FirstIndx = -1
         For Ptr3 = 0 To LstCommands.Items.Count - 1
             Ptr1 = CType(LstCommands.Items(Ptr3), MainModule.ListItem).ListItemNme
             ' Process any similar words first
             If Len(Trim$(Ptr1)) >= Len(F1) Then         ' Search entry must be length available
                 If Trim$(Ptr1).Substring(0, Len(F1)).ToLower = F1 Then
-                    If FirstIndx = 0 Then FirstIndx = Ptr3
+                    If FirstIndx = -1 Then FirstIndx = Ptr3
                     Ptr2 = CType(LstCommands.Items(Ptr3), MainModule.ListItem).ListItemID
                     Ptr4 = CType(LstCommands.Items(Ptr3), MainModule.ListItem).ListItemTag
                     LstSearch.Items.Add(New MainModule.ListItem(Ptr2, Ptr4, Ptr1))
@@ -170,7 +170,7 @@ Partial Public Class MainWindow2
             If Len(F1) > 2 Then
                 Dim StrLoc As Integer
 
-                StrLoc = Ptr1.ToLower.IndexOf(F1)
+                StrLoc = Trim$(Ptr1).ToLower.IndexOf(F1)
                 ' Index 0 is a start match that the prefix test has already listed. Only hits
                 ' further in are added, so a name is not listed twice.
                 If StrLoc > 0 And Len(Trim$(Ptr1)) > 2 Then
@@ -186,7 +186,7 @@ Partial Public Class MainWindow2
         ' editing.
         IsBlocked = True
         Select Case FirstIndx
-            Case 0 : LstCommands.SelectedIndex = -1
+            Case -1 : LstCommands.SelectedIndex = -1
             Case Else
                 LstCommands.SelectedIndex = FirstIndx
         End Select
