@@ -103,7 +103,7 @@ Partial Public Class MainWindow
                 End If
         End Select
 
-        If EndForm <= 0 And EndForm >= 500 Then
+        If EndForm <= 0 Or EndForm >= 500 Then
             ExMessage(0)
             Return False
         End If
@@ -181,7 +181,7 @@ Partial Public Class MainWindow
                             angleDiff = facing(slot) - curFacing(dancer)
                             ' The facing test allows angleTol units either way, counting the wrap
                             ' near 32.
-                            If angleDiff <= angleTol Or angleDiff >= 32 - angleTol Then
+                            If Math.Abs(angleDiff) <= angleTol Or Math.Abs(angleDiff) >= 32 - angleTol Then
                                 match(slot) = dancer
                                 ShapeIds(dancer) = slot
                                 dancerIds(slot) = CInt(curIds(dancer))
@@ -228,7 +228,7 @@ Partial Public Class MainWindow
                     ' Up to three more rotations are tried at the current tolerances.
                     If flipTries < 3 Then
                         flipTries = flipTries + 1
-                        Flipped = Flipped + 1
+                        Flipped = (Flipped + 1) Mod 4
                         Continue Do
                     End If
                     ' After the exact pass fails, one more round of rotations runs from rotation
