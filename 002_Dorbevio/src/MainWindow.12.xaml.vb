@@ -597,7 +597,7 @@ Partial Public Class MainWindow
         NewList = ""
         On Error Resume Next
         ' An unsaved list is offered for saving first; cancelling aborts creating the new one.
-        If BtMySave.Background Is Brushes.LightSalmon And ComMyLists.Uid <> "0" Then
+        If BtMySave.Background Is Brushes.LightSalmon And ComMyLists.Uid <> "" Then
             If MySaveList(CurrentMode) = 1 Then Exit Sub
         End If
         Select Case CurrentMode
