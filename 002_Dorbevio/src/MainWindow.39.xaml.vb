@@ -357,7 +357,7 @@ Partial Public Class MainWindow
                                     ' + binds tighter than &, so this appends the number Sw1+4,
                                     ' not Sw1 followed by "4".
                                     CPair = CPair & Sw1 + 4
-                                    CCPair = CCPair & CStr(ExDancer(Sw1))
+                                    CCPair = CCPair & CStr(ExDancer(Sw1 + 4))
                                 End If
                             Next
                             ExMacroGetCouples(0)
@@ -448,7 +448,7 @@ Partial Public Class MainWindow
                         End Select
                     Next
                 End If
-                If FlowOn = 1 And FlowSw = False Then FlowCtOver(CallAct(j), 0)
+                If FlowOn = 1 And FlowSw = False And CallAct(j) <> "" Then FlowCtOver(CallAct(j), 0)
             Next
             ExComplete(8)
 
