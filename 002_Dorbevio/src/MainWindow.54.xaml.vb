@@ -115,7 +115,7 @@ Partial Public Class MainWindow
                                 CPair = CPair & Format(x, "00")
                                 CCPair = CCPair & Mid(VTag(x), 1, 2)
                             End If
-                            If Mid(FS, x, 1) = "6" Then CPair = CPair & Format(x + 6, "00") : CCPair = CCPair & Mid(VTag(x), 1, 2)
+                            If Mid(FS, x, 1) = "6" Then CPair = CPair & Format(x + 6, "00") : CCPair = CCPair & Mid(VTag(x + 6), 1, 2)
                         Next
                         ExMacroGetCouples(0)
                         ' Slot 0 start frame is read back from the screen after ExMacroGetCouples.
