@@ -135,16 +135,16 @@ Public Class DanceViewWindow
                 C1 = ExFrames(CStep - 1, DN, 2)
                 C2 = ExFrames(CStep, DN, 2)
 
-                ' A change of one or less keeps the old facing; a gap of 7 or more is treated as
+                ' A change of one or less keeps the old facing; a gap of 16 or more is treated as
                 ' crossing the wrap and adds 32 before halving, e.g. 30 and 2 give 32.
                 Select Case C2 - C1
                     Case -1 To 1
                         CN = C1
                     Case Else
                         If C2 > C1 Then
-                            If C2 - C1 < 7 Then CN = Int((C1 + C2) * 0.5) Else CN = Int((C1 + C2 + 32) * 0.5)
+                            If C2 - C1 < 16 Then CN = Int((C1 + C2) * 0.5) Else CN = Int((C1 + C2 + 32) * 0.5)
                         Else
-                            If C1 - C2 < 7 Then CN = Int((C1 + C2) * 0.5) Else CN = Int((C1 + C2 + 32) * 0.5)
+                            If C1 - C2 < 16 Then CN = Int((C1 + C2) * 0.5) Else CN = Int((C1 + C2 + 32) * 0.5)
                         End If
                 End Select
             Else    '    .. or load them w/o average:

@@ -238,7 +238,7 @@ Partial Public Class MainWindow
                 prM = ExFrames(CStep - 1, i, 2) 'prM = pre (frame before) Move/Pattern code
                 nxM = ExFrames(CStep, i, 2) 'nxM = next (frame after) Move/Pattern code
 
-                ' Codes one apart keep the previous code. A gap under 7 takes the average. A
+                ' Codes one apart keep the previous code. A gap under 16 takes the average. A
                 ' larger gap adds 32 before halving, e.g. prM 30, nxM 2 gives Int((30 + 2 +
                 ' 32) * 0.5) = 32.
                 Select Case nxM - prM
@@ -246,13 +246,13 @@ Partial Public Class MainWindow
                         Pat = prM
                     Case Else
                         If nxM > prM Then
-                            If nxM - prM < 7 Then
+                            If nxM - prM < 16 Then
                                 Pat = Int((prM + nxM) * 0.5)
                             Else
                                 Pat = Int((prM + nxM + 8 * 4) * 0.5)
                             End If
                         Else
-                            If prM - nxM < 7 Then
+                            If prM - nxM < 16 Then
                                 Pat = Int((prM + nxM) * 0.5)
                             Else
                                 Pat = Int((prM + nxM + 8 * 4) * 0.5)
