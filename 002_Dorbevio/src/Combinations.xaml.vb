@@ -294,7 +294,7 @@ NoAct2:
         Else
             CrtBeats = L2
         End If
-        LstRoutine.Items.Add(New ListItem(CrtBeats, "", Ax))
+        LstRoutine.Items.Insert(N, New ListItem(CrtBeats, "", Ax))
         LbBeats.Content = GetRoutineBeats(LstRoutine.Items.Count - 1)
         LstRoutine.ScrollIntoView(LstRoutine.Items(N))
         CType(LstRoutine.Items(N - 1), ListItem).ListItemTag = SStr

@@ -177,7 +177,7 @@ FixList:   '-------------------------------------Return Calls
             End If
         End If
 
-        LstRoutine.Items.Add(New ListItem(CrtBeats, "", MvName))
+        LstRoutine.Items.Insert(WriteInd, New ListItem(CrtBeats, "", MvName))
 
         LbBeats.Content = GetRoutineBeats(LstRoutine.Items.Count - 1)
         ' When the Restore tag is "9", a new write clears the first backup list and resets the tag
