@@ -278,7 +278,7 @@ L0:
                                     End If
                                     ' Jump to the closing "Z" so the next pass starts at the
                                     ' following entry.
-                                    x = x + Len(CallStr(ArryLen)) + 8
+                                    x = x2
                                     Exit For
                                 End If
                             Next x2
