@@ -438,8 +438,8 @@ EndFormGood:
         End If
 
         ZMode = 0
-        ' Each frame below turns 2 units, so 4 frames make a quarter turn (8) and 8 frames a
-        ' half turn (16); codes 3 and 4 need the longer call.
+        ' A half turn (16) takes 2 units a frame over 8 frames, so codes 3 and 4 need the longer
+        ' call. A quarter turn (8) is spread over the call.
         CallLen = 4
         CrtBeats = 2        'used for recorded calls (grid displays 2 beats)
         For i = 1 To 4
@@ -469,9 +469,13 @@ EndFormGood:
                 For i = 1 To 8
                     If ActTurn(i) > 0 Then
                         Select Case ActTurn(i)
-                            Case 1, 3
+                            Case 1
+                                Frst = ExFrames(TBase - 1, i, 2) + 8 \ CallLen
+                            Case 3
                                 Frst = ExFrames(TBase - 1, i, 2) + 2
-                            Case 2, 4
+                            Case 2
+                                Frst = ExFrames(TBase - 1, i, 2) - 8 \ CallLen
+                            Case 4
                                 Frst = ExFrames(TBase - 1, i, 2) - 2
                         End Select
                         If Frst > 31 Then Frst = Frst - 32
