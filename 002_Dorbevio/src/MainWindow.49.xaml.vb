@@ -321,15 +321,15 @@ RunError:
                 ' nams lists, in ascending order, the positions 1 to 4 whose CTNameLab is 1 (label
                 ' 11) or 2 (label 12). For example, CTNameLab 1,2,2,1 with label 11 chosen gives
                 ' "14".
-                For i = 11 To 12
-                    If HexCCol(i) = 2 Then
-                        For a = 1 To 4
+                For a = 1 To 4
+                    For i = 11 To 12
+                        If HexCCol(i) = 2 Then
                             If CTNameLab(a) = i - 10 Then
                                 nams = nams & a
                             End If
-                        Next a
-                    End If
-                Next
+                        End If
+                    Next
+                Next a
 
                 If nams = "" Then GoTo SetCode
                 For i = 3 To 4
