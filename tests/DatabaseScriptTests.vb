@@ -3,7 +3,7 @@ Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>
-''' Callbase2.dat is made from 002_Dorbevio/data/Callbase2.sql on Windows only; these tests catch
+''' Callbase2.dat is made from Dorbevio/data/Callbase2.sql on Windows only; these tests catch
 ''' here a row that Jet would refuse, or a move that the engine could not reach.
 ''' </summary>
 Public Class DatabaseScriptTests
