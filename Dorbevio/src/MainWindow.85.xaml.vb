@@ -1,6 +1,0 @@
-Partial Public Class MainWindow
-
-    Inherits System.Windows.Window
-    Implements System.Windows.Markup.IComponentConnector
-
-End Class
