@@ -1,6 +1,6 @@
 ' Stand-in for the two web services that Dorbevio calls and that can't be had here: the
-' Dorbevio.Net session relay (ChatPost/ChatGet, MainWindow.74.xaml.vb) and the update page
-' date.htm (GetUpdate, MainModule.2.vb). Each relay path keeps the last command posted to it
+' Dorbevio.Net session relay (ChatPost/ChatGet, MainWindow.ChatTransport.vb) and the update page
+' date.htm (GetUpdate, MainModule.DatabaseStartup.vb). Each relay path keeps the last command posted to it
 ' ("command=<text>", as ChatPost sends it) and answers it on GET; GET /date.htm answers with the
 ' file date.htm beside this program, whose "***MM/dd/yyyy" is the date of the latest version.
 ' Start: WebServices.exe [prefix], default http://localhost:8080/. Point Dorbevio at it in
