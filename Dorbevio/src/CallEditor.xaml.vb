@@ -583,11 +583,11 @@ L0:
         Dim CallID As Integer
         Dim Definition As String = ""
         Dim StepStr As String = ""
-        Dim CallData As DataSet
+        Dim CallDataSet As DataSet
         Dim CallAdapter As OleDb.OleDbDataAdapter
         Dim k As Integer
         Dim SqlStr As String = ""
-        CallData = New DataSet()
+        CallDataSet = New DataSet()
 
         On Error GoTo L0
         If IsLoad Then Exit Sub
@@ -597,7 +597,7 @@ L0:
             SetButtons(0)
             SqlStr = "SELECT CallID, Short, Name, Definition, Beats, Gen, Spk FROM Calls WHERE CallID = " & CallID & ";"
             CallAdapter = New OleDb.OleDbDataAdapter(SqlStr, Connection)
-            CallAdapter.Fill(CallData, "Calls")
+            CallAdapter.Fill(CallDataSet, "Calls")
             IsLoad = True
             TxtCalls.Text = ""
             TxtShort.Text = ""
@@ -607,9 +607,9 @@ L0:
             TxtDefinition.Text = ""
             ' Calls are read by column order in this SELECT: 1 Short, 2 Name, 3 Definition, 4
             ' Beats, 5 Gen, 6 Spk.
-            TxtShort.Text = CallData.Tables("Calls").Rows(0).Item(1).ToString
-            TxtName.Text = CallData.Tables("Calls").Rows(0).Item(2).ToString
-            Definition = CallData.Tables("Calls").Rows(0).Item(3).ToString
+            TxtShort.Text = CallDataSet.Tables("Calls").Rows(0).Item(1).ToString
+            TxtName.Text = CallDataSet.Tables("Calls").Rows(0).Item(2).ToString
+            Definition = CallDataSet.Tables("Calls").Rows(0).Item(3).ToString
             If Definition <> "" Then
                 ' "#" starts a definition that is text only. "%" starts a step string followed by
                 ' "#" and the text.
@@ -626,10 +626,10 @@ L0:
                     Next
                 End If
             End If
-            TxtBeats.Text = CStr(CInt(CallData.Tables("Calls").Rows(0).Item(4)))
+            TxtBeats.Text = CStr(CInt(CallDataSet.Tables("Calls").Rows(0).Item(4)))
             ' This runs after SetButtons(0), replacing the 9 it stored with the call's own Gen.
-            ShowGen(CInt(CallData.Tables("Calls").Rows(0).Item(5)))
-            TxtVoice.Text = CallData.Tables("Calls").Rows(0).Item(6).ToString
+            ShowGen(CInt(CallDataSet.Tables("Calls").Rows(0).Item(5)))
+            TxtVoice.Text = CallDataSet.Tables("Calls").Rows(0).Item(6).ToString
             IsLoad = False
             ' Custom CallIDs run from 701 to 899, so three digits always hold them.
             BtStart.Tag = Format(CallID, "000")
@@ -855,28 +855,28 @@ L0:
     Private Sub SaveCall(ByVal CallID As Integer)
 
         Dim i, n, z, MxID, UpdateRow As Integer
-        Dim [Short] As String = ""
+        Dim EntryText As String = ""
         Dim zStr As String = ""
         Dim CodeCh As Integer
-        Dim CallData As DataSet
+        Dim CallDataSet As DataSet
         Dim CallRow As DataRow
         Dim CallAdapter As OleDb.OleDbDataAdapter
         Dim cb As OleDb.OleDbCommandBuilder
         Dim SqlStr As String = ""
         MxID = 701
-        CallData = New DataSet()
+        CallDataSet = New DataSet()
 
         On Error GoTo L3
-        [Short] = Trim(TxtShort.Text)
-        If Len([Short]) < 3 Then
+        EntryText = Trim(TxtShort.Text)
+        If Len(EntryText) < 3 Then
             Msg = "Short Name must have at least 3 characters."
             Main.CallMessage(1, 2, 2, "CallEditor", "")
             Exit Sub
         End If
         ' Only ASCII letters and digits are accepted.
-        For i = 1 To Len([Short])
+        For i = 1 To Len(EntryText)
             'Acceptable codes 0-9=(48-57); A-Z=(65-90); a-z=(97-122)
-            CodeCh = Asc(Mid([Short], i, 1))
+            CodeCh = Asc(Mid(EntryText, i, 1))
             Select Case CodeCh
                 Case 48 To 57, 65 To 90, 97 To 122
                     Continue For
@@ -887,9 +887,9 @@ L0:
             End Select
         Next
         'Acceptable beats codes 48 (0) - 57 (9)
-        [Short] = Trim(TxtBeats.Text)
-        For i = 1 To Len([Short])
-            CodeCh = Asc(Mid([Short], i, 1))
+        EntryText = Trim(TxtBeats.Text)
+        For i = 1 To Len(EntryText)
+            CodeCh = Asc(Mid(EntryText, i, 1))
             If CodeCh < 48 Or CodeCh > 57 Then
                 Msg = "Beats must be a number between 2 and 48."
                 Main.CallMessage(1, 2, 2, "CallEditor", "")
@@ -897,21 +897,21 @@ L0:
             End If
         Next
         ' Digits only, from 2 to 48.
-        If CInt([Short]) < 2 Or CInt([Short]) > 48 Then
+        If CInt(EntryText) < 2 Or CInt(EntryText) > 48 Then
             Msg = "Beats must be a number between 2 and 48."
             Main.CallMessage(1, 2, 2, "CallEditor", "")
             Exit Sub
         End If
-        [Short] = Trim(TxtName.Text)
-        If Len([Short]) < 3 Then
+        EntryText = Trim(TxtName.Text)
+        If Len(EntryText) < 3 Then
             Msg = "Long Name must have at least 3 characters."
             Main.CallMessage(1, 2, 2, "CallEditor", "")
             Exit Sub
         End If
-        [Short] = Trim(TxtVoice.Text)
+        EntryText = Trim(TxtVoice.Text)
         ' An empty voice command may be kept after the prompt, unless the reply is 2. One or two
         ' characters are refused.
-        Select Case Len([Short])
+        Select Case Len(EntryText)
             Case 0
                 Msg = "No Voice Command entered."
                 Main.CallMessage(1, 18, 2, "CallEditor", "")
@@ -932,24 +932,24 @@ L0:
         ' The ascending CallID order is what lets MxID find the first gap.
         SqlStr = "SELECT * FROM Calls ORDER BY CallID ASC;"
         CallAdapter = New OleDb.OleDbDataAdapter(SqlStr, Connection)
-        CallAdapter.Fill(CallData, "Calls")
+        CallAdapter.Fill(CallDataSet, "Calls")
         'Generate CallID for new Call
-        For i = 0 To CallData.Tables("Calls").Rows.Count - 1
-            If CInt(CallData.Tables("Calls").Rows(i).Item(0)) = CallID Then
+        For i = 0 To CallDataSet.Tables("Calls").Rows.Count - 1
+            If CInt(CallDataSet.Tables("Calls").Rows(i).Item(0)) = CallID Then
                 'Row for update
                 UpdateRow = i
             Else    'Check if code exists already
                 Msg = ""
                 ' Later matches overwrite Msg, so a voice clash is reported over a name clash.
-                If UCase(CallData.Tables("Calls").Rows(i).Item(3).ToString) = UCase(Trim(TxtShort.Text)) Then Msg = "Short Name"
-                If UCase(CallData.Tables("Calls").Rows(i).Item(4).ToString) = UCase(Trim(TxtName.Text)) Then Msg = "Long Name"
+                If UCase(CallDataSet.Tables("Calls").Rows(i).Item(3).ToString) = UCase(Trim(TxtShort.Text)) Then Msg = "Short Name"
+                If UCase(CallDataSet.Tables("Calls").Rows(i).Item(4).ToString) = UCase(Trim(TxtName.Text)) Then Msg = "Long Name"
                 If Trim(TxtVoice.Text) <> "" Then
                     For n = 15 To 29  'Check all voice commands
                         ' Columns 16 and 23 are the booleans set on a new row, not voice text.
                         If Not n = 16 And Not n = 23 Then
-                            If UCase(CallData.Tables("Calls").Rows(i).Item(n).ToString) = UCase(Trim(TxtVoice.Text)) Then
+                            If UCase(CallDataSet.Tables("Calls").Rows(i).Item(n).ToString) = UCase(Trim(TxtVoice.Text)) Then
                                 'Exception for ordinary calls that have a combi code as short name
-                                If Mid(CallData.Tables("Calls").Rows(i).Item(4).ToString, 1, 1) <> "#" Then
+                                If Mid(CallDataSet.Tables("Calls").Rows(i).Item(4).ToString, 1, 1) <> "#" Then
                                     Msg = "Voice Command"
                                     Exit For
                                 End If
@@ -958,17 +958,17 @@ L0:
                     Next
                 End If
                 If Msg <> "" Then   'Code exists
-                    Msg += " already exists in another Call (" & CallData.Tables("Calls").Rows(i).Item(4).ToString & ")."
+                    Msg += " already exists in another Call (" & CallDataSet.Tables("Calls").Rows(i).Item(4).ToString & ")."
                     Main.CallMessage(1, 2, 2, "CallEditor", "")
                     Exit Sub
                 Else
                     ' Column 1 is 8 for every call this editor creates. MxID starts at 701 and
                     ' steps past consecutive taken IDs: with 701, 702 and 704 in use it ends at
                     ' 703. z counts the existing custom calls.
-                    If CInt(CallData.Tables("Calls").Rows(i).Item(1)) = 8 Then
+                    If CInt(CallDataSet.Tables("Calls").Rows(i).Item(1)) = 8 Then
                         'Keep track of ID number to insert Custom Call (avoiding gaps)
                         z += 1
-                        If MxID = CInt(CallData.Tables("Calls").Rows(i).Item(0)) Then MxID = MxID + 1
+                        If MxID = CInt(CallDataSet.Tables("Calls").Rows(i).Item(0)) Then MxID = MxID + 1
                     End If
                 End If
             End If
@@ -979,26 +979,26 @@ L0:
         cb.QuoteSuffix = "]"
 
         If CallID > 0 Then  'Update
-            CallData.Tables("Calls").Rows(UpdateRow).Item(3) = UCase(Trim(TxtShort.Text))
-            CallData.Tables("Calls").Rows(UpdateRow).Item(4) = UCase(Trim(TxtName.Text))
-            zStr = CallData.Tables("Calls").Rows(UpdateRow).Item(5).ToString
+            CallDataSet.Tables("Calls").Rows(UpdateRow).Item(3) = UCase(Trim(TxtShort.Text))
+            CallDataSet.Tables("Calls").Rows(UpdateRow).Item(4) = UCase(Trim(TxtName.Text))
+            zStr = CallDataSet.Tables("Calls").Rows(UpdateRow).Item(5).ToString
             ' An update keeps any "%" step string, which runs up to the first "#", and replaces
             ' only the text.
             If zStr = "" Or Mid(zStr, 1, 1) = "#" Then
-                CallData.Tables("Calls").Rows(UpdateRow).Item(5) = "#" & Trim(TxtDefinition.Text)
+                CallDataSet.Tables("Calls").Rows(UpdateRow).Item(5) = "#" & Trim(TxtDefinition.Text)
             ElseIf Mid(zStr, 1, 1) = "%" Then
                 For i = 1 To Len(zStr)
                     If Mid(zStr, i, 1) = "#" Then
                         zStr = Mid(zStr, 1, i - 1)
-                        CallData.Tables("Calls").Rows(UpdateRow).Item(5) = zStr & "#" & Trim(TxtDefinition.Text)
+                        CallDataSet.Tables("Calls").Rows(UpdateRow).Item(5) = zStr & "#" & Trim(TxtDefinition.Text)
                         Exit For
                     End If
                 Next
             End If
             ' Beats are stored as two digits, e.g. 8 becomes "08". RunAnimation reads
             ' two-character values.
-            CallData.Tables("Calls").Rows(UpdateRow).Item(9) = Format(CInt(Trim(TxtBeats.Text)), "00")
-            CallData.Tables("Calls").Rows(UpdateRow).Item(15) = Trim(TxtVoice.Text)
+            CallDataSet.Tables("Calls").Rows(UpdateRow).Item(9) = Format(CInt(Trim(TxtBeats.Text)), "00")
+            CallDataSet.Tables("Calls").Rows(UpdateRow).Item(15) = Trim(TxtVoice.Text)
         Else    'New call
             ' IDs 701 to 899 allow 199 custom calls.
             If MxID > 899 Then
@@ -1006,7 +1006,7 @@ L0:
                 Main.CallMessage(3, 2, 2, "CallEditor", "")
                 Exit Sub
             End If
-            CallRow = CallData.Tables("Calls").NewRow
+            CallRow = CallDataSet.Tables("Calls").NewRow
             CallRow.Item(0) = MxID
             CallRow.Item(1) = 8
             CallRow.Item(2) = z
@@ -1025,9 +1025,9 @@ L0:
             CallRow.Item(15) = Trim(TxtVoice.Text)
             CallRow.Item(16) = True
             CallRow.Item(23) = True 'Accessible
-            CallData.Tables("Calls").Rows.Add(CallRow)
+            CallDataSet.Tables("Calls").Rows.Add(CallRow)
         End If
-        CallAdapter.Update(CallData, "Calls")
+        CallAdapter.Update(CallDataSet, "Calls")
         ' The call array is reloaded before the list, which is rebuilt from it.
         Main.LoadCallArray()
         LoadCalls()
@@ -1278,8 +1278,8 @@ L3:
 
         Dim StartID, Endx As Integer
         Dim GenCall As Boolean = False
-        Dim NCalls As Integer = 0
-        Dim LenClStr As Integer
+        Dim GenSpecific As Integer = 0
+        Dim RoutRow As Integer
         Dim MacZ As String = ""
         Dim ClStr As String = ""
         Dim FormStr As String
@@ -1337,8 +1337,8 @@ L3:
         'NORMAL CALL TEST
         If Not GenCall Then
             GrdFraction.Visibility = Windows.Visibility.Hidden
-            For LenClStr = 1 To Main.LstRoutine.Items.Count - 4
-                sData = CType(Main.LstRoutine.Items(LenClStr), ListItem).ListItemTag.ToString
+            For RoutRow = 1 To Main.LstRoutine.Items.Count - 4
+                sData = CType(Main.LstRoutine.Items(RoutRow), ListItem).ListItemTag.ToString
                 If sData <> "" Then
                     If Len(sData) > 18 Or Not Mid(sData, 4, 1) = "." Then
                         If Mid(sData, 19, 1) <> "C" Then
@@ -1348,17 +1348,17 @@ L3:
                     End If
                 End If
                 sCall = CInt(Mid(sData, 1, 3))
-                ' NCalls = 1 marks the routine as gender-specific: a call with Fld10 > 0, or char
+                ' GenSpecific = 1 marks the routine as gender-specific: a call with Fld10 > 0, or char
                 ' 10 equal to "5" or "6" (char 27 for the second call of a combi).
-                If MainWindow.CallArray(sCall).Fld10 > 0 Then NCalls = 1
+                If MainWindow.CallArray(sCall).Fld10 > 0 Then GenSpecific = 1
                 'Check BoyStep and GirlStep separately for Arrangements
-                If Mid(sData, 10, 1) = "5" Or Mid(sData, 10, 1) = "6" Then NCalls = 1
+                If Mid(sData, 10, 1) = "5" Or Mid(sData, 10, 1) = "6" Then GenSpecific = 1
                 If Mid(sData, 19, 1) = "C" Then
                     sCall = CInt(Mid(sData, 22, 3))
-                    If MainWindow.CallArray(sCall).Fld10 > 0 Then NCalls = 1
-                    If Mid(sData, 27, 1) = "5" Or Mid(sData, 27, 1) = "6" Then NCalls = 1
+                    If MainWindow.CallArray(sCall).Fld10 > 0 Then GenSpecific = 1
+                    If Mid(sData, 27, 1) = "5" Or Mid(sData, 27, 1) = "6" Then GenSpecific = 1
                 End If
-            Next LenClStr
+            Next RoutRow
         End If
 
         'This should trap any action with modifiers
@@ -1376,8 +1376,8 @@ L3:
 
         ' When the stored gender is not 0 and the routine is gender-specific, the Gen column is
         ' set to 1.
-        If CallGender <> 0 And NCalls > 0 Then CallData(StartID, "1", 1)
-        If NCalls = 1 Then
+        If CallGender <> 0 And GenSpecific > 0 Then CallData(StartID, "1", 1)
+        If GenSpecific = 1 Then
             ShowGen(SelArr)
         Else
             ShowGen(0)
@@ -1420,7 +1420,7 @@ L3:
                 ' being 13 characters long.
                 Mid(FormStr, 9, 3) = Mid(sData, 5, 3)
                 Exit For
-            ElseIf NCalls = 0 Then
+            ElseIf GenSpecific = 0 Then
                 MacZ = "1" & Mid(sData, 9, 3)
             Else
                 MacZ = Mid(sData, 8, 4)
@@ -1457,14 +1457,14 @@ L2:
 
     Public Sub TestFormations()
 
-        Dim i, k, Form2, iXog, Form1, k1, NForms, cArr As Integer
-        Dim CEndForms, DanceProg As Integer
+        Dim i, k, ArrCount, StartForm, Form1, k1, NForms, cArr As Integer
+        Dim SourceCall, SecondCall As Integer
         Dim DoAll, DoAlt As Boolean
         Dim DisplaceStr, ArrStr, MvStr, SqlStr, Show As String
-        Dim AllAnims, FormStr, MoveStr, ClStr As String
+        Dim FormLabel, FormStr, MoveStr, ClStr As String
         Dim MoveAdapter, FormAdapter As OleDb.OleDbDataAdapter
         Dim MoveData, FormData As DataSet
-        AllAnims = ""
+        FormLabel = ""
         ArrStr = ""
         Show = ""
         DisplaceStr = ""
@@ -1509,7 +1509,7 @@ L2:
         Else
             '103RDR..11.102PR..11.517PR..11.516JL102,KL
             ArrStr = Mid(MvStr, 5, 4)
-            iXog = CInt(Mid(MvStr, 1, 3))
+            StartForm = CInt(Mid(MvStr, 1, 3))
             Msg = "Going to create Animation(s) for the Formation selected in Main Window."
             Msg += vbCrLf & vbCrLf & "Do you also want to create Animations for all other possible Formations" _
                 & " (this may take some time)?"
@@ -1525,7 +1525,7 @@ L2:
                     Form1 = CInt(Mid(CType(Main.LstRoutine.Items(1), ListItem).ListItemTag, 5, 3))
                     SqlStr = "WHERE FormID = " & Form1 & " "
                 Case 4  'Do for Formations in the Selected Group
-                    k = Main.GetFGroup(iXog, False)
+                    k = Main.GetFGroup(StartForm, False)
                     If k > 1 And k < 6 Then
                         SqlStr = "WHERE FGroup = " & k & " "
                     ElseIf Mid(ArrStr, 2, 1) = "1" Or Mid(ArrStr, 2, 1) = "2" Then
@@ -1553,12 +1553,12 @@ L2:
             'Add formation from source call
             If Mid(MvStr, 14, 1) = "#" Then
                 'Combi
-                CEndForms = CInt(Mid(MvStr, 15, 3))
-                DanceProg = CInt(Mid(MvStr, 36, 3))
+                SourceCall = CInt(Mid(MvStr, 15, 3))
+                SecondCall = CInt(Mid(MvStr, 36, 3))
             Else
                 ' In a plain entry, the call number follows "%" and the four MacZ characters, at
                 ' 19–21.
-                CEndForms = CInt(Mid(MvStr, 19, 3))
+                SourceCall = CInt(Mid(MvStr, 19, 3))
             End If
 
             For i = 0 To FormData.Tables("Forms").Rows.Count - 1
@@ -1584,13 +1584,13 @@ L2:
                 Mid(MvStr, 1, 3) = Format(NForms, "000")
 
                 'SKIP ANIMATION FOR COUPLE CALL
-                If CEndForms > 990 And CEndForms < 998 Then
+                If SourceCall > 990 And SourceCall < 998 Then
                 Else
 
                     ' A Moves key is call number × 1000 + formation, e.g. call 512 from formation
                     ' 7 is 512007. A formation the source call has no animation for is skipped.
                     SqlStr = "SELECT MvID, Move FROM Moves WHERE MvID = " _
-                        & CInt(CEndForms * 1000 + NForms) & ";"
+                        & (SourceCall * 1000 + NForms) & ";"
                     MoveData = New DataSet()
                     MoveAdapter = New OleDb.OleDbDataAdapter(SqlStr, Connection)
                     MoveAdapter.Fill(MoveData, "Move")
@@ -1599,13 +1599,13 @@ L2:
                     ' A combi is run only when its second call also has an animation from this
                     ' formation.
                     If DoAll Then
-                        If DanceProg > 0 Then
+                        If SecondCall > 0 Then
                             'Also do for alt form as in source Combi
                             'Run only if it differs from EndForm
-                            If CEndForms > 990 And CEndForms < 998 Then
+                            If SourceCall > 990 And SourceCall < 998 Then
                             Else
                                 SqlStr = "SELECT MvID, Move FROM Moves WHERE MvID = " _
-                                    & CInt(DanceProg * 1000 + NForms) & ";"
+                                    & (SecondCall * 1000 + NForms) & ";"
                                 MoveData = New DataSet()
                                 MoveAdapter = New OleDb.OleDbDataAdapter(SqlStr, Connection)
                                 MoveAdapter.Fill(MoveData, "Move")
@@ -1623,7 +1623,7 @@ L2:
                         DoAlt = False
                         For j = 1 To Len(MoveStr)
                             If Mid(MoveStr, j, 1) = "X" Then
-                                If MainWindow.CallArray(CEndForms).Fld10 = 0 Then
+                                If MainWindow.CallArray(SourceCall).Fld10 = 0 Then
                                     'Only for normal calls that don't affect only active
                                     If Mid(MoveStr, j + 1, 4) = "1000" _
                                         Or Mid(MoveStr, j + 1, 4) = ArrStr Then
@@ -1655,9 +1655,9 @@ L2:
                 k = CInt(FormData.Tables("Forms").Rows(i).Item(3))
                 Main.ListForms(k, NForms, True)
                 If CallGender > 0 Then
-                    Form2 = 6
+                    ArrCount = 6
                 Else
-                    Form2 = 1
+                    ArrCount = 1
                 End If
                 ' k1 is the first ArrStr digit minus 1, but never below 1. For example "3" gives
                 ' 2, and "1" gives 0, which is raised to 1.
@@ -1665,7 +1665,7 @@ L2:
                 If k1 = 0 Then k1 = 1
                 ' A gender-specific call is tried under all six arrangements, with k1 cycling 1 to
                 ' 6. Other calls are tried once.
-                For cArr = 1 To Form2
+                For cArr = 1 To ArrCount
                     SquForm = NForms
                     'Display is determined by CallGender
                     'Note that Arrangement is forced to display correct form
@@ -1685,12 +1685,12 @@ L2:
                     If ClStr <> "" And Not CustFailed Then
                         'Complete Macro with additional data
                         Mid(ClStr, 9, 3) = Format(EndForm, "000")
-                        AllAnims = FormData.Tables("Forms").Rows(i).Item(4).ToString _
+                        FormLabel = FormData.Tables("Forms").Rows(i).Item(4).ToString _
                             & " " & FormData.Tables("Forms").Rows(i).Item(5).ToString
-                        If CallGender > 0 Then AllAnims += " " & Main.GetArrName(k1) & " ARR."
+                        If CallGender > 0 Then FormLabel += " " & Main.GetArrName(k1) & " ARR."
                         ' The item ID encodes call × 1000 + formation. SaveMoves splits it back
                         ' and rejects items whose call part differs.
-                        LstForms.Items.Add(New ListItem(CInt(BtStart.Tag.ToString) * 1000 + NForms, ClStr, AllAnims))
+                        LstForms.Items.Add(New ListItem(CInt(BtStart.Tag.ToString) * 1000 + NForms, ClStr, FormLabel))
                     End If
                     k1 += 1
                     If k1 > 6 Then k1 = 1
@@ -1833,15 +1833,15 @@ L1:
     Private Sub RunAnimation(ByVal MvID As Integer, ByVal ClStr As String)
 
         Dim Act As String = ""
-        Dim Rug, Zz, k As Integer
+        Dim AnimCall, AnimForm, k As Integer
         Dim BeatStr As String = ""
 
         On Error Resume Next
         ' The ID splits into call and formation: 703012 gives call 703 and formation 12.
-        Rug = CInt(Int(MvID / 1000))
-        Zz = MvID - Rug * 1000
-        SquForm = Zz
-        Main.SelectForm(Zz)
+        AnimCall = CInt(Int(MvID / 1000))
+        AnimForm = MvID - AnimCall * 1000
+        SquForm = AnimForm
+        Main.SelectForm(AnimForm)
         Act = Mid(ClStr, 5, 4)
         Main.SetActsFromCode(Act)
         ' k is the first action digit minus 1, but never below 1, the same rule TestFormations
@@ -1851,7 +1851,7 @@ L1:
         Flipped = 0
         Main.FasrClick("R", k, True)
         ActCode = Act
-        BeatStr = MainWindow.CallArray(Rug).Fld5
+        BeatStr = MainWindow.CallArray(AnimCall).Fld5
         ' An empty beat field defaults to 6 beats, and a two-character field is read as the
         ' number. Any other length leaves CrtBeats as it was.
         Select Case Len(BeatStr)
@@ -1861,7 +1861,7 @@ L1:
                 CrtBeats = CInt(BeatStr)
             Case Else
         End Select
-        CrtName = MainWindow.CallArray(Rug).Fld4
+        CrtName = MainWindow.CallArray(AnimCall).Fld4
         Main.WriteRoutine(MvID, "")
         OkCode = Main.GetCall(ClStr, MvID)
         ' An IsCustom value of 99 after GetCall is treated as a failed run.
@@ -1922,10 +1922,10 @@ L1:
         ' gives 490. Each crop is a 50 × Scale square.
         xMpy = Clipboard.GetImage.Width / 4900
         For k = 1 To 8
-            Dim Left As Integer = CInt(ExFrames(0, k, 0) * xMpy)
-            Dim Top As Integer = CInt(ExFrames(0, k, 1) * xMpy)
+            Dim CropX As Integer = CInt(ExFrames(0, k, 0) * xMpy)
+            Dim CropY As Integer = CInt(ExFrames(0, k, 1) * xMpy)
             Img = CType(GrdEditor.FindName("ImgDcr" & k), Image)
-            bmp = New Media.Imaging.CroppedBitmap(Clipboard.GetImage, New Int32Rect(Left, Top, _
+            bmp = New Media.Imaging.CroppedBitmap(Clipboard.GetImage, New Int32Rect(CropX, CropY, _
                     CInt(50 * Scale), CInt(50 * Scale)))
             Img.Source = bmp
             Select Case k
@@ -2295,20 +2295,20 @@ L0:
 
         Dim OutStr As String
         Dim EndNum, CnStep, i, j As Integer
-        Dim DanceProg As String
+        Dim PosStr As String
         Dim FormAdapter As OleDb.OleDbDataAdapter
         Dim FormData As DataSet
-        Dim EndID, EndCutOff, dCut, eCut, zDist, MvID As Integer
+        Dim EndID, EndCutOff, PosY, PosX, zDist, MvID As Integer
         Dim ImageBox As Image
         Dim DcrLabel, AssignLab As Label
-        Dim ActCds As String = ""
+        Dim TagDigit As String = ""
         Dim Distance(4) As Integer
         Dim FormStr As String = ""
         Dim ZStrip As String = "0000"
         Dim PileUp As String = "00000000"
-        Dim AllAnims As String = ""
+        Dim EndPositions As String = ""
         Dim SqlStr As String
-        Dim Switch3x4 As Boolean
+        Dim AutoAssign As Boolean
 
         On Error GoTo L3
         CnStep = CInt(Main.DrawScroll.Maximum)
@@ -2347,10 +2347,10 @@ L0:
                     ' position, e.g. tag "15" turns "00000000" into "10005000", and a position
                     ' claimed twice is inconsistent.
                     For j = 1 To 2
-                        ActCds = Mid(AssignLab.Tag.ToString, j, 1)
-                        If Not ActCds = "" Then
-                            If Mid(PileUp, CInt(ActCds), 1) = "0" Then
-                                Mid(PileUp, CInt(ActCds), 1) = ActCds
+                        TagDigit = Mid(AssignLab.Tag.ToString, j, 1)
+                        If Not TagDigit = "" Then
+                            If Mid(PileUp, CInt(TagDigit), 1) = "0" Then
+                                Mid(PileUp, CInt(TagDigit), 1) = TagDigit
                             Else
                                 PileUp = "X"
                                 GoTo L0
@@ -2396,20 +2396,20 @@ L0:
         If PileUp = "00000000" Then
 
             'If all details were not in assignments fill in rest automatically
-            Switch3x4 = True
+            AutoAssign = True
             Main.LstCMForms.Tag = CStr(EndNum)
-            AllAnims = Main.CMGetFormation(CInt(LbDcr0.Content.ToString), False)
-            If AllAnims = "" Then Exit Sub
-            AllAnims += "0000"
+            EndPositions = Main.CMGetFormation(CInt(LbDcr0.Content.ToString), False)
+            If EndPositions = "" Then Exit Sub
+            EndPositions += "0000"
             For i = 1 To 4
-                EndID = CInt(Mid(AllAnims, i, 1))
+                EndID = CInt(Mid(EndPositions, i, 1))
                 EndID += 4
                 If EndID > 8 Then EndID -= 8
-                Mid(AllAnims, i + 4, 1) = CStr(EndID)
+                Mid(EndPositions, i + 4, 1) = CStr(EndID)
             Next
         End If
 
-        DanceProg = ""
+        PosStr = ""
 
         'Reset values on ExFrame.
         For EndID = 213 To 271
@@ -2425,30 +2425,30 @@ L0:
         FormAdapter = New OleDb.OleDbDataAdapter(SqlStr, Connection)
         FormAdapter.Fill(FormData, "Form")
         For EndID = 1 To 8
-            DanceProg = FormData.Tables("Form").Rows(0).Item(EndID).ToString
+            PosStr = FormData.Tables("Form").Rows(0).Item(EndID).ToString
             ' Each formation column holds x in chars 1–4, y in chars 5–8 and a 2-digit facing in
             ' chars 9–10.
-            CnStep = CInt(Mid(DanceProg, 9, 2))
+            CnStep = CInt(Mid(PosStr, 9, 2))
 
             'Set values on ExFrame.
             Select Case ChkCEFlip.IsChecked
                 Case False
-                    eCut = CInt(Mid(DanceProg, 1, 4))
-                    dCut = CInt(Mid(DanceProg, 5, 4))
+                    PosX = CInt(Mid(PosStr, 1, 4))
+                    PosY = CInt(Mid(PosStr, 5, 4))
                 ' Flip swaps the axes, mirrors x against 4400, and turns the facing by 8, wrapping
                 ' into 0–31: 28 becomes 4.
                 Case True
-                    eCut = CInt(Mid(DanceProg, 5, 4))
-                    dCut = 4400 - CInt(Mid(DanceProg, 1, 4))
+                    PosX = CInt(Mid(PosStr, 5, 4))
+                    PosY = 4400 - CInt(Mid(PosStr, 1, 4))
                     CnStep += 8
                     If CnStep > 31 Then CnStep -= 32
 
             End Select
 
-            If Switch3x4 Then
+            If AutoAssign Then
                 'From cut in start formation to end formation
                 For i = 1 To 8
-                    If CInt(Mid(AllAnims, i, 1)) = EndID Then
+                    If CInt(Mid(EndPositions, i, 1)) = EndID Then
                         j = i
                         Exit For
                     End If
@@ -2461,17 +2461,17 @@ L0:
                     PileUp = "X"
                     GoTo L0
                 Else
-                    ActCds = ImageBox.Tag.ToString
+                    TagDigit = ImageBox.Tag.ToString
                     'Previously assigned
-                    If ActCds = "" Or Not Len(ActCds) = 1 Then
+                    If TagDigit = "" Or Not Len(TagDigit) = 1 Then
                         PileUp = "X"
                         GoTo L0
                     End If
-                    j = CInt(ActCds)
+                    j = CInt(TagDigit)
                 End If
             End If
-            ExFrames(273, j, 0) = eCut
-            ExFrames(273, j, 1) = dCut
+            ExFrames(273, j, 0) = PosX
+            ExFrames(273, j, 1) = PosY
             ExFrames(273, j, 2) = CnStep
 
             'Set zips only if the dancer is not part of a concentric move
@@ -2719,7 +2719,7 @@ L26:
 
     Public Function MacFraction(ByVal macro As String, ByVal steps As Integer, ByVal cut As Integer) As String
 
-        Dim ActCode As Integer
+        Dim KeptBeats As Integer
         Dim Part, Amount As Integer
         Dim n As Single
         Dim m As Single
@@ -2727,15 +2727,15 @@ L26:
 
         On Error GoTo L0
         Dim i As Integer
-        Dim Rug As Boolean
-        Dim Rug2 As Boolean
-        Dim Rug3 As Integer
-        Dim Rug3NoC, Active As Boolean
+        Dim LegFirst As Boolean
+        Dim LegLast As Boolean
+        Dim LegBeats As Integer
+        Dim LStartSet, Active As Boolean
 
-        ' i is the macro's beat count. ActCode is the number of beats kept: cut − running total +
+        ' i is the macro's beat count. KeptBeats is the number of beats kept: cut − running total +
         ' i. For example, a 6-beat macro that brings the total to 14 against a cut of 10 keeps 2.
         i = CInt(Right(macro, 3))
-        ActCode = cut - steps + i
+        KeptBeats = cut - steps + i
         '020tJ45K
         '020hJ85K
 
@@ -2752,65 +2752,65 @@ L26:
                 ' Below π/2 the value moves toward π/2 by the kept share. For example, 0.5 with 3
                 ' of 6 beats kept becomes 0.5 + 1.0708 × 0.5 = 1.0354.
                 If n < m Then
-                    n = (m - n) * ActCode / i + n
+                    n = (m - n) * KeptBeats / i + n
                 Else
-                    n = (n - m) * ActCode / i + m
+                    n = (n - m) * KeptBeats / i + m
                 End If
                 Mid(macro, 7, 6) = Format(n, "0.0000")
                 ' Format follows the current culture. Char 8 is the decimal separator when the
                 ' integer part has one digit, so it is forced back to ".".
                 If Mid(macro, 8, 1) = "," Then Mid(macro, 8, 1) = "."
-                Part = CInt(CInt(Mid(macro, 2, 1)) * 8 * ActCode / i)
+                Part = CInt(CInt(Mid(macro, 2, 1)) * 8 * KeptBeats / i)
                 ' The scaled digit is stored as a lowercase letter: 0 becomes "a", and 2 × 8 × 3 /
                 ' 6 = 8 becomes "i".
                 Mid(macro, 2, 1) = Chr(Part + 97)
             Case "L"
                 'L0160
-                Amount = CInt(CInt(Mid(macro, 2, 4)) * ActCode / i)
+                Amount = CInt(CInt(Mid(macro, 2, 4)) * KeptBeats / i)
                 Mid(macro, 2, 4) = Format(Amount, "0000")
             Case "R"
                 'R2002420hJ
                 Part = CInt(Mid(macro, 4, 2))
                 Amount = CInt(Mid(macro, 6, 4))
-                ' Rug3 is the Amount field divided by 100, and bit 3 of RBits chooses between the
-                ' two branches below when Rug3 > 0.
-                Rug3 = CInt(CInt(Mid(macro, 6, 4)) / 100)
-                Rug = False
-                Rug2 = False
-                Rug3NoC = False
+                ' LegBeats is the Amount field divided by 100, and bit 3 of RBits chooses between the
+                ' two branches below when LegBeats > 0.
+                LegBeats = CInt(CInt(Mid(macro, 6, 4)) / 100)
+                LegFirst = False
+                LegLast = False
+                LStartSet = False
                 Active = False
                 RBits = ExMacroGetRBits(CInt(Mid(macro, 2, 1)))
                 If Mid(RBits, 1, 1) = "1" Then Active = True
-                If Mid(RBits, 2, 1) = "1" Then Rug3NoC = True
-                If Mid(RBits, 3, 1) = "0" And Rug3 > 0 Then Rug = True
-                If Mid(RBits, 3, 1) = "1" And Rug3 > 0 Then Rug2 = True
+                If Mid(RBits, 2, 1) = "1" Then LStartSet = True
+                If Mid(RBits, 3, 1) = "0" And LegBeats > 0 Then LegFirst = True
+                If Mid(RBits, 3, 1) = "1" And LegBeats > 0 Then LegLast = True
 
-                If Not Rug And Not Rug2 Then
+                If Not LegFirst And Not LegLast Then
                     Part = CInt(Math.Ceiling(Part * (i - (steps - cut)) / i))
                     Mid(macro, 4, 2) = Format(Part, "00")
                 End If
 
-                If Rug Then
-                    ' With bit 3 = 0, keeping no more than Rug3 beats leaves only Amount = kept ×
+                If LegFirst Then
+                    ' With bit 3 = 0, keeping no more than LegBeats beats leaves only Amount = kept ×
                     ' 100 and a zero part. Keeping more scales the part over the remaining i −
-                    ' Rug3 beats.
-                    If Rug3 >= ActCode Then
-                        Amount = ActCode * 100
+                    ' LegBeats beats.
+                    If LegBeats >= KeptBeats Then
+                        Amount = KeptBeats * 100
                         Mid(macro, 6, 4) = Format(Amount, "0000")
                         Mid(macro, 4, 2) = "00"
                     Else
-                        Part = CInt(Math.Ceiling(Part * (ActCode - Rug3) / (i - Rug3)))
+                        Part = CInt(Math.Ceiling(Part * (KeptBeats - LegBeats) / (i - LegBeats)))
                         Mid(macro, 4, 2) = Format(Part, "00")
                     End If
                 End If
 
-                If Rug2 Then
-                    If (i - Rug3) >= ActCode Then
+                If LegLast Then
+                    If (i - LegBeats) >= KeptBeats Then
                         Mid(macro, 6, 4) = "0000"
-                        Part = CInt(Math.Ceiling(Part * (ActCode - Rug3) / (i - Rug3)))
+                        Part = CInt(Math.Ceiling(Part * (KeptBeats - LegBeats) / (i - LegBeats)))
                         Mid(macro, 4, 2) = Format(Part, "00")
                     Else
-                        Amount = (ActCode - i + Rug3) * 100
+                        Amount = (KeptBeats - i + LegBeats) * 100
                         Mid(macro, 6, 4) = Format(Amount, "0000")
                         Mid(macro, 4, 2) = "00"
                     End If
@@ -2819,7 +2819,7 @@ L26:
         End Select
         ' Every macro type ends with its new beat count, including P, S, C and I, which are
         ' otherwise unchanged.
-        Mid(macro, Len(macro) - 2, 3) = Format(ActCode, "000")
+        Mid(macro, Len(macro) - 2, 3) = Format(KeptBeats, "000")
         Return macro
 
 L0:
