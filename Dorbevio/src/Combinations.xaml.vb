@@ -190,7 +190,7 @@ Err:
 
     Private Sub CMSetTurn(ByVal RStr As String)
 
-        Dim TFlg, Z, J, T, X As Integer
+        Dim TurnFrames, Z, J, T, X As Integer
         On Error Resume Next
         ' The first call copies the current dancers into frame 0. VTag splits as dancer times 100
         ' plus facing, so 317 is dancer 3 facing 17.
@@ -212,18 +212,18 @@ Err:
                 Select Case J
                     Case 1
                         T = 2
-                        TFlg = 4
+                        TurnFrames = 4
                     Case 2
                         T = -2
-                        TFlg = 4
+                        TurnFrames = 4
                     Case 3
                         T = 2
-                        TFlg = 8
+                        TurnFrames = 8
                     Case 4
                         T = -2
-                        TFlg = 8
+                        TurnFrames = 8
                 End Select
-                For Z = 1 To TFlg
+                For Z = 1 To TurnFrames
                     ExFrames(Z, X, 0) = ExFrames(0, X, 0)
                     ExFrames(Z, X, 1) = ExFrames(0, X, 1)
                     J = ExFrames(0, X, 2) + Z * T
@@ -234,17 +234,17 @@ Err:
                 Next
             End If
         Next
-        ' TFlg is the frame count of the last turning dancer, or 0 if none turned. The combination
+        ' TurnFrames is the frame count of the last turning dancer, or 0 if none turned. The combination
         ' lasts as long as the longer call.
         Select Case ZMode
             Case 5
-                CMLen(1) = TFlg
+                CMLen(1) = TurnFrames
             Case 6
-                CMLen(2) = TFlg
-                If CMLen(1) > TFlg Then
+                CMLen(2) = TurnFrames
+                If CMLen(1) > TurnFrames Then
                     CallLen = CMLen(1)
                 Else
-                    CallLen = TFlg
+                    CallLen = TurnFrames
                 End If
                 ExComplete(8)
                 ExStart()
@@ -284,10 +284,10 @@ NoAct2:
         If A2 <> "" Then Ax += " / " + A2
         SStr = SetRoutine(Mid(CombiLabel1.Tag.ToString, 1, 6), 2)
         LastActName = ""
-        Dim Lprog = IsLoad
+        Dim WasLoading = IsLoad
         IsLoad = True
         N = GetWriteSpot()
-        If N < 2 Then IsLoad = Lprog : Return
+        If N < 2 Then IsLoad = WasLoading : Return
         ' The routine step takes the beats of the longer call.
         If L1 > L2 Then
             CrtBeats = L1
@@ -300,7 +300,7 @@ NoAct2:
         CType(LstRoutine.Items(N - 1), ListItem).ListItemTag = SStr
         ' The list keeps at most 196 entries by dropping the oldest.
         If LstRoutine.Items.Count > 196 Then LstRoutine.Items.RemoveAt(0)
-        IsLoad = Lprog
+        IsLoad = WasLoading
         SaveFlag(True)
         Return
 Err:
@@ -352,17 +352,17 @@ Err:
 
     Public Function CMGetFormation(ByVal CLen As Integer, ByVal Combi As Boolean) As String
 
-        Dim SGroup, CState, XGRoup, JI, SpCt, TmpI, OFlg, FRes As Integer
-        Dim DanLeft(8), DanTop(8), DanBeat(8) As Integer
-        Dim LeftD, TopD, BeatD As Integer
-        Dim FraOK, Ssq, BSt(8), TSt(8), LSt(8) As Integer
-        Dim SpotIndex(4), TMiss, OSpot(8) As Integer
-        Dim [CBool]() As Boolean
-        Dim B1, FName, WStr, DStr As String
+        Dim SearchPass, ChosenForm, TryRow, JI, SpCt, TmpI, MatchRow, FRes As Integer
+        Dim DanLeft(8), DanTop(8), DanFacing(8) As Integer
+        Dim FlipPass, SearchRadius, MaxOffset As Integer
+        Dim FacingDiff, Ssq, BSt(8), TSt(8), LSt(8) As Integer
+        Dim SpotIndex(4), OppSpot, OSpot(8) As Integer
+        Dim SpotTaken() As Boolean
+        Dim B1, SpotStr, WStr, DStr As String
         Dim C3 As OleDbDataAdapter
         Dim Ds As DataSet
         Dim MovesStr As String
-        [CBool] = New Boolean(8) {}
+        SpotTaken = New Boolean(8) {}
         B1 = ""
         WStr = ""
         DStr = ""
@@ -370,15 +370,15 @@ Err:
         For SpCt = 1 To 8
             DanLeft(SpCt) = ExFrames(CLen, SpCt, 0)
             DanTop(SpCt) = ExFrames(CLen, SpCt, 1)
-            DanBeat(SpCt) = ExFrames(CLen, SpCt, 2)
+            DanFacing(SpCt) = ExFrames(CLen, SpCt, 2)
         Next
         If Not IsCustom = 1 Then
-            CState = CInt(LstCMForms.Tag.ToString)
+            ChosenForm = CInt(LstCMForms.Tag.ToString)
         End If
 NextGRoup:
-        Select Case CState
+        Select Case ChosenForm
             Case Is > 0
-                DStr = "SELECT * FROM Formations WHERE FormID = " + CStr(CState) + ";"
+                DStr = "SELECT * FROM Formations WHERE FormID = " + CStr(ChosenForm) + ";"
             Case 0
                 ' With no chosen formation, every formation in groups under 20 except 15 and 17 is
                 ' tried, in FormID order.
@@ -389,76 +389,76 @@ NextGRoup:
         Ds = New DataSet
         C3 = New OleDbDataAdapter(DStr, Connection)
         C3.Fill(Ds, "Forms")
-        SGroup = 1
+        SearchPass = 1
 NextSearch:
         ' Six passes run from strict to loose. Even passes read the formation turned a quarter,
-        ' and TopD/BeatD set the position tolerance: pass 1 is exact and pass 6 allows up to 600.
-        Select Case SGroup
+        ' and SearchRadius/MaxOffset set the position tolerance: pass 1 is exact and pass 6 allows up to 600.
+        Select Case SearchPass
             Case 1
-                LeftD = 0
-                TopD = 0
-                BeatD = 0
+                FlipPass = 0
+                SearchRadius = 0
+                MaxOffset = 0
             Case 2
-                LeftD = 1
-                TopD = 0
-                BeatD = 0
+                FlipPass = 1
+                SearchRadius = 0
+                MaxOffset = 0
             Case 3
-                LeftD = 0
-                TopD = 300
-                BeatD = 600
+                FlipPass = 0
+                SearchRadius = 300
+                MaxOffset = 600
             Case 4
-                LeftD = 1
-                TopD = 300
-                BeatD = 600
+                FlipPass = 1
+                SearchRadius = 300
+                MaxOffset = 600
             Case 5
-                LeftD = 0
-                TopD = 600
-                BeatD = 1200
+                FlipPass = 0
+                SearchRadius = 600
+                MaxOffset = 1200
             Case 6
-                LeftD = 1
-                TopD = 600
-                BeatD = 1200
+                FlipPass = 1
+                SearchRadius = 600
+                MaxOffset = 1200
         End Select
 
-        For XGRoup = 0 To Ds.Tables("Forms").Rows.Count - 1
+        For TryRow = 0 To Ds.Tables("Forms").Rows.Count - 1
 
-            FRes = CInt(Ds.Tables("Forms").Rows(XGRoup)(0))
+            FRes = CInt(Ds.Tables("Forms").Rows(TryRow)(0))
             For Ssq = 1 To 8
-                [CBool](Ssq) = False
+                SpotTaken(Ssq) = False
                 ' Columns 1-8 each hold a spot as left (chars 1-4), top (5-8) and facing (9-10);
                 ' column 0 is FormID.
-                FName = Ds.Tables("Forms").Rows(XGRoup)(Ssq).ToString
-                Select Case LeftD
+                SpotStr = Ds.Tables("Forms").Rows(TryRow)(Ssq).ToString
+                Select Case FlipPass
                     Case 0
-                        TSt(Ssq) = Mid(FName, 9, 2)
-                        LSt(Ssq) = Mid(FName, 1, 4)
-                        BSt(Ssq) = Mid(FName, 5, 4)
+                        TSt(Ssq) = Mid(SpotStr, 9, 2)
+                        LSt(Ssq) = Mid(SpotStr, 1, 4)
+                        BSt(Ssq) = Mid(SpotStr, 5, 4)
                     Case 1
-                        TSt(Ssq) = CInt(Mid(FName, 9, 2)) + 8
+                        TSt(Ssq) = CInt(Mid(SpotStr, 9, 2)) + 8
                         If TSt(Ssq) > 31 Then TSt(Ssq) -= 32
-                        LSt(Ssq) = Mid(FName, 5, 4)
+                        LSt(Ssq) = Mid(SpotStr, 5, 4)
                         ' In the quarter-turn reading, left takes the stored top, top becomes 4400
                         ' minus the stored left (1000 gives 3400), and facing moves 8 of 32 steps.
-                        BSt(Ssq) = 5000 - CInt(Mid(FName, 1, 4)) - 600
+                        BSt(Ssq) = 5000 - CInt(Mid(SpotStr, 1, 4)) - 600
                 End Select
             Next
             OrientTolerance = False
             For SpCt = 1 To 4
                 SpotIndex(SpCt) = 0
-                ' The search box widens in steps of 150 up to TopD, so a nearer spot is taken
+                ' The search box widens in steps of 150 up to SearchRadius, so a nearer spot is taken
                 ' before a farther one. On exact passes only JI = 0 runs.
-                For JI = 0 To TopD Step 150
+                For JI = 0 To SearchRadius Step 150
                 For Ssq = 1 To 8
-                    If Not [CBool](Ssq) Then
+                    If Not SpotTaken(Ssq) Then
                         ' Facings run 0-31 around the circle. A difference under 4 or over 28
                         ' counts as the same facing, so 30 against 1 (difference 29) still matches
                         ' across the wrap.
-                        FraOK = Math.Abs(DanBeat(SpCt) - TSt(Ssq))
-                        If FraOK < 4 Or FraOK > 28 Then
+                        FacingDiff = Math.Abs(DanFacing(SpCt) - TSt(Ssq))
+                        If FacingDiff < 4 Or FacingDiff > 28 Then
                             If (DanLeft(SpCt) >= LSt(Ssq) - JI And DanLeft(SpCt) <= LSt(Ssq) + JI) Then
                                 If (DanTop(SpCt) >= BSt(Ssq) - JI And DanTop(SpCt) <= BSt(Ssq) + JI) Then
                                     If JI > 0 Then
-                                        If Math.Abs(DanLeft(SpCt) - LSt(Ssq)) + Math.Abs(DanTop(SpCt) - BSt(Ssq)) > BeatD Then
+                                        If Math.Abs(DanLeft(SpCt) - LSt(Ssq)) + Math.Abs(DanTop(SpCt) - BSt(Ssq)) > MaxOffset Then
                                             GoTo NextSpot
                                         End If
                                     End If
@@ -467,11 +467,11 @@ NextSearch:
                                     ' Claiming a spot also claims its opposite (spot plus 4,
                                     ' wrapped into 1-8), so matching dancers 1-4 fixes all eight
                                     ' spots.
-                                    [CBool](Ssq) = True
-                                    TMiss = Ssq + 4
-                                    If TMiss > 8 Then TMiss -= 8
-                                    [CBool](TMiss) = True
-                                    If FraOK Then OrientTolerance = True
+                                    SpotTaken(Ssq) = True
+                                    OppSpot = Ssq + 4
+                                    If OppSpot > 8 Then OppSpot -= 8
+                                    SpotTaken(OppSpot) = True
+                                    If FacingDiff Then OrientTolerance = True
                                     GoTo SpotCheck
                                 End If
                             End If
@@ -486,24 +486,24 @@ SpotCheck:
             Next
             ' Each matched dancer adds 2^n; 2+4+8+16 = 30 means dancers 1-4 all found a spot.
             If SpotIndex(1) + SpotIndex(2) + SpotIndex(3) + SpotIndex(4) = 30 Then
-                OFlg = XGRoup
+                MatchRow = TryRow
                 GoTo FoundOneMatch
             End If
 NextFormation:
         Next
-        Select Case SGroup
+        Select Case SearchPass
             Case Is < 6
-                SGroup += 1
+                SearchPass += 1
                 GoTo NextSearch
             Case 6
                 ' A chosen formation that fails all six passes falls back to searching every
                 ' formation, but only for combinations.
-                If Combi And CState > 0 Then
-                    CState = 0
+                If Combi And ChosenForm > 0 Then
+                    ChosenForm = 0
                     GoTo NextGRoup
                 End If
         End Select
-        GoTo EndForm
+        GoTo NoMatch
 FoundOneMatch:
         WStr = ""
         For SpCt = 1 To 4
@@ -512,12 +512,12 @@ FoundOneMatch:
         If Not Combi Then Return WStr
         ' Exact passes keep dancers on their own spots, and if facings were exact too the frames
         ' are left as they are.
-        If TopD = 0 Then WStr = "0000"
+        If SearchRadius = 0 Then WStr = "0000"
         If OrientTolerance = False And CInt(WStr) = 0 Then GoTo FoundStuff
         Select Case CInt(WStr)
             Case 0
                 For SpCt = 1 To 8
-                    OSpot(SpCt) = CInt(SpCt)
+                    OSpot(SpCt) = SpCt
                 Next
             Case Else
                 For SpCt = 1 To 4
@@ -528,16 +528,16 @@ FoundOneMatch:
         End Select
 
         For SpCt = 1 To 8
-            FName = Ds.Tables("Forms").Rows(OFlg)(SpCt).ToString
-            TSt(SpCt) = CInt(Mid(FName, 9, 2))
+            SpotStr = Ds.Tables("Forms").Rows(MatchRow)(SpCt).ToString
+            TSt(SpCt) = CInt(Mid(SpotStr, 9, 2))
 
-            Select Case LeftD
+            Select Case FlipPass
                 Case 0
-                    LSt(SpCt) = CInt(Mid(FName, 1, 4))
-                    BSt(SpCt) = CInt(Mid(FName, 5, 4))
+                    LSt(SpCt) = CInt(Mid(SpotStr, 1, 4))
+                    BSt(SpCt) = CInt(Mid(SpotStr, 5, 4))
                 Case 1
-                    LSt(SpCt) = CInt(Mid(FName, 5, 4))
-                    BSt(SpCt) = 5000 - CInt(Mid(FName, 1, 4)) - 600
+                    LSt(SpCt) = CInt(Mid(SpotStr, 5, 4))
+                    BSt(SpCt) = 5000 - CInt(Mid(SpotStr, 1, 4)) - 600
                     TSt(SpCt) += 8
                     If TSt(SpCt) > 31 Then TSt(SpCt) -= 32
             End Select
@@ -579,10 +579,10 @@ FoundOneMatch:
         ' The call gains four frames for the slide into the found formation.
         CallLen = CLen + 4
 FoundStuff:
-        FlipCode = LeftD
+        FlipCode = FlipPass
         EndForm = FRes * -1
         If GetFormation() Then Return EndForm
-EndForm:
+NoMatch:
         If IsCustom = 1 Then
             CustFailed = True
         Else
