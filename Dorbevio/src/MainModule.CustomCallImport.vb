@@ -9,18 +9,18 @@ Partial Module MainModule
         Dim ds0, dsa, dsb As DataSet
         Dim dr As DataRow
         Dim TransferSQL As String
-        Dim NumCrit As Integer
+        Dim NumAdded As Integer
         Dim ocb As OleDb.OleDbCommandBuilder
-        Dim ImpDatabse As String
+        Dim ImpFile As String
         Dim Imp As Boolean
         Dim Cdx, dcx As Integer
         Dim Its As Integer
         Dim Chg As Boolean
         Dim MaxCallID As Integer
-        Dim CallName, ImpCallName, ImpFigure, ImpSquare, ImpDance As String
-        Dim NewSquare As String
+        Dim CurShort, ImpShort, CurVoice, ImpLong, ImpVoice As String
+        Dim CurLong As String
         Dim ImpCallID As Integer
-        Dim ImpMvID As Integer
+        Dim ImpFormID As Integer
         Dim Rjx As Integer
         Dim ocbm As OleDb.OleDbCommandBuilder
         Dim conimp As OleDbConnection
@@ -30,14 +30,14 @@ Partial Module MainModule
         Dim C As Integer
         Dim Found As Boolean
 
-        ImpCallName = ""
-        ImpSquare = ""
-        ImpDance = ""
-        CallName = ""
-        NewSquare = ""
-        ImpFigure = ""
+        ImpShort = ""
+        ImpLong = ""
+        ImpVoice = ""
+        CurShort = ""
+        CurLong = ""
+        CurVoice = ""
         Imp = False
-        ImpDatabse = ""
+        ImpFile = ""
 
         dsb = New DataSet
         dsa = New DataSet
@@ -54,18 +54,18 @@ tryagain:
                 Return 0
             End If
 
-            ImpDatabse = OpenFile("ccf", "Custom Call")
+            ImpFile = OpenFile("ccf", "Custom Call")
 
-            If ImpDatabse = "" Then
+            If ImpFile = "" Then
                 Msg = "Nothing selected -Retry?"
                 Main.CallMessage(2, 12, 4, "Import Custom Calls", "")
                 If MsgCode = 3 Then
                     Return 0
                 End If
             Else
-                For C = 1 To Len(ImpDatabse)
-                    If Mid(ImpDatabse, C, 12) = "Custom Calls" Then
-                        If Right(ImpDatabse, 4) = ".ccf" Then
+                For C = 1 To Len(ImpFile)
+                    If Mid(ImpFile, C, 12) = "Custom Calls" Then
+                        If Right(ImpFile, 4) = ".ccf" Then
                             Imp = True
                             Exit For
                         End If
@@ -79,7 +79,7 @@ tryagain:
                         Return 0
                     End If
                 Else
-                    conold = "PROVIDER=Microsoft.Jet.OLEDB.4.0;" & "Data Source = " & ImpDatabse &
+                    conold = "PROVIDER=Microsoft.Jet.OLEDB.4.0;" & "Data Source = " & ImpFile &
                     ";Persist Security Info=True;Jet OLEDB:Database Password=" & DataPwd
                 End If
             End If
@@ -125,36 +125,36 @@ tryagain:
 
         For C = 0 To dsb.Tables("CustomCalls").Rows().Count - 1
             ImpCallID = dsb.Tables("CustomCalls").Rows(C).Item(0)
-            ImpCallName = dsb.Tables("CustomCalls").Rows(C).Item(3).ToString
-            ImpSquare = dsb.Tables("CustomCalls").Rows(C).Item(4).ToString
-            ImpDance = dsb.Tables("CustomCalls").Rows(C).Item(15).ToString
+            ImpShort = dsb.Tables("CustomCalls").Rows(C).Item(3).ToString
+            ImpLong = dsb.Tables("CustomCalls").Rows(C).Item(4).ToString
+            ImpVoice = dsb.Tables("CustomCalls").Rows(C).Item(15).ToString
 
             Chg = False
 
             For Rjx = 0 To dsa.Tables("CustomCalls").Rows.Count - 1
-                CallName = UCase(dsa.Tables("CustomCalls").Rows(Rjx).Item(3).ToString)
-                If Mid(CallName, 1, 1) = "%" Then CallName = Mid(CallName, 2)
-                NewSquare = UCase(dsa.Tables("CustomCalls").Rows(Rjx).Item(4).ToString)
-                If Mid(NewSquare, 1, 1) = "%" Then NewSquare = Mid(NewSquare, 2)
-                ImpFigure = UCase(dsa.Tables("CustomCalls").Rows(Rjx).Item(15).ToString)
-                If Mid(ImpFigure, 1, 1) = "%" Then ImpFigure = Mid(ImpFigure, 2)
+                CurShort = UCase(dsa.Tables("CustomCalls").Rows(Rjx).Item(3).ToString)
+                If Mid(CurShort, 1, 1) = "%" Then CurShort = Mid(CurShort, 2)
+                CurLong = UCase(dsa.Tables("CustomCalls").Rows(Rjx).Item(4).ToString)
+                If Mid(CurLong, 1, 1) = "%" Then CurLong = Mid(CurLong, 2)
+                CurVoice = UCase(dsa.Tables("CustomCalls").Rows(Rjx).Item(15).ToString)
+                If Mid(CurVoice, 1, 1) = "%" Then CurVoice = Mid(CurVoice, 2)
 
-                If CallName = UCase(ImpCallName) And NewSquare = UCase(ImpSquare) And ImpFigure = UCase(ImpDance) Then
+                If CurShort = UCase(ImpShort) And CurLong = UCase(ImpLong) And CurVoice = UCase(ImpVoice) Then
                     Errors += 1
                     GoTo reject
                 End If
-                If CallName = UCase(ImpCallName) And Not Mid(ImpCallName, 1, 1) = "%" Then
-                    ImpCallName = "%" & ImpCallName
+                If CurShort = UCase(ImpShort) And Not Mid(ImpShort, 1, 1) = "%" Then
+                    ImpShort = "%" & ImpShort
                     Chg = True
                     dcx += 1
                 End If
-                If NewSquare = UCase(ImpSquare) And Not Mid(ImpSquare, 1, 1) = "%" Then
-                    ImpSquare = "%" & ImpSquare
+                If CurLong = UCase(ImpLong) And Not Mid(ImpLong, 1, 1) = "%" Then
+                    ImpLong = "%" & ImpLong
                     Chg = True
                     dcx += 1
                 End If
-                If ImpFigure = UCase(ImpDance) And Not Mid(ImpDance, 1, 1) = "%" Then
-                    ImpDance = "%" & ImpDance
+                If CurVoice = UCase(ImpVoice) And Not Mid(ImpVoice, 1, 1) = "%" Then
+                    ImpVoice = "%" & ImpVoice
                     Chg = True
                     dcx += 1
                 End If
@@ -175,12 +175,12 @@ tryagain:
             Loop While Found
 
             If MaxCallID > 899 Then
-                Msg = "Reached maximum number of 199 Custom Calls. Only " & NumCrit & " of " & Its & " calls could be added."
+                Msg = "Reached maximum number of 199 Custom Calls. Only " & NumAdded & " of " & Its & " calls could be added."
                 Main.CallMessage(1, 2, 2, "Import Custom Calls", "")
 
                 Exit For
             Else
-                NumCrit += 1
+                NumAdded += 1
             End If
 
             dr = dsa.Tables("CustomCalls").NewRow
@@ -189,9 +189,9 @@ tryagain:
                 dr.Item(Rjx) = dsb.Tables("CustomCalls").Rows(C).Item(Rjx)
             Next Rjx
             If Chg Then
-                dr.Item(3) = ImpCallName
-                dr.Item(4) = ImpSquare
-                dr.Item(15) = ImpDance
+                dr.Item(3) = ImpShort
+                dr.Item(4) = ImpLong
+                dr.Item(15) = ImpVoice
             End If
 
             dsa.Tables("CustomCalls").Rows.Add(dr)
@@ -202,11 +202,11 @@ tryagain:
             odbm.Fill(ds0, "Moves")
 
             For Rjx = 0 To ds0.Tables("Moves").Rows.Count - 1
-                ImpMvID = ds0.Tables("Moves").Rows(Rjx).Item(2)
+                ImpFormID = ds0.Tables("Moves").Rows(Rjx).Item(2)
                 dr = dsam.Tables("Moves").NewRow
-                dr.Item(0) = MaxCallID * 1000 + ImpMvID
+                dr.Item(0) = MaxCallID * 1000 + ImpFormID
                 dr.Item(1) = MaxCallID
-                dr.Item(2) = ImpMvID
+                dr.Item(2) = ImpFormID
                 dr.Item(3) = ds0.Tables("Moves").Rows(Rjx).Item(3).ToString
                 dr.Item(4) = ""
                 dr.Item(5) = False
@@ -226,7 +226,7 @@ reject:
         Main.LoadCallArray()
 
         If Imp Then
-            Msg = NumCrit & " Custom Calls have been imported."
+            Msg = NumAdded & " Custom Calls have been imported."
             If Cdx > 0 Then Msg &= vbCrLf & vbCrLf & Cdx & " errors occurred; some Custom Calls may not have been saved."
             If Errors > 0 Then
                 Msg &= vbCrLf & vbCrLf & Errors & " Custom Calls have been rejected because they appear to be duplicates of existing calls."
