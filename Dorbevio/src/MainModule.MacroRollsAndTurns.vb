@@ -18,7 +18,7 @@ Partial Module MainModule
         Dim angrad, angl As Single
         Dim gencycls As Integer
         Dim dcstring() As String
-        Dim DanX(), DanY(), PSTD() As Single
+        Dim CentreX(), CentreY(), PSTD() As Single
         Dim StX(), StY(), StartFra(), VF() As Integer
         Dim StartStep, Lind, scf, CopyNum As Integer
         Dim udscn As Single
@@ -27,8 +27,8 @@ Partial Module MainModule
         Dim SF, tx, ty As Integer
 
         ReDim StX(DcNum) : ReDim StY(DcNum) : ReDim StartFra(DcNum)
-        ReDim VF(DcNum) : ReDim dcstring(DcNum) : ReDim DanX(DcNum)
-        ReDim DanY(DcNum) : ReDim PSTD(DcNum)
+        ReDim VF(DcNum) : ReDim dcstring(DcNum) : ReDim CentreX(DcNum)
+        ReDim CentreY(DcNum) : ReDim PSTD(DcNum)
 
         ' Any runtime error skips only the failing statement, so an unparsable field leaves its
         ' variable at zero.
@@ -92,8 +92,8 @@ Partial Module MainModule
                 End Select
                 ' The centre of rotation lies StartRad away from the dancer along PSTD, so the
                 ' dancer starts on the circle rather than at its centre.
-                DanX(ty) = CSng(StX(ty) + Fix(Cos(PSTD(ty)) * StartRad))
-                DanY(ty) = CSng(StY(ty) + Fix(Sin(PSTD(ty)) * StartRad))
+                CentreX(ty) = CSng(StX(ty) + Fix(Cos(PSTD(ty)) * StartRad))
+                CentreY(ty) = CSng(StY(ty) + Fix(Sin(PSTD(ty)) * StartRad))
             End If
         Next
         SF = 1
@@ -107,11 +107,11 @@ Partial Module MainModule
             tempcy = tempcy + udscn
             For ty = 0 To DcNum
                 If ShellAct(ty) Then
-                    ' Each frame rotates the dancer about the centre (DanX, DanY) by angrad*tx. At
+                    ' Each frame rotates the dancer about the centre (CentreX, CentreY) by angrad*tx. At
                     ' tx = 0 the expression gives back the starting point, and the 300 added at
                     ' StX is taken off again here.
-                    ExFrames(MacStep, ty, 0) = DanX(ty) - Fix(StartRad * Cos(PSTD(ty) - (angrad * tx * Sign(scf)))) - 300
-                    ExFrames(MacStep, ty, 1) = DanY(ty) - Fix(StartRad * Sin(PSTD(ty) - (angrad * tx * Sign(scf)))) - 300
+                    ExFrames(MacStep, ty, 0) = CentreX(ty) - Fix(StartRad * Cos(PSTD(ty) - (angrad * tx * Sign(scf)))) - 300
+                    ExFrames(MacStep, ty, 1) = CentreY(ty) - Fix(StartRad * Sin(PSTD(ty) - (angrad * tx * Sign(scf)))) - 300
                     If tempcy >= SF Then
                         VF(ty) = VF(ty) + 1 * Sign(scf)
                         If VF(ty) < 0 Then VF(ty) = VF(ty) + 32
@@ -272,7 +272,7 @@ bug:    Resume Next
 
     Function HexExMacroT(ByVal CmdStr As String, ByVal Stp As Integer) As Integer
 
-        Dim n, tempf, VY(12), VX(12), YP(12), atf As Integer
+        Dim n, tempf, VFacing(12), VX(12), YP(12), atf As Integer
         Dim loops, tf, l, a, ty As Integer
 
         On Error Resume Next
@@ -298,7 +298,7 @@ bug:    Resume Next
         atf = CInt(Int(loops / n))
         If tf = 3 Then
             For l = 0 To 12
-                VY(l) = CInt(Mid(VTag(l), 3, 2))
+                VFacing(l) = CInt(Mid(VTag(l), 3, 2))
             Next
         End If
         ' Starting positions are captured once, so the direction choice below stays fixed during
@@ -326,11 +326,11 @@ bug:    Resume Next
                                     atf = CInt(Int(loops / n * -1))
                             End Select
                         Case 3
-                            Select Case VY(ty)
+                            Select Case VFacing(ty)
                                 Case 0
                                     Select Case VX(ty)
                                         ' Dancers on either side of 3200 turn opposite ways, and
-                                        ' one exactly on 3200 does not turn; VY decides which axis
+                                        ' one exactly on 3200 does not turn; VFacing decides which axis
                                         ' is compared.
                                         Case Is < 3200
                                             atf = CInt(Int(loops / n))
@@ -463,21 +463,21 @@ bug:    Resume Next
     Function GetMacroZ(ByVal pos As String, ByVal Cpls As Boolean) As String
 
         Dim code As String
-        Dim St2X As Integer
+        Dim CoordOffset As Integer
         Dim cylreq As Integer
         Dim angrad, addangl As Single
         code = "" : Dim dstring As String = ""
         On Error GoTo tbug
         ' With Cpls False all coordinates get the same 300 offset that ExMacroR adds.
-        If Cpls = False Then St2X = 300
+        If Cpls = False Then CoordOffset = 300
         Dim StartX, CX As Integer
-        StartX = CInt(Mid(pos, 1, 4)) + St2X
+        StartX = CInt(Mid(pos, 1, 4)) + CoordOffset
         Dim StartY, CY As Integer
-        StartY = CInt(Mid(pos, 5, 4)) + St2X
+        StartY = CInt(Mid(pos, 5, 4)) + CoordOffset
         Dim [OF], CF, dif As Integer
         [OF] = CInt(Mid(pos, 9, 2))
-        CX = CInt(Mid(pos, 11, 4)) + St2X
-        CY = CInt(Mid(pos, 15, 4)) + St2X
+        CX = CInt(Mid(pos, 11, 4)) + CoordOffset
+        CY = CInt(Mid(pos, 15, 4)) + CoordOffset
         CF = CInt(Mid(pos, 19, 2))
         Select Case CF
             Case Is > [OF]
