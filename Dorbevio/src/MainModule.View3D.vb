@@ -95,7 +95,7 @@ Partial Friend Module MainModule
         Dim ColL2 As Integer
         Dim RowL2 As Integer
         Dim OrientA As Integer
-        Dim Dir As Single
+        Dim QuadAngle As Single
         Dim XY As Integer
 
         ' DcNum 8 reads one-digit dancer numbers from CPair and 12 reads two digits each. Any
@@ -146,29 +146,29 @@ Partial Friend Module MainModule
         ' CTop - CDist. Orient outside 0 to 31 leaves all four coordinates at 0.
         Select Case Orient
             Case 0 To 7
-                    Dir = (PI / 2) * Orient / 8
-                    ColL = CLeft - Fix(CDist * Cos(Dir))
-                    RowL = CTop + Fix(CDist * Sin(Dir))
-                    ColL2 = CLeft + Fix(CDist * Cos(Dir))
-                    RowL2 = CTop - Fix(CDist * Sin(Dir))
+                    QuadAngle = (PI / 2) * Orient / 8
+                    ColL = CLeft - Fix(CDist * Cos(QuadAngle))
+                    RowL = CTop + Fix(CDist * Sin(QuadAngle))
+                    ColL2 = CLeft + Fix(CDist * Cos(QuadAngle))
+                    RowL2 = CTop - Fix(CDist * Sin(QuadAngle))
             Case 8 To 15
-                    Dir = (PI / 2) * (Orient - 8) / 8
-                    ColL = CLeft + Fix(CDist * Sin(Dir))
-                    RowL = CTop + Fix(CDist * Cos(Dir))
-                    ColL2 = CLeft - Fix(CDist * Sin(Dir))
-                    RowL2 = CTop - Fix(CDist * Cos(Dir))
+                    QuadAngle = (PI / 2) * (Orient - 8) / 8
+                    ColL = CLeft + Fix(CDist * Sin(QuadAngle))
+                    RowL = CTop + Fix(CDist * Cos(QuadAngle))
+                    ColL2 = CLeft - Fix(CDist * Sin(QuadAngle))
+                    RowL2 = CTop - Fix(CDist * Cos(QuadAngle))
             Case 16 To 23
-                    Dir = (PI / 2) * (Orient - 16) / 8
-                    ColL = CLeft + Fix(CDist * Cos(Dir))
-                    RowL = CTop - Fix(CDist * Sin(Dir))
-                    ColL2 = CLeft - Fix(CDist * Cos(Dir))
-                    RowL2 = CTop + Fix(CDist * Sin(Dir))
+                    QuadAngle = (PI / 2) * (Orient - 16) / 8
+                    ColL = CLeft + Fix(CDist * Cos(QuadAngle))
+                    RowL = CTop - Fix(CDist * Sin(QuadAngle))
+                    ColL2 = CLeft - Fix(CDist * Cos(QuadAngle))
+                    RowL2 = CTop + Fix(CDist * Sin(QuadAngle))
             Case 24 To 31
-                    Dir = (PI / 2) * (Orient - 24) / 8
-                    ColL = CLeft - Fix(CDist * Sin(Dir))
-                    RowL = CTop - Fix(CDist * Cos(Dir))
-                    ColL2 = CLeft + Fix(CDist * Sin(Dir))
-                    RowL2 = CTop + Fix(CDist * Cos(Dir))
+                    QuadAngle = (PI / 2) * (Orient - 24) / 8
+                    ColL = CLeft - Fix(CDist * Sin(QuadAngle))
+                    RowL = CTop - Fix(CDist * Cos(QuadAngle))
+                    ColL2 = CLeft + Fix(CDist * Sin(QuadAngle))
+                    RowL2 = CTop + Fix(CDist * Cos(QuadAngle))
         End Select
 
         If FIColL = False Then
@@ -201,7 +201,7 @@ Partial Friend Module MainModule
         ' A string shorter than 64 characters, eight dancers, is replaced by the built-in
         ' formation.
         If GlMsg = "" Or Len(GlMsg) < 64 Then GlMsg = "1100274721003747120847372208472713163717231627171424172724241737"
-        Dim Col, View2, Ch, n, i As Integer
+        Dim Col, DancerKind, Ch, n, i As Integer
         Dim Col2 As Integer
         Dim MarkT As Integer
         Dim OType As Long = GlPrimary.NewQuadric()
@@ -240,16 +240,16 @@ Partial Friend Module MainModule
                 MarkT = ActMark(Col2)
             End If
 
-            View2 = (Mid(GlMsg, i, 1))
+            DancerKind = (Mid(GlMsg, i, 1))
             ' DView 5 draws every dancer as a boy and 6 draws every dancer as a girl.
             Select Case DView
-                Case 5 : View2 = 1
-                Case 6 : View2 = 2
+                Case 5 : DancerKind = 1
+                Case 6 : DancerKind = 2
             End Select
 
             ' n numbers the display lists from 1 in string order. DDDDraw calls only 1 to 8, plus
             ' 9 to 12 when HexMode is above -1, so later entries are compiled but not drawn.
-            Select Case View2
+            Select Case DancerKind
                 Case 1
                     n = n + 1
                     ' Subtracting 10 removes the offset that keeps each coordinate two digits, so
@@ -309,11 +309,11 @@ ErrorHandler:
     End Sub
 
 
-    Public Sub DrawBoy(ByVal obj As Long, ByVal X As Integer, ByVal Y As Integer, ByVal O As Integer, ByVal col As Integer, ByVal Nme As Integer, ByVal mk As Integer)
+    Public Sub DrawBoy(ByVal obj As Long, ByVal X As Integer, ByVal Y As Integer, ByVal O As Integer, ByVal col As Integer, ByVal ListNum As Integer, ByVal mk As Integer)
 
         On Error Resume Next
 
-        GlPrimary.NewList(Nme, OpenGL.GL_COMPILE)
+        GlPrimary.NewList(ListNum, OpenGL.GL_COMPILE)
 
         Dim c, s, r1, r2 As Double
 
@@ -409,11 +409,11 @@ ErrorHandler:
     End Sub
 
 
-    Public Sub DDDGirl(ByVal obj As Long, ByVal X As Integer, ByVal Y As Integer, ByVal O As Integer, ByVal col As Integer, ByVal Nme As Integer, ByVal mk As Integer)
+    Public Sub DDDGirl(ByVal obj As Long, ByVal X As Integer, ByVal Y As Integer, ByVal O As Integer, ByVal col As Integer, ByVal ListNum As Integer, ByVal mk As Integer)
 
         On Error Resume Next
 
-        GlPrimary.NewList(Nme, OpenGL.GL_COMPILE)
+        GlPrimary.NewList(ListNum, OpenGL.GL_COMPILE)
 
         Dim c, s, r1, r2 As Double
 
