@@ -11,7 +11,6 @@ Partial Module MainModule
 
     Public Sub VoiceImport()
         ' Imports Voice Commands from a .cvf file.
-        Dim PATTER As Boolean = True
         Dim Sx As String = ""
         Dim CX As Integer
         Dim TT As Integer
@@ -216,10 +215,9 @@ SS:
                                                 Case False
                                                     DP += 1
                                                     CR(0).Item(DP) = DZ
-                                                ' PATTER is always True, so this branch takes RV =
-                                                ' True: phrases introduced by { or [ go to columns
-                                                ' 24 to 29.
-                                                Case PATTER
+                                                ' RV = True: phrases introduced by { or [ go to
+                                                ' columns 24 to 29.
+                                                Case True
                                                     PT += 1
                                                     CR(0).Item(PT) = DZ
                                             End Select
