@@ -232,19 +232,19 @@ Partial Public Class MainWindow
 
     Private Sub RandomColors()
 
-        Dim RndS As Integer, MyCol As Integer, x As Integer
-        Dim RRndS(12) As Boolean
+        Dim DrawCount As Integer, MyCol As Integer, x As Integer
+        Dim ColourUsed(12) As Boolean
 
         On Error Resume Next
 
         Randomize()
 
         For j = 1 To 12
-skip:
-            RndS += 1
+DrawAgain:
+            DrawCount += 1
             ' Caps the redraws at 500. On exit, any RCol slots not yet filled keep their old
             ' values.
-            If RndS > 500 Then Exit Sub
+            If DrawCount > 500 Then Exit Sub
             ' x is 1..12. Values 1..4 map to colours 21..24 and 5..12 map to 29..36, giving 12
             ' distinct colours.
             x = Int((12 * Rnd()) + 1)
@@ -254,10 +254,10 @@ skip:
                 Case Else
                     MyCol = x + 24
             End Select
-            If RRndS(x) = True Then GoTo skip
+            If ColourUsed(x) = True Then GoTo DrawAgain
 
             RCol(j) = MyCol
-            RRndS(x) = True
+            ColourUsed(x) = True
 
         Next
     End Sub
@@ -286,13 +286,13 @@ skip:
 
     Private Sub SetColors()
 
-        Dim Rnd As Boolean = False, MFlash As Integer, i As Integer, r As Integer
+        Dim UseRandom As Boolean = False, MFlash As Integer, i As Integer, r As Integer
         Dim ICopy() As Integer, IDef As String, dl As Integer
         On Error Resume Next
 
-        If ChkColRnd.IsChecked Then Rnd = True
+        If ChkColRnd.IsChecked Then UseRandom = True
         ICol(0) = 0
-        Select Case Rnd
+        Select Case UseRandom
             Case False
                 MFlash = 1
             Case Else
@@ -306,17 +306,17 @@ skip:
         Select Case DView
             Case 0, 1 'Normal view,icon view
                 For i = 1 To 11 Step 2
-                    If Rnd Then ICol(i) = RCol(i) Else ICol(i) = DCol(i)
+                    If UseRandom Then ICol(i) = RCol(i) Else ICol(i) = DCol(i)
                     ICol(i + 1) = ICol(i)
                 Next
 
             Case 2, 3 'B&W views
                 Select Case DView - 2
                     Case 0
-                        If Rnd Then ICol(r) = RCol(r) Else ICol(r) = DCol(r)
+                        If UseRandom Then ICol(r) = RCol(r) Else ICol(r) = DCol(r)
                         ICol(r + 1) = ICol(r)
 
-                        If Rnd Then
+                        If UseRandom Then
                             ICol(9) = RCol(9)
                             ICol(10) = RCol(10)
                             ICol(11) = RCol(11)
@@ -331,7 +331,7 @@ skip:
                     Case 1
 
                         If ChkColGray.IsChecked = False Then
-                            If Rnd Then
+                            If UseRandom Then
                                 ICol(r) = RCol(r)
                                 ICol(r + 1) = RCol(r + 1)
                             Else
@@ -350,7 +350,7 @@ skip:
                 End Select
 
                 'Display PCol
-                If Rnd Then
+                If UseRandom Then
                     ICol(MFlash) = RCol(MFlash)
                 Else
                     ICol(MFlash) = DCol(MFlash)
@@ -364,7 +364,7 @@ skip:
                     If dl > 8 Then dl -= 8
 
                     If ChkColGray.IsChecked = False Then
-                        If Rnd Then
+                        If UseRandom Then
                             ICol(dl) = RCol(dl)
                             ICol(dl + 1) = RCol(dl + 1)
                         Else
@@ -381,7 +381,7 @@ skip:
             Case 4, 5, 6 'half covers
                 For i = 1 To 8
                     If i = MFlash Or Not ChkColGray.IsChecked Then
-                        If Rnd Then ICol(i) = RCol(i) Else ICol(i) = DCol(i)
+                        If UseRandom Then ICol(i) = RCol(i) Else ICol(i) = DCol(i)
                     Else
                         ICol(i) = ICol(0)
                     End If
@@ -522,8 +522,8 @@ skip:
 
         Dim BadC As Boolean, Lab As Label, GoodC As Boolean
         Dim CVal As Integer, RingL As Double, RingT As Double, ctr As Integer
-        Dim Cnt As Integer, View As Integer
-        Dim Str As String = "", gx As Integer, kk As Integer, Repp As String
+        Dim Cnt As Integer, ViewForm As Integer
+        Dim RecordStr As String = "", gx As Integer, kk As Integer, TipText As String
         Dim pt As Point
 
         On Error Resume Next
@@ -549,7 +549,7 @@ skip:
         If CVal >= 999 And Not Lab.BorderBrush Is Brushes.Transparent And Mid(Lab.Name, 1, 7) <> "CLabGen" Then
             Dim ClAlt As New List(Of String)
 
-            If Not IsNothing(Lab.Uid.ToString) Then Str = Lab.Uid.ToString
+            If Not IsNothing(Lab.Uid.ToString) Then RecordStr = Lab.Uid.ToString
             For j = 1 To 12
                 Lab = CType(GrdMain.FindName("VarLab" & j), Label)
                 If Not IsNothing(Lab) Then Lab.Visibility = Visibility.Collapsed
@@ -559,39 +559,39 @@ skip:
             ' HexMode -1 uses SquForm, HexMode 0 or 1 uses HexForm, and anything else uses CTForm.
             Select Case HexMode + 1
                 Case 0
-                    View = SquForm
+                    ViewForm = SquForm
                 Case 1, 2
-                    View = HexForm
+                    ViewForm = HexForm
                 Case Else
-                    View = CTForm
+                    ViewForm = CTForm
             End Select
 
             ' Uid holds 9-character records: 2-digit count (99 means ALL), 3-digit CallArray
             ' index, 3-digit form, 1-digit flag. Stepping to Len-8 reads only complete records.
-            For j = 1 To Len(Str) - 8 Step 9
-                kk = CInt(Mid(str, j + 2, 3))
-                Repp = CallArray(kk).Fld3
+            For j = 1 To Len(RecordStr) - 8 Step 9
+                kk = CInt(Mid(RecordStr, j + 2, 3))
+                TipText = CallArray(kk).Fld3
                 ' Sort key is Fld3 padded to 20 characters, so the list sorts by name. Mid(…, 21)
                 ' gets the record back only while Fld3 is at most 20 characters.
-                ClAlt.Add(Repp.PadRight(20) & Mid(Str, j, 9))
+                ClAlt.Add(TipText.PadRight(20) & Mid(RecordStr, j, 9))
 
             Next
 
             ClAlt.Sort()
 
             For j = 0 To ClAlt.Count - 1
-                Str = Mid(ClAlt(j), 21)
+                RecordStr = Mid(ClAlt(j), 21)
 
-                kk = CInt(Mid(Str, 3, 3))
-                gx = CInt(Mid(Str, 6, 3))
-                Repp = CallArray(kk).Fld4
+                kk = CInt(Mid(RecordStr, 3, 3))
+                gx = CInt(Mid(RecordStr, 6, 3))
+                TipText = CallArray(kk).Fld4
 
-                Cnt = CInt(Mid(Str, 1, 2))
+                Cnt = CInt(Mid(RecordStr, 1, 2))
                 Select Case Cnt
                     Case 99
-                        Repp = "ALL" & Space(1) & Repp
+                        TipText = "ALL" & Space(1) & TipText
                     Case Is > 0
-                        Repp = GetAltName(Cnt) & Space(1) & Repp
+                        TipText = GetAltName(Cnt) & Space(1) & TipText
                 End Select
 
                 ctr += 1
@@ -600,16 +600,16 @@ skip:
                     Lab = CType(GrdMain.FindName("VarLab" & ctr), Label)
                     ' The first 8 digits, without the flag and leading zeros; "01012003" becomes
                     ' "1012003".
-                    Lab.Tag = CStr(CInt(Mid(Str, 1, 8)))
-                    Lab.ToolTip = Repp
+                    Lab.Tag = CStr(CInt(Mid(RecordStr, 1, 8)))
+                    Lab.ToolTip = TipText
                     If Not IsNothing(Lab) Then
                         Lab.Content = CallArray(kk).Fld3 & Space(1)
-                        Lab.ToolTip = Repp
+                        Lab.ToolTip = TipText
                         If Cnt = 0 Then
                             ' White means the variant's form matches the current view, light
                             ' yellow means another form, and misty rose means a non-zero count. A
                             ' flag digit "0" overrides all three with plum.
-                            If gx = View Then
+                            If gx = ViewForm Then
                                 Lab.Background = Brushes.White
                                 GoodC = True
                             Else
@@ -620,7 +620,7 @@ skip:
                             Lab.Background = Brushes.MistyRose
                             BadC = True
                         End If
-                        If Mid(Str, 9, 1) = "0" Then Lab.Background = Brushes.Plum
+                        If Mid(RecordStr, 9, 1) = "0" Then Lab.Background = Brushes.Plum
 
                     End If
                     Lab.Visibility = Visibility.Visible
@@ -678,7 +678,7 @@ skip:
 
     Private Sub ListLabels(sender As Object, e As RoutedEventArgs)
 
-        Dim CVal As Integer, Lab As Label, Repp As String
+        Dim CVal As Integer, Lab As Label, TipText As String
         On Error Resume Next
         If Not ReadyToCall(True) Then Exit Sub
 
@@ -686,7 +686,7 @@ skip:
         UnMarkLastLab()
 
         Lab = CType(e.Source, Label)
-        Repp = Lab.ToolTip.ToString
+        TipText = Lab.ToolTip.ToString
         CVal = CInt(Lab.Tag.ToString)
         ' Codes 981 to 999 are widened the same way, e.g. 985 becomes 985998.
         If CVal < 1000 And CVal > 980 Then CVal = (CVal * 1000) + 998
@@ -694,7 +694,7 @@ skip:
         Lab.Foreground = Brushes.Blue
         LastLab = Lab.Name
 
-        If Chat < 2 Then AddToStack(CVal, Repp)
+        If Chat < 2 Then AddToStack(CVal, TipText)
         If Chat > 0 Then ChatSend("CC" & Format(CVal, "0000000"))
     End Sub
 
@@ -730,7 +730,7 @@ skip:
 
         If Not ReadyToCall(True) Then Exit Sub
 
-        CVal = CInt(DirectCast(LstCustom.SelectedItem, ListItem).ListItemID)
+        CVal = DirectCast(LstCustom.SelectedItem, ListItem).ListItemID
         LastLab = "CUSTOM"
 
         AddToStack(CVal, CType(LstCustom.SelectedItem, ListItem).ListItemTag.ToString)
