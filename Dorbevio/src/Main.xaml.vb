@@ -18,8 +18,8 @@ Partial Public Class MainWindow2
         Dim Img As Controls.Image = sender
         ' Mid is 1-based, so this drops the three-character name prefix, as in ImgLarger giving
         ' Larger.
-        Dim Name As String = Mid(Img.Name, 4)
-        Select Case Name
+        Dim CtlName As String = Mid(Img.Name, 4)
+        Select Case CtlName
             Case "Larger"
                 ' The bound is checked before the step, so the scale moves in 0.05 steps and stays
                 ' about 0.4 to 2.5.
@@ -60,8 +60,8 @@ Partial Public Class MainWindow2
     Private Sub Options(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         On Error Resume Next
         Dim Opt As Controls.RadioButton = sender
-        Dim Name As String = Mid(Opt.Name, 4)
-        Select Case Name
+        Dim CtlName As String = Mid(Opt.Name, 4)
+        Select Case CtlName
             Case "TypeAll"
                 ' IsBlocked lets this handler change other buttons without their handlers acting
                 ' on it.
@@ -139,8 +139,8 @@ Partial Public Class MainWindow2
         If IsLoad = True Then Exit Sub
         Dim btn As Controls.Button = sender
         Dim Cmd As Integer
-        Dim Name As String = Mid(btn.Name, 3)
-        Select Case Name
+        Dim CtlName As String = Mid(btn.Name, 3)
+        Select Case CtlName
             Case "ShowAll"
             Case "Save" : SaveOK()
             Case "Clear"
@@ -176,8 +176,8 @@ Partial Public Class MainWindow2
                 If Cmd < 1200 Then Main.VoiceCmdReceived(Cmd, Txt0.Text)
             Case "TestMod"
                 Cmd = CType(LstModules.SelectedItem, MainModule.ListItem).ListItemID
-                Name = CType(LstModules.SelectedItem, MainModule.ListItem).ListItemNme
-                Main.VoiceCmdReceived(Cmd, Name)
+                CtlName = CType(LstModules.SelectedItem, MainModule.ListItem).ListItemNme
+                Main.VoiceCmdReceived(Cmd, CtlName)
             Case "ClearMod"
                 ' A False result leaves the module fields as they are.
                 If ModuleIsSaved() = False Then Exit Sub
@@ -189,8 +189,8 @@ Partial Public Class MainWindow2
         On Error Resume Next
         If IsLoad = True Then Exit Sub
         Dim ChkBox As Controls.CheckBox = sender
-        Dim Name As String = Mid(ChkBox.Name, 4)
-        Select Case Name
+        Dim CtlName As String = Mid(ChkBox.Name, 4)
+        Select Case CtlName
             Case "OnTop"
                 Select Case ChkOnTop.IsChecked
                     Case True : Me.Topmost = True
@@ -208,7 +208,7 @@ Partial Public Class MainWindow2
             Case "AZ" : AZChanged()
         End Select
         ' Runs for any box whose name after the prefix starts with "Calls", after the Select.
-        If Mid(Name, 1, 5) = "Calls" Then GetCallSelection()
+        If Mid(CtlName, 1, 5) = "Calls" Then GetCallSelection()
     End Sub
 
     ''' <summary>
@@ -397,11 +397,11 @@ Skip:
     Private Sub IndentChanged()
         On Error Resume Next
         If IsBlocked = True Then Exit Sub
-        Dim CName As Integer = -1
+        Dim SelCmdID As Integer = -1
         Dim CTitle As String = ""
         ' The trimmed name and the ID are kept before the rebuild. The name is tried first, so a
         ' selected alias is found again; the ID is the fallback.
-        If LstCommands.SelectedIndex > -1 Then CName = CType(LstCommands.Items(LstCommands.SelectedIndex), MainModule.ListItem).ListItemID : CTitle = Trim(CType(LstCommands.Items(LstCommands.SelectedIndex), MainModule.ListItem).ListItemNme)
+        If LstCommands.SelectedIndex > -1 Then SelCmdID = CType(LstCommands.Items(LstCommands.SelectedIndex), MainModule.ListItem).ListItemID : CTitle = Trim(CType(LstCommands.Items(LstCommands.SelectedIndex), MainModule.ListItem).ListItemNme)
         Dim Found As Boolean
         If OptTypeAll.IsChecked = True Then
             Select Case ChkIndent.IsChecked
@@ -416,7 +416,7 @@ Skip:
         Next
         If Found = False Then
             For II As Integer = 0 To LstCommands.Items.Count - 1
-                If CType(LstCommands.Items(II), MainModule.ListItem).ListItemID = CName Then LstCommands.SelectedIndex = II : Exit For
+                If CType(LstCommands.Items(II), MainModule.ListItem).ListItemID = SelCmdID Then LstCommands.SelectedIndex = II : Exit For
             Next
         End If
     End Sub
