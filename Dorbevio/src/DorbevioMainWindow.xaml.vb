@@ -14,8 +14,8 @@ Partial Public Class MainWindow
     Inherits System.Windows.Window
 
     Public Sub ChatExecuteAsHost(ByVal txt As String)
-        Dim Cmd, t As String, Nm As String = "", ln, TxLn As Integer, Cod As String = "", ListItem As ListItem
-        Dim Dta, Rp As Date
+        Dim Cmd, t As String, Nm As String = "", ln, TxLn As Integer, Cod As String = "", PreviewItem As ListItem
+        Dim HostDate, ClientDate As Date
 
         Cmd = Mid(txt, 1, 2) : t = "" : On Error Resume Next : LastReceived = txt
         Select Case Cmd
@@ -23,8 +23,8 @@ Partial Public Class MainWindow
             Case "NN"                                            'NEW CLIENT CALLING
                 Nm = Trim(Mid(txt, 19, 15)) & " joined as a Client."
                 If Mid(txt, 6, 10) <> VerDate Then
-                    Rp = CDate(Mid(txt, 6, 10)) : Dta = CDate(VerDate)
-                    If Dta <> Rp Then
+                    ClientDate = CDate(Mid(txt, 6, 10)) : HostDate = CDate(VerDate)
+                    If HostDate <> ClientDate Then
                         Msg = Nm & vbNewLine & vbNewLine & "Your Dorbevio version is " & VerDate & ". The Client version is " & Mid(txt, 6, 10) & "."
                         Msg &= " To ensure compatibility, all participants should update to the latest version and reconnect."
                         CallMessage(3, 2, 2, "Version Conflict", "")
@@ -111,7 +111,7 @@ Partial Public Class MainWindow
                         For ln = 1 To Len(Cod) - 1
                             If Mid(Cod, ln, 1) = "M" Then
                                 For TxLn = ln + 1 To Len(Cod)
-                                    If Mid(Cod, TxLn, 1) = "M" Then ListItem = New ListItem(0, Mid(Cod, ln + 1, TxLn - ln - 1), "") : LstModPreview.Items.Add(ListItem) : Exit For
+                                    If Mid(Cod, TxLn, 1) = "M" Then PreviewItem = New ListItem(0, Mid(Cod, ln + 1, TxLn - ln - 1), "") : LstModPreview.Items.Add(PreviewItem) : Exit For
                                 Next
                             End If
                         Next
@@ -128,7 +128,7 @@ Partial Public Class MainWindow
     End Sub
 
     Public Sub ChatExecuteAsClient(ByVal txt As String)
-        Dim Cmd, t As String, ln As Integer, Cod As String = "", ActCpt As String
+        Dim Cmd, t As String, ln As Integer, Cod As String = "", RoutineStr As String
 
         Cmd = Mid(txt, 1, 2) : t = "" : On Error Resume Next : LastReceived = txt
         Cod = Mid(txt, Len(txt) - 2, 3)
@@ -172,7 +172,7 @@ Partial Public Class MainWindow
                 If Mid(txt, 3, 1) = "P" Then
                     LstRoutine.SelectedIndex = CInt(Mid(txt, 19, 3))
                 Else
-                    ActCpt = Mid(txt, 22) : ActCpt = Mid(ActCpt, 1, Len(ActCpt) - 3) : Msg = ActCpt : Routines.LoadRoutine(0, True)
+                    RoutineStr = Mid(txt, 22) : RoutineStr = Mid(RoutineStr, 1, Len(RoutineStr) - 3) : Msg = RoutineStr : Routines.LoadRoutine(0, True)
                     ChatBlock = True : Routines.ShowInMain(0, True) : ChatBlock = 0 : LstRoutine.SelectedIndex = CInt(Mid(txt, 19, 3))
                 End If
 
