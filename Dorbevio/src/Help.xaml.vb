@@ -403,21 +403,21 @@ Err_:
 		On Error Resume Next
 
 		' When nothing is selected (for example after the list is cleared), SelectedIndex is -1
-		' and the lookup fails; On Error Resume Next skips the assignment, Title stays Nothing,
+		' and the lookup fails; On Error Resume Next skips the assignment, EntryTitle stays Nothing,
 		' and VB compares Nothing equal to "", so the handler exits below.
-		Dim Title As String = CType(LstLinks.Items(LstLinks.SelectedIndex), ListItem).ListItemNme
+		Dim EntryTitle As String = CType(LstLinks.Items(LstLinks.SelectedIndex), ListItem).ListItemNme
 		' IsLoad is set while ListChapters clears and refills the list, so selection changes
 		' raised during the refill do not start a search. Blank separator rows have an empty title
 		' and are skipped too.
-		If IsLoad Or (Title = "") Then Exit Sub
+		If IsLoad Or (EntryTitle = "") Then Exit Sub
 
 		' The search works in two passes: search for EndMark and click Find Next so the viewer's
 		' search position moves to that text near the end of the document, then search for the
 		' title and click Find Previous. The hit is then the last occurrence of the title before
 		' EndMark, so earlier mentions of the same words are passed over.
-		Dim TextBox As TextBox = FindVisualChildByName(Of TextBox)(HelpView, "FindTextBox")
-		If Not IsNothing(TextBox) Then
-			TextBox.Text = EndMark
+		Dim FindBox As TextBox = FindVisualChildByName(Of TextBox)(HelpView, "FindTextBox")
+		If Not IsNothing(FindBox) Then
+			FindBox.Text = EndMark
 		End If
 
 		' The find box and its buttons are looked up by name inside the DocumentViewer's visual
@@ -430,8 +430,8 @@ Err_:
 
 		' The title is swapped in only after Find Next has run on EndMark; changing this order
 		' would search forward for the title instead of backward from the end.
-		If Not IsNothing(TextBox) Then
-			TextBox.Text = Title
+		If Not IsNothing(FindBox) Then
+			FindBox.Text = EntryTitle
 		End If
 
 		Dim FindPrevious As Button = FindVisualChildByName(Of Button)(HelpView, "FindPreviousButton")
