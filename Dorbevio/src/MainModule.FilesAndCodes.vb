@@ -5,7 +5,7 @@ Imports System.Windows
 Partial Module MainModule
 
     Public Function CallsExport() As Integer
-        Dim SelectID, LastCallID, LastMvID, CurrentMvID, test As Integer
+        Dim SelectID, SkippedErrors, LastMvID, CurrentMvID, test As Integer
         Dim newdbfile, provider, source, destination As String
         Dim ccmdbuild, mmobuild As OleDbCommandBuilder
         Dim conNew As OleDbConnection
@@ -46,12 +46,12 @@ Partial Module MainModule
         source = "Data Source = " & newdbfile & ";Persist Security Info=True;Jet OLEDB:Database Password=" & DataPwd
         conNew = New OleDbConnection
         conNew.ConnectionString = provider & source
-        ' LastCallID is -1 only while the file is being opened and while the results are written.
+        ' SkippedErrors is -1 only while the file is being opened and while the results are written.
         ' An error at those points reports failure and returns 0. Any other error adds one and
         ' resumes at the next statement.
-        LastCallID = -1
+        SkippedErrors = -1
         conNew.Open()
-        LastCallID = 0
+        SkippedErrors = 0
         'Copy selected calls from current database to call export database
         sql = "SELECT * FROM Calls;"
         ccmdapt = New OleDbDataAdapter(sql, conNew)
@@ -92,21 +92,21 @@ Partial Module MainModule
         Next k
         ' The return value is the number of errors skipped while copying, not the number of calls
         ' exported.
-        RowCount = LastCallID
-        LastCallID = -1
+        RowCount = SkippedErrors
+        SkippedErrors = -1
         ' Calls are written before their moves.
         ccmdapt.Update(ccmdset, "CustomCalls")
         mmoapt.Update(addmvset, "Moves")
         conNew.Close()
         Return RowCount
 Exch:
-        If LastCallID = -1 Then
+        If SkippedErrors = -1 Then
             Msg = "Could not create new file for exporting Custom Calls."
             Main.CallMessage(1, 2, 2, "Export Custom Calls", "")
             If conNew IsNot Nothing Then conNew.Close()
             Return 0
         Else
-            LastCallID = LastCallID + 1
+            SkippedErrors = SkippedErrors + 1
         End If
         Resume Next
     End Function
