@@ -40,8 +40,8 @@ Partial Module MainModule
 
     Public Function ExMacroC(CmdStr As String, Stp As Integer) As Integer
 
-        Dim DensNo As Boolean
-        Dim Step1 As Integer, Step1B As Integer, Step1Rad As Single
+        Dim OwnCentre As Boolean
+        Dim FromX As Integer, FromY As Integer, Step1Rad As Single
         Dim Step2 As Single
         Dim i As Integer, j As Integer, dvecx As Integer
         Dim sx() As Integer, sy() As Integer
@@ -70,20 +70,20 @@ Partial Module MainModule
         StepJump = Math.Abs(dvecx) / CmdLen
         Select Case Len(CmdStr)
             Case 6
-                DensNo = False
+                OwnCentre = False
             Case 17
-                DensNo = True
+                OwnCentre = True
         End Select
 
         Step0 = MacStep
 
         For i = 0 To DcNum
             If ShellAct(i) = True Then
-                Step1 = ExFrames(Step0, i, 0)
-                Step1B = ExFrames(Step0, i, 1)
+                FromX = ExFrames(Step0, i, 0)
+                FromY = ExFrames(Step0, i, 1)
                 tst(i) = ExFrames(Step0, i, 2)
 
-                If DensNo = True Then
+                If OwnCentre = True Then
                     RadSpc(i) = Mid(CmdStr, 5, 4)
                     Step1Rad = Mid(CmdStr, 9, 6)
                     ' With Step1Rad 0 the centre lies RadSpc ahead of the dancer. Facing 0 puts it
@@ -92,20 +92,20 @@ Partial Module MainModule
                     Select Case tst(i)
                         Case 0 To 7
                             Rad = tst(i) / 16 * Math.PI - Step1Rad
-                            sx(i) = CInt(Int(Step1 + RadSpc(i) * Math.Sin(Rad) * -1)) + 300
-                            sy(i) = CInt(Int(Step1B + RadSpc(i) * Math.Cos(Rad) * -1)) + 300
+                            sx(i) = CInt(Int(FromX + RadSpc(i) * Math.Sin(Rad) * -1)) + 300
+                            sy(i) = CInt(Int(FromY + RadSpc(i) * Math.Cos(Rad) * -1)) + 300
                         Case 8 To 15
                             Rad = (tst(i) - 8) / 16 * Math.PI - Step1Rad
-                            sx(i) = CInt(Int(Step1 + RadSpc(i) * Math.Cos(Rad) * -1)) + 300
-                            sy(i) = CInt(Int(Step1B + RadSpc(i) * Math.Sin(Rad))) + 300
+                            sx(i) = CInt(Int(FromX + RadSpc(i) * Math.Cos(Rad) * -1)) + 300
+                            sy(i) = CInt(Int(FromY + RadSpc(i) * Math.Sin(Rad))) + 300
                         Case 16 To 23
                             Rad = (tst(i) - 16) / 16 * Math.PI - Step1Rad
-                            sx(i) = CInt(Int(Step1 + RadSpc(i) * Math.Sin(Rad))) + 300
-                            sy(i) = CInt(Int(Step1B + RadSpc(i) * Math.Cos(Rad))) + 300
+                            sx(i) = CInt(Int(FromX + RadSpc(i) * Math.Sin(Rad))) + 300
+                            sy(i) = CInt(Int(FromY + RadSpc(i) * Math.Cos(Rad))) + 300
                         Case 24 To 31
                             Rad = (tst(i) - 24) / 16 * Math.PI - Step1Rad
-                            sx(i) = CInt(Int(Step1 + RadSpc(i) * Math.Cos(Rad))) + 300
-                            sy(i) = CInt(Int(Step1B + RadSpc(i) * Math.Sin(Rad) * -1)) + 300
+                            sx(i) = CInt(Int(FromX + RadSpc(i) * Math.Cos(Rad))) + 300
+                            sy(i) = CInt(Int(FromY + RadSpc(i) * Math.Sin(Rad) * -1)) + 300
                     End Select
                 Else
                     Select Case DcNum
@@ -120,8 +120,8 @@ Partial Module MainModule
 
                 dvec(i) = tst(i)
 
-                ddx = sx(i) - Step1 - 300
-                ddy = sy(i) - Step1B - 300
+                ddx = sx(i) - FromX - 300
+                ddy = sy(i) - FromY - 300
 
                 ' RadSpc now holds the true distance to the centre, replacing the parsed spacing.
                 ' The fixed-centre branch needs this as well.
@@ -352,9 +352,9 @@ ExMacroOver:
         Dim DistX() As Single, DistY() As Single, DistW() As Single
         Dim DirDir As Integer, StepJump As Integer
         Dim Dist As Single, TstA As Single, Step1Dir As Single
-        Dim Step0 As Integer, Step2 As Integer
+        Dim Step0 As Integer, FromY As Integer
         Dim Step2B As Single, Step2A As Single, Cradius As Integer, i As Integer, j As Integer
-        Dim OldDir() As Integer, dvec() As Integer, Stp2 As Integer
+        Dim OldDir() As Integer, dvec() As Integer, FromX As Integer
         Dim dd As Integer, tst As Single
 
         ReDim OldDir(DcNum)
@@ -385,8 +385,8 @@ ExMacroOver:
         Step0 = MacStep
         For i = 0 To DcNum
             If ShellAct(i) = True Then
-                Stp2 = ExFrames(Step0, i, 0)
-                Step2 = ExFrames(Step0, i, 1)
+                FromX = ExFrames(Step0, i, 0)
+                FromY = ExFrames(Step0, i, 1)
                 OldDir(i) = ExFrames(Step0, i, 2)
                 dvec(i) = OldDir(i)
                 ' Facing becomes an angle running the other way: facing 8 gives 1.5π, and facing 0
@@ -399,29 +399,29 @@ ExMacroOver:
                 ' sin DistW) times Cradius, plus the 300 offset.
                 Select Case DistW(i)
                     Case 0
-                        DistX(i) = Stp2 - Math.Cos(DistW(i)) * Cradius + 300
-                        DistY(i) = Step2 + 300
+                        DistX(i) = FromX - Math.Cos(DistW(i)) * Cradius + 300
+                        DistY(i) = FromY + 300
                     Case Is < Math.PI * 0.5
-                        DistX(i) = Stp2 - Math.Cos(DistW(i)) * Cradius + 300
-                        DistY(i) = Step2 - Math.Sin(DistW(i)) * Cradius + 300
+                        DistX(i) = FromX - Math.Cos(DistW(i)) * Cradius + 300
+                        DistY(i) = FromY - Math.Sin(DistW(i)) * Cradius + 300
                     Case Math.PI * 0.5
-                        DistX(i) = Stp2 + 300
-                        DistY(i) = Step2 - Math.Sin(DistW(i)) * Cradius + 300
+                        DistX(i) = FromX + 300
+                        DistY(i) = FromY - Math.Sin(DistW(i)) * Cradius + 300
                     Case Is < Math.PI
-                        DistX(i) = Stp2 - Math.Cos(DistW(i)) * Cradius + 300
-                        DistY(i) = Step2 - Math.Sin(DistW(i)) * Cradius + 300
+                        DistX(i) = FromX - Math.Cos(DistW(i)) * Cradius + 300
+                        DistY(i) = FromY - Math.Sin(DistW(i)) * Cradius + 300
                     Case Math.PI
-                        DistX(i) = Stp2 + Math.Cos(DistW(i)) * Cradius + 300
-                        DistY(i) = Step2 + 300
+                        DistX(i) = FromX + Math.Cos(DistW(i)) * Cradius + 300
+                        DistY(i) = FromY + 300
                     Case Is < Math.PI * 1.5
-                        DistX(i) = Stp2 - Math.Cos(DistW(i)) * Cradius + 300
-                        DistY(i) = Step2 - Math.Sin(DistW(i)) * Cradius + 300
+                        DistX(i) = FromX - Math.Cos(DistW(i)) * Cradius + 300
+                        DistY(i) = FromY - Math.Sin(DistW(i)) * Cradius + 300
                     Case Math.PI * 1.5
-                        DistX(i) = Stp2 + 300
-                        DistY(i) = Step2 + Math.Sin(DistW(i)) * Cradius + 300
+                        DistX(i) = FromX + 300
+                        DistY(i) = FromY + Math.Sin(DistW(i)) * Cradius + 300
                     Case Is < 2 * Math.PI
-                        DistX(i) = Stp2 - Math.Cos(DistW(i)) * Cradius + 300
-                        DistY(i) = Step2 - Math.Sin(DistW(i)) * Cradius + 300
+                        DistX(i) = FromX - Math.Cos(DistW(i)) * Cradius + 300
+                        DistY(i) = FromY - Math.Sin(DistW(i)) * Cradius + 300
                 End Select
             End If
         Next
