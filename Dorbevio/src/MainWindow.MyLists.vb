@@ -43,7 +43,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Function MyFiles(ByVal mode As Integer) As Boolean
-        Dim myitem As String = ""
+        Dim FilePattern As String = ""
         Dim filespec As String = CRTDIR & "Archive"
 
         Dim Nme As String = ""
@@ -53,23 +53,23 @@ Partial Public Class MainWindow
         Dim i As Integer
         Dim Test As Boolean
         Dim List As New List(Of String)
-        Dim UpSearch As String = ""
+        Dim ListType As String = ""
         Sel = 0
         On Error Resume Next
         IsLoad = True
         Select Case mode
             Case 1
-                myitem = "*.ccl"
+                FilePattern = "*.ccl"
                 ListName = MyCalls
-                UpSearch = "Call List"
+                ListType = "Call List"
                 ComMyArrs.Visibility = Windows.Visibility.Hidden
                 OptMyCalls.IsChecked = True
                 OptMyForms.IsChecked = False
                 GrdMyCalls.Background = Brushes.AliceBlue
             Case 2
-                myitem = "*.cfl"
+                FilePattern = "*.cfl"
                 ListName = MyForms
-                UpSearch = "Formation List"
+                ListType = "Formation List"
                 If ComMyArrs.Items.Count < 1 Then
                     ComMyArrs.Items.Add(New ListItem(6, "", "ALL ARR"))
                     ComMyArrs.Items.Add(New ListItem(4, "", "NO BOY/GIRL"))
@@ -84,7 +84,7 @@ Partial Public Class MainWindow
         ComMyLists.Items.Clear()
         If My.Computer.FileSystem.DirectoryExists(filespec) Then
             For Each foundFile As String In My.Computer.FileSystem.GetFiles _
-                (filespec, FileIO.SearchOption.SearchTopLevelOnly, myitem)
+                (filespec, FileIO.SearchOption.SearchTopLevelOnly, FilePattern)
                 Lst = BaseFile.ReadBaseFile(foundFile)
                 ' Takes the name after the directory and its separator, drops the four-character
                 ' extension and pads it to 30. Example: "Archive\Basic.ccl" gives "Basic" plus 25
@@ -100,7 +100,7 @@ Partial Public Class MainWindow
             Case 0
                 Msg = ""
                 If ListName <> "" Then Msg = "'" & ListName & "' has not been found in the archive." & vbCrLf & vbCrLf
-                Msg = Msg & "Do you want to start a new " & UpSearch & "?"
+                Msg = Msg & "Do you want to start a new " & ListType & "?"
                 CallMessage(2, 12, 4, "New List", "")
                 If MsgCode = 3 Then Return False
                 Select Case mode
@@ -418,17 +418,17 @@ Partial Public Class MainWindow
         ' 1000 means no row limit. If the "TO" row is not found it stays 1000, so "TO" then
         ' behaves like "ALL".
         Dim Call1 As Integer = 1000
-        Dim Msg As String = ""
+        Dim ToUid As String = ""
 
         ChkBx = New CheckBox
         On Error Resume Next
         ' Suppresses MyChecked while ticks are set here.
         IsLoad = True
         If mode = 999 Then
-            Msg = StckMyCalls.Tag.ToString
+            ToUid = StckMyCalls.Tag.ToString
             For i = 1 To LstMy.Items.Count - 1
                 ChkBx = CType(CType(LstMy.Items(i), ListBoxItem).Content, CheckBox)
-                If ChkBx.Uid = Msg Then
+                If ChkBx.Uid = ToUid Then
                     Call1 = i
                     Exit For
                 End If
@@ -526,9 +526,9 @@ Partial Public Class MainWindow
     ''' nothing worth applying: no name, a failed length check, or an abandoned new list.
     ''' </summary>
     Private Function MySaveList(ByVal mode As Integer) As Integer
-        Dim Filespec, listname As String
-        Filespec = ""
-        Dim Extension As String = ""
+        Dim FileExt, listname As String
+        FileExt = ""
+        Dim ListType As String = ""
         listname = ""
         Dim TestList As String
         On Error Resume Next
@@ -567,13 +567,13 @@ Partial Public Class MainWindow
                 End If
                 Select Case CurrentMode
                     Case 1
-                        Filespec = "ccl"
-                        Extension = "Call List"
+                        FileExt = "ccl"
+                        ListType = "Call List"
                     Case 2
-                        Filespec = "cfl"
-                        Extension = "Formation List"
+                        FileExt = "cfl"
+                        ListType = "Formation List"
                 End Select
-                SaveFile(Filespec, Extension, listname, TestList, True)
+                SaveFile(FileExt, ListType, listname, TestList, True)
                 ' Keeps the item's stored list in step with what was written.
                 CType(ComMyLists.Items(ComMyLists.SelectedIndex), ListItem).ListItemTag = TestList
                 BtMySave.Background = Brushes.LightGray
