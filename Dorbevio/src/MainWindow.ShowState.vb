@@ -22,7 +22,7 @@ Partial Public Class MainWindow
     Sub ShowState(ByVal Mode As Integer, ByVal Reset As Integer)
         Dim V As String
         Dim V1 As Integer
-        Dim ChildDir As Integer
+        Dim ChildType As Integer
         Dim ChildNum() As Integer = New Integer(8) {}
         Dim XStr As String
         Dim Index, Adj, Temp As Integer
@@ -32,7 +32,7 @@ Partial Public Class MainWindow
         Dim V3 As String = ""
         Dim SqForm As Integer
         Dim cDataSet As New DataSet
-        Dim DGroup, ChildStr As String
+        Dim Sql, ChildStr As String
         Dim FormCmd As OleDbDataAdapter
         On Error GoTo L0
         SqForm = SquForm
@@ -40,8 +40,8 @@ Partial Public Class MainWindow
 
 
         CLabGen7.Background = Brushes.LightYellow
-        DGroup = "SELECT * FROM Formations WHERE FormID = ?;"
-        FormCmd = New OleDb.OleDbDataAdapter(DGroup, Connection)
+        Sql = "SELECT * FROM Formations WHERE FormID = ?;"
+        FormCmd = New OleDb.OleDbDataAdapter(Sql, Connection)
         FormCmd.SelectCommand.Parameters.AddWithValue("@FormID", SqForm)
         FormCmd.Fill(cDataSet, "Forms")
 
@@ -107,8 +107,8 @@ Partial Public Class MainWindow
         ' position order. The first two of each type get a NameLab mark.
         For V1 = 1 To 8
 
-            ChildDir = ChildArr(V1)
-            Select Case ChildDir
+            ChildType = ChildArr(V1)
+            Select Case ChildType
                 Case 1
                     Index = Index + 1
                     ChildNum(V1) = Mid(NSequ, Index, 1)
@@ -246,7 +246,7 @@ L0:
         Dim FCmd As OleDbDataAdapter
         Dim cDataSet As New DataSet
         Dim Lab As Label
-        Dim DGroup As String
+        Dim Sql As String
         Dim Arang As String = ""
         ReDim LabHei(6)
         ReDim LabCode(6)
@@ -254,9 +254,9 @@ L0:
         On Error Resume Next
         ' FormID 0 or a missing row returns False without touching labels or arrays.
         If FormID = 0 Then Return False
-        DGroup = "SELECT FormID, ArrCode, Rev, Asym FROM Formations WHERE FormID = ?;"
+        Sql = "SELECT FormID, ArrCode, Rev, Asym FROM Formations WHERE FormID = ?;"
 
-        FCmd = New OleDb.OleDbDataAdapter(DGroup, Connection)
+        FCmd = New OleDb.OleDbDataAdapter(Sql, Connection)
         FCmd.SelectCommand.Parameters.AddWithValue("@FormID", FormID)
         FCmd.Fill(cDataSet, "Forms")
 
