@@ -30,7 +30,7 @@ Partial Public Class MainWindow
         Dim Adp As OleDbDataAdapter
         Dim DTS As DataSet
         Dim F As Integer
-        Dim Grid As String
+        Dim Sql As String
 
         ReDim ANum(10)
 
@@ -40,9 +40,9 @@ Partial Public Class MainWindow
         ' FormID, is skipped and the method never raises to its caller.
         On Error GoTo ErrHandler
         'get all information for this formation in the Formations table
-        Grid = "SELECT * FROM Formations WHERE FormID = ?;"
+        Sql = "SELECT * FROM Formations WHERE FormID = ?;"
         'get the information and set it up in the DataSet with the "Forms" table
-        Adp = New OleDbDataAdapter(Grid, Connection)
+        Adp = New OleDbDataAdapter(Sql, Connection)
         Adp.SelectCommand.Parameters.AddWithValue("FormID", FormID)
         Adp.Fill(DTS, "Forms")
         'and the active tags at this time
@@ -350,7 +350,7 @@ ErrHandler:
         Dim DTS As DataSet
         Dim F As Integer
         Dim Col As Integer
-        Dim CCol, MyGrid2 As String
+        Dim CCol, Sql As String
         Dim Place As Integer
         Dim WTag As Integer
 
@@ -387,23 +387,23 @@ ErrHandler:
 
         DTS = New DataSet
 
-        'setup the Grid string
-        MyGrid2 = ""
+        'setup the SQL string
+        Sql = ""
         ' Square formations read check-out columns 25 to 27 and home column 28. Hex formations
         ' read columns 28 to 30 and home column 31. Any other HexMode value shows nothing.
         Select Case HexMode
             Case -1
-                MyGrid2 = "SELECT * FROM Formations WHERE FormID = ?;"
+                Sql = "SELECT * FROM Formations WHERE FormID = ?;"
                 F = 24
             Case 0, 1
-                MyGrid2 = "SELECT * FROM HexForms WHERE FormID = ?;"
+                Sql = "SELECT * FROM HexForms WHERE FormID = ?;"
                 F = 27
             Case Else
                 Exit Sub
         End Select
 
         'get the information and set it up in the DataSet with the "Forms" table
-        Adp = New OleDbDataAdapter(MyGrid2, Connection)
+        Adp = New OleDbDataAdapter(Sql, Connection)
         Adp.SelectCommand.Parameters.AddWithValue("FormID", FormID)
         Adp.Fill(DTS, "Forms")
         CCol = ""
