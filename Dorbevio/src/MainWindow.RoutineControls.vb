@@ -456,7 +456,7 @@ L0:         Rand = Math.Floor(ComFGroups.Items.Count * Rnd()) : ItemID = CType(C
 
     Private Sub LstRoutine_SelectionChanged(sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles LstRoutine.SelectionChanged
 
-        Dim LineNum As Integer, FTmp As Integer, FormStr As String = "", Fasr As String = "", Lin As Integer
+        Dim LineNum As Integer, FTmp As Integer, FormStr As String = "", SavedState As String = "", Lin As Integer
 
         On Error Resume Next
 
@@ -494,12 +494,12 @@ L0:         Rand = Math.Floor(ComFGroups.Items.Count * Rnd()) : ItemID = CType(C
             ' scroll.
             If FTmp = 0 Or FTmp = 997 Then DrawScroll.Maximum = 0 : DDDWindow.DDDScroll.Maximum = 0 : GoTo L1
             If Lin > 1 And Lin < LstRoutine.Items.Count - 2 And GrdExplore.Visibility <> Visibility.Visible And FlowNum = -1 Then
-                ' MState is saved in Fasr before RevRout and put back afterwards, so the formation
-                ' on display is unchanged.
-                Fasr = MState : RevSilent = True : RevRout()
+                ' MState is saved in SavedState before RevRout and put back afterwards, so the
+                ' formation on display is unchanged.
+                SavedState = MState : RevSilent = True : RevRout()
                 IsLoad = True  ' without this line the zero position gets confused with the last position
                 LstRoutine.SelectedIndex = Lin : DrawScroll.Value = 0 : IsLoad = False ' and this line fixes the problem
-                MState = Fasr : RevSilent = False : RMode = 0 ' what was originally illustrated ' RMode = 0 = Illustrating formation
+                MState = SavedState : RevSilent = False : RMode = 0 ' what was originally illustrated ' RMode = 0 = Illustrating formation
             End If
         End If
 ' The last two rows are not calls, so they get no scroll range.
