@@ -380,7 +380,7 @@ RejCall:
     ''' </summary>
     Private Function GetSpeakFromRoutine(ByVal LInd As Integer) As String
 
-        Dim GenNum As Integer, RejCall As Integer, ActS As String, SeqPos As String, GetMan As String
+        Dim GenNum As Integer, SpeakForm As Integer, ActS As String, SeqPos As String, GetMan As String
 
         GetMan = ""
         ActS = ""
@@ -405,10 +405,10 @@ RejCall:
                     'IF CUE IS MAN THEN SPEAK CURRENT SETUP IN DANCERS
                     GetMan = LstRoutine.Items(LInd + 1).ListItemTag.ToString
                     GenNum = Mid(GetMan, 1, 3)
-                    ' REJCALL HOLDS THE FORM NUMBER FOR GETSPEAK, NOT AN ERROR FLAG.
-                    RejCall = Mid(GetMan, 5, 3)
+                    ' POSITIONS 5-7 HOLD THE FORM NUMBER FOR GETSPEAK.
+                    SpeakForm = Mid(GetMan, 5, 3)
                     ActS = Mid(GetMan, 8, 4)
-                    Return GetSpeak(GenNum, RejCall, ActS)
+                    Return GetSpeak(GenNum, SpeakForm, ActS)
                 End If
 
             Case Else
@@ -423,9 +423,9 @@ RejCall:
                 GetMan = LstRoutine.Items(LInd).ListItemTag.ToString
                 GenNum = Mid(GetMan, 1, 3)
                 'RUN SPEAK FROM GETMAN CALL INFO
-                RejCall = Mid(GetMan, 5, 3)
+                SpeakForm = Mid(GetMan, 5, 3)
                 ActS = Mid(GetMan, 8, 4)
-                Return GetSpeak(GenNum, RejCall, ActS)
+                Return GetSpeak(GenNum, SpeakForm, ActS)
             Case "Z" 'SELECTED DANCERS
                 If Mid(SeqPos, 5, 1) = 4 Then
                     'ORIGINAL CALL CHANGED SO RUN SPEAK ROUTINE BASED ON THAT
