@@ -8,7 +8,7 @@ Partial Public Class MainWindow
     Inherits System.Windows.Window
 
 #Region "--------------- Declarations and Methods -------------------------------"
-    Private _isRefreshing As Boolean
+    Private _voiceWasOn As Boolean
 
 
     Private Sub RoutClear()
@@ -120,7 +120,7 @@ Partial Public Class MainWindow
                 End If
         End Select
         ' With no formation number found, row 0 keeps the text "UNKNOWN FORMATION".
-        If MT = 0 Then GoTo ZXA
+        If MT = 0 Then GoTo SetFormRow
 
         Select Case HexMode
             Case -1
@@ -129,10 +129,10 @@ Partial Public Class MainWindow
                 SN = GetFormName(MT, True)
         End Select
         SN = Trim(Mid(SN, 1, 20)) & " " & Trim(Mid(SN, 21, 20))
-ZXA:
+SetFormRow:
         CType(Me.LstRoutine.Items(0), ListItem).ListItemNme = SN
 
-        If SA <> "" Then GoTo ZXB
+        If SA <> "" Then GoTo SetArrRow
         Select Case YV
             Case 1
                 Z = CInt(Mid(Act, 8, 1))
@@ -152,7 +152,7 @@ ZXA:
                         ' Values below 10 are arrangement indexes that can be named directly.
                         If Z < 10 Then
                             SA = Space(3) & GetArrName(Z) & "  ARR."
-                            GoTo ZXB
+                            GoTo SetArrRow
                         End If
                 End Select
                 SX = YRegNme(Z, 3)
@@ -172,7 +172,7 @@ ZXA:
                         Next Y
                 End Select
         End Select
-ZXB:
+SetArrRow:
         ' If nothing matched, the row falls back to a fixed label instead of staying blank.
         If SA = "" Then SA = "  UNKNOWN ARR."
         CType(Me.LstRoutine.Items(1), ListItem).ListItemNme = SA
@@ -196,7 +196,7 @@ ZXB:
         Dim SA As String
 
         SA = ""
-        On Error GoTo ZXA
+        On Error GoTo ErrHandler
         If Exec > 0 Or RMode > 0 Or MRun = True Or MLoad = True Then Exit Sub
 
         SA = CType(LstRoutine.Items(0), ListItem).ListItemNme.ToString
@@ -215,7 +215,7 @@ ZXB:
 
         VBeep(4)
         Exit Sub
-ZXA:
+ErrHandler:
         Resume Next
     End Sub
 
@@ -346,7 +346,7 @@ ZXA:
                 MRun = False
                 HexMRun = False
                 If AutoMode = 0 Then GetShadows("")
-                If _isRefreshing = True Then VoiceModule.ToWinVoice("pausefalse")
+                If _voiceWasOn = True Then VoiceModule.ToWinVoice("pausefalse")
                 BordMStop.BorderBrush = Brushes.Transparent
                 If Chat = 2 Then
                     SpeedScroll.Value = 58
@@ -364,13 +364,13 @@ ZXA:
                 GetShadows("ROFLB")
                 BordMStop.BorderBrush = Brushes.Tomato
 
-                ' _isRefreshing records whether voice was running before this pause, so stopping
+                ' _voiceWasOn records whether voice was running before this pause, so stopping
                 ' resumes it only in that case.
                 If VoiceLoaded = True Then
                     If Pause = True Then
-                        _isRefreshing = False
+                        _voiceWasOn = False
                     Else
-                        _isRefreshing = True
+                        _voiceWasOn = True
                     End If
                     VoiceModule.ToWinVoice("pausetrue")
                 End If
@@ -382,7 +382,7 @@ ZXA:
 
 
     Private Sub RoutTimer_Tick(sender As Object, e As EventArgs)
-        Dim SA As Integer
+        Dim RowInd As Integer
 
 
         On Error Resume Next
@@ -400,7 +400,7 @@ ZXA:
             ChatGet()
         End If
 
-        SA = (LstRoutine.SelectedIndex)
+        RowInd = (LstRoutine.SelectedIndex)
         If MStop = True Then
             ' A chat follower (Chat 2) ignores the local stop.
             If Chat < 2 Then
@@ -409,11 +409,11 @@ ZXA:
                     Player.BtDemo.Background = Brushes.LightGray
                 End If
                 SpkStep = 0
-                ' Setting SA to -1 sends the step into the stop branch below.
-                SA = -1
+                ' Setting RowInd to -1 sends the step into the stop branch below.
+                RowInd = -1
             End If
         End If
-        If SA < 0 Then
+        If RowInd < 0 Then
             RunOn(False)
             MLoad = False
             MStop = False
@@ -430,36 +430,36 @@ ZXA:
         ' Calls are spoken only when DSpeed is below 136.
         If ChkSpeakPlay.IsChecked = True And DSpeed < 136 Then
             If SpkStep = 0 Then
-                Synthesizer.SpeakAsync(GetSpeakFromRoutine(SA - 1))
+                Synthesizer.SpeakAsync(GetSpeakFromRoutine(RowInd - 1))
                 SpkStep = 1
             End If
-            SpkTxt = GetSpeakFromRoutine(SA)
+            SpkTxt = GetSpeakFromRoutine(RowInd)
 
             ' Estimates how many ticks the next call's speech lasts. For example, 45 characters at
             ' DSpeed 60 gives 45/9*1000/(60000/60/5) = 5000/200 = 25.
             SpkStep = Len(SpkTxt) / 9 * 1000 / (60000 / DSpeed / 5)
         End If
 
-        LstRoutine.ScrollIntoView(LstRoutine.Items(SA + 1))
+        LstRoutine.ScrollIntoView(LstRoutine.Items(RowInd + 1))
 
         If HexMode = -1 Then
-            RunRoutine(SA - 1)
+            RunRoutine(RowInd - 1)
         Else
-            RoutFwd(SA)
+            RoutFwd(RowInd)
 
         End If
 
-        If SA < LstRoutine.Items.Count - 2 Then
+        If RowInd < LstRoutine.Items.Count - 2 Then
             '  do not call main selection_changed event when running or paused
 
             IsLoad = True
-            SA = (SA + 1)
+            RowInd = (RowInd + 1)
             ChatBlock = True
-            LstRoutine.SelectedIndex = SA
-            LbBeats.Content = GetRoutineBeats(SA)
-            If (LstRoutine.Items.Count - 4) > SA Then
-                LstRoutine.SelectedIndex = SA + 5
-                LstRoutine.SelectedIndex = SA
+            LstRoutine.SelectedIndex = RowInd
+            LbBeats.Content = GetRoutineBeats(RowInd)
+            If (LstRoutine.Items.Count - 4) > RowInd Then
+                LstRoutine.SelectedIndex = RowInd + 5
+                LstRoutine.SelectedIndex = RowInd
             End If
             ChatBlock = False
             IsLoad = False
@@ -471,11 +471,11 @@ ZXA:
             MStop = False
             LastActName = ""
             ' At the end of the list, the last run record becomes the current state.
-            MState = CType(LstRoutine.Items(SA - 1), ListItem).ListItemTag.ToString
+            MState = CType(LstRoutine.Items(RowInd - 1), ListItem).ListItemTag.ToString
             If HexMode = -1 Then
-                InitRoutine(SA - 1)
+                InitRoutine(RowInd - 1)
             Else
-                HexInitRoutine(SA - 1)
+                HexInitRoutine(RowInd - 1)
             End If
             MLoad = False
             If IsCustom = 2 Then CallEditor.TestFormations()
@@ -499,7 +499,7 @@ ZXA:
 
         ActC = ""
         RotPoint = ""
-        On Error GoTo ZXA
+        On Error GoTo ErrHandler
 
         ' Any GSwap other than 0 or 1 leaves RotPoint empty.
         Select Case GSwap
@@ -643,7 +643,7 @@ ZXA:
         End If
         Exit Function
 
-ZXA:
+ErrHandler:
         Resume Next
     End Function
 
