@@ -15,13 +15,13 @@ Partial Public Class MainWindow
         Dim Ds As DataSet
         Dim RowList() As DataRow
         Dim RowNum As Integer, RowCompare As Integer, RowNext As Integer, RowPrev As Integer
-        Dim SQL As String, ModList As String = "", WorkString As String = "", StringBuild As String, Modstring As String
+        Dim SQL As String, RowTag As String = "", WorkString As String = "", StringBuild As String, Modstring As String
         Dim Add As Boolean, RbStat As Integer
         Dim CustString As String, CtrlString As String
         If IsNotLicensed() Then Return True
         Add = False
         CustString = ""
-        ModList = ""
+        RowTag = ""
         WorkString = ""
         SQL = ""
         Ds = New DataSet
@@ -147,17 +147,17 @@ Partial Public Class MainWindow
         ' The first entry and the last two are never saved. Short tags or tags with "W" at
         ' position 4 get M (T in CPMode), 49-character tags get L, and all others get Z.
         For RowNum = 1 To LstRoutine.Items.Count - 3
-            ModList = DirectCast(LstRoutine.Items(RowNum), ListItem).ListItemTag
-            If Len(ModList) < 36 Or Mid(ModList, 4, 1) = "W" Then
+            RowTag = DirectCast(LstRoutine.Items(RowNum), ListItem).ListItemTag
+            If Len(RowTag) < 36 Or Mid(RowTag, 4, 1) = "W" Then
                 If CPMode Then
-                    StringBuild = "T" & ModList
+                    StringBuild = "T" & RowTag
                 Else
-                    StringBuild = "M" & ModList
+                    StringBuild = "M" & RowTag
                 End If
-            ElseIf Len(ModList) = 49 Then
-                StringBuild = "L" & ModList
+            ElseIf Len(RowTag) = 49 Then
+                StringBuild = "L" & RowTag
             Else
-                StringBuild = "Z" & ModList
+                StringBuild = "Z" & RowTag
             End If
             CustString = CustString & StringBuild
         Next
@@ -275,7 +275,7 @@ CleanUp:
 
     End Function
     Private Sub ModButtons(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        Dim ModID As Integer, I As Integer, RetVal As Boolean, HexCust As String = ""
+        Dim ModID As Integer, I As Integer, RetVal As Boolean, ChatText As String = ""
 
         On Error Resume Next
         Dim mnuName As String
@@ -295,16 +295,16 @@ CleanUp:
         If Chat = 2 Then
             ModID = ChatGetLInd()
             For I = 0 To LstModPreview.Items.Count - 1
-                HexCust = HexCust & "M" & DirectCast(LstModPreview.Items(I), ListItem).ListItemTag
+                ChatText = ChatText & "M" & DirectCast(LstModPreview.Items(I), ListItem).ListItemTag
             Next
             ' The layout is the user name padded to 15 characters, the ID as at least three digits
             ' (7 gives "007"), M-prefixed preview tags, and an "XYZ" terminator.
-            HexCust = UserName.PadRight(15) & Format(ModID, "000") & HexCust & "XYZ"
+            ChatText = UserName.PadRight(15) & Format(ModID, "000") & ChatText & "XYZ"
             Select Case Mid(mnuName, 6)
                 Case "Load", "Append"
-                    ChatSend("LLA" & HexCust)
+                    ChatSend("LLA" & ChatText)
                 Case "Insert"
-                    ChatSend("LLI" & HexCust)
+                    ChatSend("LLI" & ChatText)
             End Select
             Exit Sub
         End If
