@@ -30,9 +30,9 @@ Partial Public Class MainWindow
         Dim Temp As Integer
         Dim Temp2 As Integer
         Dim TempNum As Integer
-        Dim Swap As Integer
+        Dim LayerCode As Integer
         Dim Last As Boolean
-        Dim Diff As Integer
+        Dim CallID As Integer
         Dim HadOpt As Boolean
         Dim Inc As Boolean = True
         Dim Yes As Boolean
@@ -200,10 +200,10 @@ Partial Public Class MainWindow
             For SubStr = 1 To Len(ModCode) - 37
                 If Mid(ModCode, SubStr, 1) = "M" Then
                     If Not Mid(ModCode, SubStr + 4, 1) = "W" Then
-                        Diff = CInt(Mid(ModCode, SubStr + 1, 3))
+                        CallID = CInt(Mid(ModCode, SubStr + 1, 3))
 
-                        If CallArray(Diff).Fld1 > TempNum Then
-                            TempNum = CallArray(Diff).Fld1
+                        If CallArray(CallID).Fld1 > TempNum Then
+                            TempNum = CallArray(CallID).Fld1
                         End If
                     End If
                 End If
@@ -240,15 +240,15 @@ Partial Public Class MainWindow
                 End If
             End If
 
-            ' Swap is reset per row, so a null column 7 reads as 0.
-            Swap = 0
+            ' LayerCode is reset per row, so a null column 7 reads as 0.
+            LayerCode = 0
             If Not IsDBNull(Mdb.Tables("Mods").Rows(Temp)(7)) Then
-                Swap = CInt(Mdb.Tables("Mods").Rows(Temp)(7))
+                LayerCode = CInt(Mdb.Tables("Mods").Rows(Temp)(7))
             End If
 
             ' Codes 4 and 5 are the results stored below. A row is therefore classified on its
             ' first load, and after that only an unmarked optional modifier is recomputed.
-            If Swap < 3 Or HadOpt = True Then
+            If LayerCode < 3 Or HadOpt = True Then
 
                 For SubStr = 1 To Len(ModCode) - 37
 
@@ -268,11 +268,11 @@ Partial Public Class MainWindow
                                     Yes = True
                                 End If
 
-                                Diff = CInt(Mid(ModCode, SubStr + 1, 3))
+                                CallID = CInt(Mid(ModCode, SubStr + 1, 3))
 
                                 ' MOs do not set a particular array value
-                                If Diff < 900 Then
-                                    If CallArray(Diff).Fld10 > 0 Then
+                                If CallID < 900 Then
+                                    If CallArray(CallID).Fld10 > 0 Then
                                         Yes = True
                                     End If
                                 End If
