@@ -34,7 +34,7 @@ Partial Public Class MainWindow
         Dim CT As String = ""
         Dim i As Integer
         Dim SPLList As String = ""
-        Dim SPLStr As String = ""
+        Dim Sql As String = ""
         Dim GLab As Label = Nothing
         Dim CombID As Integer
 
@@ -126,10 +126,10 @@ Partial Public Class MainWindow
         Select Case HexMode
             ' HexMode 0 and 1 read the HexMoves table; all other modes read Moves. Column 1 is the
             ' CallID and column 3 the action string.
-            Case 0, 1 : SPLStr = "SELECT * FROM HexMoves WHERE FormID = " & FormID & " ORDER BY CallID ASC;"
-            Case Else : SPLStr = "SELECT * FROM Moves WHERE FormID = " & FormID & " ORDER BY CallID ASC;"
+            Case 0, 1 : Sql = "SELECT * FROM HexMoves WHERE FormID = " & FormID & " ORDER BY CallID ASC;"
+            Case Else : Sql = "SELECT * FROM Moves WHERE FormID = " & FormID & " ORDER BY CallID ASC;"
         End Select
-        AdpMoves = New OleDbDataAdapter(SPLStr, Connection)
+        AdpMoves = New OleDbDataAdapter(Sql, Connection)
         AdpMoves.Fill(dsMoves, "Moves")
         GrdVar.Visibility = Windows.Visibility.Hidden
         For i = 0 To dsMoves.Tables("Moves").Rows.Count - 1
@@ -222,14 +222,14 @@ ErrorHandler:
         'sets background color and tag of labels based on CallID, FormID and Result
         'adds calls to keylist, custom and extra lists as appropriate
 
-        Dim ZResult1 As Integer
+        Dim MFormMvID As Integer
         Dim ZResult2 As Integer
         Dim CatID As Integer
         Dim AltFm As Integer
         Dim HasAlts As Boolean
         Dim NumAlts As Integer
         Dim AltID As Integer
-        Dim ZCall As String = ""
+        Dim MFormMove As String = ""
         Dim ZCheck As Boolean
         Dim CombID As Integer
         Dim CallName As String = ""
@@ -246,10 +246,10 @@ ErrorHandler:
         ' Result.
         If ZMode = 3 AndAlso ZCheck Then 'filter calls based on whether the action is possible from a secondary formation in a Plus-Type Zcall
             If Not MForm = ZForm Then 
-                ZResult1 = CallID * 1000 + MForm
-                ZCall = GetMove(ZResult1)
-                If ZCall = "" Then Exit Sub
-                ZResult2 = CheckActs(ZResult1, ZCall, True, False)
+                MFormMvID = CallID * 1000 + MForm
+                MFormMove = GetMove(MFormMvID)
+                If MFormMove = "" Then Exit Sub
+                ZResult2 = CheckActs(MFormMvID, MFormMove, True, False)
                 If Not ZResult2 = Result Then Exit Sub
             End If
         End If
@@ -405,7 +405,7 @@ ErrorHandler:
         Dim dsMoves As New DataSet
         Dim GLab As Label = Nothing
         Dim CT As String
-        Dim SPLStr As String = ""
+        Dim Sql As String = ""
 
         On Error Resume Next
 
@@ -423,8 +423,8 @@ ErrorHandler:
             GLab.Tag = CStr(i)
         Next
         If HexMode > -1 Then Exit Sub
-        SPLStr = "SELECT * FROM Moves WHERE FormID = " & FormID & " AND CallID > 980 AND CallID < 987 ORDER BY CallID ASC;"
-        AdpMoves = New OleDbDataAdapter(SPLStr, Connection)
+        Sql = "SELECT * FROM Moves WHERE FormID = " & FormID & " AND CallID > 980 AND CallID < 987 ORDER BY CallID ASC;"
+        AdpMoves = New OleDbDataAdapter(Sql, Connection)
         AdpMoves.Fill(dsMoves, "Moves")
         For i = 0 To dsMoves.Tables("Moves").Rows.Count - 1
             CT = dsMoves.Tables("Moves").Rows(i).Item(3).ToString
