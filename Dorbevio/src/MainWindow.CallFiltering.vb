@@ -148,7 +148,7 @@ Partial Public Class MainWindow
         'True if First Call in Event (on Floor)
 
         Dim I As Integer
-        Dim MvCallID As Integer
+        Dim ToForm As Integer
 
         Dim MvCode As String = ""
         Dim WCCode As String = ""
@@ -156,8 +156,8 @@ Partial Public Class MainWindow
         Dim ZCode As String
         Dim XSequenceCount As Integer
 
-        Dim XSeq As Integer
-        Dim Z As Integer
+        Dim CallID As Integer
+        Dim FromForm As Integer
         Dim ZCnt As Integer
         Dim LCnt As Integer
         Dim FiltZone As String = ""
@@ -181,10 +181,10 @@ Partial Public Class MainWindow
                 MvCode = CTCode
         End Select
 
-        ' MvID packs the sequence number above its last three digits; e.g. 518042 gives XSeq 518
-        ' and Z 42.
-        XSeq = CInt(Int(MvID / 1000))
-        Z = MvID - XSeq * 1000
+        ' MvID packs the CallID above the formation in its last three digits; e.g. 518042 gives
+        ' CallID 518 and FromForm 42.
+        CallID = CInt(Int(MvID / 1000))
+        FromForm = MvID - CallID * 1000
 
         ' With Auto mode and Standard checked, MFlag stays False.
         If AutoMode > 0 And AutoOptStandard.IsChecked Then
@@ -193,9 +193,9 @@ Partial Public Class MainWindow
             'on Floor, call is available only if marked for Global Filters?
             For ZCnt = 2 To 4
                 ' The loop exits at the first enabled group among 2-4. So MFlag depends only on
-                ' whether any of them is on and on XSeq.
+                ' whether any of them is on and on CallID.
                 If Mid(CallGroups, ZCnt, 1) = "1" Then
-                    Select Case XSeq
+                    Select Case CallID
                         Case 35, 38, 42, 122 To 129, 180, 372, 517, 550
                             MFlag = True
                         Case 23, 14, 15, 178, 440, 445
@@ -221,34 +221,34 @@ Partial Public Class MainWindow
                     ' With fewer than 10 chars after the X, nothing is checked.
                     For CPFrom = LCnt + 10 To Len(Move)
                         If Mid(Move, CPFrom, 1) = "X" Or CPFrom = Len(Move) Then
-                            If Not CPMoveFiltered(Z, Mid(Move, LCnt, CPFrom - LCnt + 1)) Then GoTo NextLCnt
+                            If Not CPMoveFiltered(FromForm, Mid(Move, LCnt, CPFrom - LCnt + 1)) Then GoTo NextLCnt
                             Exit For
                         End If
                     Next CPFrom
                 End If
 
-                MvCallID = CInt(Mid(Move, LCnt + 5, 3))
+                ToForm = CInt(Mid(Move, LCnt + 5, 3))
 
                 ' MyFlag is a field reset for each act, so after return it reflects the last act
                 ' examined.
                 MyFlag = False
-                If ChkMyCalls.IsChecked And Not CallArray(XSeq).Fld11 Then
+                If ChkMyCalls.IsChecked And Not CallArray(CallID).Fld11 Then
                     MyFlag = True
                     If OptMyHide.IsChecked Then Continue For
                 End If
                 If Not CPMode And Mid(Move, LCnt + 2, 3) = "300" Then
-                    Select Case XSeq
+                    Select Case CallID
                         Case 7, 8, 168, 171, 190, 465
                             Continue For
                     End Select
                 End If
-                If MvCallID = 999 Or MvCallID = 0 Then
+                If ToForm = 999 Or ToForm = 0 Then
                     If Not SPLMode Then Continue For
                 End If
                 'if Called form Leader's   Form
                 If ChkMyForms.IsChecked Then
-                    ' MyFormsList must be exactly 301 chars. Chars 1-300 are flags indexed by call
-                    ' ID, and char 301 is the digit threshold.
+                    ' MyFormsList must be exactly 301 chars. Chars 1-300 are flags indexed by
+                    ' formation ID, and char 301 is the digit threshold.
                     If Len(MyFormsList) = 301 Then
                         ' if called form is further than current form, is marked as MyForm
                         FrUBall = CInt(Mid(Move, LCnt + 6, 1))
@@ -256,7 +256,7 @@ Partial Public Class MainWindow
                             MyFlag = True
                         End If
 
-                        If Mid(MyFormsList, MvCallID, 1) = "0" Then
+                        If Mid(MyFormsList, ToForm, 1) = "0" Then
                             MyFlag = True
                         End If
                     End If
@@ -357,10 +357,10 @@ NextLCnt:
 
                 ' one sequence exists
                 If CPMode Then
-                    ' The result depends on which side of group 5 the from call Z and the last
-                    ' act's call ID fall: 44, 42, 22 or 24.
-                    Dim GroupFrom As Integer = GetFGroup(Z, False)
-                    Dim GroupTo As Integer = GetFGroup(MvCallID, False)
+                    ' The result depends on which side of group 5 the formation groups of FromForm
+                    ' and of the last act's ToForm fall: 44, 42, 22 or 24.
+                    Dim GroupFrom As Integer = GetFGroup(FromForm, False)
+                    Dim GroupTo As Integer = GetFGroup(ToForm, False)
 
                     Select Case GroupFrom
                         Case Is > 5
