@@ -62,7 +62,6 @@ Partial Public Class MainWindow
     End Sub
     Public Sub StackOnOff(ByVal Mode As Boolean)
 
-        Const _IsOn = True
         Select Case Mode
 
             Case Is = False
@@ -72,7 +71,7 @@ Partial Public Class MainWindow
                 BtStackNext.Visibility = Windows.Visibility.Visible
                 BtClearStack.Visibility = Windows.Visibility.Visible
                 StackTimer.Stop()
-            Case Is = _IsOn
+            Case True
                 StackOn = True
                 LbStack.Background = ColGreen.Background
                 LbStack.ToolTip = "CLICK TO STACK COMMANDS"

@@ -414,8 +414,6 @@ E0:
     End Sub
 
     Private Sub MyListChecks(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim boo As Boolean = True
-
         On Error Resume Next
         Dim Chk As CheckBox = CType(e.OriginalSource, CheckBox)
         Dim tstr As String = ""
@@ -430,9 +428,9 @@ E0:
                             Case 0
                                 MyClose(0)
                                 ChkMyCalls.Background = Brushes.White
-                            ' Case boo matches a MyFiles result equal to True, which compares as
+                            ' Case True matches a MyFiles result equal to True, which compares as
                             ' -1. Other nonzero results change nothing.
-                            Case boo
+                            Case True
                                 MyApplyList(1)
                                 ChkMyCalls.Background = Brushes.Plum
                         End Select
@@ -445,7 +443,7 @@ E0:
                             Case 0
                                 MyClose(0)
                                 ChkMyForms.Background = Brushes.White
-                            Case boo
+                            Case True
                                 MyApplyList(2)
                                 ChkMyForms.Background = Brushes.Plum
                         End Select

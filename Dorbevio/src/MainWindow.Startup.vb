@@ -339,14 +339,12 @@ Partial Public Class MainWindow
         End
     End Function
     Public Sub PrgOn(ByVal Mode As Boolean)
-        Dim Wait As Boolean = True
         On Error Resume Next
         Select Case Mode
             Case False
                 Cursor = System.Windows.Input.Cursors.Arrow
-            ' Wait is simply the constant True used as a case label: True shows the wait
-            ' cursor and False the arrow.
-            Case Wait
+            ' True shows the wait cursor and False the arrow.
+            Case True
                 Cursor = System.Windows.Input.Cursors.Wait
         End Select
     End Sub
