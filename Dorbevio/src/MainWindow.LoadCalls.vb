@@ -71,8 +71,8 @@ Partial Public Class MainWindow
         End Select
     End Sub
     Public Sub LoadCallArray()
-        Dim Ti As Integer, bar As Integer, Crow As Integer, qstr As String, L As Integer, y As Integer, selstr As String
-        Dim ds As New DataSet, tstr As String = "", boo As Boolean
+        Dim Ti As Integer, ColNum As Integer, Crow As Integer, qstr As String, L As Integer, y As Integer, selstr As String
+        Dim ds As New DataSet, tstr As String = ""
         Dim Adapter As OleDbDataAdapter
         'rem  open and load Calls array and Listboxes
         On Error GoTo E0
@@ -98,10 +98,9 @@ Partial Public Class MainWindow
             If HexMode = True And CType(ds.Tables("Calls").Rows(L).Item(9), Integer) = 2 Then Continue For
             Crow = CType(ds.Tables("Calls").Rows(L).Item(0), Integer)
             Ti = CType(ds.Tables("Calls").Rows(L).Item(1), Integer)
-            boo = True
             ' When checked, the listed CallIDs take group 1 or 3 instead of their stored CGroup.
             ' This changes which tables, labels and short-list entries they reach.
-            If ChkOldProg.IsChecked = boo Then
+            If ChkOldProg.IsChecked = True Then
                 Select Case Crow
                     Case 47, 49, 50, 63 To 65, 97 To 100, 105, 109, 134, 185, 205, 338, 448, 521
                         Ti = 1
@@ -180,17 +179,17 @@ Partial Public Class MainWindow
                     ' four digits, so CallID 42 ends in "0042" and the ID is always the last four
                     ' characters while CallIDs stay below 10000.
                     If CBool(ds.Tables("Calls").Rows(L).Item(7)) Then LongList.Add(Trim(ds.Tables("Calls").Rows(L).Item(6).ToString).PadRight(50) & Format(Crow, "0000"))
-                    For bar = 8 To 18
+                    For ColNum = 8 To 18
                         ' Only column 8 (Voice1) and columns 14 to 18 (Voice2 to Voice6) pass;
                         ' columns 9 to 13 are not call names.
-                        If Not (bar = 8 Or bar > 13) Then Continue For
+                        If Not (ColNum = 8 Or ColNum > 13) Then Continue For
                         ' A database null arrives as DBNull rather than Nothing, and its ToString
                         ' is empty, so the empty-string check below is what drops it.
-                        If IsNothing(ds.Tables("Calls").Rows(L).Item(bar)) Then Continue For
-                        tstr = ds.Tables("Calls").Rows(L).Item(bar).ToString
+                        If IsNothing(ds.Tables("Calls").Rows(L).Item(ColNum)) Then Continue For
+                        tstr = ds.Tables("Calls").Rows(L).Item(ColNum).ToString
                         If tstr = "" Then Continue For
-                        LongList.Add(Trim(ds.Tables("Calls").Rows(L).Item(bar).ToString).PadRight(50) & Format(Crow, "0000"))
-                    Next bar
+                        LongList.Add(Trim(ds.Tables("Calls").Rows(L).Item(ColNum).ToString).PadRight(50) & Format(Crow, "0000"))
+                    Next ColNum
             End Select
         Next L
         LongList.Sort()
