@@ -529,9 +529,9 @@ Lbl:
         Dim LCall As String
         Dim ID As Integer
         Dim Id1 As Integer
-        Dim Dummy As String
+        Dim BeatText As String
 
-        Dummy = ""
+        BeatText = ""
         LCall = ""
         ' Saved so the routine selection can be restored when the move fails.
         Dim LItem As Integer = LstRoutine.SelectedIndex
@@ -628,16 +628,16 @@ Lbl:
                 End If
             End If
 
-            Dummy = CallArray.Item(Id1).Fld5
+            BeatText = CallArray.Item(Id1).Fld5
             ' An empty value gives 0 beats, a two-character value is the beat count itself, and
             ' anything longer is resolved per formation.
-            Select Case Len(Dummy)
+            Select Case Len(BeatText)
                 Case 0
                     CrtBeats = 0
                 Case 2
-                    CrtBeats = Dummy
+                    CrtBeats = BeatText
                 Case Else
-                    CrtBeats = GetBeatsByForm(Dummy, ID, CrtGroup)
+                    CrtBeats = GetBeatsByForm(BeatText, ID, CrtGroup)
             End Select
 
             If FlowCheck = False And MLoad = False And MRun = False And RMode <> 1 Then
