@@ -99,15 +99,15 @@ NameExists:
         ' Doesn't handle names as alternate set doesn't include them
 
         Dim I As Integer
-        ' This local Msg hides the shared Msg used with CallMessage, so building the clipboard
-        ' text here leaves any pending message text alone.
-        Dim Msg As String = ""
+        ' The clipboard text is built apart from the shared Msg used with CallMessage, so any
+        ' pending message text is left alone.
+        Dim ClipText As String = ""
 
         On Error Resume Next
 
         Select Case Mode
-            Case 0 : Msg = "LIST OF ALL VOICE COMMANDS FOR ACTIVES, INCLUDING ALIAS" & vbCrLf & vbCrLf
-            Case 1 : Msg = "LIST OF ALL VOICE COMMANDS FOR CALLS, INCLUDING ALIAS" & vbCrLf & vbCrLf
+            Case 0 : ClipText = "LIST OF ALL VOICE COMMANDS FOR ACTIVES, INCLUDING ALIAS" & vbCrLf & vbCrLf
+            Case 1 : ClipText = "LIST OF ALL VOICE COMMANDS FOR CALLS, INCLUDING ALIAS" & vbCrLf & vbCrLf
         End Select
 
         For I = 0 To LongList.Count - 1
@@ -117,13 +117,13 @@ NameExists:
             ' For example, an entry ending in "1020" goes only into the calls list (Mode 1).
             Select Case CInt(Mid$(LongList(I), 51, 4))
                 Case Is < 1100
-                    If Mode = 1 Then Msg &= LCase(Trim$(Mid$(LongList(I), 1, 50))) & vbCrLf
+                    If Mode = 1 Then ClipText &= LCase(Trim$(Mid$(LongList(I), 1, 50))) & vbCrLf
                 Case Else
-                    If Mode = 0 Then Msg &= LCase(Trim$(Mid$(LongList(I), 1, 50))) & vbCrLf
+                    If Mode = 0 Then ClipText &= LCase(Trim$(Mid$(LongList(I), 1, 50))) & vbCrLf
             End Select
         Next
 
-        Clipboard.SetText(Msg)
+        Clipboard.SetText(ClipText)
 
         VBeep(4)
 
@@ -146,8 +146,8 @@ NameExists:
         Dim Selection As String
         Dim SquCurrentGroup As Integer, SquFirstGroup As Integer, SquFirstForm As Integer
         Dim QxLead As Integer
-        Dim CurSquGroup As Integer
-        Dim FirstPass As Boolean
+        Dim TeachPos As Integer
+        Dim KeepCall As Boolean
         Dim SubFilter As String
         Dim FilterText As String
         Dim CopyText As String
@@ -196,8 +196,8 @@ NameExists:
                 ' Calls with no teaching position, or one below 1, are left out of the teaching
                 ' order entirely.
                 If IsDBNull(KTempDS.Tables("Calls").Rows(Index).Item(2)) = True Then Continue For
-                CurSquGroup = CInt(KTempDS.Tables("Calls").Rows(Index).Item(2))
-                If CurSquGroup < 1 Then Continue For
+                TeachPos = CInt(KTempDS.Tables("Calls").Rows(Index).Item(2))
+                If TeachPos < 1 Then Continue For
                 ' CallGroups holds one flag character per group. For example, with "1100", groups
                 ' 3 and 4 are skipped.
                 If Mid(CallGroups, CGroup, 1) <> "1" Then Continue For
@@ -369,14 +369,14 @@ NameExists:
                 'Use SquForm if requested
                 If SquFirstForm > 0 And SquFirstForm <> CurrentForm Then Continue For
                 'Check for Formations in Selection
-                FirstPass = True
+                KeepCall = True
                 If MyFormsOnly = True Then
                     ' MyFormsList holds one flag character per form ID. A "0" at the starting form
                     ' drops the move. An ID past the string's end gives "", which does not drop
                     ' it.
                     If Mid$(MyFormsList, CurrentForm, 1) = "0" Then Continue For
                     'Followup call
-                    FirstPass = False
+                    KeepCall = False
                     ' The starting form is listed, but the call is kept only if one of the
                     ' formations it leads to is listed too.
                     Selection = QDS.Tables("Moves").Rows(Index).Item(2).ToString
@@ -386,14 +386,14 @@ NameExists:
                             ' a form ID. For example, an "X" at position 10 reads chars 15–17.
                             J = CInt(Mid$(Selection, LstInd + 5, 3))
                             If Mid$(MyFormsList, J, 1) = "1" Then
-                                FirstPass = True
+                                KeepCall = True
                                 Exit For
                             End If
                         End If
                     Next
                 End If
 
-                If FirstPass = True Then
+                If KeepCall = True Then
                     If ShortFill = True Then
                         CopyText = CallArray(CallID).Fld3.PadRight(14) & CallArray(CallID).Fld6
                     Else
