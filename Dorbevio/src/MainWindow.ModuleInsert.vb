@@ -21,7 +21,7 @@ Partial Public Class MainWindow
         Dim ModDet As String = ""
         Dim Det As String = ""
         Dim LastAnAct As String = ""
-        Dim ActLoop As String = ""
+        Dim Sql As String = ""
         Dim ModFormName As String
         Dim TagString As String = ""
         ModFormName = ""
@@ -47,8 +47,8 @@ Partial Public Class MainWindow
         If ModID = 0 Then
             ModDet = LstModPreview.Tag.ToString
         Else
-            ActLoop = "SELECT Name, Code, Text FROM Modules WHERE ModID = " & ModID & ";"
-            ModAdapter = New OleDbDataAdapter(ActLoop, Connection)
+            Sql = "SELECT Name, Code, Text FROM Modules WHERE ModID = " & ModID & ";"
+            ModAdapter = New OleDbDataAdapter(Sql, Connection)
             ModAdapter.Fill(FormDs, "Mods")
             ' Item(1) is the Code column of the query above.
             ModDet = FormDs.Tables("Mods").Rows(0).Item(1).ToString
@@ -447,7 +447,7 @@ L1:     Resume Next
     Private Sub CheckAfterInsert ()
 
         Dim LastA9 As String
-        Dim ActCallID,ModCallID,CorrInd As Integer
+        Dim ActCallID,FormID,CurForm As Integer
         Dim LastActCode As String = ""
         Dim LoopActCode As String = ""
         Dim LoopA9 As String = ""
@@ -464,7 +464,7 @@ L1:     Resume Next
         ' The first entry holds the tag of the state before the first remaining call.
         LoopActCode = CType(AppList.Items(0), ListItem).ListItemTag
 
-        ModCallID = CInt(Mid(LoopActCode,5,3))
+        FormID = CInt(Mid(LoopActCode,5,3))
         ActCallID = CInt(Mid(LoopActCode,1,3))
         LoopA9 = CInt(Mid(LoopActCode, 8, 1)) 'first char
         LastA9 = Mid(LoopActCode, 9, 3) 'next 3 chars
@@ -474,10 +474,10 @@ L1:     Resume Next
         ' AppForm is 0 except after mode 4; then the cut point's formation is used, and the action
         ' comes from the last routine row, or from MState when that row has no tag.
         If AppForm = 0 Then
-            CorrInd = SquForm
+            CurForm = SquForm
             LastActCode = Mid(ActCode, 1, 1)
         Else
-            CorrInd = AppForm
+            CurForm = AppForm
             LastA9str = CType(LstRoutine.Items.Item(LstRoutine.Items.Count-1), ListItem).ListItemTag
             If LastA9str = "" Then LastA9str = MState
             LastActCode = Mid(LastA9str,8,1)
@@ -485,7 +485,7 @@ L1:     Resume Next
 
         ' The formation must match; the action must then be 1, match the current action, or be
         ' exempt through e.
-        If ModCallID = CorrInd Then
+        If FormID = CurForm Then
 
             If LoopA9 = CStr(1) _
                 Or LoopA9 = LastActCode _
@@ -535,7 +535,7 @@ L1:     Resume Next
         Dim Put As String = ""
         Dim ActName As String = ""
         Dim ThisAct As String = ""
-        Dim ActCallID, ModCallID, ActNum, L As Integer
+        Dim ActCallID, FormID, ActNum, L As Integer
 
         On Error GoTo L2
 
@@ -565,11 +565,11 @@ L1:     Resume Next
                 If MAppIns > 0 Then
 
                     Put = CType(AppList.Items.Item(L), ListItem).ListItemTag.ToString
-                    ModCallID = CInt(Mid(Put, 5, 3))
-                    GetActives (ModCallID)
+                    FormID = CInt(Mid(Put, 5, 3))
+                    GetActives (FormID)
                     ThisAct = Mid(Put, 8, 4)
                     SetActsFromCode (ThisAct)
-                    ActCode = GetActCode (ModCallID)
+                    ActCode = GetActCode (FormID)
                     ActCallID = CInt(Mid(Put, 1, 3))
 
                     Select Case ActCallID
