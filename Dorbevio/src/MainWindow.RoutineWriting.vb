@@ -19,8 +19,8 @@ Partial Public Class MainWindow
     Public Sub WriteRoutine(ByVal MvID As Integer, ByVal Code As String)
         'subroutine called when routine has been updated
 
-        Dim ctrl, runup As Boolean
-        Dim ExCrt, WriteInd, num, ypo, MShInd As Integer
+        Dim ctrl, UseAsymTag As Boolean
+        Dim ExCrt, WriteInd, num, MaxItems, MShInd As Integer
         Dim PrevAct As String
         Dim MvTag As String = ""
         Dim MvName As String = ""
@@ -61,7 +61,7 @@ Partial Public Class MainWindow
                 ' from SetRoutine(MvID, 1).
                 ctrl = YBlock Or Mid(CallArray(ExCrt).Fld3, 1, 1) = "#"
                 If ctrl Then
-                    runup = True
+                    UseAsymTag = True
                 End If
                 If ZMode > 0 And ZMode < 5 Then
                     LastActName = ""
@@ -90,7 +90,7 @@ Partial Public Class MainWindow
                 End If
                 Select Case ZMode
                     Case 0
-                        Select Case runup 'Creates MvTag according to z mode (BA Z=0)
+                        Select Case UseAsymTag 'Creates MvTag according to z mode (BA Z=0)
                             Case False
                                 If SPLMode Then
                                     MvTag = SPLSetRoutine(ExCrt)
@@ -203,17 +203,17 @@ FixList:   '-------------------------------------Return Calls
             End If
         End If
         If Chat = 0 Then
-            ypo = 196
+            MaxItems = 196
         Else
-            ypo = 50
+            MaxItems = 50
         End If
         ' Only one item is removed per call. The cap of 196 (50 with Chat) holds because each call
         ' adds at most one item.
-        If LstRoutine.Items.Count > ypo Then
+        If LstRoutine.Items.Count > MaxItems Then
             LstRoutine.Items.RemoveAt(0)
             If FlowInd > 0 Then
                 ' A positive FlowInd is pinned to the last index under the cap.
-                FlowInd = ypo - 1
+                FlowInd = MaxItems - 1
             End If
         End If
 
