@@ -46,9 +46,9 @@ Partial Public Class MainWindow
         If RevSilent Then Exit Sub
         If HexMode = -1 And ZMode > 0 Then
             Select Case ZMode
-                Case 1 : FormID = ZForm
-                Case 2 : FormID = MForm
-                Case 3 : FormID = ZForm : IsArky = False
+                Case CallMode.ZRot : FormID = ZForm
+                Case CallMode.MRot : FormID = MForm
+                Case CallMode.CSpl : FormID = ZForm : IsArky = False
                 Case Else : FormID = SquForm
             End Select
         Else

@@ -48,7 +48,7 @@ Partial Public Class MainWindow
                     GoTo FixList
                 End If
             End If
-            ctrl = (ZMode = 3 And CMCall > 0)
+            ctrl = (ZMode = CallMode.CSpl And CMCall > 0)
             If ctrl Then
                 ' The tag is the three-digit thousands part of MvID plus Code, so MvID 12345 with
                 ' Code "X" gives "012X".
@@ -108,13 +108,13 @@ Partial Public Class MainWindow
                         End If
                         MShInd = 0
                         Select Case ZMode 'Sets up Mvshell for A or B (mass indicator)
-                            Case 1
+                            Case CallMode.ZRot
                                 For num = 1 To 8
                                     If ZShell(num) > 0 Then
                                         MShInd = MShInd + Val(Mid(ZShell(num), 1, 1))
                                     End If
                                 Next
-                            Case 2
+                            Case CallMode.MRot
                                 For num = 1 To 8
                                     If MShell(num) > 0 Then
                                         MShInd = MShInd + Val(Mid(MShell(num), 1, 1))
@@ -162,11 +162,11 @@ FixList:   '-------------------------------------Return Calls
             End If
         Else   'Adds [A] [B] [M] before move name according to zmode
             Select Case ZMode
-                Case 1
+                Case CallMode.ZRot
                     MvName = "[" & ZPlane & "A] " & MvName
-                Case 2
+                Case CallMode.MRot
                     MvName = "[" & ZPlane & "B] " & MvName
-                Case 3
+                Case CallMode.CSpl
                     MvName = "[" & ZPlane & "M] " & MvName
             End Select
         End If
