@@ -33,7 +33,7 @@ Partial Public Class MainWindow
         Dim MvID As Integer
         Dim FormNo As Integer
         Dim LVLForm As Boolean
-        Dim _isLoaded, _hasFocus As Boolean
+        Dim IsFlipped, IsRoll As Boolean
         Dim ActTurn(8), ActFace(8), ExFace(8) As Integer
         Dim TurnDir(8), ExX(8), ExY(8) As Integer
 
@@ -43,8 +43,8 @@ Partial Public Class MainWindow
         Dim Ds As New DataSet
         Dim Adp As OleDbDataAdapter
 
-        Dim Advanced As Boolean = False
-        Dim Frst As Integer
+        Dim EndApplied As Boolean = False
+        Dim NewFace As Integer
         Dim ExDir As Integer
         Dim TBase As Integer
         Dim MagCode As String = ""
@@ -128,7 +128,7 @@ Partial Public Class MainWindow
                     End If
                 End If
                 '--------------TURN FOR LVLU, CT, AND ROLLS --------------------
-                _isLoaded = False
+                IsFlipped = False
                 For i = 1 To 8
                     ' VTag packs dancer and facing: e.g. 312 is dancer 3 facing 12. Frame 273
                     ' is scratch space for the relative turn worked out below.
@@ -144,7 +144,7 @@ Partial Public Class MainWindow
                 End If
 
 LVLUcode:      'START OF LVL, CT, U SECTION
-                _hasFocus = False
+                IsRoll = False
 
                 FormNo = 0
                 ' A "1" in the fourth digit of DcrCheck switches to couple pairing; an
@@ -196,7 +196,7 @@ LVLUcode:      'START OF LVL, CT, U SECTION
                                 DcrCode = DcrCode + DcrCode
                                 FormNo = Mid(Turn, 10, 3)
                                 If FormNo > 0 Then LVLForm = True
-                                _hasFocus = True
+                                IsRoll = True
                                 GoTo X10
                             End If
                         Else
@@ -221,7 +221,7 @@ LVLUcode:      'START OF LVL, CT, U SECTION
                         DcrCode = DcrCode + DcrCode
                         FormNo = Mid(Turn, 10, 3)
                         If FormNo > 0 Then LVLForm = True
-                        _hasFocus = True
+                        IsRoll = True
                     End If
                     GoTo X10
                 End If
@@ -273,7 +273,7 @@ NotActT:
                     Case 6          'ACT CT
                         DcrCode = AnalyzeTurnCT(True)
                     Case 7          'ROLL  (Active)   Default = active 3s or All dancers
-                        _hasFocus = True
+                        IsRoll = True
                         DcrCode = GetRoll
                 End Select
                 If DcrCode = "" Or Val(DcrCode) = 0 Then GoTo EndFormDirect
@@ -285,7 +285,7 @@ X10:
                         ' the roll digits are used directly, skipping the CPMode restriction.
                         If ActChanged = True Then
                             If LVLForm = False Then FormNo = 0
-                            _isLoaded = False
+                            IsFlipped = False
                         Else
                             Turn = DcrCode
                             GoTo X11
@@ -330,16 +330,16 @@ X11:
                     If ActTurn(i) > 0 Then              'if active
                         ' Facing runs 0 to 31 in 32 steps, so 8 is a quarter turn and 16 a
                         ' half; e.g. facing 28 with code 1 gives 36, which wraps to 4.
-                        Frst = ExFrames(273, i, 2)
+                        NewFace = ExFrames(273, i, 2)
                         Select Case Val(Mid(DcrCode, i, 1))
-                            Case 1 : Frst = Frst + 8
-                            Case 2 : Frst = Frst - 8
-                            Case 3 : Frst = Frst + 16
-                            Case 4 : Frst = Frst - 16
+                            Case 1 : NewFace = NewFace + 8
+                            Case 2 : NewFace = NewFace - 8
+                            Case 3 : NewFace = NewFace + 16
+                            Case 4 : NewFace = NewFace - 16
                         End Select
-                        If Frst > 31 Then Frst = Frst - 32
-                        If Frst < 0 Then Frst = Frst + 32
-                        ExFrames(273, i, 2) = Frst
+                        If NewFace > 31 Then NewFace = NewFace - 32
+                        If NewFace < 0 Then NewFace = NewFace + 32
+                        ExFrames(273, i, 2) = NewFace
                     End If
                 Next
                 ' These modes only need the turn string, passed back in Msg, without building
@@ -355,7 +355,7 @@ FindTurnX:        'START OF SIMPLE TURN  - - - - - - - - - - - - - -
 
             OrientTolerance = False
             FlipCode = -1
-            NewForm = FindForm(FormID, _hasFocus, FormNo, UseWay, id)
+            NewForm = FindForm(FormID, IsRoll, FormNo, UseWay, id)
             If NewForm = "" Then GoTo EndFormDirect
 
             FormNo = Mid(NewForm, 1, 3)
@@ -412,7 +412,7 @@ FindTurnX:        'START OF SIMPLE TURN  - - - - - - - - - - - - - -
             ' FlipCode stays -1 unless FindForm sets it, and that case falls through to
             ' failure.
             If FlipCode > -1 Then
-                If FlipCode = 1 Then _isLoaded = True
+                If FlipCode = 1 Then IsFlipped = True
                 If Not FormNo = 0 And Not NewForm = "" Then GoTo EndFormGood
             End If
 
@@ -432,7 +432,7 @@ EndFormDirect:
 EndFormGood:
         If CrtMode = 13 Or CrtMode = 11 Then
             ' A negative FormNo tells these callers the formation was flipped.
-            If _isLoaded = True Then FormNo = FormNo * -1
+            If IsFlipped = True Then FormNo = FormNo * -1
             Msg = NewForm
             Return FormNo
         End If
@@ -470,17 +470,17 @@ EndFormGood:
                     If ActTurn(i) > 0 Then
                         Select Case ActTurn(i)
                             Case 1
-                                Frst = ExFrames(TBase - 1, i, 2) + 8 \ CallLen
+                                NewFace = ExFrames(TBase - 1, i, 2) + 8 \ CallLen
                             Case 3
-                                Frst = ExFrames(TBase - 1, i, 2) + 2
+                                NewFace = ExFrames(TBase - 1, i, 2) + 2
                             Case 2
-                                Frst = ExFrames(TBase - 1, i, 2) - 8 \ CallLen
+                                NewFace = ExFrames(TBase - 1, i, 2) - 8 \ CallLen
                             Case 4
-                                Frst = ExFrames(TBase - 1, i, 2) - 2
+                                NewFace = ExFrames(TBase - 1, i, 2) - 2
                         End Select
-                        If Frst > 31 Then Frst = Frst - 32
-                        If Frst < 0 Then Frst = Frst + 32
-                        ExFrames(TBase, i, 2) = Frst
+                        If NewFace > 31 Then NewFace = NewFace - 32
+                        If NewFace < 0 Then NewFace = NewFace + 32
+                        ExFrames(TBase, i, 2) = NewFace
                         ExFrames(TBase, i, 0) = ExFrames(TBase - 1, i, 0)
                         ExFrames(TBase, i, 1) = ExFrames(TBase - 1, i, 1)
                     End If
@@ -503,7 +503,7 @@ EndFormGood:
             ' 10.
             ActFace(i) = Mid(FormCode, 9, 2)
 
-            Select Case _isLoaded          'false if midline, wave, line call
+            Select Case IsFlipped          'false if midline, wave, line call
                 Case False
                     ExX(i) = Mid(FormCode, 1, 4)
                     ExY(i) = Mid(FormCode, 5, 4)
@@ -536,17 +536,17 @@ EndFormGood:
 
 SetOrients:
         If Val(NewForm) > 0 Then
-            ' Counts the four travel frames only when an end formation was applied; Advanced
+            ' Counts the four travel frames only when an end formation was applied; EndApplied
             ' later adds the matching flip macro.
             CallLen = CallLen + 4
-            Advanced = True
+            EndApplied = True
         End If
         '--------------End formation
         If OrientTolerance = False Then GoTo Ex18    'if end formation no ortho
         For i = 1 To 8                      'includes dancers starting at Arowd
             FormCode = Ds.Tables("Forms").Rows(0).Item(TurnDir(i)).ToString
             ExDir = Mid(FormCode, 9, 2)
-            If _isLoaded = True Then       'flipped form is 8 units different
+            If IsFlipped = True Then       'flipped form is 8 units different
                 ExDir = ExDir + 8
                 If ExDir > 31 Then ExDir = ExDir - 32
             End If
@@ -569,10 +569,10 @@ Ex18:
 EndFormGood2:
         ' Outside HexMode -1, only FormNo and FlipCode are reported; the move is not started.
         If Not HexMode = -1 Then
-            If _isLoaded = True Then FlipCode = 1 Else FlipCode = 0
+            If IsFlipped = True Then FlipCode = 1 Else FlipCode = 0
             Return FormNo
         End If
-        If _isLoaded = True Then Flipped = 1 Else Flipped = 0
+        If IsFlipped = True Then Flipped = 1 Else Flipped = 0
         EndForm = FormNo
 
         ' Builds one segment per dancer 1 to 4; e.g. a dancer at CDancer index 6 (folded to 2)
@@ -604,7 +604,7 @@ EndFormGood2:
                         Else
                             CustMoves = CustMoves + Arr
                         End If
-                        If Advanced = True Then
+                        If EndApplied = True Then
                             ' Joins the frame before travel and the final frame, each as
                             ' 4-digit X, 4-digit Y and 2-digit facing, 20 characters in all.
                             Flp = Format(ExFrames(CallLen - 4, j, 0), "0000") + Format(ExFrames(CallLen - 4, j, 1), "0000") + Format(ExFrames(CallLen - 4, j, 2), "00")
