@@ -22,11 +22,11 @@ Partial Public Class MainWindow
 
         Dim SqlComm As String = ""
         Dim SqlParams As New List(Of Object)
-        Dim StartBack() As Int32
-        ReDim StartBack(8)
-        Dim TempInd1() As Int32
-        Dim IsMirr() As Boolean
-        Dim IsIndex() As Boolean
+        Dim StoredX() As Int32
+        ReDim StoredX(8)
+        Dim MatchedTo() As Int32
+        Dim IsMatched() As Boolean
+        Dim IsClaimed() As Boolean
         Dim MatchInd As Int32
         Dim Count1 As Int32
         Dim IndCtr As Int32
@@ -34,11 +34,11 @@ Partial Public Class MainWindow
         Dim GotInd As Boolean
         Dim TempStr5 As String
         Dim TempInt9 As Int32
-        ReDim TempInd1(8)
-        Dim StartInd1() As Int32
-        ReDim StartInd1(8)
-        ReDim IsMirr(8)
-        ReDim IsIndex(8)
+        ReDim MatchedTo(8)
+        Dim StoredY() As Int32
+        ReDim StoredY(8)
+        ReDim IsMatched(8)
+        ReDim IsClaimed(8)
         Dim IndArr() As Int32
         ReDim IndArr(8)
         Dim NewForms As New List(Of String)
@@ -46,17 +46,17 @@ Partial Public Class MainWindow
         Dim StartKey As String = ""
         Dim ZCodes() As Int32
         ReDim ZCodes(8)
-        Dim ZIndArr() As Int32
-        ReDim ZIndArr(8)
+        Dim StoredFace() As Int32
+        ReDim StoredFace(8)
         Dim StartZ3 As String = ""
         Dim SearchID As Int32
         Dim GetNew As Int32
         Dim FieldInd As Int32
         Dim Tolerance1 As Int32
         Dim Tolerance2 As Int32
-        Dim CtyCtr As Int32
+        Dim RowFGroup As Int32
         Dim TempInt18 As Int32
-        Dim CtSplit As Int32
+        Dim StartSGroup As Int32
         Dim IsExcept As Boolean
         Dim CtEndID As Int32
         Dim CurInd As Int32
@@ -65,7 +65,7 @@ Partial Public Class MainWindow
         Dim CtDat As New DataSet
         Dim SqlSrc As String = ""
 
-        Dim FirstTry As Boolean
+        Dim IsTurned As Boolean
 
         On Error GoTo Err_Perform
 
@@ -80,24 +80,24 @@ Partial Public Class MainWindow
             Dim CtAdap As New OleDbDataAdapter(SqlSrc, Connection)
             CtAdap.SelectCommand.Parameters.AddWithValue("?", StartID)
             CtAdap.Fill(CtDat, "Forms")
-            CtSplit = CtDat.Tables("Forms").Rows(0).Item(0)
+            StartSGroup = CtDat.Tables("Forms").Rows(0).Item(0)
         Else
-            CtSplit = 0
+            StartSGroup = 0
         End If
 
 
 SearchLoop:
 
-        ' FirstTry starts False and flips from pass 2 on, so odd passes compare the formation as
+        ' IsTurned starts False and flips from pass 2 on, so odd passes compare the formation as
         ' stored and even passes in a quarter-turned frame. Passes 1-2 match exactly, 3-4 within
         ' 300 and 5-6 within 600.
         For SearchID = 1 To 6
             If SearchID > 1 Then
-                Select Case FirstTry
+                Select Case IsTurned
                     Case True
-                        FirstTry = False
+                        IsTurned = False
                     Case False
-                        FirstTry = True
+                        IsTurned = True
                 End Select
             End If
 
@@ -117,7 +117,7 @@ SearchLoop:
 
                     For Count1 = 1 To 8
 
-                        If FirstTry Then
+                        If IsTurned Then
                             TempInt9 = ExFrames(273, Count1, 2) - 8
                             If TempInt9 < 0 Then TempInt9 = TempInt9 + 32
                             ' Quarter-turn of a live dancer: x' = 4400 - y, y' = x, facing 8 of 32
@@ -150,7 +150,7 @@ SearchLoop:
                             TempInt9 = CInt(Mid(NewForms.Item(Count1), 1, 2)) + CInt(Mid(NewForms.Item(Count1), 3, 2)) + CInt(Mid(NewForms.Item(Count1), 5, 2))
                             TempStr2 = TempStr2 & Format(TempInt9, "000")
 
-                            Select Case FirstTry
+                            Select Case IsTurned
                                 Case False
                                     ' Facings of the first four sorted dancers (8 characters)
                                     ' become Key2 for passes 3-6. Each frame fills only its own
@@ -179,7 +179,7 @@ SearchLoop:
                         GoTo GetSplit
                     Else
 
-                        Select Case FirstTry
+                        Select Case IsTurned
                             Case False
                                 StartKey = TempStr4
                             Case True
@@ -187,18 +187,18 @@ SearchLoop:
                         End Select
 
 
-                        ' CtSplit 0 matches on the facing key alone, 2 and 10 on the group alone,
-                        ' and any other value on both.
-                        Select Case CtSplit
+                        ' StartSGroup 0 matches on the facing key alone, 2 and 10 on the group
+                        ' alone, and any other value on both.
+                        Select Case StartSGroup
                             Case 0
                                 ComparePart = "Key2 = ?;"
                                 SqlParams = New List(Of Object) From {StartKey}
                             Case 2, 10
                                 ComparePart = "SGroup = ?;"
-                                SqlParams = New List(Of Object) From {CStr(CtSplit)}
+                                SqlParams = New List(Of Object) From {CStr(StartSGroup)}
                             Case Else
                                 ComparePart = "SGroup = ? AND Key2 = ?;"
-                                SqlParams = New List(Of Object) From {CStr(CtSplit), StartKey}
+                                SqlParams = New List(Of Object) From {CStr(StartSGroup), StartKey}
                         End Select
 
                         SqlComm = "SELECT * FROM Formations WHERE " & ComparePart
@@ -271,14 +271,14 @@ GetSplit:
 
                     ' The exclusions below apply only to a free search.
                     If EndID = 0 Then
-                        CtyCtr = CInt(CtDat.Tables("Forms").Rows(IndeX).Item(29))
+                        RowFGroup = CInt(CtDat.Tables("Forms").Rows(IndeX).Item(29))
 
                         Select Case StartID
 
                             Case 26, 27
                                 Select Case TCode
                                     Case 1
-                                        Select Case CtyCtr
+                                        Select Case RowFGroup
                                             Case 7, 8, 11, 15
                                             Case Else : GoTo GetNextForm
                                         End Select
@@ -301,32 +301,32 @@ GetSplit:
                     For TempInt9 = 1 To 8
 
                         TempStr5 = CtDat.Tables("Forms").Rows(IndeX).Item(TempInt9).ToString
-                        Select Case FirstTry
+                        Select Case IsTurned
                             Case False
 
                                 ' Each dancer field is "XXXXYYYYFF": x, y, then a two-digit
                                 ' facing.
-                                ZIndArr(TempInt9) = CInt(Mid(TempStr5, 9, 2))
-                                StartBack(TempInt9) = CInt(Mid(TempStr5, 1, 4))
-                                StartInd1(TempInt9) = CInt(Mid(TempStr5, 5, 4))
+                                StoredFace(TempInt9) = CInt(Mid(TempStr5, 9, 2))
+                                StoredX(TempInt9) = CInt(Mid(TempStr5, 1, 4))
+                                StoredY(TempInt9) = CInt(Mid(TempStr5, 5, 4))
 
-                                ComparePart = Format(Int(StartBack(TempInt9) / 100), "00") & Format(Int(StartInd1(TempInt9) / 100), "00")
+                                ComparePart = Format(Int(StoredX(TempInt9) / 100), "00") & Format(Int(StoredY(TempInt9) / 100), "00")
 
                             Case True
                                 ' The turned frame rotates the stored dancer the opposite way to
                                 ' the live dancers: facing +8 wrapped, x' = y, y' = 4400 - x.
                                 ' Stored (1200, 2000, facing 4) becomes (2000, 3200, 12).
-                                ZIndArr(TempInt9) = CInt(Mid(TempStr5, 9, 2)) + 8
-                                If ZIndArr(TempInt9) > 31 Then ZIndArr(TempInt9) = ZIndArr(TempInt9) - 32
-                                StartBack(TempInt9) = CInt(Mid(TempStr5, 5, 4))
-                                StartInd1(TempInt9) = 5000 - CInt(Mid(TempStr5, 1, 4)) - 600
+                                StoredFace(TempInt9) = CInt(Mid(TempStr5, 9, 2)) + 8
+                                If StoredFace(TempInt9) > 31 Then StoredFace(TempInt9) = StoredFace(TempInt9) - 32
+                                StoredX(TempInt9) = CInt(Mid(TempStr5, 5, 4))
+                                StoredY(TempInt9) = 5000 - CInt(Mid(TempStr5, 1, 4)) - 600
 
 
                                 ' This undoes the turn, so the sort key is always in the stored
                                 ' frame. Stored (1200, 2000) gives "1220" in both branches. That
                                 ' keeps sorted place k here paired with sorted place k of the live
                                 ' dancers.
-                                ComparePart = Format(Int((4400 - StartInd1(TempInt9)) / 100), "00") & Format(Int(StartBack(TempInt9) / 100), "00")
+                                ComparePart = Format(Int((4400 - StoredY(TempInt9)) / 100), "00") & Format(Int(StoredX(TempInt9) / 100), "00")
 
                         End Select
 
@@ -344,9 +344,9 @@ GetSplit:
                         OrientTolerance = False
 
                         For Count1 = 1 To 8
-                            IsMirr(Count1) = False
-                            TempInd1(Count1) = 0
-                            IsIndex(Count1) = False
+                            IsMatched(Count1) = False
+                            MatchedTo(Count1) = 0
+                            IsClaimed(Count1) = False
                         Next Count1
 
                         ' Exact mode checks live dancers 1-4 only. Each claims a formation dancer
@@ -356,25 +356,25 @@ GetSplit:
 
                             For IndCtr = 1 To 8
 
-                                If IsIndex(IndCtr) Then
+                                If IsClaimed(IndCtr) Then
                                 Else
 
-                                    TempInt9 = Math.Abs(ExFrames(273, Count1, 2) - ZIndArr(IndCtr))
+                                    TempInt9 = Math.Abs(ExFrames(273, Count1, 2) - StoredFace(IndCtr))
 
                                     ' Facings match when within 3 of 32 steps either way, across
                                     ' the wrap: 30 against 1 differs by 29 and passes.
                                     If TempInt9 < 4 Or TempInt9 > 28 Then
-                                        If ExFrames(273, Count1, 0) = StartBack(IndCtr) Then
-                                            If ExFrames(273, Count1, 1) = StartInd1(IndCtr) Then
+                                        If ExFrames(273, Count1, 0) = StoredX(IndCtr) Then
+                                            If ExFrames(273, Count1, 1) = StoredY(IndCtr) Then
 
-                                                IsMirr(Count1) = True
-                                                TempInd1(Count1) = IndCtr
-                                                IsIndex(IndCtr) = True
+                                                IsMatched(Count1) = True
+                                                MatchedTo(Count1) = IndCtr
+                                                IsClaimed(IndCtr) = True
 
                                                 GetNew = IndCtr + 4
                                                 If GetNew > 8 Then GetNew = GetNew - 8
 
-                                                IsIndex(GetNew) = True
+                                                IsClaimed(GetNew) = True
 
                                                 If TempInt9 <> 0 Then
                                                     ' A match that needed facing slack sets
@@ -390,7 +390,7 @@ GetSplit:
                                 End If
                             Next
 
-                            If IsMirr(Count1) = False Then
+                            If IsMatched(Count1) = False Then
                                 ' One unmatched live dancer ends the whole exact pass, not just
                                 ' this row.
                                 GoTo GetNextSplit
@@ -401,7 +401,7 @@ GetOut1:
                         MatchInd = 0
 
                         For Count1 = 1 To 8
-                            If IsMirr(Count1) Then
+                            If IsMatched(Count1) Then
                                 MatchInd = MatchInd + 1
                             End If
                         Next
@@ -426,12 +426,12 @@ ChangeTol:
                         OrientTolerance = False
 
                         For Count1 = 1 To 8
-                            IsMirr(Count1) = False
-                            TempInd1(Count1) = 0
-                            IsIndex(Count1) = False
+                            IsMatched(Count1) = False
+                            MatchedTo(Count1) = 0
+                            IsClaimed(Count1) = False
                         Next Count1
 
-                        Select Case FirstTry
+                        Select Case IsTurned
                             Case False
 
                                 For Count1 = 1 To 8
@@ -462,25 +462,25 @@ ChangeTol:
                                         FieldInd = 8
                                     Else
                                         FormInd = IndArr(FieldInd)
-                                        If IsIndex(FormInd) Then GoTo MissEnd
+                                        If IsClaimed(FormInd) Then GoTo MissEnd
                                     End If
 
 
-                                    TempInt9 = Math.Abs(ExFrames(273, CurInd, 2) - ZIndArr(FormInd))
+                                    TempInt9 = Math.Abs(ExFrames(273, CurInd, 2) - StoredFace(FormInd))
 
                                     If TempInt9 < 4 Or TempInt9 > 28 Then
-                                        If ExFrames(273, CurInd, 0) >= StartBack(FormInd) - TempInt18 And ExFrames(273, CurInd, 0) <= StartBack(FormInd) + TempInt18 Then
-                                            If ExFrames(273, CurInd, 1) >= StartInd1(FormInd) - TempInt18 And ExFrames(273, CurInd, 1) <= StartInd1(FormInd) + TempInt18 Then
+                                        If ExFrames(273, CurInd, 0) >= StoredX(FormInd) - TempInt18 And ExFrames(273, CurInd, 0) <= StoredX(FormInd) + TempInt18 Then
+                                            If ExFrames(273, CurInd, 1) >= StoredY(FormInd) - TempInt18 And ExFrames(273, CurInd, 1) <= StoredY(FormInd) + TempInt18 Then
                                                 If TempInt18 > 0 Then
                                                     ' Beyond the square box, the summed x and y offsets
                                                     ' must not exceed Tolerance2. With 600, offsets of
                                                     ' 400 and 300 fail.
-                                                    If Math.Abs(ExFrames(273, CurInd, 0) - StartBack(FormInd)) + Math.Abs(ExFrames(273, CurInd, 1) - StartInd1(FormInd)) > Tolerance2 Then GoTo MissEnd
+                                                    If Math.Abs(ExFrames(273, CurInd, 0) - StoredX(FormInd)) + Math.Abs(ExFrames(273, CurInd, 1) - StoredY(FormInd)) > Tolerance2 Then GoTo MissEnd
                                                 End If
 
-                                                IsMirr(CurInd) = True
-                                                TempInd1(CurInd) = FormInd
-                                                IsIndex(FormInd) = True
+                                                IsMatched(CurInd) = True
+                                                MatchedTo(CurInd) = FormInd
+                                                IsClaimed(FormInd) = True
 
                                                 If TempInt9 <> 0 Then OrientTolerance = True
 
@@ -497,7 +497,7 @@ MissEnd:
 
                             ' In the free round, an unmatched live dancer rejects this row, or the
                             ' whole pass when EndID was given.
-                            If GotInd = False And IsMirr(CurInd) = False Then
+                            If GotInd = False And IsMatched(CurInd) = False Then
 
                                 If EndID > 0 Then
                                     GoTo GetNextSplit
@@ -512,7 +512,7 @@ GetMirror:
                         MatchInd = 0
 
                         For Count1 = 1 To 8
-                            If IsMirr(Count1) Then
+                            If IsMatched(Count1) Then
                                 MatchInd = MatchInd + 1
                             End If
                         Next
@@ -541,7 +541,7 @@ GetNextSplit:
         ' to 0 so exact matching runs first again.
         If EndID > 0 Then
             EndID = 0
-            FirstTry = False
+            IsTurned = False
             Tolerance1 = 0
             Tolerance2 = 600
             TempStr4 = ""
@@ -564,7 +564,7 @@ FoundFits:
         If Tolerance1 <> 0 Or CrtMode = 11 Or CrtMode = 13 Then
 
             For Count1 = 1 To 4
-                NewKey = NewKey & CStr(TempInd1(Count1))
+                NewKey = NewKey & CStr(MatchedTo(Count1))
             Next
         End If
 
@@ -572,7 +572,7 @@ FoundFits:
 
         ' FlipCode 1 means the match was found in the turned frame. FlipCode -1 with an empty
         ' result means none fitted.
-        Select Case FirstTry
+        Select Case IsTurned
             Case False
                 FlipCode = 0
             Case True
@@ -584,7 +584,7 @@ FoundFits:
         Exit Function
 Err_Perform:
         ' Any runtime error continues at the next statement. An empty lookup of the start
-        ' formation leaves CtSplit at 0.
+        ' formation leaves StartSGroup at 0.
         Resume Next
     End Function
 
@@ -689,13 +689,13 @@ Err_Perform:
     Public Function GetRoll() As String
 
         Dim BegVal() As Int32
-        Dim TempBeg() As Int32
-        Dim TempEnd() As Int32
+        Dim MirrOrder() As Int32
+        Dim ShapeOrder() As Int32
         Dim ZArr() As Int32
         Dim IndCt As Int32 = 8
         ReDim BegVal(12)
-        ReDim TempBeg(12)
-        ReDim TempEnd(12)
+        ReDim MirrOrder(12)
+        ReDim ShapeOrder(12)
         ReDim ZArr(12)
         GetRoll = ""
 
@@ -764,8 +764,8 @@ Err_Perform:
 
             GetRoll = GetRoll & CStr(ZArr(Count1))
             ' An id of 0 leaves that digit out of the regrouped arrays.
-            If ShapeIds(BegVal(Count1)) > 0 Then TempEnd(ShapeIds(BegVal(Count1))) = ZArr(Count1)
-            If MirrID(BegVal(Count1)) > 0 Then TempBeg(MirrID(BegVal(Count1))) = ZArr(Count1)
+            If ShapeIds(BegVal(Count1)) > 0 Then ShapeOrder(ShapeIds(BegVal(Count1))) = ZArr(Count1)
+            If MirrID(BegVal(Count1)) > 0 Then MirrOrder(MirrID(BegVal(Count1))) = ZArr(Count1)
         Next Count1
 
         ' For HexMode -1 and below, digits are reordered by ShapeIds, and ZMode 1-3 appends a
@@ -779,12 +779,12 @@ Err_Perform:
             GetRoll = ""
 
             For Count1 = 1 To IndCt
-                GetRoll = GetRoll & CStr(TempEnd(BegVal(Count1)))
+                GetRoll = GetRoll & CStr(ShapeOrder(BegVal(Count1)))
             Next Count1
 
             If ZMode > 0 And ZMode < 4 Then
                 For Count1 = 1 To IndCt
-                    GetRoll = GetRoll & CStr(TempBeg(BegVal(Count1)))
+                    GetRoll = GetRoll & CStr(MirrOrder(BegVal(Count1)))
                 Next Count1
             End If
         End If
