@@ -241,8 +241,6 @@ NextZ:
     Private Function AnalyzeTurnCT(Out As Boolean) As String
 
 
-        ' Assigning 1 to a Boolean gives True, so Case InOut below matches Out = True.
-        Dim InOut As Boolean = 1
         Dim X, Y, Z, W As Integer
         Dim X2 As Single
         Dim ST As Single
@@ -374,7 +372,7 @@ NextZ:
                             If Abs(X2) < Abs(Angle2) And Abs(X2) < Abs(ST) Then
                                 Temp(Z) = 2
                             End If
-                        Case InOut
+                        Case True
                             If Abs(ST) > Abs(Angle2) And Abs(ST) > Abs(X2) Then
                                 Temp(Z) = 1
                             End If
@@ -419,24 +417,24 @@ NextZ:
         Dim ExTemp(12) As Integer
         Dim EX(6) As Integer
         Dim DOut As Integer
-        Dim M, N, Temp1, Temp2 As Integer
+        Dim M, N, DancerCount, HalfCount As Integer
         Dim Rad As Single
 
         tstr = ""
-        ' Temp1 is the dancer count and Temp2 is half of it. Hex switches from 8 dancers to 12.
-        Temp1 = 8
-        Temp2 = 4
+        ' HalfCount is half of DancerCount. Hex switches from 8 dancers to 12.
+        DancerCount = 8
+        HalfCount = 4
         DOut = 1
 
         On Error Resume Next
 
         If Hex = True Then
-            Temp1 = 12
-            Temp2 = 6
+            DancerCount = 12
+            HalfCount = 6
             DOut = 2
         End If
 
-        For RUT = 1 To Temp1
+        For RUT = 1 To DancerCount
             ExTemp(RUT) = CInt(Mid(ActStr, RUT, 1))
         Next RUT
         L = 0
@@ -445,7 +443,7 @@ NextZ:
         ' slots holding dancers 3 and 7 into EX(1) and EX(2).
         For R = 1 To Len(CCPair) - 1 Step 2
             L = L + 1
-            For RUT = 1 To Temp1
+            For RUT = 1 To DancerCount
                 If ExDancer(RUT) = CInt(Mid(CCPair, R, 2)) Then
                     EX(L) = RUT
                     GoTo NextR
@@ -477,7 +475,7 @@ NextR:
             End If
         Next RUT
         '----------------
-        For L = 0 To Temp2 - 2 Step 2
+        For L = 0 To HalfCount - 2 Step 2
             ' A pair is skipped when its first dancer has no turn or when the two codes differ.
             If ExTemp(EX(1 + L)) = 0 Or ExTemp(EX(1 + L)) <> ExTemp(EX(2 + L)) Then
                 GoTo NextL
@@ -517,14 +515,14 @@ KeepOrder:
             '-----------------------
             AX = Mid(tstr, 1, 2)
             XMod = Mid(tstr, 3, 2)
-            ' ZMod and R are the opposite dancers, Temp2 slots ahead with wrap. For example, with
-            ' 8 dancers, slot 7 maps to 3.
-            ZMod = AX + Temp2
-            If ZMod > Temp1 Then ZMod = ZMod - Temp1
-            R = XMod + Temp2
-            If R > Temp1 Then R = R - Temp1
+            ' ZMod and R are the opposite dancers, HalfCount slots ahead with wrap. For example,
+            ' with 8 dancers, slot 7 maps to 3.
+            ZMod = AX + HalfCount
+            If ZMod > DancerCount Then ZMod = ZMod - DancerCount
+            R = XMod + HalfCount
+            If R > DancerCount Then R = R - DancerCount
             '-------------------------------------
-            For RUT = 1 To Temp1
+            For RUT = 1 To DancerCount
                 ExDancer(RUT) = Int(VTag(RUT) / 100)
             Next
             '----------------------------------
