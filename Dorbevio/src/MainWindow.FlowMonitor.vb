@@ -17,10 +17,9 @@ Partial Public Class MainWindow
         ' i = Dancer index
         ' pref = Transition prefix
 
-        Dim subpref As Boolean = True
         Dim Stg As String
-        Dim MacLen As Integer
-        Dim j, Zeta_Start, Zeta_End As Integer
+        Dim ScanFrom As Integer
+        Dim j, ScanTo, ScanStep As Integer
         Dim MacStr As String = ""
         Dim Dancer As Integer
 
@@ -35,22 +34,22 @@ Partial Public Class MainWindow
 
             Case = False
                 MacStr = FlowMacs1(i)
-                MacLen = Len(MacStr)
-                Zeta_Start = 1
-                Zeta_End = -1
+                ScanFrom = Len(MacStr)
+                ScanTo = 1
+                ScanStep = -1
 
-            Case = subpref
+            Case True
                 MacStr = FlowMacs2(i)
-                MacLen = 1
-                Zeta_Start = Len(MacStr)
-                Zeta_End = 1
+                ScanFrom = 1
+                ScanTo = Len(MacStr)
+                ScanStep = 1
 
         End Select
 
         ' With Front False the loop walks FlowMacs1 from its last character back to the first.
         ' With Front True it walks FlowMacs2 from the first character forward. The first marker
         ' that returns ends the scan, so later markers are never examined.
-        For j = MacLen To Zeta_Start Step Zeta_End
+        For j = ScanFrom To ScanTo Step ScanStep
 
             Select Case pref
 
@@ -248,7 +247,7 @@ Partial Public Class MainWindow
 
         Dim i As Integer
         Dim T1, T2 As String
-        Dim Dancer As Integer
+        Dim FieldPos As Integer
         Dim CallTxt As String = ""
 
         If Admin = 0 Then Exit Sub
@@ -263,20 +262,20 @@ Partial Public Class MainWindow
             ' Offsets 1, 4, 7 and 10 are where the four two-digit fields start in "00 00 00 00".
             Select Case ExDancer(i)
                 Case 11, 13
-                    Dancer = 1
+                    FieldPos = 1
                 Case 21, 23
-                    Dancer = 4
+                    FieldPos = 4
                 Case 12, 14
-                    Dancer = 7
+                    FieldPos = 7
                 Case 22, 24
-                    Dancer = 10
+                    FieldPos = 10
             End Select
 
             ' Dancer i takes Msg characters 2i and 2i+1 for the first row, and the characters
             ' eight further on for the second row. For example, i = 2 reads positions 4-5 and
             ' 12-13.
-            Mid(T1, Dancer, 2) = Mid(Msg, i * 2, 2)
-            Mid(T2, Dancer, 2) = Mid(Msg, i * 2 + 8, 2)
+            Mid(T1, FieldPos, 2) = Mid(Msg, i * 2, 2)
+            Mid(T2, FieldPos, 2) = Mid(Msg, i * 2 + 8, 2)
 
         Next
 
@@ -324,7 +323,7 @@ Partial Public Class MainWindow
         Dim OverTxt As String = ""
         Dim x As String
         Dim Value As Integer
-        Dim Col As String = ""
+        Dim MarkPrefix As String = ""
 
         On Error Resume Next
         FlowLab.Content = ""
@@ -338,23 +337,23 @@ Partial Public Class MainWindow
         Select Case FlowCol
             Case 0
                 FlowLab.Content = ""
-                Col = ""
+                MarkPrefix = ""
                 FlowLab.Background = Brushes.LightGray
             Case 1
                 FlowLab.Content = "OK"
-                Col = ""
+                MarkPrefix = ""
                 FlowLab.Background = Brushes.PaleTurquoise
             Case 2
                 FlowLab.Content = "!"
-                Col = "! "
+                MarkPrefix = "! "
                 FlowLab.Background = Brushes.LightSteelBlue
             Case 3
                 FlowLab.Content = "?"
-                Col = "? "
+                MarkPrefix = "? "
                 FlowLab.Background = Brushes.Cornsilk
             Case 4
                 FlowLab.Content = "??"
-                Col = "?? "
+                MarkPrefix = "?? "
                 FlowLab.Background = Brushes.LightPink
         End Select
 
@@ -371,14 +370,14 @@ Partial Public Class MainWindow
 
         ' A raised overrun marker puts "o" ahead of any other prefix.
         If FlowOn = 1 And FlowOverFlag.Visibility = Visibility.Visible Then
-            If Col = "" Then
-                Col = "o "
+            If MarkPrefix = "" Then
+                MarkPrefix = "o "
             Else
-                Col = "o" & Col
+                MarkPrefix = "o" & MarkPrefix
             End If
         End If
 
-        If Col <> "" And FlowCheck = False Then
+        If MarkPrefix <> "" And FlowCheck = False Then
 
             x = CType(LstRoutine.Items(FlowInd), ListItem).ListItemNme.ToString
             ' Entries that already start with a mark prefix are left alone, so running the check
@@ -388,7 +387,7 @@ Partial Public Class MainWindow
                 g = CType(LstRoutine.Items(FlowInd), ListItem).ListItemTag.ToString
                 ' The item is replaced rather than edited, keeping its ID and tag and changing
                 ' only the shown name.
-                LstRoutine.Items(FlowInd) = New ListItem(Value, g, Col & x)
+                LstRoutine.Items(FlowInd) = New ListItem(Value, g, MarkPrefix & x)
             End If
 
         End If
