@@ -22,13 +22,13 @@ Partial Public Class MainWindow
         Dim CID As Integer = CInt(Mid(CallIn, 4, 3))
         Dim SideCode As String = Mid(CallIn, 7, 4)
         Dim StartAr As Integer = CInt(Mid(CallIn, 7, 1)) - 1
-        Dim EndMove As Integer = CInt(Mid(CallIn, 11, 3))
+        Dim EndFormNo As Integer = CInt(Mid(CallIn, 11, 3))
         Dim ToID As Integer = CInt(Mid(CallOut, 1, 3))
         Dim COut As Integer = CInt(Mid(CallOut, 4, 3))
         Dim ES As String = Mid(CallOut, 7, 4)
         Dim ChangeAr As Integer = CInt(Mid(CallOut, 7, 1)) - 1
         Dim fds As New DataSet
-        Dim ForID As String = ""
+        Dim SqlText As String = ""
 
         Dim NCod As String
         Dim Seq As String = ""
@@ -63,7 +63,7 @@ Partial Public Class MainWindow
         Dim FlowSw As Boolean
         Dim ARN As Boolean
         Dim svAct As String = ""
-        Dim svRnd As Integer = LastForm
+        Dim svLastForm As Integer = LastForm
         Dim svEndForm As Integer = EndForm
         Dim svSqu As Integer = SquForm
 
@@ -75,8 +75,8 @@ Partial Public Class MainWindow
 
         Dim SvEx(8) As Integer
         Dim svNam(6) As Integer
-        Dim SvEy(8) As Integer
-        Dim SvEt(8) As Integer
+        Dim SvLeft(8) As Integer
+        Dim SvTop(8) As Integer
         Dim SvTag(8) As Integer
 
         Dim svSwap As Integer = HdSwap
@@ -90,7 +90,7 @@ Partial Public Class MainWindow
         ' Global state is saved here and restored at BuildExit. Every result, including -6,
         ' reaches BuildExit.
         svAct = ActCode
-        svRnd = LastForm
+        svLastForm = LastForm
         svEndForm = EndForm
         svSqu = SquForm
 
@@ -100,8 +100,8 @@ Partial Public Class MainWindow
 
         For Sw1 = 1 To 8
             SvEx(Sw1) = ExDancer(Sw1)
-            SvEy(Sw1) = VLeft(Sw1)
-            SvEt(Sw1) = VTop(Sw1)
+            SvLeft(Sw1) = VLeft(Sw1)
+            SvTop(Sw1) = VTop(Sw1)
             SvTag(Sw1) = VTag(Sw1)
         Next
 
@@ -117,8 +117,8 @@ Partial Public Class MainWindow
         End If
         SetActsFromCode(ActCode)
 
-        ForID = "SELECT * FROM Formations WHERE FormID = ?;"
-        Dim FormCom1 As New OleDbDataAdapter(ForID, Connection)
+        SqlText = "SELECT * FROM Formations WHERE FormID = ?;"
+        Dim FormCom1 As New OleDbDataAdapter(SqlText, Connection)
         FormCom1.SelectCommand.Parameters.AddWithValue("?", FID)
         FormCom1.Fill(fds, "Forms")
 
@@ -212,10 +212,10 @@ Partial Public Class MainWindow
             CCPair = ""
             csw = False
 
-            ForID = "SELECT Move from Moves WHERE MvID=?;"
-            Dim MoveID As New OleDbDataAdapter(ForID, Connection)
-            MoveID.SelectCommand.Parameters.AddWithValue("?", BuildCode)
-            MoveID.Fill(mds, "Moves")
+            SqlText = "SELECT Move from Moves WHERE MvID=?;"
+            Dim MoveAdap As New OleDbDataAdapter(SqlText, Connection)
+            MoveAdap.SelectCommand.Parameters.AddWithValue("?", BuildCode)
+            MoveAdap.Fill(mds, "Moves")
             ExitCode = mds.Tables("Moves").Rows(0).Item(0).ToString
 
             ' When any of CallGroups chars 2-4 is "1" and the call is one of these IDs, csw
@@ -490,9 +490,9 @@ Partial Public Class MainWindow
             FormCom1.Dispose()
             fds = New DataSet
 
-            ForID = "SELECT * FROM Formations WHERE FormID = ?;"
-            FormCom1 = New OleDbDataAdapter(ForID, Connection)
-            FormCom1.SelectCommand.Parameters.AddWithValue("?", EndMove)
+            SqlText = "SELECT * FROM Formations WHERE FormID = ?;"
+            FormCom1 = New OleDbDataAdapter(SqlText, Connection)
+            FormCom1.SelectCommand.Parameters.AddWithValue("?", EndFormNo)
             FormCom1.Fill(fds, "Forms")
             Flipped = 0
 
@@ -634,7 +634,7 @@ packit:
 BuildExit:
 
         ActCode = svAct
-        LastForm = svRnd
+        LastForm = svLastForm
         EndForm = svEndForm
         SquForm = svSqu
 
@@ -644,8 +644,8 @@ BuildExit:
         Next
         For j = 1 To 8
             ExDancer(j) = SvEx(j)
-            VLeft(j) = SvEy(j)
-            VTop(j) = SvEt(j)
+            VLeft(j) = SvLeft(j)
+            VTop(j) = SvTop(j)
             VTag(j) = SvTag(j)
         Next
 
