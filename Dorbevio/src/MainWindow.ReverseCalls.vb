@@ -15,7 +15,7 @@ Partial Public Class MainWindow
 
     Private Sub RevLoad()
 
-        Dim Acode, k, SQ, Cde, Opt, Code, VFlp, lk As Integer
+        Dim Acode, k, SQ, Cde, Opt, Code, MvForm, lk As Integer
         Dim Ky As String
         Ky = ""
         Dim Ky1 As String
@@ -61,10 +61,10 @@ Partial Public Class MainWindow
                             ' Calls whose group is switched off in CallGroups are skipped.
                             If Mid(CallGroups, Cde, 1) = "0" Then GoTo SkipCall
                             Code = ds.Tables("Moves").Rows(k).Item(0)
-                            VFlp = ds.Tables("Moves").Rows(k).Item(2)
+                            MvForm = ds.Tables("Moves").Rows(k).Item(2)
                             HldNme = CallArray(Acode).Fld4.PadRight(20)
-                            sAct = GetActNameFromCode(Mid(Ky1, lk + 2, 3), VFlp, False)
-                            Rtn = GetFormName(VFlp, False)
+                            sAct = GetActNameFromCode(Mid(Ky1, lk + 2, 3), MvForm, False)
+                            Rtn = GetFormName(MvForm, False)
                             sMove = Trim(Mid(Rtn, 1, 20)) & " " & Trim(Mid(Rtn, 21, 20))
                             ' This fixed layout is read back below: name in 1-20, MvID in 21-26,
                             ' option/action/flip in 27-31, text from 32. A call name over 20
@@ -362,12 +362,12 @@ SkipCall:
     ' -------------------------------------------- Execute Reverse Called Call -----------------------------------------
     ' Executes and animates a called call. Uses the MvID number to look it up in the Moves table.
     Private Sub RevCallExe(MvID As Integer, TurnData As String)
-        Dim Chr, Smm As String
+        Dim RowTag, Smm As String
         Dim k, Cl, Sq, VFlip, itm As Integer
         Dim ChkSb As Boolean
-        Dim [When] As Integer
+        Dim StartForm As Integer
         Dim sRot, sFrm, PrevCall As String
-        Dim LastSq As Integer
+        Dim RevCallID As Integer
         Dim SD As Integer
         Dim FA, Gr As Integer
         Dim Tmf, Tmid, Frm, MoveStr As String
@@ -394,24 +394,24 @@ SkipCall:
             If TurnData = "" Then Exit Sub
             ' TurnData layout: 1-3 call, 5-7 form, 8-11 option and action, 12 arrangement, 13-16
             ' setting, 17 rotation, and from 18 the previous call name.
-            LastSq = CInt(Mid(TurnData, 1, 3))
-            [When] = CInt(Mid(TurnData, 5, 3))
+            RevCallID = CInt(Mid(TurnData, 1, 3))
+            StartForm = CInt(Mid(TurnData, 5, 3))
             Tmid = Mid(TurnData, 8, 4)
             FA = CInt(Mid(TurnData, 12, 1))
             Kv = Mid(TurnData, 13, 4)
             Sq = CInt(Mid(TurnData, 17, 1))
             PrevCall = Mid(TurnData, 18)
-            TC = GetFormName([When], False)
+            TC = GetFormName(StartForm, False)
             Tmf = Trim(Mid(TC, 1, 20)) & " " & Trim(Mid(TC, 21, 20))
         Else
             ' MvID packs the call in the thousands and the form in the last three digits. For
             ' example, 12034 gives call 12, form 34.
-            LastSq = Int(MvID / 1000)
-            [When] = MvID - LastSq * 1000
+            RevCallID = Int(MvID / 1000)
+            StartForm = MvID - RevCallID * 1000
             Tmid = (CType(LstRevCalls.Items.Item(LstRevCalls.SelectedIndex), ListItem).ListItemTag)
             Tmid = Mid(Tmid, 1, 4)
-            PrevCall = CallArray(LastSq).Fld4
-            TC = GetFormName([When], False)
+            PrevCall = CallArray(RevCallID).Fld4
+            TC = GetFormName(StartForm, False)
             Tmf = Trim(Mid(TC, 1, 20)) & " " & Trim(Mid(TC, 21, 20))
             SQL = "SELECT MvID, Move FROM Moves" & " WHERE MvID = " & CStr(MvID) & ";"
             Dim adp As New OleDbDataAdapter(SQL, Connection)
@@ -428,7 +428,7 @@ SkipCall:
                 End If
             Next
 
-            If Frm = "" Then GoTo KnockingTheBloke
+            If Frm = "" Then GoTo NoSolution
 
             ' We have found the form setup info in frm. Now we need to call a subroutine to poke it
             ' into our vars to give us the starting point. Or do nothing.
@@ -463,8 +463,8 @@ SkipCall:
                         FasrClick("B", CInt(Mid(Kv, 3, 1)), False)
                         FasrClick("G", CInt(Mid(Kv, 4, 1)), False)
                         SetFasrLabs("")
-                        SelectForm([When])
-                        SquForm = [When]
+                        SelectForm(StartForm)
+                        SquForm = StartForm
                         Immune = False
                         SetActsFromCode(Mid(Tmid, 1))
                         MLoad = True
@@ -499,7 +499,7 @@ BackOn:
                 Sq += 1
                 If Sq > 3 Then Sq = 0
             Next
-            GoTo KnockingTheBloke
+            GoTo NoSolution
         End If
 
 ' FA, Kv and Sq still hold the matching trial's values, because leaving a For loop by GoTo keeps
@@ -527,10 +527,10 @@ Matched:
         LstRoutine.Items.Add(New ListItem(0, "", Tmf))
         ' Tag layout: three-digit call, dot, three-digit form, option and action, setting,
         ' rotation, then two characters from LstRevCalls.Tag.
-        Chr = Format(LastSq, "000") & "." & Format([When], "000") & Tmid & Kv & Sq & sRot
-        LstRoutine.Items.Add(New ListItem(0, Chr, Space(3) & GetArrName(FA) & "  ARR."))
-        Smm = GetActNameFromCode(Mid(Tmid, 2, 3), [When], False) & " " & PrevCall
-        GetBeatsAndName(LastSq, [When], False)
+        RowTag = Format(RevCallID, "000") & "." & Format(StartForm, "000") & Tmid & Kv & Sq & sRot
+        LstRoutine.Items.Add(New ListItem(0, RowTag, Space(3) & GetArrName(FA) & "  ARR."))
+        Smm = GetActNameFromCode(Mid(Tmid, 2, 3), StartForm, False) & " " & PrevCall
+        GetBeatsAndName(RevCallID, StartForm, False)
         CrtBeats = MsgCode
         Select Case ChkSb
             Case False : LstRoutine.Items.Add(New ListItem(CrtBeats, sFrm, Smm))
@@ -553,7 +553,7 @@ Matched:
         LstRoutine.SelectedIndex = 3
         RoutBack()
         Exit Sub
-KnockingTheBloke:
+NoSolution:
         PrgOn(False)
         Msg = "Could not find a solution."
         CallMessage(1, 2, 2, "Reverse Call", "")
