@@ -155,7 +155,7 @@ Partial Public Class MainWindow
         Dim Code As String = ""
         Dim ListCode As String = ""
         Dim ListName As String = ""
-        Dim Str As String = ""
+        Dim FlipFlag As String = ""
         Dim Str2 As String = ""
         Dim Tip As String = ""
         Dim Act As Integer
@@ -172,7 +172,7 @@ Partial Public Class MainWindow
         Dim SAcd As OleDbDataAdapter
         Dim FormsDS As New DataSet
         Dim Ind As Integer
-        Dim ZCode As String = ""
+        Dim FromName As String = ""
         Dim Fram As Integer
         Dim Turn As Integer
 
@@ -282,26 +282,26 @@ Partial Public Class MainWindow
 
                 'get form name
 
-                ZCode = GetFormName(Sqr, False)
+                FromName = GetFormName(Sqr, False)
                 ' The form name holds two 20-character fields. Each is trimmed and they are joined
                 ' by one space.
-                ZCode = Trim(Mid(ZCode, 1, 20)) & " " & Trim(Mid(ZCode, 21, 20))
+                FromName = Trim(Mid(FromName, 1, 20)) & " " & Trim(Mid(FromName, 21, 20))
 
                 'add fraction 16 (turn id)
 
                 NewTurn = (990 + TGroup) * 1000 + Math.Abs(Sqr)
 
                 If Turn < 0 Then
-                    Str = "1"
+                    FlipFlag = "1"
                 Else
-                    Str = "0"
+                    FlipFlag = "0"
                 End If
 
                 IsLoad = True
                 ' RevTurnExe reads this tag back by position: chars 1-4 are the comp code, 5 the
                 ' flip flag, 6-7 the TurnID and 8 onward the tip. TurnID must therefore be exactly
                 ' two characters. For example "1100" & "1" & "12" & "X" gives "1100112X".
-                ComRevTurns.Items.Add(New ListItem(NewTurn, Code & Str & TurnID & Tip, Str2 & " from " & ZCode))
+                ComRevTurns.Items.Add(New ListItem(NewTurn, Code & FlipFlag & TurnID & Tip, Str2 & " from " & FromName))
                 IsLoad = False
 
             End If
@@ -317,7 +317,7 @@ Partial Public Class MainWindow
 
             ComRevTurns.Visibility = Visibility.Visible
 
-            Str = Mid(ComRevTurns.Items(ComRevTurns.SelectedIndex).ListItemTag, 5, 1)
+            FlipFlag = Mid(ComRevTurns.Items(ComRevTurns.SelectedIndex).ListItemTag, 5, 1)
 
             Call RevFormation(ComRevTurns.Items(ComRevTurns.SelectedIndex).ListItemID, Ind, 16)
 
@@ -335,13 +335,13 @@ Partial Public Class MainWindow
         Dim SText As String = ""
         Dim Code As String = ""
         Dim Comp As String = ""
-        Dim Str As String = ""
+        Dim TurnData As String = ""
         Dim CallID As Integer
         Dim InFlip As Integer
         Dim EndFormID As Integer
         Dim TGroup As Integer
-        Dim TCall As Integer
-        Dim FCall As Integer
+        Dim StartForm As Integer
+        Dim TryFlip As Integer
         Dim St As Integer
         Dim J As Integer
         Dim Num As Integer
@@ -368,14 +368,14 @@ Partial Public Class MainWindow
         Comp = Mid(SText, 1, 4)  'comp code
         TGroup = Mid(SText, 7, 1)
 
-        ' The ID is form*1000 + turn, so 991025 gives N 991 and TCall 25.
-        N = Int(CallID / 1000)   'form
-        TCall = CallID - N * 1000   'turn id
+        ' The ID is turn*1000 + form, so 991025 gives N 991 and StartForm 25.
+        N = Int(CallID / 1000)   'turn id
+        StartForm = CallID - N * 1000   'form
 
 
         ' The flip to start from is the chosen end flip minus the tag's flip flag, wrapped into
         ' 0..3 below. For example InFlip 0 with flag 1 gives -1, which becomes 3.
-        FCall = InFlip - Mid(SText, 5, 1)
+        TryFlip = InFlip - Mid(SText, 5, 1)
         Num = Mid(SText, 6, 1)
 
         Select Case (Num)
@@ -393,11 +393,11 @@ Partial Public Class MainWindow
 
         Code = Code & " " & Mid(SText, 8)
 
-        If FCall < 0 Then FCall += 4
+        If TryFlip < 0 Then TryFlip += 4
 
 
-        ' Tries every flip (starting at the computed FCall and wrapping 3 to 0), arrangements 1 to
-        ' 6 and all 64 states. That is up to 4*6*64 = 1536 trials, and the first match wins.
+        ' Tries every flip (starting at the computed TryFlip and wrapping 3 to 0), arrangements 1
+        ' to 6 and all 64 states. That is up to 4*6*64 = 1536 trials, and the first match wins.
         For K = 1 To 4
             For J = 1 To 6
                 For St = 1 To 64 'state
@@ -406,7 +406,7 @@ Partial Public Class MainWindow
 
                     Immune = True
 
-                    Call FasrClick("F", FCall, False)
+                    Call FasrClick("F", TryFlip, False)
                     Call FasrClick("R", J, False)
                     ' The state digits go to selectors S, S+2, B and G in that order.
                     Call FasrClick("S", Mid(SR, 1, 1), False)
@@ -415,8 +415,8 @@ Partial Public Class MainWindow
                     Call FasrClick("G", Mid(SR, 4, 1), False)
 
                     Call SetFasrLabs("")
-                    Call SelectForm(TCall)
-                    SquForm = TCall
+                    Call SelectForm(StartForm)
+                    SquForm = StartForm
                     Immune = False
 
                     Call SetActsFromCode(Mid(Comp, 1))
@@ -430,7 +430,7 @@ Partial Public Class MainWindow
                     ' CrtMode 111 is in force only for GetTurn and is set back to 11 before
                     ' GetFormation.
                     CrtMode = 111
-                    OkCode = GetTurn(TGroup, TCall)
+                    OkCode = GetTurn(TGroup, StartForm)
 
                     CrtMode = 11
 
@@ -438,7 +438,7 @@ Partial Public Class MainWindow
                     If OkCode = 0 Then GoTo L0
 
                     EndForm = EndFormID
-                    FlipCode = FCall
+                    FlipCode = TryFlip
                     If Not GetFormation() Then GoTo L0
 
                     ' All 8 dancers must match in left, top and tag, or this state is rejected.
@@ -453,19 +453,19 @@ L0:
                 Next
             Next
             ' The flip advances only after all arrangements and states for one flip are tried.
-            FCall += 1
-            If FCall > 3 Then FCall = 0
+            TryFlip += 1
+            If TryFlip > 3 Then TryFlip = 0
         Next
 
         GoTo L2
 
 L1:
-        ' The result packs form, turn, comp code, arrangement J, state digits, flip and label into
-        ' one string. With N 991, TCall 25, Comp "1100", J 3, SR "2123", FCall 1 and Code "HD X"
-        ' it gives "991.0251100321231HD X". J, SR and FCall still hold the matching values because
-        ' the jump leaves the loops mid-pass.
-        Str = Format(N, "000") & "." & Format(TCall, "000") & Comp & J & SR & FCall & Code
-        Call RevCallExe(0, Str)
+        ' The result packs turn, form, comp code, arrangement J, state digits, flip and label into
+        ' one string. With N 991, StartForm 25, Comp "1100", J 3, SR "2123", TryFlip 1 and Code
+        ' "HD X" it gives "991.0251100321231HD X". J, SR and TryFlip still hold the matching values
+        ' because the jump leaves the loops mid-pass.
+        TurnData = Format(N, "000") & "." & Format(StartForm, "000") & Comp & J & SR & TryFlip & Code
+        Call RevCallExe(0, TurnData)
         Call PrgOn(False)
 
         Exit Sub
