@@ -165,7 +165,7 @@ Partial Public Class MainWindow
 
         ' Must follow the setup above so the shared 3D routines draw into this fully
         ' configured context.
-        GlPrimary = GlSecondary 'Sets which OpneGL object is 3DLogic ajusted to use, 1 or 2.
+        GlPrimary = GlSecondary 'Sets which OpenGL object is 3DLogic adjusted to use, 1 or 2.
 
     End Sub
 
@@ -179,7 +179,6 @@ Partial Public Class MainWindow
 
     Private Sub DDDSquare()
 
-        Dim Source As Boolean = True
         Dim GlSetString As String = ""
 
         Dim i As Integer
@@ -198,7 +197,7 @@ Partial Public Class MainWindow
             Select Case MRun
                 Case False
                     LbSpeed.Foreground = Brushes.Black
-                Case Source 'True
+                Case True
                     ' While a call runs, even steps are skipped and only odd steps plus the
                     ' final step are drawn, e.g. steps 4 and 6 are skipped, 5 and 7 are drawn,
                     ' and CStep = CallLen always draws.
@@ -430,7 +429,7 @@ Partial Public Class MainWindow
         Dim i As Integer
         Dim Dn As Integer
         Dim VCmd As String
-        Dim PatSql As String
+        Dim PatText As String
         Dim Select1 As String
 
         On Error Resume Next
@@ -462,21 +461,21 @@ Partial Public Class MainWindow
         ' and everything else, including 1400 to 1500, is treated as a direct move.
         Select Case CmdID
             Case Is > 1500 'Patter Calls
-                PatSql = ""
+                PatText = ""
 
                 Dim Ds3 As New DataSet
                 Select1 = "SELECT * FROM Patter WHERE ID = " & CmdID & ";"
                 Dim Sqladap1 As New OleDbDataAdapter(Select1, Connection)
                 Sqladap1.Fill(Ds3, "Patter")
-                ' If no Patter row exists, the error is skipped and PatSql stays empty, so the
+                ' If no Patter row exists, the error is skipped and PatText stays empty, so the
                 ' "#" test below fails and nothing is queued.
-                PatSql = Ds3.Tables("Patter").Rows(0).Item(1).ToString
+                PatText = Ds3.Tables("Patter").Rows(0).Item(1).ToString
 
                 ' A "#" at character 21 means characters 1 to 20 hold five four-digit call
                 ' numbers, read at 1, 5, 9, 13 and 17. Zero entries are skipped.
-                If Mid(PatSql, 21, 1) = "#" Then 'Moves are encoded
+                If Mid(PatText, 21, 1) = "#" Then 'Moves are encoded
                     For i = 1 To 17 Step 4
-                        Dn = CInt(Mid(PatSql, i, 4))
+                        Dn = CInt(Mid(PatText, i, 4))
                         VCmd = CallArray(Dn).Fld4
                         If Dn > 0 Then AddToStack(SetMvIDFromVoice(Dn), VCmd)
                     Next
