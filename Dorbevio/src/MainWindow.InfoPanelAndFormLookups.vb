@@ -24,36 +24,35 @@ Partial Public Class MainWindow
             Case ""
                 Admin = 0
                 TestOn = False
-                ' Visibility 2 is Collapsed, 1 is Hidden and 0 is Visible.
-                FlowCallLab1.Visibility = 2
-                FlowCallLab2.Visibility = 2
-                FlowLab1.Visibility = 2
-                FlowLab2.Visibility = 2
-                FlowLab3.Visibility = 2
-                FlowLab4.Visibility = 2
+                FlowCallLab1.Visibility = Windows.Visibility.Collapsed
+                FlowCallLab2.Visibility = Windows.Visibility.Collapsed
+                FlowLab1.Visibility = Windows.Visibility.Collapsed
+                FlowLab2.Visibility = Windows.Visibility.Collapsed
+                FlowLab3.Visibility = Windows.Visibility.Collapsed
+                FlowLab4.Visibility = Windows.Visibility.Collapsed
                 ' The collected test text goes to the clipboard before it is cleared.
                 Clipboard.SetText(TestMsg)
                 TestMsg = ""
-                Player.BtDemo.Visibility = 1
-                Player.ChkMoves.Visibility = 1
-                Routines.BtRoutSpk.Visibility = 1
+                Player.BtDemo.Visibility = Windows.Visibility.Hidden
+                Player.ChkMoves.Visibility = Windows.Visibility.Hidden
+                Routines.BtRoutSpk.Visibility = Windows.Visibility.Hidden
                 VBeep(5)
                 HidePanels()
-                GrdRoll.Visibility = 2
-                Routines.BtRoutSpk.Visibility = 1
+                GrdRoll.Visibility = Windows.Visibility.Collapsed
+                Routines.BtRoutSpk.Visibility = Windows.Visibility.Hidden
 
             Case "ADMINON"
                 Admin = 1
-                FlowCallLab1.Visibility = 0
-                FlowCallLab2.Visibility = 0
-                FlowLab1.Visibility = 0
-                FlowLab2.Visibility = 0
-                FlowLab3.Visibility = 0
-                FlowLab4.Visibility = 0
-                LbActCode.Visibility = 0
-                Player.BtDemo.Visibility = 0
-                Player.ChkMoves.Visibility = 0
-                Routines.BtRoutSpk.Visibility = 0
+                FlowCallLab1.Visibility = Windows.Visibility.Visible
+                FlowCallLab2.Visibility = Windows.Visibility.Visible
+                FlowLab1.Visibility = Windows.Visibility.Visible
+                FlowLab2.Visibility = Windows.Visibility.Visible
+                FlowLab3.Visibility = Windows.Visibility.Visible
+                FlowLab4.Visibility = Windows.Visibility.Visible
+                LbActCode.Visibility = Windows.Visibility.Visible
+                Player.BtDemo.Visibility = Windows.Visibility.Visible
+                Player.ChkMoves.Visibility = Windows.Visibility.Visible
+                Routines.BtRoutSpk.Visibility = Windows.Visibility.Visible
 
                 VBeep(4)
                 HidePanels()
@@ -66,7 +65,7 @@ Partial Public Class MainWindow
 
             Case "ROLLEDIT"
                 VBeep(4)
-                GrdRoll.Visibility = 0
+                GrdRoll.Visibility = Windows.Visibility.Visible
                 BoxKey.Text = ""
                 HidePanels()
 
@@ -108,7 +107,7 @@ Partial Public Class MainWindow
             Case "AUTOTESTALL"
                 If Admin = 1 Then
                     AutoTestAll()
-                    GrdInfo.Visibility = 1
+                    GrdInfo.Visibility = Windows.Visibility.Hidden
                 End If
 
             Case "AUTOGO"
@@ -132,7 +131,7 @@ Partial Public Class MainWindow
                     End If
                 End If
                 ' GrdInfo is hidden even when Admin is not 1 and the toggle is skipped.
-                GrdInfo.Visibility = 1
+                GrdInfo.Visibility = Windows.Visibility.Hidden
 
             Case "RECORD"
                 ' Admin 2 is not 1, so while recording, the FLOWSEARCH, FLOWCODES, AUTOTESTALL and
@@ -295,7 +294,7 @@ Partial Public Class MainWindow
                 Beeper.Stroke = Brushes.SkyBlue
         End Select
         If ChkBeepOn.IsChecked = True And Not DueTime = 1000 Then Beep()
-        Beeper.Visibility = 0
+        Beeper.Visibility = Windows.Visibility.Visible
         MainTimer.Interval = New TimeSpan(0, 0, 0, 0, DueTime)
         ' The tag tells MainTimer_Tick which job this tick is for. "1001" matches no case there,
         ' so the tick only resets the stroke.
@@ -376,7 +375,7 @@ Ops:
 
     End Sub
 
-    Public Sub CopyGrid(nme As String, scale As Double, ToWindow As Boolean)
+    Public Sub CopyGrid(nme As String, CopyScale As Double, ToWindow As Boolean)
         '===========================================================================================
         '---------------------------------------
         ' Copy Grids to clipboard or window as image
@@ -385,11 +384,10 @@ Ops:
         Dim H, W As Double
         Dim wh As Boolean
         Dim t, l As Double
-        Dim nc, fh As Boolean
+        Dim fh As Boolean
         Dim rtb As RenderTargetBitmap, dv As DrawingVisual, dc As DrawingContext
 
         On Error GoTo Ops
-        nc = True
         Select Case ToWindow
             Case False
                 If BtViewN.Visibility = Windows.Visibility.Visible Then
@@ -397,17 +395,17 @@ Ops:
                     ' Hide Buttons
                     '---------------------------------------
                     wh = True
-                    BtViewN.Visibility = 1
-                    BtViewE.Visibility = 1
-                    BtViewS.Visibility = 1
-                    BtViewW.Visibility = 1
+                    BtViewN.Visibility = Windows.Visibility.Hidden
+                    BtViewE.Visibility = Windows.Visibility.Hidden
+                    BtViewS.Visibility = Windows.Visibility.Hidden
+                    BtViewW.Visibility = Windows.Visibility.Hidden
                 End If
-                LbCopyRight.Visibility = 0
+                LbCopyRight.Visibility = Windows.Visibility.Visible
                 '---------------------------------------
                 ' Hide Flowlines if on
                 '---------------------------------------
                 If GrdFlow.Visibility = Windows.Visibility.Visible Then
-                    GrdFlow.Visibility = 1
+                    GrdFlow.Visibility = Windows.Visibility.Hidden
                     fh = True
                 End If
                 ' The clipboard copy draws the grid 3% wider and 2% taller, shifted up and left by
@@ -416,26 +414,23 @@ Ops:
                 ' cropped.
                 W = tGrid.ActualWidth * 1.03
                 H = tGrid.ActualHeight * 1.02
-                ' MainModule.Scale must be named in full here because the scale parameter hides
-                ' it.
                 l = -5 * MainModule.Scale
                 t = -5 * MainModule.Scale
-            ' nc is always True, so this branch runs only when ToWindow is True; the window copy
-            ' uses the grid's exact size with no offset.
-            Case nc
+            ' The window copy uses the grid's exact size with no offset.
+            Case True
                 W = tGrid.ActualWidth
                 H = tGrid.ActualHeight
         End Select
         '---------------------------------------
         ' Draw grid at new size
         '---------------------------------------
-        rtb = New RenderTargetBitmap(CInt(tGrid.ActualWidth * scale), CInt(tGrid.ActualHeight * scale), _
+        rtb = New RenderTargetBitmap(CInt(tGrid.ActualWidth * CopyScale), CInt(tGrid.ActualHeight * CopyScale), _
                                      96, 96, PixelFormats.Default)
         dv = New DrawingVisual
         dc = dv.RenderOpen
         Using dc
             dc.DrawRectangle(New VisualBrush(tGrid), Nothing, _
-                            New Rect(New Point(l, t), New Size(W * scale, H * scale)))
+                            New Rect(New Point(l, t), New Size(W * CopyScale, H * CopyScale)))
         End Using
         '---------------------------------------
         ' Write new drawingvisual to rendertargetbitmap
@@ -453,14 +448,14 @@ Ops:
         End Select
         ' LbCopyRight is shown only while the image is made. Only the buttons and flow lines that
         ' were hidden above are made visible again.
-        LbCopyRight.Visibility = 1
+        LbCopyRight.Visibility = Windows.Visibility.Hidden
         If wh = True Then
-            BtViewN.Visibility = 0
-            BtViewE.Visibility = 0
-            BtViewS.Visibility = 0
-            BtViewW.Visibility = 0
+            BtViewN.Visibility = Windows.Visibility.Visible
+            BtViewE.Visibility = Windows.Visibility.Visible
+            BtViewS.Visibility = Windows.Visibility.Visible
+            BtViewW.Visibility = Windows.Visibility.Visible
         End If
-        If fh = True Then GrdFlow.Visibility = 0
+        If fh = True Then GrdFlow.Visibility = Windows.Visibility.Visible
         Exit Sub
 Ops:
         Resume Next
