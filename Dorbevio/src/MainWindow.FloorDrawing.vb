@@ -174,7 +174,7 @@ L1:
         Dim Adapter As OleDbDataAdapter
         Dim FlowCde As New DataSet
         Dim Builder As OleDbCommandBuilder
-        Static _isEnabled As Boolean
+        Static _isLooping As Boolean
         Static _lastCount, _pendingCount, _totalCount As Integer
 
         On Error GoTo L2
@@ -215,7 +215,7 @@ L1:
         ' codes advance, and codes above 80 are also counted as pending.
         Select Case MsgCode
             Case 999
-                If _isEnabled = False Then
+                If _isLooping = False Then
                     _lastCount += 1
                 Else
                     GoTo L33
@@ -233,12 +233,12 @@ L33:
         ' The first character is the prefix added by FlowSearch; the rest is passed on in Msg.
         Select Case Mid(FlowRoutines(FlowNum), 1, 1)
             Case "1"    'Only execute once the Flow sequence
-                _isEnabled = False
+                _isLooping = False
                 Msg = Mid(FlowRoutines.Item(FlowNum), 2)
                 Player.ModShow(0)
             Case "0"    'Execute the sequence to exhaustion by changing the loop number in the code
 
-                _isEnabled = True
+                _isLooping = True
                 ' Character 10 is the first of the four code characters in the first segment. It
                 ' is overwritten with 2 to 7 and the list item keeps the last value, 7.
                 For z = 2 To 7
@@ -600,18 +600,18 @@ L2:
 
     Private Sub SetVisibility(ByVal Reset As Boolean)
 
-        Static _keyOffset As Integer
+        Static _lastDView As Integer
         On Error Resume Next
 
 
-        ' _keyOffset caches the DView last applied, so figure visibility is only redone when the
+        ' _lastDView caches the DView last applied, so figure visibility is only redone when the
         ' view changes.
         If Reset = True Then _
-            _keyOffset = 0    'This is done once at early animation
+            _lastDView = 0    'This is done once at early animation
 
 
         ' Number labels 15/25/16/26 are only shown for the twelve-dancer hex floor.
-        If _keyOffset = 0 Then
+        If _lastDView = 0 Then
             Num11.Visibility = Visibility.Visible
             Num21.Visibility = Visibility.Visible
             Num12.Visibility = Visibility.Visible
@@ -634,7 +634,7 @@ L2:
         End If
 
 
-        If Not _keyOffset = DView Then
+        If Not _lastDView = DView Then
 
 
             Dim JBorder As Border
@@ -678,7 +678,7 @@ L2:
                     Cir1.Visibility = Visibility.Hidden
                 End If
             Next
-            _keyOffset = DView
+            _lastDView = DView
         End If
 
     End Sub
