@@ -16,7 +16,7 @@ Partial Public Class MainWindow
         Dim Dnc As Integer
         Dim F As Integer
         Dim RelocMap As String = ""
-        Dim FTag As Integer, Cnt As Integer, I As Integer
+        Dim FTag As Integer, DcrNum As Integer, I As Integer
         Dim LineData As String = ""
 
         On Error Resume Next
@@ -58,8 +58,8 @@ Partial Public Class MainWindow
                         If VLeft(FTag) = PLeft(I) And VTop(FTag) = PTop(I) Then
                             ' The hundreds of VTag hold the dancer from UpdateVTags; only the last
                             ' two digits are replaced by the tag in the new line data.
-                            Cnt = VTag(FTag) / 100
-                            PTag(I) = (Cnt * 100) + CInt(Mid(LineData, 9, 2))
+                            DcrNum = VTag(FTag) / 100
+                            PTag(I) = (DcrNum * 100) + CInt(Mid(LineData, 9, 2))
                             ' Zeroing marks this dancer as placed, so the leftover pass below does
                             ' not place it twice.
                             VTag(FTag) = 0
