@@ -487,7 +487,7 @@ Partial Public Class MainWindow
                 End Select
 
                 Fail = 38
-                Mid(TS, 45, 1) = CInt(FloorMode)
+                Mid(TS, 45, 1) = FloorMode
 
                 If ChkUpdate.IsChecked Then
                     Mid(TS, 46, 1) = "2"
