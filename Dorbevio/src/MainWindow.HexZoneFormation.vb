@@ -7,17 +7,17 @@ Partial Public Class MainWindow
     Public Sub HexZInitMode()
         Dim ptA As Integer
         Dim tagAL As String, i As Integer, tagAO As String
-        Dim DR17 As OleDbDataAdapter, DS17 As DataSet
+        Dim DA17 As OleDbDataAdapter, DS17 As DataSet
         Dim ptb As Integer
         Dim PtFLoc() As Integer
         Dim PtNewTop(8) As Integer
-        Dim PtTag(12) As Integer
+        Dim PtFacing(12) As Integer
         Dim ViewType As Integer, viI As Integer
         Dim HexNumTmp() As Integer
-        Dim wCTArr As Integer, wPt As Integer, wPtA As Integer, wPtB As Integer, wHex2 As Integer
+        Dim wCTArr As Integer, wPt As Integer, wPtA As Integer, wLeftOff As Integer, wTopOff As Integer
         Dim FFName As String
         Dim HexStr() As String
-        Dim wHexForm As Integer
+        Dim wOffset As Integer
         Dim wCTName As String
         Dim wcs As String
         Dim wFlip As Integer
@@ -82,8 +82,8 @@ Partial Public Class MainWindow
             Next ptA
             MarkAsActive(False)
 
-            wPtB = 0
-            wHex2 = 0
+            wLeftOff = 0
+            wTopOff = 0
             Select Case ViewType
                 Case Is = 4
                     CTForm = HexSLab4.Uid.ToString
@@ -96,47 +96,47 @@ Partial Public Class MainWindow
             If ViewType = 4 Then
                 ' The first character of the tag is the flip flag and its last two digits are the
                 ' offset in hundreds, so "…05" gives 500.
-                wHexForm = CInt(Right(GrdHexZForm.Tag.ToString, 2)) * 100
+                wOffset = CInt(Right(GrdHexZForm.Tag.ToString, 2)) * 100
                 wFlip = CInt(Mid(GrdHexZForm.Tag.ToString, 1, 1))
                 ' Flipped and the flip flag together decide whether the offset is taken off the
-                ' left or the top coordinate, and with which sign. Exactly one of wPtB and wHex2
-                ' gets it.
+                ' left or the top coordinate, and with which sign. Exactly one of wLeftOff and
+                ' wTopOff gets it.
                 Select Case Flipped
                     Case Is = 0
                         Select Case wFlip
                             Case Is = 0
-                                wPtB = wHexForm
-                                wHex2 = 0
+                                wLeftOff = wOffset
+                                wTopOff = 0
                             Case Is = 1
-                                wPtB = 0
-                                wHex2 = wHexForm * -1
+                                wLeftOff = 0
+                                wTopOff = wOffset * -1
                         End Select
                     Case Is = 1
                         Select Case wFlip
                             Case Is = 0
-                                wPtB = 0
-                                wHex2 = wHexForm * -1
+                                wLeftOff = 0
+                                wTopOff = wOffset * -1
                             Case Is = 1
-                                wPtB = wHexForm * -1
-                                wHex2 = 0
+                                wLeftOff = wOffset * -1
+                                wTopOff = 0
                         End Select
                     Case Is = 2
                         Select Case wFlip
                             Case Is = 0
-                                wPtB = wHexForm * -1
-                                wHex2 = 0
+                                wLeftOff = wOffset * -1
+                                wTopOff = 0
                             Case Is = 1
-                                wPtB = 0
-                                wHex2 = wHexForm
+                                wLeftOff = 0
+                                wTopOff = wOffset
                         End Select
                     Case Is = 3
                         Select Case wFlip
                             Case Is = 0
-                                wPtB = 0
-                                wHex2 = wHexForm
+                                wLeftOff = 0
+                                wTopOff = wOffset
                             Case Is = 1
-                                wPtB = wHexForm
-                                wHex2 = 0
+                                wLeftOff = wOffset
+                                wTopOff = 0
                         End Select
                 End Select
             End If
@@ -158,11 +158,11 @@ Partial Public Class MainWindow
                 End If
 
                 'Get Point Number from Primary Hemisphere
-                PtFLoc(ptA) = VLeft(ptb) - wPtB
-                PtNewTop(ptA) = VTop(ptb) - wHex2
+                PtFLoc(ptA) = VLeft(ptb) - wLeftOff
+                PtNewTop(ptA) = VTop(ptb) - wTopOff
 
                 'Get Hex Number from Primary Hemisphere
-                PtTag(ptA) = CInt(Right(VTag(ptb), 2))
+                PtFacing(ptA) = CInt(Right(VTag(ptb), 2))
 
                 HexStr(ptA) = VTag(ptb)
 
@@ -178,9 +178,9 @@ Partial Public Class MainWindow
                 PtFLoc(ptA + 4) = 6400 - PtFLoc(ptA)
                 PtNewTop(ptA + 4) = 6400 - PtNewTop(ptA)
                 ' Opposite facing is half of a 32-step dial, so 20 becomes 4.
-                PtTag(ptA + 4) = PtTag(ptA) + 16
-                If PtTag(ptA + 4) > 31 Then
-                    PtTag(ptA + 4) = PtTag(ptA + 4) - 32
+                PtFacing(ptA + 4) = PtFacing(ptA) + 16
+                If PtFacing(ptA + 4) > 31 Then
+                    PtFacing(ptA + 4) = PtFacing(ptA + 4) - 32
                 End If
 
                 'Get Hex Number from Opposite Hemisphere
@@ -192,8 +192,8 @@ Partial Public Class MainWindow
             DS17 = New DataSet
             wSQL = "SELECT * FROM Formations " & "WHERE FormID = " & CTForm & ";"
 
-            DR17 = New OleDbDataAdapter(wSQL, Connection)
-            DR17.Fill(DS17, "Forms")
+            DA17 = New OleDbDataAdapter(wSQL, Connection)
+            DA17.Fill(DS17, "Forms")
 
             wFormStr = DS17.Tables("Forms").Rows(0)(22).ToString
             wcs = DS17.Tables("Forms").Rows(0)(38).ToString
@@ -235,7 +235,7 @@ Partial Public Class MainWindow
                             ' Dancer coordinates carry a 1000 bias that the stored values do not
                             ' have.
                             If PtFLoc(ptA) - 1000 = wPtR And PtNewTop(ptA) - 1000 = wPtFOffset Then
-                                If PtTag(ptA) = wPtF Then
+                                If PtFacing(ptA) = wPtF Then
                                     wFound2 = True
                                     wPt = wPt + 1
                                     basFormStr(HexM5Line) = Mid(HexStr(ptA), 1, 1)
@@ -375,22 +375,22 @@ Partial Public Class MainWindow
 
             If ViewType = 4 Then
                 If HexZLabelX.Tag.ToString <> "4" Then
-                    If wPtB = 0 And wHex2 = 0 Then
+                    If wLeftOff = 0 And wTopOff = 0 Then
                         HexZLabelX.Tag = "00000000"
                     End If
-                    If wPtB <> 0 Then
-                        If wPtB > 0 Then
+                    If wLeftOff <> 0 Then
+                        If wLeftOff > 0 Then
                             ' An offset of 500 gives "0L+05" followed by HexForm as three digits.
-                            HexZLabelX.Tag = "0L+" & Format(Math.Abs(wPtB) / 100, "00") & Format(HexForm, "000")
+                            HexZLabelX.Tag = "0L+" & Format(Math.Abs(wLeftOff) / 100, "00") & Format(HexForm, "000")
                         Else
-                            HexZLabelX.Tag = "0L-" & Format(Math.Abs(wPtB) / 100, "00") & Format(HexForm, "000")
+                            HexZLabelX.Tag = "0L-" & Format(Math.Abs(wLeftOff) / 100, "00") & Format(HexForm, "000")
                         End If
                     End If
-                    If wHex2 <> 0 Then
-                        If wHex2 > 0 Then
-                            HexZLabelX.Tag = "0T+" & Format(Math.Abs(wHex2) / 100, "00") & Format(HexForm, "000")
+                    If wTopOff <> 0 Then
+                        If wTopOff > 0 Then
+                            HexZLabelX.Tag = "0T+" & Format(Math.Abs(wTopOff) / 100, "00") & Format(HexForm, "000")
                         Else
-                            HexZLabelX.Tag = "0T-" & Format(Math.Abs(wHex2) / 100, "00") & Format(HexForm, "000")
+                            HexZLabelX.Tag = "0T-" & Format(Math.Abs(wTopOff) / 100, "00") & Format(HexForm, "000")
                         End If
                     End If
                 End If
