@@ -91,7 +91,7 @@ Partial Public Class MainWindow
     Private Sub HexWriteRoutine(ByVal MvID As Integer, ByVal Code As String)
         'WRITES THE COMPRESSED ROUTINE COMMAND TEXT FROM SETROUTINE IN LB ROUTINE
 
-        Dim Caller As Integer
+        Dim InsertSpot As Integer
         Dim Ans As String
         Dim AName As String
         Ans = ""
@@ -131,14 +131,14 @@ Partial Public Class MainWindow
         IsLoad = True
 
         If MAppIns > 0 Then
-            Caller = LstRoutine.Items.Count
+            InsertSpot = LstRoutine.Items.Count
         Else
-            Caller = GetWriteSpot()
+            InsertSpot = GetWriteSpot()
         End If
 
-        If Caller < 2 Then IsLoad = OldLoad : Exit Sub
+        If InsertSpot < 2 Then IsLoad = OldLoad : Exit Sub
 
-        LstRoutine.Items.Insert(Caller, New ListItem(CrtBeats, "", AName))
+        LstRoutine.Items.Insert(InsertSpot, New ListItem(CrtBeats, "", AName))
 
 
         LbBeats.Content = GetRoutineBeats(LstRoutine.Items.Count - 1)
@@ -148,10 +148,10 @@ Partial Public Class MainWindow
         If BtRoutRestore.Tag.ToString() = "9" Then BackList(0).Clear() : BtRoutRestore.Tag = "-1"
 
         ' Scrolling is done only when that index exists in the list.
-        If LstRoutine.Items.Count > Caller Then
-            LstRoutine.ScrollIntoView(LstRoutine.Items(Caller))
+        If LstRoutine.Items.Count > InsertSpot Then
+            LstRoutine.ScrollIntoView(LstRoutine.Items(InsertSpot))
         End If
-        CType(LstRoutine.Items(Caller - 1), ListItem).ListItemTag = Ans
+        CType(LstRoutine.Items(InsertSpot - 1), ListItem).ListItemTag = Ans
         LbRoutMsg.Visibility = Visibility.Hidden
 
         ' In the unlicensed version the oldest entries are removed until ten are left, and the
@@ -184,11 +184,11 @@ LabelExit:
 
         Dim directive As Boolean = True
 
-        Dim z, Caller As Integer
+        Dim z, ZFlagNum As Integer
         Dim Ans, Ans1 As String
         Ans = ""
         Ans1 = ""
-        Dim ZFormLab3 As String = ""
+        Dim FlagChars As String = ""
         Dim ZAct, Note As String
         ZAct = ""
         Note = ""
@@ -289,24 +289,24 @@ LabelExit:
 
                             Ans1 = If(HexZCol(z) = 2, "1", "0")
 
-                            ZFormLab3 = ZFormLab3 & Ans1
+                            FlagChars = FlagChars & Ans1
 
                             z += 1
 
                         Loop Until z > 15
 
-                        Caller = 0
+                        ZFlagNum = 0
                         ' The flag string becomes a number with character n worth 2^(n-1). If the
                         ' first and third characters are "1" the value is 1 + 4 = 5, stored as
                         ' "0005". The largest value, 4095, still fits four digits.
-                        If Mid(ZFormLab3, 1, 1) = "1" Then Caller = 1
+                        If Mid(FlagChars, 1, 1) = "1" Then ZFlagNum = 1
 
-                        For z = 2 To Len(ZFormLab3)
-                            If Mid(ZFormLab3, z, 1) = "1" Then Caller = Caller + CInt(2 ^ (z - 1))
+                        For z = 2 To Len(FlagChars)
+                            If Mid(FlagChars, z, 1) = "1" Then ZFlagNum = ZFlagNum + CInt(2 ^ (z - 1))
                         Next
 
                         'STORE THE DECIMAL NUMBER AS PER Z CALL FORMAT
-                        Ans = Ans & Format(Caller, "0000")
+                        Ans = Ans & Format(ZFlagNum, "0000")
 
                         'EXTRA INFORMATION IN THE Z FORM?
                         If HexZFormLab4.Tag.ToString <> "" Then
@@ -362,7 +362,7 @@ LabelExit:
         ' THIS COMES FROM HEXACOL() AND HEXCCOL()
         ' THIS ADDS EXTRA 16 CHARACTERS
 
-        ZFormLab3 = ""
+        FlagChars = ""
 
         For z = 0 To 15
             Ans1 = "0"
@@ -373,10 +373,10 @@ LabelExit:
                 If HexCCol(z) = 2 Then Ans1 = "2"
             End If
 
-            ZFormLab3 = ZFormLab3 & Ans1
+            FlagChars = FlagChars & Ans1
         Next z
 
-        Ans = Ans & "A" & ZFormLab3
+        Ans = Ans & "A" & FlagChars
 
         'EXTRA INFORMATION IN THE HEX FORM
 
@@ -389,7 +389,7 @@ LabelError:
     End Function
 
     Private Sub HexInitRoutine(ByVal LInd As Integer)
-        Dim ActMse As Boolean
+        Dim OldMLoad As Boolean
 
         'THIS INITIALISES A HEXAGONAL CALLERROUTINE 
 
@@ -397,13 +397,13 @@ LabelError:
         Ans = ""
         Dim Ans1 As String
         Dim z As Integer
-        Dim ActId As Integer
+        Dim FacingNum As Integer
         Dim RotN As String
         RotN = ""
         Dim dType As Integer
-        Dim dShad As Integer
-        Dim zMode As Integer
-        ActMse = False
+        Dim LineMode As Integer
+        Dim SavedHexMode As Integer
+        OldMLoad = False
 
         On Error GoTo LabEnd
 
@@ -453,10 +453,10 @@ LabelError:
                 ExDancer(z) = Mid(RotN, 1, 2)
                 VLeft(z) = CInt(Mid(Ans, (z * 6) + 2, 2)) * 100
                 VTop(z) = CInt(Mid(Ans, (z * 6) + 4, 2)) * 100
-                ActId = Mid(Ans, z * 6 + 6, 2)
+                FacingNum = Mid(Ans, z * 6 + 6, 2)
 
                 'SETUP TAGS
-                VTag(z) = Mid(RotN, 1, 2) & Format(ActId, "00")
+                VTag(z) = Mid(RotN, 1, 2) & Format(FacingNum, "00")
                 ExDancer(z + 6) = Right(RotN, 2)
                 ' Only six dancers are stored. Each opposite dancer is placed at 6400 minus the
                 ' stored position.
@@ -464,10 +464,10 @@ LabelError:
                 VTop(z + 6) = 6400 - VTop(z)
 
                 ' The opposite tag is the stored value plus 16, wrapped below 32, so 20 becomes 4.
-                ActId = ActId + 16
-                If ActId > 31 Then ActId = ActId - 32
+                FacingNum = FacingNum + 16
+                If FacingNum > 31 Then FacingNum = FacingNum - 32
 
-                VTag(z + 6) = Right(RotN, 2) & Format(ActId, "00")
+                VTag(z + 6) = Right(RotN, 2) & Format(FacingNum, "00")
             Next
 
             WStart() 'TAKES OVER HERE
@@ -484,21 +484,21 @@ LabelError:
         Select Case Mid(Ans, 4, 1)
             Case "H"
 
-                dShad = Mid(Ans, 11, 1)
+                LineMode = Mid(Ans, 11, 1)
 
                 ' Modes 4 and 5 written before the Z construction started are saved as H lines.
-                ' They are loaded in mode 0, and zMode reopens the Z construction afterwards.
-                If dShad > 3 Then
+                ' They are loaded in mode 0, and SavedHexMode reopens the Z construction afterwards.
+                If LineMode > 3 Then
                     'CONVERTS POINTS TO CALLING MODE
-                    zMode = dShad
+                    SavedHexMode = LineMode
                     HexMode = 0
-                    dShad = 0
+                    LineMode = 0
                 End If
 
                 HexForm = Mid(Ans, 5, 3)
 
                 'SET THE DANCER NUMBER TO THE ACTIVE DANCER
-                If dShad < 2 Then
+                If LineMode < 2 Then
                     ActCode = Mid(Ans, 12, 4)
                 Else
                     CTCode = Mid(Ans, 12, 4)
@@ -538,11 +538,11 @@ LabelError:
                 Call SelectForm(HexForm)
 
                 'SHOW STATES OF ALL DANCERS
-                If MLoad = True Then ActMse = True
+                If MLoad = True Then OldMLoad = True
                 MLoad = True
                 Call HexShowState(Ans1, 0)
-                MLoad = ActMse
-                If zMode > 0 Then
+                MLoad = OldMLoad
+                If SavedHexMode > 0 Then
                     For z = 1 To 12
                         VLeft(z) = ExFrames(0, z, 0)
                         VTop(z) = ExFrames(0, z, 1)
@@ -551,7 +551,7 @@ LabelError:
                     Call MarkAsActive(False)
                     HexMode = 0
                     Call HexZStart()
-                    Call HexSActClick(zMode, False)
+                    Call HexSActClick(SavedHexMode, False)
 
                     For z = 0 To 15
                         Select Case Mid(Ans1, z + 1, 1)
@@ -575,9 +575,9 @@ LabelError:
                 'THAT IS  >1 WHEN GRDCTLAB HAS ACTIVE DANCERS BUT HEXMODE=0
                 'USED FOR EDITING CALLS WHEN RESULT IS 1
 
-                If dShad > 0 Then
+                If LineMode > 0 Then
                     Call HexCTSet()
-                    If HexMode = 1 And dShad = 2 Then
+                    If HexMode = 1 And LineMode = 2 Then
                         HexMode = 2
                         HexZOn(0)
                         GrdCTActives.Visibility = Visibility.Visible
