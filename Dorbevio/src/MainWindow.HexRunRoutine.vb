@@ -11,9 +11,9 @@ Partial Public Class MainWindow
 
     Private Sub HexRunRoutine(ByVal LInd As Integer)
 
-        Dim form, hmode, aargin, argin As Integer
+        Dim callno, hmode, turnform, callmvid As Integer
         Dim nts, tcode, hstate, fgsql As String
-        Dim setcol As Boolean
+        Dim wasrunning As Boolean
 
         nts = ""
         tcode = ""
@@ -74,9 +74,9 @@ Partial Public Class MainWindow
                     MLoad = True
                     ' HexMRun is captured before HexShowState, so running is switched on again
                     ' only if it was on before the state was shown.
-                    If HexMRun Then setcol = True
+                    If HexMRun Then wasrunning = True
                     HexShowState(hstate, 0)
-                    If setcol Then RunOn(True)
+                    If wasrunning Then RunOn(True)
                     MLoad = False
                     If HexMRun Then RoutTimer.Start()
                     ' This leaves without reaching EndRun, so HexSyncLabs is not called on this
@@ -121,10 +121,10 @@ Partial Public Class MainWindow
             Next a
         End If
 Skip:
-        form = Mid(nts, 1, 3)
-        ' A form of 0 does nothing. Forms below 991 are calls, and forms above 990 are turns
-        ' numbered form - 990, so 993 is turn 3.
-        Select Case form
+        callno = Mid(nts, 1, 3)
+        ' A callno of 0 does nothing. Numbers below 991 are calls, and numbers above 990 are
+        ' turns numbered callno - 990, so 993 is turn 3.
+        Select Case callno
             Case 0
             Case Is < 991
                 MInit = False
@@ -134,26 +134,26 @@ Skip:
                         GrdCTActives.Visibility = Visibility.Hidden
                         HexMode = hmode
                         ' Modes 0 and 1 take the formation from characters 5 to 7, and modes 2 and
-                        ' 3 take it from 8 to 10. For example, form 12 with "045" gives argin
+                        ' 3 take it from 8 to 10. For example, callno 12 with "045" gives callmvid
                         ' 12045.
-                        argin = form * 1000 + CInt(Mid(nts, 5, 3))
+                        callmvid = callno * 1000 + CInt(Mid(nts, 5, 3))
                         ActCode = Mid(nts, 12, 4)
-                        NextCall(CInt(argin), CallArray(form).Fld6)
+                        NextCall(callmvid, CallArray(callno).Fld6)
                     Case 2, 3
                         GrdCTActives.Visibility = Visibility.Visible
                         HexMode = hmode
-                        argin = form * 1000 + CInt(Mid(nts, 8, 3))
+                        callmvid = callno * 1000 + CInt(Mid(nts, 8, 3))
                         CTCode = Mid(nts, 12, 4)
-                        NextCall(CInt(argin), CallArray(form).Fld6)
+                        NextCall(callmvid, CallArray(callno).Fld6)
 
                     Case Is > 3
-                        argin = form * 1000 + CTForm
-                        NextCall(CInt(argin), CallArray(form).Fld6)
+                        callmvid = callno * 1000 + CTForm
+                        NextCall(callmvid, CallArray(callno).Fld6)
 
                 End Select
             Case Is > 990
-                ' While MInit is set, form 997 skips this pair and selects the next entry.
-                If form = 997 And MInit = True Then
+                ' While MInit is set, callno 997 skips this pair and selects the next entry.
+                If callno = 997 And MInit = True Then
                     MLoad = False
                     LstRoutine.SelectedIndex = LInd + 2
                     GoTo EndRun
@@ -161,13 +161,13 @@ Skip:
                 MInit = False
                 Select Case hmode
                     Case Is > 3
-                        HexCTGetTurn(form - 990, CTForm)
+                        HexCTGetTurn(callno - 990, CTForm)
                     Case 0, 1
-                        aargin = Mid(nts, 5, 3)
-                        HexGetTurn(form - 990, aargin)
+                        turnform = Mid(nts, 5, 3)
+                        HexGetTurn(callno - 990, turnform)
                     Case 2, 3
-                        aargin = CInt(Mid(nts, 8, 3))
-                        HexCTGetTurn(form - 990, aargin)
+                        turnform = CInt(Mid(nts, 8, 3))
+                        HexCTGetTurn(callno - 990, turnform)
                 End Select
         End Select
 EndRun:
@@ -211,7 +211,7 @@ RunError:
                     GrdCTActives.Visibility = Visibility.Hidden
                     HexActClick(0, False)
                     CrtActName = "HD "
-                    InitCall(CInt(MvID))
+                    InitCall(MvID)
                     Exit Sub
             End Select
         End If
@@ -268,7 +268,7 @@ RunError:
             Case 2
                 CrtBeats = CInt(formst)
             Case Else
-                CrtBeats = GetBeatsByForm(formst, CInt(fm), [set])
+                CrtBeats = GetBeatsByForm(formst, fm, [set])
         End Select
         If HexMode < 2 Then
             Msg = "CT8 formation not set!"
@@ -539,7 +539,7 @@ Skip:
 
         Dim a, t, ct As Integer
         Dim flipts As Integer
-        Dim calls As String = ""
+        Dim arrdigits As String = ""
         Dim seq As String
         Dim gc(8) As Integer
         Dim ggc(8) As String
@@ -662,7 +662,7 @@ NoNewSeq:
 
         CTFlip = flipts
 
-        calls = dsf.Tables("Forms").Rows(0).Item(22).ToString
+        arrdigits = dsf.Tables("Forms").Rows(0).Item(22).ToString
 
         ggc(0) = ""
 
@@ -690,7 +690,7 @@ NoNewSeq:
         ' Column 22 holds one digit per arrangement. The position of the first digit equal to ct
         ' becomes CTArr. When nothing matches, CTArr stays 0, but HexMode is still set to 1.
         For a = 1 To 6
-            If Val(Mid(calls, a, 1)) = ct Then
+            If Val(Mid(arrdigits, a, 1)) = ct Then
                 CTArr = a
                 HexMode = 1
                 Exit Sub
