@@ -26,13 +26,13 @@ Partial Public Class MainWindow
     Public Sub HexCTGetFormation()
 
         Dim Tmp As String = ""
-        Dim FDancers(12) As Integer
-        Dim FDancersID(12) As Integer
-        Dim FDancersRot(12) As Integer
+        Dim ShapeLeft(12) As Integer
+        Dim ShapeFacing(12) As Integer
+        Dim ShapeTop(12) As Integer
         Dim ShDancers(12) As String
-        Dim FacDancers(12) As Integer
-        Dim FacDancersID(12) As Integer
-        Dim FacDancersRot(12) As Integer
+        Dim FloorLeft(12) As Integer
+        Dim FloorTop(12) As Integer
+        Dim FloorFacing(12) As Integer
         Dim ShFacDancers(12) As String
         Dim FIDancer(12) As Integer
         Dim ShFound(12) As Boolean
@@ -47,10 +47,10 @@ Partial Public Class MainWindow
         Dim Diff As Integer
         Dim Dx As Integer
         Dim FlipOK As Boolean
-        Dim Shadow As Integer
+        Dim QTurns As Integer
         Dim Tolerance As Integer
         Dim DancerJump As Boolean
-        Dim QRState As String
+        Dim Col6Pos As String
         Dim FoundDA As Boolean
         Dim FoundForm As Boolean
         Dim CTArray As String = ""
@@ -61,9 +61,9 @@ Partial Public Class MainWindow
         Frm = CTEnd
         ExRound(CallLen, 12)
         For Dx = 1 To 12
-            FacDancers(Dx) = ExFrames(CallLen, Dx, 0)
-            FacDancersID(Dx) = ExFrames(CallLen, Dx, 1)
-            FacDancersRot(Dx) = ExFrames(CallLen, Dx, 2)
+            FloorLeft(Dx) = ExFrames(CallLen, Dx, 0)
+            FloorTop(Dx) = ExFrames(CallLen, Dx, 1)
+            FloorFacing(Dx) = ExFrames(CallLen, Dx, 2)
             ShFacDancers(Dx) = ExDancer(Dx)
         Next
 
@@ -96,14 +96,14 @@ Partial Public Class MainWindow
             End Select
         End If
         If Frm = 0 Then
-            Shadow = Flipped
+            QTurns = Flipped
             StrSQL = "SELECT * FROM HexForms WHERE FormID = " & HexShad & ";"
             DSCT17.Clear()
             DA = New OleDbDataAdapter(StrSQL, Connection)
             DA.Fill(DSCT17, "HexForms")
         Else
             HexShad = 0
-            Shadow = Flipped
+            QTurns = Flipped
             StrSQL = "SELECT * FROM HexForms WHERE CTForm = " & Frm & ";"
             If HexForm = 85 And CTEnd = 28 Then StrSQL = "SELECT * FROM HexForms WHERE FormID = 28;"
             If HexForm = 90 And CTEnd = 29 Then StrSQL = "SELECT * FROM HexForms WHERE FormID = 29;"
@@ -125,29 +125,29 @@ AfterADA:
                     ' Each cell is a 10-character string: characters 1-4 and 5-8 are the two floor
                     ' coordinates, and 9-10 are the facing step.
                     Tmp = DSCT17.Tables("HexForms").Rows(Test).Item(Diff).ToString
-                    FDancersID(Diff) = Mid(Tmp, 9, 2)
-                    ' Shadow turns the stored formation by quarter turns about 3200 on a 0-6400
+                    ShapeFacing(Diff) = Mid(Tmp, 9, 2)
+                    ' QTurns turns the stored formation by quarter turns about 3200 on a 0-6400
                     ' grid and adds 8 facing steps per turn, wrapping at 32. For example, "1200"
-                    ' "2000" "28" under Shadow 1 becomes 2000, 5200, facing 4.
-                    Select Case Shadow
+                    ' "2000" "28" under QTurns 1 becomes 2000, 5200, facing 4.
+                    Select Case QTurns
                         Case 0
-                            FDancers(Diff) = Mid(Tmp, 1, 4)
-                            FDancersRot(Diff) = Mid(Tmp, 5, 4)
+                            ShapeLeft(Diff) = Mid(Tmp, 1, 4)
+                            ShapeTop(Diff) = Mid(Tmp, 5, 4)
                         Case 1
-                            FDancers(Diff) = Mid(Tmp, 5, 4)
-                            FDancersRot(Diff) = 6400 - CInt(Mid(Tmp, 1, 4))
-                            FDancersID(Diff) = FDancersID(Diff) + 8
-                            If FDancersID(Diff) > 31 Then FDancersID(Diff) = FDancersID(Diff) - 32
+                            ShapeLeft(Diff) = Mid(Tmp, 5, 4)
+                            ShapeTop(Diff) = 6400 - CInt(Mid(Tmp, 1, 4))
+                            ShapeFacing(Diff) = ShapeFacing(Diff) + 8
+                            If ShapeFacing(Diff) > 31 Then ShapeFacing(Diff) = ShapeFacing(Diff) - 32
                         Case 2
-                            FDancers(Diff) = 6400 - CInt(Mid(Tmp, 1, 4))
-                            FDancersRot(Diff) = 6400 - CInt(Mid(Tmp, 5, 4))
-                            FDancersID(Diff) = FDancersID(Diff) + 16
-                            If FDancersID(Diff) > 31 Then FDancersID(Diff) = FDancersID(Diff) - 32
+                            ShapeLeft(Diff) = 6400 - CInt(Mid(Tmp, 1, 4))
+                            ShapeTop(Diff) = 6400 - CInt(Mid(Tmp, 5, 4))
+                            ShapeFacing(Diff) = ShapeFacing(Diff) + 16
+                            If ShapeFacing(Diff) > 31 Then ShapeFacing(Diff) = ShapeFacing(Diff) - 32
                         Case 3
-                            FDancers(Diff) = 6400 - CInt(Mid(Tmp, 5, 4))
-                            FDancersRot(Diff) = Mid(Tmp, 1, 4)
-                            FDancersID(Diff) = FDancersID(Diff) + 24
-                            If FDancersID(Diff) > 31 Then FDancersID(Diff) = FDancersID(Diff) - 32
+                            ShapeLeft(Diff) = 6400 - CInt(Mid(Tmp, 5, 4))
+                            ShapeTop(Diff) = Mid(Tmp, 1, 4)
+                            ShapeFacing(Diff) = ShapeFacing(Diff) + 24
+                            If ShapeFacing(Diff) > 31 Then ShapeFacing(Diff) = ShapeFacing(Diff) - 32
                     End Select
                 Next
                 If FoundDA = True Then GoTo WinDifID
@@ -163,29 +163,28 @@ AfterADA:
                                 Tolerance = 0
                         End Select
                         If FoundForm = True Then Tolerance = 500
-                        ' The names cross here: FDancersID (facing) is compared with FacDancersRot
-                        ' (ExFrames slot 2), and FDancersRot (second coordinate) with FacDancersID
-                        ' (slot 1).
-                        If FDancersID(Diff) = FacDancersRot(Dx) Then 'Check
+                        ' ShapeFacing is compared with FloorFacing (ExFrames slot 2), and ShapeTop
+                        ' (second coordinate) with FloorTop (slot 1).
+                        If ShapeFacing(Diff) = FloorFacing(Dx) Then 'Check
                         Else
                             GoTo NoMatch01
                         End If
-                        If FDancers(Diff) >= FacDancers(Dx) - Tolerance And FDancers(Diff) <= FacDancers(Dx) + Tolerance Then
+                        If ShapeLeft(Diff) >= FloorLeft(Dx) - Tolerance And ShapeLeft(Diff) <= FloorLeft(Dx) + Tolerance Then
                         Else
                             GoTo NoMatch01
                         End If
-                        If FDancersRot(Diff) >= FacDancersID(Dx) - Tolerance And FDancersRot(Diff) <= FacDancersID(Dx) + Tolerance Then
+                        If ShapeTop(Diff) >= FloorTop(Dx) - Tolerance And ShapeTop(Diff) <= FloorTop(Dx) + Tolerance Then
                         Else
                             GoTo NoMatch01
                         End If
                         'Get ShID
                         FIDancer(Dx) = Diff
                         'Check to see if they are out of position
-                        If FDancers(Diff) <> FacDancers(Dx) Or FDancersRot(Diff) <> FacDancersID(Dx) Then
+                        If ShapeLeft(Diff) <> FloorLeft(Dx) Or ShapeTop(Diff) <> FloorTop(Dx) Then
                             DancerJump = True
                         End If
                         ShapeIds(Dx) = Diff
-                        ShDancers(Diff) = ShFacDancers(Dx) & Format(FDancersID(Diff), "00")
+                        ShDancers(Diff) = ShFacDancers(Dx) & Format(ShapeFacing(Diff), "00")
                         Exit For
 NoMatch01:
                     Next
@@ -206,8 +205,8 @@ NextDSCT17:
             Next
             'Not Found, Try Flipping
             If FlipOK = False Then
-                Shadow += 1
-                If Shadow = 4 Then Shadow = 0
+                QTurns += 1
+                If QTurns = 4 Then QTurns = 0
                 FlipOK = True
                 'Try it again, we made it this far, find it
                 Continue Do
@@ -216,11 +215,11 @@ NextDSCT17:
             End If
             'CTForm found!
 FormationFound:
-            Flipped = Shadow
+            Flipped = QTurns
             HexSetFasrLabs("F")
             ' Column 32 = 49 marks a form that leads on to another. With Frm = 0 the form in
             ' column 37 is loaded, and the loop runs once more with FoundDA set. It reads that
-            ' row's positions under the same Shadow without matching again.
+            ' row's positions under the same QTurns without matching again.
             If CInt(DSCT17.Tables("HexForms").Rows(Test).Item(32)) = 49 Then 'Check to see if this form goes to another form
                 Select Case Frm
                     Case 0 'is called in ctform = 0
@@ -251,8 +250,8 @@ WinDifID:
         HexState = ""
 
         For Diff = 1 To 12
-            VLeft(Diff) = FDancers(Diff)
-            VTop(Diff) = FDancersRot(Diff)
+            VLeft(Diff) = ShapeLeft(Diff)
+            VTop(Diff) = ShapeTop(Diff)
             VTag(Diff) = ShDancers(Diff)
             ' Only the first six dancers feed HexState.
             If Diff < 7 Then HexState += HexGetRotNum(Mid(ShDancers(Diff), 1, 2))
@@ -265,8 +264,8 @@ WinDifID:
             For Diff = 1 To 12
                 For Dx = 1 To 12
                     If CStr(ExDancer(Diff)) = Mid(ShDancers(Dx), 1, 2) Then
-                        ExFrames(CallLen, Diff, 0) = FDancers(Dx)
-                        ExFrames(CallLen, Diff, 1) = FDancersRot(Dx)
+                        ExFrames(CallLen, Diff, 0) = ShapeLeft(Dx)
+                        ExFrames(CallLen, Diff, 1) = ShapeTop(Dx)
                         ExFrames(CallLen, Diff, 2) = ExFrames(CallLen - 1, Diff, 2)
                         Exit For
                     End If
@@ -283,12 +282,12 @@ WinDifID:
         HexSetRotState(DSCT17.Tables("HexForms").Rows(0).Item(26).ToString)
         MvInOut = 0
         Tmp = DSCT17.Tables("HexForms").Rows(0).Item(5).ToString
-        QRState = DSCT17.Tables("HexForms").Rows(0).Item(6).ToString
+        Col6Pos = DSCT17.Tables("HexForms").Rows(0).Item(6).ToString
         ' MvInOut is set when columns 5 and 6 share a first coordinate above 4400 and their second
         ' coordinates differ by less than 1300. The next call reads it at the LastMove check.
-        If CInt(Mid(Tmp, 1, 4)) = CInt(Mid(QRState, 1, 4)) Then
+        If CInt(Mid(Tmp, 1, 4)) = CInt(Mid(Col6Pos, 1, 4)) Then
             If CInt(Mid(Tmp, 1, 4)) > 4400 Then
-                If CInt(Mid(Tmp, 5, 4)) - CInt(Mid(QRState, 5, 4)) < 1300 Then
+                If CInt(Mid(Tmp, 5, 4)) - CInt(Mid(Col6Pos, 5, 4)) < 1300 Then
                     MvInOut = 1
                 End If
             End If
@@ -332,8 +331,8 @@ CT16Array:
         FlipOK = False
 
         ' The starting orientation combines CTFlip and FlipCode, wrapped to 0-3.
-        Shadow = CTFlip + FlipCode
-        If Shadow > 3 Then Shadow = Shadow - 4
+        QTurns = CTFlip + FlipCode
+        If QTurns > 3 Then QTurns = QTurns - 4
         CTArray = DSCT16.Tables("Forms").Rows(0).Item(22).ToString
 NextCheck:
         For Diff = 1 To 8 'Clear CT8Array
@@ -341,36 +340,36 @@ NextCheck:
         Next
         For Diff = 1 To 8 'get dancer positions from CT8Array
             Tmp = DSCT16.Tables("Forms").Rows(0).Item(Diff).ToString
-            FDancersID(Diff) = Mid(Tmp, 9, 2)
+            ShapeFacing(Diff) = Mid(Tmp, 9, 2)
             ' CT8 coordinates are moved into the same frame: v becomes v+1000, or 5400-v when
             ' mirrored, both centred on 3200. For example, v = 1200 gives 2200 or 4200.
-            Select Case Shadow
+            Select Case QTurns
                 Case 0
-                    FDancers(Diff) = CInt(Mid(Tmp, 1, 4)) + 1000
-                    FDancersRot(Diff) = CInt(Mid(Tmp, 5, 4)) + 1000
+                    ShapeLeft(Diff) = CInt(Mid(Tmp, 1, 4)) + 1000
+                    ShapeTop(Diff) = CInt(Mid(Tmp, 5, 4)) + 1000
                 Case 1
-                    FDancers(Diff) = CInt(Mid(Tmp, 5, 4)) + 1000
-                    FDancersRot(Diff) = 5000 - CInt(Mid(Tmp, 1, 4)) + 400
-                    FDancersID(Diff) = FDancersID(Diff) + 8
-                    If FDancersID(Diff) > 31 Then FDancersID(Diff) = FDancersID(Diff) - 32
+                    ShapeLeft(Diff) = CInt(Mid(Tmp, 5, 4)) + 1000
+                    ShapeTop(Diff) = 5000 - CInt(Mid(Tmp, 1, 4)) + 400
+                    ShapeFacing(Diff) = ShapeFacing(Diff) + 8
+                    If ShapeFacing(Diff) > 31 Then ShapeFacing(Diff) = ShapeFacing(Diff) - 32
                 Case 2
-                    FDancers(Diff) = 5000 - CInt(Mid(Tmp, 1, 4)) + 400
-                    FDancersRot(Diff) = 5000 - CInt(Mid(Tmp, 5, 4)) + 400
-                    FDancersID(Diff) = FDancersID(Diff) + 16
-                    If FDancersID(Diff) > 31 Then FDancersID(Diff) = FDancersID(Diff) - 32
+                    ShapeLeft(Diff) = 5000 - CInt(Mid(Tmp, 1, 4)) + 400
+                    ShapeTop(Diff) = 5000 - CInt(Mid(Tmp, 5, 4)) + 400
+                    ShapeFacing(Diff) = ShapeFacing(Diff) + 16
+                    If ShapeFacing(Diff) > 31 Then ShapeFacing(Diff) = ShapeFacing(Diff) - 32
                 Case 3
-                    FDancers(Diff) = 5000 - CInt(Mid(Tmp, 5, 4)) + 400
-                    FDancersRot(Diff) = CInt(Mid(Tmp, 1, 4)) + 1000
-                    FDancersID(Diff) = FDancersID(Diff) + 24
-                    If FDancersID(Diff) > 31 Then FDancersID(Diff) = FDancersID(Diff) - 32
+                    ShapeLeft(Diff) = 5000 - CInt(Mid(Tmp, 5, 4)) + 400
+                    ShapeTop(Diff) = CInt(Mid(Tmp, 1, 4)) + 1000
+                    ShapeFacing(Diff) = ShapeFacing(Diff) + 24
+                    If ShapeFacing(Diff) > 31 Then ShapeFacing(Diff) = ShapeFacing(Diff) - 32
             End Select
             For Dx = 1 To 12
                 ' CT8 matching is exact, and FIDancer is indexed by formation slot here.
-                If FDancers(Diff) = FacDancers(Dx) And FDancersRot(Diff) = FacDancersID(Dx) Then
-                    If FDancersID(Diff) = FacDancersRot(Dx) Then 'This is the dancer
+                If ShapeLeft(Diff) = FloorLeft(Dx) And ShapeTop(Diff) = FloorTop(Dx) Then
+                    If ShapeFacing(Diff) = FloorFacing(Dx) Then 'This is the dancer
                         FIDancer(Diff) = Dx
                         ShapeIds(Dx) = Diff
-                        ShDancers(Diff) = ShFacDancers(Dx) & Format(FDancersID(Diff), "00")
+                        ShDancers(Diff) = ShFacDancers(Dx) & Format(ShapeFacing(Diff), "00")
                         FoundIt(Diff) = Mid(ShDancers(Diff), 1, 1)
                         Exit For
                     End If
@@ -383,8 +382,8 @@ NextCheck:
             If FIDancer(Diff) = 0 Then
                 'If we find a missing person, flip and try again.
                 If FlipOK = False Then
-                    Shadow += 1
-                    If Shadow = 4 Then Shadow = 0
+                    QTurns += 1
+                    If QTurns = 4 Then QTurns = 0
                     FlipOK = True
                     GoTo NextCheck
                 Else
@@ -406,7 +405,7 @@ NextCheck:
         ' Only the first four characters are rebuilt from the CT8 dancers; the last two of the
         ' previous HexState are kept.
         HexState = CTState & Right(HexState, 2)
-        CTFlip = Shadow
+        CTFlip = QTurns
 
         For Diff = 1 To 8
             FoundIt(0) = FoundIt(0) & FoundIt(Diff)
