@@ -8,24 +8,24 @@ Partial Public Class MainWindow
     ''' resulting frames back to all twelve. Returns 0 on failure, a code above 1000 as it is, or 1.
     ''' </summary>
     Private Function HexCTGetTurn(ByVal id As Integer, ByVal FormID As Integer) As Integer
-        Dim Rotat, X, Z, DS, DT As Integer
-        Dim ZSql As String = ""
+        Dim Rotat, X, Z, VertOff, DT As Integer
+        Dim ActNames As String = ""
         Dim WhoDan As Integer
         Dim CSel(12) As Integer
         Dim CTSp As Integer
         Dim CTDn As Integer
-        Dim CiZ4 As Integer
+        Dim SlotFacing As Integer
         Dim CTVLeft() As Integer = New Integer(12) {}
         Dim CTVTop() As Integer = New Integer(12) {}
         Dim CTVTag() As Integer = New Integer(12) {}
         Dim CTExDancer() As Integer = New Integer(12) {}
-        Dim CT4 As Integer
+        Dim FrameNo As Integer
         Dim Ord As Integer
         Dim TCid As Integer
         Dim TId As Integer
-        Dim ZHexFormName As String = ""
+        Dim ZFormTag As String = ""
         Dim CTFormsDs As DataSet = New DataSet
-        Dim COleDs As OleDbDataAdapter
+        Dim FormsDa As OleDbDataAdapter
         Dim sSql As String = ""
         Dim ZdatA As String = ""
         Dim SgData As String = ""
@@ -58,7 +58,7 @@ Partial Public Class MainWindow
                 For i As Integer = 3 To 20
                     If i < 16 Or i > 19 Then    'not an ending
                         If HexZCol(i) = 2 Then
-                            ZSql = ZSql & HexGetActName("Z", i) & " "
+                            ActNames = ActNames & HexGetActName("Z", i) & " "
                         End If
                     End If
                 Next
@@ -67,8 +67,8 @@ Partial Public Class MainWindow
                         sSql = "SELECT FormID, ZCode " & _
                             "FROM HexForms " & _
                             "WHERE FormID = " & LastZHexForm & ";"
-                        COleDs = New OleDbDataAdapter(sSql, Connection)
-                        COleDs.Fill(CTFormsDs, "Forms")
+                        FormsDa = New OleDbDataAdapter(sSql, Connection)
+                        FormsDa.Fill(CTFormsDs, "Forms")
 
                         If IsNothing(CTFormsDs.Tables("Forms").Rows(0).Item(1)) = True Then
                             Return 0
@@ -82,20 +82,20 @@ Partial Public Class MainWindow
                         If Mid(ZdatA, 5, 1) = "0" Then
                             X = CInt(Mid(ZdatA, 6, 2)) * 100
                         Else
-                            DS = CInt(Mid(ZdatA, 6, 2)) * 100
+                            VertOff = CInt(Mid(ZdatA, 6, 2)) * 100
                         End If
-                        ZHexFormName = HexZFormLab4.Tag.ToString
-                        Rotat = Mid(ZHexFormName, 5, 1)
+                        ZFormTag = HexZFormLab4.Tag.ToString
+                        Rotat = Mid(ZFormTag, 5, 1)
                         Select Case Rotat
                             Case 0, 2
                                 Z = X
-                                DT = DS
+                                DT = VertOff
                             Case 1, 3
-                                Z = DS
+                                Z = VertOff
                                 DT = X
                         End Select
 
-                        ZSql = "OUT8 " & ZSql
+                        ActNames = "OUT8 " & ActNames
                         FormID = Mid(ZdatA, 1, 3)
 
                         For i As Integer = 1 To 8
@@ -115,17 +115,17 @@ Partial Public Class MainWindow
                             End If
                         Next
                     Case 5          'CT4
-                        ZSql = "CT4 " & ZSql
-                        ZHexFormName = HexZFormLab5.Tag.ToString
-                        Rotat = Mid(ZHexFormName, 5, 1)
-                        FormID = Mid(ZHexFormName, 1, 3)
+                        ActNames = "CT4 " & ActNames
+                        ZFormTag = HexZFormLab5.Tag.ToString
+                        Rotat = Mid(ZFormTag, 5, 1)
+                        FormID = Mid(ZFormTag, 1, 3)
 
                         'get formation data to find shorties
                         CTFormsDs = New DataSet
                         sSql = "SELECT * FROM Formations WHERE FormID = " & FormID & ";"
 
-                        COleDs = New OleDbDataAdapter(sSql, Connection)
-                        COleDs.Fill(CTFormsDs, "Forms")
+                        FormsDa = New OleDbDataAdapter(sSql, Connection)
+                        FormsDa.Fill(CTFormsDs, "Forms")
                         '''  FIND SHORTIES
                         CTSp = Mid(CTFormsDs.Tables("Forms").Rows(0).Item(11).ToString, 1, 1)
                         CTDn = Mid(CTFormsDs.Tables("Forms").Rows(0).Item(11).ToString, 2, 1)
@@ -173,7 +173,7 @@ Partial Public Class MainWindow
                             ' and 9-10 give the facing code.
                             If ns = CTSp Or ns = (((CTSp + 3) Mod 8) + 1) Or ns = CTDn Or ns = (((CTDn + 3) Mod 8) + 1) Then
                                 SgData = CTFormsDs.Tables("Forms").Rows(0).Item(ns).ToString
-                                CiZ4 = Mid(SgData, 9, 2)
+                                SlotFacing = Mid(SgData, 9, 2)
 
                                 Select Case Rotat
                                     Case 0, 2
@@ -186,12 +186,12 @@ Partial Public Class MainWindow
                                         ' adding 8 is a quarter turn that wraps: 28 becomes 36,
                                         ' then 4.
                                         VTop(ns) = 4400 - CInt(Mid(SgData, 1, 4))
-                                        CiZ4 += 8 : If CiZ4 > 31 Then CiZ4 -= 32
+                                        SlotFacing += 8 : If SlotFacing > 31 Then SlotFacing -= 32
                                 End Select
                                 ExDancer(ns) = 99
                                 ' 99 marks a placeholder dancer. The tag keeps the facing code in
                                 ' its last two digits.
-                                VTag(ns) = 9900 + CiZ4
+                                VTag(ns) = 9900 + SlotFacing
                             End If
                         Next
                 End Select
@@ -220,28 +220,28 @@ Partial Public Class MainWindow
         Select Case HexMode
             Case 2, 3, 5        ' Six step or CT4
                 For h As Integer = 1 To 8
-                    For CT4 = 0 To CallLen
+                    For FrameNo = 0 To CallLen
                         ' Frames from 100 up are scratch copies, so frames 0 to CallLen can then
                         ' be rewritten for all twelve dancers. This needs CallLen below 100.
                         ' Adding 1000 undoes the 1000 taken off when the dancers were mapped in.
-                        ExFrames(CT4 + 100, h, 0) = ExFrames(CT4, h, 0) + 1000
-                        ExFrames(CT4 + 100, h, 1) = ExFrames(CT4, h, 1) + 1000
-                        ExFrames(CT4 + 100, h, 2) = ExFrames(CT4, h, 2)
+                        ExFrames(FrameNo + 100, h, 0) = ExFrames(FrameNo, h, 0) + 1000
+                        ExFrames(FrameNo + 100, h, 1) = ExFrames(FrameNo, h, 1) + 1000
+                        ExFrames(FrameNo + 100, h, 2) = ExFrames(FrameNo, h, 2)
                     Next
                 Next
             Case 4  'Z-Hex Forms
                 For h As Integer = 1 To 8
-                    For CT4 = 0 To CallLen
-                        ExFrames(CT4 + 100, h, 2) = ExFrames(CT4, h, 2)
-                        If ExFrames(CT4, h, 0) < 2500 Then
-                            ExFrames(CT4 + 100, h, 0) = (ExFrames(CT4, h, 0) - Z) + 1000
+                    For FrameNo = 0 To CallLen
+                        ExFrames(FrameNo + 100, h, 2) = ExFrames(FrameNo, h, 2)
+                        If ExFrames(FrameNo, h, 0) < 2500 Then
+                            ExFrames(FrameNo + 100, h, 0) = (ExFrames(FrameNo, h, 0) - Z) + 1000
                         Else
-                            ExFrames(CT4 + 100, h, 0) = (ExFrames(CT4, h, 0) + Z) + 1000
+                            ExFrames(FrameNo + 100, h, 0) = (ExFrames(FrameNo, h, 0) + Z) + 1000
                         End If
-                        If ExFrames(CT4, h, 1) < 2500 Then
-                            ExFrames(CT4 + 100, h, 1) = (ExFrames(CT4, h, 1) - DT) + 1000
+                        If ExFrames(FrameNo, h, 1) < 2500 Then
+                            ExFrames(FrameNo + 100, h, 1) = (ExFrames(FrameNo, h, 1) - DT) + 1000
                         Else
-                            ExFrames(CT4 + 100, h, 1) = (ExFrames(CT4, h, 1) + DT) + 1000
+                            ExFrames(FrameNo + 100, h, 1) = (ExFrames(FrameNo, h, 1) + DT) + 1000
                         End If
                     Next
                 Next
@@ -266,23 +266,23 @@ Partial Public Class MainWindow
                     ' Tags are four digits. The first two give the dancer and the last two give
                     ' the facing.
                     ExDancer(i) = Mid(CStr(CTVTag(i)), 1, 2)
-                    For CT4 = 0 To CallLen
-                        ExFrames(CT4, i, 0) = CTVLeft(i)
-                        ExFrames(CT4, i, 1) = CTVTop(i)
-                        ExFrames(CT4, i, 2) = Mid(CStr(CTVTag(i)), 3, 2)
+                    For FrameNo = 0 To CallLen
+                        ExFrames(FrameNo, i, 0) = CTVLeft(i)
+                        ExFrames(FrameNo, i, 1) = CTVTop(i)
+                        ExFrames(FrameNo, i, 2) = Mid(CStr(CTVTag(i)), 3, 2)
                     Next
                 Case Else
                     ExDancer(i) = Mid(CStr(VTag(WhoDan)), 1, 2)
-                    For CT4 = 0 To CallLen
-                        ExFrames(CT4, i, 0) = ExFrames(CT4 + 100, WhoDan, 0)
-                        ExFrames(CT4, i, 1) = ExFrames(CT4 + 100, WhoDan, 1)
-                        ExFrames(CT4, i, 2) = ExFrames(CT4 + 100, WhoDan, 2)
+                    For FrameNo = 0 To CallLen
+                        ExFrames(FrameNo, i, 0) = ExFrames(FrameNo + 100, WhoDan, 0)
+                        ExFrames(FrameNo, i, 1) = ExFrames(FrameNo + 100, WhoDan, 1)
+                        ExFrames(FrameNo, i, 2) = ExFrames(FrameNo + 100, WhoDan, 2)
                     Next
             End Select
         Next
 
         ' In Z modes the selected action names become the current action name.
-        If HexMode > 3 Then CrtActName = ZSql
+        If HexMode > 3 Then CrtActName = ActNames
 
         If MLoad = False And RMode <> 1 Then
             ' For example, id 3 with FormID 45 gives 993045. id and FormID stay separable only
@@ -303,14 +303,14 @@ HError:
     ''' arrangement and the rotated boy and girl orders.
     ''' </summary>
     Public Sub HexSetState()
-        Dim gtkTmp As String = ""
+        Dim BGPattern As String = ""
         Dim TmpSequ As String = ""
         Dim FormArr As String = ""
         Dim Ctr As Integer
         Dim bCtr As Integer
         Dim GCtr As Integer
 
-        Dim COleDs As OleDbDataAdapter
+        Dim FormsDa As OleDbDataAdapter
         Dim CtorFormsDs As DataSet
         Dim CtrSql As String = ""
 
@@ -328,8 +328,8 @@ HError:
             "FROM HexForms " & _
             "WHERE FormID = " & HexForm & ";"
 
-        COleDs = New OleDbDataAdapter(CtrSql, Connection)
-        COleDs.Fill(CtorFormsDs, "Forms")
+        FormsDa = New OleDbDataAdapter(CtrSql, Connection)
+        FormsDa.Fill(CtorFormsDs, "Forms")
 
         FormArr = CtorFormsDs.Tables("Forms").Rows(0).Item(1).ToString
 
@@ -354,24 +354,24 @@ HError:
         If Right(FormArr, 1) = "A" And ActArr > 6 Then
             Select Case ActArr - 6
                 Case 1
-                    gtkTmp = "112221"
+                    BGPattern = "112221"
                 Case 2
-                    gtkTmp = "221112"
+                    BGPattern = "221112"
             End Select
 
         Else
             CurrLab = GrdHexActives.FindName("HexRLab" & ActArr)
-            gtkTmp = CurrLab.Tag.ToString
+            BGPattern = CurrLab.Tag.ToString
         End If
 
         HexState = ""
 
-        ' gtkTmp holds six characters: 1 for a boy and 2 for a girl. Each boy takes the next digit
-        ' of the boys' order, and each girl takes the next digit of the girls' order. Boy n
+        ' BGPattern holds six characters: 1 for a boy and 2 for a girl. Each boy takes the next
+        ' digit of the boys' order, and each girl takes the next digit of the girls' order. Boy n
         ' becomes hex digit 2n-1 and girl n becomes 2n, so boys always get odd codes and girls
         ' even ones.
         For Ctr = 1 To 6
-            Select Case Mid(gtkTmp, Ctr, 1)
+            Select Case Mid(BGPattern, Ctr, 1)
                 Case "1"
                     bCtr += 1
                     Select Case Mid(TmpSequ, bCtr, 1)
