@@ -13,12 +13,12 @@ Partial Public Class MainWindow
         Dim WkStr As String
         Dim NList, PairPart, PairCode, ActOrg As String
         Dim DSet As DataSet
-        Dim VCouple, VSpeed As Integer
-        Dim DcNum, WkFace As Integer
+        Dim ShownForm, DcNo As Integer
+        Dim DcIx, WkFace As Integer
         Dim DcCnt, DcLine As Integer
         Dim DcNew(12) As Integer
         Dim ActList As String
-        Dim RecStr, SeqList, SeqInd, ExCall As String
+        Dim RecStr, SeqList, SeqInd, ActChar As String
 
         NList = ""
         PairCode = ""
@@ -28,7 +28,7 @@ Partial Public Class MainWindow
         ActList = ""
         SeqList = ""
         SeqInd = ""
-        ExCall = ""
+        ActChar = ""
         DSet = New DataSet
 
         ' A failing statement is skipped, and execution continues with the next one.
@@ -36,9 +36,9 @@ Partial Public Class MainWindow
 
         If IsLoad = True Then Return
         CLabGen7.Background = GetColor(1)
-        VCouple = HexForm
+        ShownForm = HexForm
 
-        WkStr = "SELECT * FROM HexForms WHERE FormID = " & CStr(VCouple) & ";"
+        WkStr = "SELECT * FROM HexForms WHERE FormID = " & CStr(ShownForm) & ";"
         Dim CmFind As New OleDbDataAdapter(WkStr, Connection)
 
         CmFind.Fill(DSet, "Forms")
@@ -72,19 +72,19 @@ Partial Public Class MainWindow
         DcLine = 0
         DcCnt = 0
 
-        For DcNum = 1 To 12
-            NList = Mid(SeqList, DcNum, 1)
+        For DcIx = 1 To 12
+            NList = Mid(SeqList, DcIx, 1)
             If NList = "1" Then
                 DcLine = DcLine + 1
-                DcNew(DcNum) = CInt(Mid(SeqInd, DcLine, 1))
-                If DcLine < 4 Then NameLab(DcNum) = 1
+                DcNew(DcIx) = CInt(Mid(SeqInd, DcLine, 1))
+                If DcLine < 4 Then NameLab(DcIx) = 1
             End If
             If NList = "2" Then
                 DcCnt = DcCnt + 1
-                DcNew(DcNum) = CInt(Mid(SeqInd, DcCnt + 6, 1))
-                If DcCnt < 4 Then NameLab(DcNum) = 2
+                DcNew(DcIx) = CInt(Mid(SeqInd, DcCnt + 6, 1))
+                If DcCnt < 4 Then NameLab(DcIx) = 2
             End If
-        Next DcNum
+        Next DcIx
 
         MvInOut = 0
         PairPart = DSet.Tables("Forms").Rows(0).Item(5).ToString
@@ -98,10 +98,10 @@ Partial Public Class MainWindow
             End If
         End If
 
-        For DcNum = 1 To 12
+        For DcIx = 1 To 12
 
-            ExDancer(DcNum) = 0
-            PairPart = DSet.Tables("Forms").Rows(0).Item(DcNum).ToString
+            ExDancer(DcIx) = 0
+            PairPart = DSet.Tables("Forms").Rows(0).Item(DcIx).ToString
             ' Each dancer field holds x in characters 1-4, y in 5-8 and a facing of 0 to 31 in
             ' 9-10.
             WkFace = CInt(Mid(PairPart, 9, 2))
@@ -111,56 +111,56 @@ Partial Public Class MainWindow
             ' 2000, top 5400 and facing 6.
             Select Case Flipped
                 Case 0
-                    VLeft(DcNum) = CInt(Mid(PairPart, 1, 4))
-                    VTop(DcNum) = CInt(Mid(PairPart, 5, 4))
+                    VLeft(DcIx) = CInt(Mid(PairPart, 1, 4))
+                    VTop(DcIx) = CInt(Mid(PairPart, 5, 4))
                 Case 1
-                    VLeft(DcNum) = CInt(Mid(PairPart, 5, 4))
-                    VTop(DcNum) = 6400 - CInt(Mid(PairPart, 1, 4))
+                    VLeft(DcIx) = CInt(Mid(PairPart, 5, 4))
+                    VTop(DcIx) = 6400 - CInt(Mid(PairPart, 1, 4))
                     WkFace = WkFace + 8
                     If WkFace > 31 Then WkFace = WkFace - 32
                 Case 2
-                    VLeft(DcNum) = 6400 - CInt(Mid(PairPart, 1, 4))
-                    VTop(DcNum) = 6400 - CInt(Mid(PairPart, 5, 4))
+                    VLeft(DcIx) = 6400 - CInt(Mid(PairPart, 1, 4))
+                    VTop(DcIx) = 6400 - CInt(Mid(PairPart, 5, 4))
                     WkFace = WkFace + 16
                     If WkFace > 31 Then WkFace = WkFace - 32
                 Case 3
-                    VLeft(DcNum) = 6400 - CInt(Mid(PairPart, 5, 4))
-                    VTop(DcNum) = CInt(Mid(PairPart, 1, 4))
+                    VLeft(DcIx) = 6400 - CInt(Mid(PairPart, 5, 4))
+                    VTop(DcIx) = CInt(Mid(PairPart, 1, 4))
                     WkFace = WkFace + 24
                     If WkFace > 31 Then WkFace = WkFace - 32
             End Select
 
-            ' A digit outside 1 to 6 leaves VSpeed at the previous dancer's value.
-            Select Case DcNew(DcNum)
+            ' A digit outside 1 to 6 leaves DcNo at the previous dancer's value.
+            Select Case DcNew(DcIx)
                 Case 1
-                    VSpeed = 1
+                    DcNo = 1
                 Case 2
-                    VSpeed = 5
+                    DcNo = 5
                 Case 3
-                    VSpeed = 2
+                    DcNo = 2
                 Case 4
-                    VSpeed = 3
+                    DcNo = 3
                 Case 5
-                    VSpeed = 6
+                    DcNo = 6
                 Case 6
-                    VSpeed = 4
+                    DcNo = 4
             End Select
 
-            ' Group 2 with speed 5 gives ExDancer 25, and with facing 6 that gives VTag 2506.
-            ExDancer(DcNum) = CInt(Mid(SeqList, DcNum, 1)) * 10 + VSpeed
-            VTag(DcNum) = ExDancer(DcNum) * 100 + WkFace
+            ' Group 2 with DcNo 5 gives ExDancer 25, and with facing 6 that gives VTag 2506.
+            ExDancer(DcIx) = CInt(Mid(SeqList, DcIx, 1)) * 10 + DcNo
+            VTag(DcIx) = ExDancer(DcIx) * 100 + WkFace
 
             ' Frame 0 holds each dancer's starting pose.
-            ExFrames(0, DcNum, 0) = VLeft(DcNum)
-            ExFrames(0, DcNum, 1) = VTop(DcNum)
-            ExFrames(0, DcNum, 2) = WkFace
+            ExFrames(0, DcIx, 0) = VLeft(DcIx)
+            ExFrames(0, DcIx, 1) = VTop(DcIx)
+            ExFrames(0, DcIx, 2) = WkFace
 
-        Next DcNum
+        Next DcIx
 
         HexZOn(0)
         GrdCTActives.Visibility = Visibility.Hidden
         HexZStart()
-        HexGetActives(VCouple)
+        HexGetActives(ShownForm)
         If Reset = 2 Or Reset = 3 Then
             HexActClick(0, False)
             HexMode = 0
@@ -168,18 +168,18 @@ Partial Public Class MainWindow
 
         ' HexACol needs at least sixteen entries. Existing marks drop to 1, then each "1" or "3"
         ' in ActStr raises that slot to 2. An empty ActStr marks only slot 0.
-        For DcNum = 0 To 15
-            If HexACol(DcNum) <> 0 Then HexACol(DcNum) = 1
-        Next DcNum
+        For DcIx = 0 To 15
+            If HexACol(DcIx) <> 0 Then HexACol(DcIx) = 1
+        Next DcIx
 
         If StrComp(ActStr, "") <> 0 Then
-            For DcNum = 0 To 15
-                ExCall = Mid(ActStr, DcNum + 1, 1)
-                Select Case ExCall
+            For DcIx = 0 To 15
+                ActChar = Mid(ActStr, DcIx + 1, 1)
+                Select Case ActChar
                     Case "1", "3"
-                        HexACol(DcNum) = 2
+                        HexACol(DcIx) = 2
                 End Select
-            Next DcNum
+            Next DcIx
         Else
             HexACol(0) = 2
         End If
@@ -196,7 +196,7 @@ Partial Public Class MainWindow
             RoutReset()
             ActList = ComForms.SelectedItem.ToString & Space(1) & ComFGroups.SelectedItem.ToString
             LstRoutine.Items.Add(New ListItem(0, "", ActList))
-            MState = HexSetRoutine(VCouple, 0)
+            MState = HexSetRoutine(ShownForm, 0)
             ActList = Space(3) & GetArrName(SelArr) & "  ARR."
             LstRoutine.Items.Add(New ListItem(0, MState, ActList))
         End If
@@ -225,7 +225,7 @@ Rts:    Resume Next
 
         Dim WkPos As String
         Dim MvIdClass As Integer
-        Dim DcNum, CallNum, EndNum, CallCnt, Calib As Integer
+        Dim Ix, CallNum, EndNum, CallCnt, SubIdx As Integer
         Dim GetOK As Boolean
         Dim InClass As Boolean = False
 
@@ -241,9 +241,9 @@ Rts:    Resume Next
         ' and a one-digit flip code. Any number of "Y" sub-calls follow, each a six-character
         ' active code, a three-digit length and call text ended by "Z". Only the first record that
         ' matches ActCode is used.
-        For DcNum = 4 To Len(ClStr)
-            If StrComp(Mid(ClStr, DcNum, 1), "X") = 0 Then
-                WkPos = Mid(ClStr, DcNum + 1, 4)
+        For Ix = 4 To Len(ClStr)
+            If StrComp(Mid(ClStr, Ix, 1), "X") = 0 Then
+                WkPos = Mid(ClStr, Ix + 1, 4)
                 ' Only the last three characters must match when the code starts with "1", when
                 ' the label holds the very object GetColor(2) returned (Is compares references),
                 ' or when MvID is in class 901 to 919. Otherwise all four must match.
@@ -256,9 +256,9 @@ Rts:    Resume Next
                     LastMove = MvID
                     LastCode = WkPos
                     ActChanged = False
-                    EndForm = CInt(Mid(ClStr, DcNum + 5, 3))
+                    EndForm = CInt(Mid(ClStr, Ix + 5, 3))
 
-                    FlipCode = CInt(Mid(ClStr, DcNum + 8, 1))
+                    FlipCode = CInt(Mid(ClStr, Ix + 8, 1))
                     ' An end formation of 999 still proceeds, with a different beep.
                     If EndForm = 999 Then VBeep(2)
                 Else
@@ -270,7 +270,7 @@ Rts:    Resume Next
                     CallInd(CallNum) = 0
                 Next CallNum
 
-                For EndNum = DcNum + 9 To Len(ClStr)
+                For EndNum = Ix + 9 To Len(ClStr)
                     If StrComp(Mid(ClStr, EndNum, 1), "X") = 0 Then Exit For
 
                     If StrComp(Mid(ClStr, EndNum, 1), "Y") = 0 Then
@@ -279,13 +279,13 @@ Rts:    Resume Next
 
                             If StrComp(Mid(ClStr, CallCnt, 1), "Z") = 0 Then
 
-                                Calib = Calib + 1
-                                CallAct(Calib) = Mid(ClStr, EndNum + 1, 6)
-                                CallInd(Calib) = CInt(Mid(ClStr, EndNum + 7, 3))
-                                CallStr(Calib) = Mid(ClStr, EndNum + 10, CallCnt - EndNum - 10)
+                                SubIdx = SubIdx + 1
+                                CallAct(SubIdx) = Mid(ClStr, EndNum + 1, 6)
+                                CallInd(SubIdx) = CInt(Mid(ClStr, EndNum + 7, 3))
+                                CallStr(SubIdx) = Mid(ClStr, EndNum + 10, CallCnt - EndNum - 10)
                                 ' Leaves EndNum on the closing "Z", so the outer loop resumes just
                                 ' after it.
-                                EndNum = EndNum + Len(CallStr(Calib)) + 10
+                                EndNum = EndNum + Len(CallStr(SubIdx)) + 10
                                 Exit For
                             End If
 
@@ -294,7 +294,7 @@ Rts:    Resume Next
                 Next EndNum
                 Exit For
             End If
-        Next DcNum
+        Next Ix
 
         If GetOK = False Then
             VBeep(1)
@@ -303,9 +303,9 @@ Rts:    Resume Next
 
         ' CallLen is the longest of the first six sub-call lengths. Zero means there is nothing to
         ' animate, so the call is refused.
-        For DcNum = 1 To 6
-            If CallLen < CallInd(DcNum) Then CallLen = CallInd(DcNum)
-        Next DcNum
+        For Ix = 1 To 6
+            If CallLen < CallInd(Ix) Then CallLen = CallInd(Ix)
+        Next Ix
 
         If CallLen = 0 Then
             VBeep(1)
@@ -340,7 +340,7 @@ Rts:    Resume Next
     Private Function HexCTGetCall(ByVal ClStr As String, ByVal MvID As Integer) As Integer
 
         Dim WkPos As String
-        Dim DcNum, CallNum, EndNum, CallCnt, Calib As Integer
+        Dim Ix, CallNum, EndNum, CallCnt, SubIdx As Integer
         Dim GetOK As Boolean
 
         On Error GoTo Rts
@@ -350,9 +350,9 @@ Rts:    Resume Next
         CPair = ""
         CCPair = ""
 
-        For DcNum = 4 To Len(ClStr)
-            If StrComp(Mid(ClStr, DcNum, 1), "X") = 0 Then
-                WkPos = Mid(ClStr, DcNum + 1, 4)
+        For Ix = 4 To Len(ClStr)
+            If StrComp(Mid(ClStr, Ix, 1), "X") = 0 Then
+                WkPos = Mid(ClStr, Ix + 1, 4)
                 If StrComp(Mid(WkPos, 1, 1), "1") = 0 Or HexArkLab0.Background Is GetColor(2) Then
                     If StrComp(Microsoft.VisualBasic.Right(WkPos, 3), Microsoft.VisualBasic.Right(CTCode, 3)) = 0 Then GetOK = True
                 Else
@@ -363,9 +363,9 @@ Rts:    Resume Next
                     LastMove = MvID
                     LastCode = WkPos
                     ActChanged = False
-                    CTEnd = CInt(Mid(ClStr, DcNum + 5, 3))
+                    CTEnd = CInt(Mid(ClStr, Ix + 5, 3))
 
-                    FlipCode = CInt(Mid(ClStr, DcNum + 8, 1))
+                    FlipCode = CInt(Mid(ClStr, Ix + 8, 1))
                     If CTEnd = 999 Then
                         VBeep(2)
                     End If
@@ -376,7 +376,7 @@ Rts:    Resume Next
                         CallInd(CallNum) = 0
                     Next CallNum
 
-                    For EndNum = DcNum + 9 To Len(ClStr)
+                    For EndNum = Ix + 9 To Len(ClStr)
 
                         If StrComp(Mid(ClStr, EndNum, 1), "X") = 0 Then Exit For
 
@@ -386,26 +386,26 @@ Rts:    Resume Next
 
                                 If StrComp(Mid(ClStr, CallCnt, 1), "Z") = 0 Then
 
-                                    Calib = Calib + 1
+                                    SubIdx = SubIdx + 1
                                     ' In this layout the sub-call header is "Y", a four-character
                                     ' active code and a three-digit length: eight characters,
                                     ' against ten in HexGetCall.
-                                    CallAct(Calib) = Mid(ClStr, EndNum + 1, 4)
-                                    CallInd(Calib) = CInt(Mid(ClStr, EndNum + 5, 3))
-                                    CallStr(Calib) = Mid(ClStr, EndNum + 8, CallCnt - EndNum - 8)
+                                    CallAct(SubIdx) = Mid(ClStr, EndNum + 1, 4)
+                                    CallInd(SubIdx) = CInt(Mid(ClStr, EndNum + 5, 3))
+                                    CallStr(SubIdx) = Mid(ClStr, EndNum + 8, CallCnt - EndNum - 8)
 
                                     ' For move class 28 the first sub-call, and for class 29 the
                                     ' second, is replaced with "C-8025" when RollCode is all ones
                                     ' or alternating.
-                                    If Calib = 1 And Int(MvID / 1000) = 28 Then
+                                    If SubIdx = 1 And Int(MvID / 1000) = 28 Then
                                         If StrComp(RollCode, "11111111") = 0 Or StrComp(RollCode, "10101010") = 0 Or StrComp(RollCode, "01010101") = 0 Then
-                                            CallStr(Calib) = "C-8025"
+                                            CallStr(SubIdx) = "C-8025"
                                         End If
                                     End If
 
-                                    If Calib = 2 And Int(MvID / 1000) = 29 Then
+                                    If SubIdx = 2 And Int(MvID / 1000) = 29 Then
                                         If StrComp(RollCode, "11111111") = 0 Or StrComp(RollCode, "10101010") = 0 Or StrComp(RollCode, "01010101") = 0 Then
-                                            CallStr(Calib) = "C-8025"
+                                            CallStr(SubIdx) = "C-8025"
                                         End If
                                     End If
 
@@ -421,7 +421,7 @@ Rts:    Resume Next
                     Exit For
                 End If
             End If
-        Next DcNum
+        Next Ix
 
         If GetOK = False Then
             VBeep(1)
@@ -429,9 +429,9 @@ Rts:    Resume Next
         End If
 
         ' Only the first four sub-call lengths count here.
-        For DcNum = 1 To 4
-            If CallLen < CallInd(DcNum) Then CallLen = CallInd(DcNum)
-        Next DcNum
+        For Ix = 1 To 4
+            If CallLen < CallInd(Ix) Then CallLen = CallInd(Ix)
+        Next Ix
 
         If CallLen = 0 Then
             VBeep(1)
