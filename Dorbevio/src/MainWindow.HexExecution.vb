@@ -341,7 +341,7 @@ LastP:
         Dim TKRecall(12) As Integer
         Dim NumRecall(12) As String
         Dim Col(12) As Integer
-        Dim TCount(12) As Integer
+        Dim FormFacing(12) As Integer
         Dim TSC As New DataSet
         SQLCom = ""
 
@@ -372,7 +372,7 @@ LastP:
         Do
             For x = 1 To 12
                 VChk = TSC.Tables("Forms").Rows(0).Item(x).ToString
-                TCount(x) = Mid(VChk, 9, 2)
+                FormFacing(x) = Mid(VChk, 9, 2)
                 Select Case y
                     Case 0
                         XCood(x) = Mid(VChk, 1, 4)
@@ -382,18 +382,18 @@ LastP:
                         YCood(x) = 6400 - CInt(Mid(VChk, 1, 4))
                         ' Facing counts run 0-31, eight per quarter turn, wrapped: 28 turned once
                         ' gives 36, then 4.
-                        TCount(x) = TCount(x) + 8
-                        If TCount(x) > 31 Then TCount(x) = TCount(x) - 32
+                        FormFacing(x) = FormFacing(x) + 8
+                        If FormFacing(x) > 31 Then FormFacing(x) = FormFacing(x) - 32
                     Case 2
                         XCood(x) = 6400 - CInt(Mid(VChk, 1, 4))
                         YCood(x) = 6400 - CInt(Mid(VChk, 5, 4))
-                        TCount(x) = TCount(x) + 16
-                        If TCount(x) > 31 Then TCount(x) = TCount(x) - 32
+                        FormFacing(x) = FormFacing(x) + 16
+                        If FormFacing(x) > 31 Then FormFacing(x) = FormFacing(x) - 32
                     Case 3
                         XCood(x) = 6400 - CInt(Mid(VChk, 5, 4))
                         YCood(x) = Mid(VChk, 1, 4)
-                        TCount(x) = TCount(x) + 24
-                        If TCount(x) > 31 Then TCount(x) = TCount(x) - 32
+                        FormFacing(x) = FormFacing(x) + 24
+                        If FormFacing(x) > 31 Then FormFacing(x) = FormFacing(x) - 32
                 End Select
             Next
 
@@ -418,13 +418,13 @@ LastP:
                 For Q = 1 To 12
                     ' A slot matches on equal facing and both coordinates within 100; the first
                     ' match wins.
-                    If TCount(x) = TKRecall(Q) Then
+                    If FormFacing(x) = TKRecall(Q) Then
                         If (XCood(x)) >= (FRecall(Q) - 100) And (XCood(x)) <= FRecall(Q) + 100 Then
                             If (YCood(x)) >= (CKRecall(Q) - 100) And (YCood(x)) <= CKRecall(Q) + 100 Then
                                 Col(x) = Q : ShapeIds(Q) = x
                                 ' The new tag is the matched dancer number plus the two-digit
                                 ' facing, e.g. "07" and 12 give "0712".
-                                Divid(x) = NumRecall(Q) & Format$(TCount(x), "00")
+                                Divid(x) = NumRecall(Q) & Format$(FormFacing(x), "00")
                                 Exit For
                             End If
                         End If
