@@ -8,26 +8,26 @@ Imports System.Windows.Threading
 Imports System.Windows.Media.Animation
 Partial Public Class MainWindow
     Inherits System.Windows.Window
-    Private _isActive As Boolean
+    Private _hexIsRoll As Boolean
     Private Sub HexSetRotState(ByVal ArrCode As String)
-        Dim B6 As Boolean
-        Dim HexBFX As String, HexBRY As String, HexBEW As String, X As Integer, Y As Integer
+        Dim EndsInA As Boolean
+        Dim PlaceStr As String, BRotStr As String, GRotStr As String, X As Integer, Y As Integer
         Dim Z As Integer
         Dim UTag As String = ""
         ' Any failing statement is skipped and execution continues with the next one.
         On Error GoTo TryAgain
-        If Right(ArrCode, 1) = "A" Then B6 = True
+        If Right(ArrCode, 1) = "A" Then EndsInA = True
         UTag = HexGetSequence()
-        HexBFX = Mid(UTag, 1, 6) : HexBRY = Mid(UTag, 7, 6) : HexBEW = Mid(UTag, 13, 6)
+        PlaceStr = Mid(UTag, 1, 6) : BRotStr = Mid(UTag, 7, 6) : GRotStr = Mid(UTag, 13, 6)
         SelArr = 0
         For Y = 1 To 6
-            NameLab(Y) = Mid(HexBFX, Y, 1)
+            NameLab(Y) = Mid(PlaceStr, Y, 1)
         Next
         For Y = 1 To 10
             X = Y
-            If HexBFX = HexGetArrTag(Y) Then
+            If PlaceStr = HexGetArrTag(Y) Then
                 ' When the code ends in "A", arrangements 9 and 10 are matched as 7 and 8.
-                If B6 And X > 8 Then X -= 2
+                If EndsInA And X > 8 Then X -= 2
                 For Z = 1 To 8
                     If Val(Mid(ArrCode, Z, 1)) = X Then SelArr = Z : Exit For
                 Next
@@ -39,27 +39,27 @@ Partial Public Class MainWindow
         Immune = True
         FasrClick("R", SelArr, False)
         ' Doubling the string lets Mid read every cyclic rotation. Start 7 repeats start 1.
-        HexBRY = HexBRY & HexBRY
+        BRotStr = BRotStr & BRotStr
         For Y = 1 To 7
-            UTag = Mid(HexBRY, Y, 6)
+            UTag = Mid(BRotStr, Y, 6)
             For Z = 1 To 8
                 If UTag = CType(ComHexBRot.Items(Z - 1), ListItem).ListItemTag Then ComHexBRot.SelectedIndex = Z - 1 : GoTo HaveBRot
             Next
         Next
 HaveBRot:
         For Z = 1 To 6
-            If Mid(HexBRY, Z, 1) = "1" Then FasrClick("B", Z, False) : Exit For
+            If Mid(BRotStr, Z, 1) = "1" Then FasrClick("B", Z, False) : Exit For
         Next
-        HexBEW = HexBEW & HexBEW
+        GRotStr = GRotStr & GRotStr
         For Y = 1 To 7
-            UTag = Mid(HexBEW, Y, 6)
+            UTag = Mid(GRotStr, Y, 6)
             For Z = 1 To 8
                 If UTag = CType(ComHexGRot.Items(Z - 1), ListItem).ListItemTag Then ComHexGRot.SelectedIndex = Z - 1 : GoTo HaveGRot
             Next
         Next
 HaveGRot:
         For Z = 1 To 6
-            If Mid(HexBEW, Z, 1) = "1" Then FasrClick("G", Z, False) : Exit For
+            If Mid(GRotStr, Z, 1) = "1" Then FasrClick("G", Z, False) : Exit For
         Next
         HexSetFasrLabs("") : Immune = False
         Exit Sub
@@ -68,7 +68,7 @@ TryAgain:
     End Sub
     Private Function HexGetTurn(ByVal id As Integer, ByVal FormID As Integer) As Integer
         Dim CanMirror As Boolean, HForm As Integer = 0
-        Dim DB As Boolean = False
+        Dim IsMirrored As Boolean = False
         Dim HexRollStr As String, XFormData As String = "", TestStr As String = "", CmdPri(12) As Integer, HData As System.Data.OleDb.OleDbDataAdapter
         Dim DData As System.Data.DataSet, ActCols(12) As Integer, RotCts(12) As Integer
         Dim FEnd1(12) As Integer, DPtr(12) As Integer, TempStr As String, NR As Integer
@@ -79,7 +79,7 @@ TryAgain:
             ' Mode 0 copies the last frame into slot 273, which is the slot the form search reads.
             For Z = 1 To 12 : ExFrames(273, Z, 0) = ExFrames(CallLen, Z, 0) : ExFrames(273, Z, 1) = ExFrames(CallLen, Z, 1) : ExFrames(273, Z, 2) = ExFrames(CallLen, Z, 2) : Next
         Else
-            _isActive = False : HForm = 0
+            _hexIsRoll = False : HForm = 0
             If Mid(ActCode, 4, 1) = "1" Then
                 CanMirror = True
                 If Not IsNothing(CCPair) And CCPair <> "" Then
@@ -114,7 +114,7 @@ TryAgain:
                 Case 4 : TestStr = "111111111111"
                 Case 5 : TestStr = HexAnalyzeTurnCT(False)
                 Case 6 : TestStr = HexAnalyzeTurnCT(True)
-                Case 7 : _isActive = True : TestStr = GetRoll()
+                Case 7 : _hexIsRoll = True : TestStr = GetRoll()
             End Select
             ' An empty result or an all-zero result means no dancer acts.
             If TestStr = "" Or Val(TestStr) = 0 Then VBeep(3) : Return 0
@@ -124,7 +124,7 @@ TryAgain:
                         ' An unchanged roll reuses the roll string as it stands and skips the
                         ' active-dancer filter and the doubling.
                         Case False : GoTo HaveActs
-                        Case True : HForm = 0 : DB = False
+                        Case True : HForm = 0 : IsMirrored = False
                     End Select
             End Select
             TestStr = HexGetTurnActs(TestStr)
@@ -159,13 +159,13 @@ HaveActs:
             End If
         End If
         OrientTolerance = False : FlipCode = -1
-        XFormData = HexFindForm(FormID, _isActive, HForm, CanMirror, id)
+        XFormData = HexFindForm(FormID, _hexIsRoll, HForm, CanMirror, id)
         If XFormData <> "" Then
             ' The first three characters hold the form ID. The rest holds pairs of two-digit slot
             ' numbers, one pair per dancer.
             HForm = Mid(XFormData, 1, 3) : XFormData = Mid(XFormData, 4)
             If FlipCode > -1 Then
-                If FlipCode = 1 Then DB = True
+                If FlipCode = 1 Then IsMirrored = True
                 If HForm <> 0 And XFormData <> "" Then GoTo HaveForm
             End If
         End If
@@ -176,7 +176,7 @@ NoForm:
 HaveForm:
         If id = 0 Then
             ' A negative result tells the caller the match was mirrored.
-            If DB Then HForm = HForm * -1
+            If IsMirrored Then HForm = HForm * -1
             Msg = XFormData
             Return HForm
         End If
@@ -211,7 +211,7 @@ HaveForm:
             Next
         End If
         ExComplete(12)
-        Select Case DB
+        Select Case IsMirrored
             ' After this block, Flipped is odd exactly when the match is mirrored. For example, 3
             ' becomes 4, which wraps to 0.
             Case False : If Flipped = 1 Or Flipped = 3 Then Flipped += 1
@@ -230,7 +230,7 @@ HaveForm:
             For X = 1 To 12
                 HexRollStr = DData.Tables("Forms").Rows(0)(X).ToString()
                 ActCols(X) = CInt(Mid(HexRollStr, 9, 2))
-                Select Case DB
+                Select Case IsMirrored
                     Case False : RotCts(X) = CInt(Mid(HexRollStr, 1, 4)) : FEnd1(X) = CInt(Mid(HexRollStr, 5, 4))
                     ' For a mirrored match the two 4-digit fields swap places, the first is
                     ' reflected as 6400 minus its value, and the facing gains a quarter turn (+8),
@@ -261,7 +261,7 @@ HaveForm:
             For X = 1 To 12
                 HexRollStr = DData.Tables("Forms").Rows(0)(X).ToString()
                 ActCols(X) = CInt(Mid(HexRollStr, 9, 2))
-                Select Case DB
+                Select Case IsMirrored
                     Case False : RotCts(1) = CInt(Mid(HexRollStr, 1, 4)) : FEnd1(1) = CInt(Mid(HexRollStr, 5, 4))
                     Case True : RotCts(1) = CInt(Mid(HexRollStr, 5, 4)) : FEnd1(1) = 6400 - CInt(Mid(HexRollStr, 1, 4)) : ActCols(X) += 8 : If ActCols(X) > 31 Then ActCols(X) -= 32
                 End Select
@@ -272,7 +272,7 @@ HaveForm:
         With CType(GrdMain.FindName("CLabGen" & id), Label) : CrtName = .ToolTip.ToString() : End With : LastForm = HexForm
         ' For example, id 7 with FormID 12 writes routine 997012.
         If Not MLoad And RMode <> 1 Then NR = 990000 + (id * 1000) + FormID : HexWriteRoutine(NR, "")
-        If DB Then Flipped = 1 Else Flipped = 0
+        If IsMirrored Then Flipped = 1 Else Flipped = 0
         EndForm = HForm : CStep = 0 : Exec = 1 : ExStart() : Return 1
 TurnError:
         Resume Next
