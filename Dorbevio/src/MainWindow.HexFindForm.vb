@@ -23,14 +23,14 @@ Partial Public Class MainWindow
         Dim PlayerFndPos(12) As Integer
         Dim APoint As Integer
         Dim DType As Integer
-        Dim inc0 As Integer, NmeX As Integer, NmeY As Integer, Cmd As String
+        Dim inc0 As Integer, RankNo As Integer, TolFacGap As Integer, DcKey As String
         Dim inc2 As Integer, FndFrm As String
         Dim NewID As Integer, crt As New List(Of String), inc As Integer
         Dim KeepOrder As Boolean
         Dim LookPoint(12) As Integer, Sgroup As Integer, LookDone(12) As Boolean
         Dim Key2An As String = "", Key1n As String = "", Key1s As String = "", Key1r As String = ""
-        Dim MyStartX As Integer, Key2nT As String = ""
-        Dim SearchPoint(12) As Integer, FoundId As String = "", Key0an As String
+        Dim FacGap As Integer, Key2nT As String = ""
+        Dim TargetFacing(12) As Integer, FormKey As String = "", Key0an As String
         Dim ds As New DataSet()
         ' Any runtime error resumes at the next statement, so a failed query or missing row leaves
         ' the earlier values in place.
@@ -75,11 +75,11 @@ RetryAll:
                             ' becomes (6400 - y)/100 and y becomes x/100.
                             Xds = ExFrames(273, inc, 2) - 8
                             If Xds < 0 Then Xds += 32
-                            Cmd = Format(Int((6400 - ExFrames(273, inc, 1)) / 100), "00") & Format(Int(ExFrames(273, inc, 0) / 100), "00") & Format(Xds, "00")
+                            DcKey = Format(Int((6400 - ExFrames(273, inc, 1)) / 100), "00") & Format(Int(ExFrames(273, inc, 0) / 100), "00") & Format(Xds, "00")
                         Else
-                            Cmd = Format(Int(ExFrames(273, inc, 0) / 100), "00") & Format(Int(ExFrames(273, inc, 1) / 100), "00") & Format(Int(ExFrames(273, inc, 2)), "00")
+                            DcKey = Format(Int(ExFrames(273, inc, 0) / 100), "00") & Format(Int(ExFrames(273, inc, 1) / 100), "00") & Format(Int(ExFrames(273, inc, 2)), "00")
                         End If
-                        crt.Add(Cmd & Format(inc, "00"))
+                        crt.Add(DcKey & Format(inc, "00"))
                     Next
                     Key1n = ""
                     crt.Sort()
@@ -183,21 +183,21 @@ RetryAll:
                         Case False
                             ' Stored points read as "XXXXYYYYFF". Turned: facing +8 mod 32, x =
                             ' stored y, y = 6400 - stored x.
-                            SearchPoint(inc0) = CInt(Mid(Key0an, 9, 2))
+                            TargetFacing(inc0) = CInt(Mid(Key0an, 9, 2))
                             TargetX(inc0) = CInt(Mid(Key0an, 1, 4))
                             TargetY(inc0) = CInt(Mid(Key0an, 5, 4))
                             ' In both orientations the sort key is the stored x and y, the same
                             ' frame as the dancers' keys, so dancer rank n pairs with form rank n
                             ' through LookPoint.
-                            FoundId = Format(TargetX(inc0) / 100, "00") & Format(TargetY(inc0) / 100, "00")
+                            FormKey = Format(TargetX(inc0) / 100, "00") & Format(TargetY(inc0) / 100, "00")
                         Case True
-                            SearchPoint(inc0) = CInt(Mid(Key0an, 9, 2)) + 8
-                            If SearchPoint(inc0) > 31 Then SearchPoint(inc0) -= 32
+                            TargetFacing(inc0) = CInt(Mid(Key0an, 9, 2)) + 8
+                            If TargetFacing(inc0) > 31 Then TargetFacing(inc0) -= 32
                             TargetX(inc0) = CInt(Mid(Key0an, 5, 4))
                             TargetY(inc0) = 6400 - CInt(Mid(Key0an, 1, 4))
-                            FoundId = Format((6400 - TargetY(inc0)) / 100, "00") & Format(TargetX(inc0) / 100, "00")
+                            FormKey = Format((6400 - TargetY(inc0)) / 100, "00") & Format(TargetX(inc0) / 100, "00")
                     End Select
-                    crt.Add(FoundId & CStr(inc0))
+                    crt.Add(FormKey & CStr(inc0))
                 Next  'inc0
                 crt.Sort()
                 For inc0 = 0 To 11
@@ -213,10 +213,10 @@ RetryAll:
                 For inc0 = 1 To 6
                     For j = 1 To 12
                         If LookDone(j) = True Then GoTo CntLook
-                        MyStartX = Math.Abs(ExFrames(273, inc0, 2) - SearchPoint(j))
+                        FacGap = Math.Abs(ExFrames(273, inc0, 2) - TargetFacing(j))
                         ' Facings match within 3 of 32 steps either way. For example, 31 against 1
                         ' gives 30 and passes.
-                        If MyStartX > 3 And MyStartX < 29 Then GoTo CntLook
+                        If FacGap > 3 And FacGap < 29 Then GoTo CntLook
                         If ExFrames(273, inc0, 0) = TargetX(j) Then
                             If ExFrames(273, inc0, 1) = TargetY(j) Then
                                 Done(inc0) = True
@@ -228,7 +228,7 @@ RetryAll:
                                 APoint = j + 6
                                 If APoint > 12 Then APoint -= 12
                                 LookDone(APoint) = True
-                                If MyStartX <> 0 Then OrientTolerance = True
+                                If FacGap <> 0 Then OrientTolerance = True
                                 GoTo NextPoint
                             End If
                         End If
@@ -264,14 +264,14 @@ RetryTolerance:
                             PlayerFndPos(inc0) = CInt(Mid(Key2An, inc0 * 2 + 23, 2))
                         Next
                 End Select
-                For NmeX = 1 To 12
-                    j = PlayerFndPos(NmeX)
+                For RankNo = 1 To 12
+                    j = PlayerFndPos(RankNo)
                     ' The box widens in steps of 100 (fc 300 tries 100, 200, 300), and every free
                     ' point is tried at a smaller box before it grows.
                     For inc0 = fc - 200 To fc Step 100
                         For inc2 = 1 To 12
                             If (KeepOrder = True) Then
-                                J1 = LookPoint(NmeX)
+                                J1 = LookPoint(RankNo)
                                 ' Setting inc2 to 12 runs the inner loop once, for the same-rank
                                 ' point only.
                                 inc2 = 12
@@ -279,8 +279,8 @@ RetryTolerance:
                                 J1 = LookPoint(inc2)
                                 If LookDone(J1) Then GoTo CntTol
                             End If
-                            NmeY = Math.Abs(ExFrames(273, j, 2) - SearchPoint(J1))
-                            If NmeY > 3 And NmeY < 29 Then GoTo CntTol
+                            TolFacGap = Math.Abs(ExFrames(273, j, 2) - TargetFacing(J1))
+                            If TolFacGap > 3 And TolFacGap < 29 Then GoTo CntTol
                             If ExFrames(273, j, 0) >= TargetX(J1) - inc0 And ExFrames(273, j, 0) <= TargetX(J1) + inc0 Then
                                 If ExFrames(273, j, 1) >= TargetY(J1) - inc0 And ExFrames(273, j, 1) <= TargetY(J1) + inc0 Then
                                     If inc0 > 0 Then
@@ -291,7 +291,7 @@ RetryTolerance:
                                     Done(j) = True
                                     ClosePoint(j) = J1
                                     LookDone(J1) = True
-                                    If NmeY <> 0 Then
+                                    If TolFacGap <> 0 Then
                                         OrientTolerance = True
                                     End If
                                     GoTo NextCloseDot
@@ -309,7 +309,7 @@ CntTol:
                         End If
                     End If
 NextCloseDot:
-                Next 'NmeX
+                Next 'RankNo
                 APoint = 0
                 For inc0 = 1 To 12
                     If Done(inc0) = True Then
@@ -366,7 +366,7 @@ Err_:
     ''' 3. True enters manual mode unless BlockedInMode refuses.
     ''' </summary>
     Private Sub ManOn(ByVal Mode As Boolean)
-        Dim Key2n As String
+        Dim CheckersText As String
         On Error Resume Next
         Select Case Mode
             Case False
@@ -382,10 +382,10 @@ Err_:
                 WShowFrms(False, 0)
                 GetShadows("")
                 If Checkers = True Then
-                    Key2n = BaseFile.ReadBaseFile(crtdir & "FromCheckers.txt")
+                    CheckersText = BaseFile.ReadBaseFile(crtdir & "FromCheckers.txt")
                     ' Only content longer than 114 characters is passed, cut to its first 114.
-                    If Len(Key2n) > 114 Then
-                        BaseFile.ChangeBaseFile((Mid(Key2n, 1, 114)))
+                    If Len(CheckersText) > 114 Then
+                        BaseFile.ChangeBaseFile((Mid(CheckersText, 1, 114)))
                     End If
                 End If
                 If CPMode = True Then GrdCPMode.Visibility = Visibility.Visible
@@ -411,7 +411,7 @@ Err_:
     ''' </summary>
     Private Sub ManualButtons(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim BtN As Button
-        Dim FormList As String = ""
+        Dim PosList As String = ""
         Dim inc0 As Integer, CmdStr As String
         Dim LNumb As Integer
         On Error Resume Next
@@ -422,9 +422,9 @@ Err_:
                 For inc0 = 1 To DcNum
                     ' Each dancer becomes six digits: x/100, y/100 and facing. This is the same
                     ' format as GrdManual.Tag, so a string compare tells whether anything moved.
-                    FormList &= Format(Int(ExFrames(269, inc0, 0) / 100), "00") & Format(Int(ExFrames(269, inc0, 1) / 100), "00") & Format(ExFrames(269, inc0, 2), "00")
+                    PosList &= Format(Int(ExFrames(269, inc0, 0) / 100), "00") & Format(Int(ExFrames(269, inc0, 1) / 100), "00") & Format(ExFrames(269, inc0, 2), "00")
                 Next inc0
-                If FormList = GrdManual.Tag.ToString Then
+                If PosList = GrdManual.Tag.ToString Then
                     Msg = "Nothing changed."
                     Msg &= vbNewLine & vbNewLine & "Do you want to confirm as a manual call?"
                     CallMessage(2, 12, 4, "Manual Mode", "")
@@ -441,9 +441,9 @@ Err_:
                     If Mid(CmdStr, 1, 2) = "MN" Then
                         If WChanged = True Then
                             For inc0 = 1 To DcNum
-                                FormList &= Format(Int(ExFrames(269, inc0, 0) / 100), "00") & Format(Int(ExFrames(269, inc0, 1) / 100), "00") & Format(ExFrames(269, inc0, 2), "00")
+                                PosList &= Format(Int(ExFrames(269, inc0, 0) / 100), "00") & Format(Int(ExFrames(269, inc0, 1) / 100), "00") & Format(ExFrames(269, inc0, 2), "00")
                             Next inc0
-                            If FormList <> GrdManual.Tag.ToString Then
+                            If PosList <> GrdManual.Tag.ToString Then
                                 Msg = "Cancel Manual Mode and restore routine as it was before this step?"
                                 CallMessage(2, 12, 3, "Manual Mode", "")
                                 If MsgCode = 3 Then Exit Sub
