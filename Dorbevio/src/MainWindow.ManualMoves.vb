@@ -152,10 +152,10 @@ Partial Public Class MainWindow
         Dim ManTag2 As String = ""
         Dim RecCount As Integer, Flips As Integer, Flip As Integer
         Dim TakePos As Boolean
-        Dim Command As String, MForm As String, MTag As String, Target As Integer, SkipTo As String, Beats As Integer
+        Dim Command As String, MForm As String, MTag As String, Target As Integer, DancerMap As String, Beats As Integer
         Dim Dancers As String
 
-        Dim CFG As String = ""
+        Dim MoveName As String = ""
 
         MTag = ""
         MForm = ""
@@ -228,11 +228,11 @@ Partial Public Class MainWindow
                 For Flips = 0 To 3
 
                     MForm = WCheckMForm(Command, Flips)
-                    SkipTo = Msg
+                    DancerMap = Msg
 
                     ' The length is DcNum * 3 only when every move dancer landed on a distinct
                     ' spot that a floor dancer also holds; any other rotation is skipped.
-                    If Not Len(SkipTo) = DcNum * 3 Then Continue For
+                    If Not Len(DancerMap) = DcNum * 3 Then Continue For
 
                     Dancers = MForm
 
@@ -243,22 +243,22 @@ Partial Public Class MainWindow
                     If Dancers = ManTag2 Then
                         Target = CInt(ItemLst.Tables("Moves").Rows(RecNo).Item(0))
                         Flip = CInt(ItemLst.Tables("Moves").Rows(RecNo).Item(2))
-                        CFG = ItemLst.Tables("Moves").Rows(RecNo).Item(5).ToString
+                        MoveName = ItemLst.Tables("Moves").Rows(RecNo).Item(5).ToString
 
                         If TakePos And Not MForm = ManTag1 Then
                             ' Three leading spaces mark a call that takes positions but whose
                             ' hands differ from the floor.
-                            CFG = Space(3) & CFG
+                            MoveName = Space(3) & MoveName
                         End If
 
                         Beats = CInt(ItemLst.Tables("Moves").Rows(RecNo).Item(6))
                         ' The list tag is flip (3), beats (2), floor dancers (2 each), move
                         ' dancers (1 each), then the move tag; with 8 dancers the move tag starts
                         ' at character 30, as WSetFootPrints expects.
-                        MTag = Format(Flip, "000") & Format(Beats, "00") & SkipTo & MTag
+                        MTag = Format(Flip, "000") & Format(Beats, "00") & DancerMap & MTag
 
                         IsLoad = True
-                        WLstCalls.Items.Add(New ListItem(Target, MTag, CFG))
+                        WLstCalls.Items.Add(New ListItem(Target, MTag, MoveName))
 
                         ' The list tag holds the rotation of the most recently added move.
                         WLstCalls.Tag = CStr(Flips)
@@ -435,13 +435,13 @@ ErrFound:
     Private Sub WSetFootPrints(Preview As Boolean)
 
         Dim II As Integer, JJ As Integer, KK As Integer, LL As Integer, KList As Integer
-        Dim WhichOne As Integer, Direc As Integer
+        Dim MoveBeats As Integer, FlipVal As Integer
 
         Dim Reader As String = ""
         Dim marks As String = ""
         Dim PList As Integer
         Dim FullBlW As String
-        Dim Direction As String = ""
+        Dim MoveDcs As String = ""
 
         On Error GoTo ErrFound
 
@@ -457,21 +457,21 @@ ErrFound:
 
         ' Characters 4-5 hold the beats, and characters 1-3 hold the flip value stored with the
         ' move.
-        WhichOne = CInt(Mid(Reader, 4, 2))
+        MoveBeats = CInt(Mid(Reader, 4, 2))
 
-        WBeatBox.Text = CStr(WhichOne)
+        WBeatBox.Text = CStr(MoveBeats)
 
-        Direc = CInt(Mid(Reader, 1, 3))
+        FlipVal = CInt(Mid(Reader, 1, 3))
 
         ' These fixed widths fit the layout built in WLoad only for 8 dancers when HexMode is -1
         ' and 12 otherwise.
         If HexMode = -1 Then
             marks = Mid(Reader, 6, 16)
-            Direction = Mid(Reader, 22, 8)
+            MoveDcs = Mid(Reader, 22, 8)
             Reader = Mid(Reader, 30)
         Else
             marks = Mid(Reader, 6, 24)
-            Direction = Mid(Reader, 30, 12)
+            MoveDcs = Mid(Reader, 30, 12)
             Reader = Mid(Reader, 42)
         End If
 
@@ -481,7 +481,7 @@ ErrFound:
         End If
 
         If Preview Then
-            If Direc = 0 Then
+            If FlipVal = 0 Then
                 WShowFrms(True, 1)
             Else
                 WShowFrms(True, 2)
@@ -504,7 +504,7 @@ ErrFound:
             Next KK
 
             ' Move dancers 10 to 12 are named A to C, as WCheckMForm writes them.
-            Select Case Mid(Direction, LL, 1)
+            Select Case Mid(MoveDcs, LL, 1)
                 Case "A"
                     PList = 10
                 Case "B"
@@ -512,7 +512,7 @@ ErrFound:
                 Case "C"
                     PList = 12
                 Case Else
-                    PList = CInt(Mid(Direction, LL, 1))
+                    PList = CInt(Mid(MoveDcs, LL, 1))
             End Select
 
             ' Each move dancer owns a 13-character block; dancer 3 reads characters 27 to 39.
@@ -539,7 +539,7 @@ ErrFound:
             WShowFrms(False, 0)
             CStep = 273
             DrawSquare()
-            WSet(Direc, True)
+            WSet(FlipVal, True)
             If Checkers Then WriteCheckers()
         End If
 
