@@ -13,8 +13,8 @@ Partial Public Class MainWindow
         Dim WCallStr As String = ""
         Dim FoundFormStr As String = ""
         Dim FoundFormNme As String = ""
-        Dim IsBeats As Boolean = False
-        Dim IsGender As Boolean = False
+        Dim SaveIt As Boolean = False
+        Dim IsOverwrite As Boolean = False
         Dim IsSpecific As Boolean
         Dim NoForm As Boolean = False
         Dim WName As String = ""
@@ -77,7 +77,7 @@ Partial Public Class MainWindow
                 CrtName = "CALL"
             Else
                 CrtName = UCase(Trim(WName))
-                IsBeats = True
+                SaveIt = True
                 For IdNum = 0 To WLstCalls.Items.Count - 1
                     If CType(WLstCalls.Items(IdNum), ListItem).ListItemNme = CrtName Then
                         Msg = "This call name already exists. Select how to proceed:"
@@ -89,9 +89,9 @@ Partial Public Class MainWindow
                             Case 1
                                 Exit Sub
                             Case 3
-                                IsBeats = 0
+                                SaveIt = 0
                             Case 4
-                                IsGender = True
+                                IsOverwrite = True
                                 DupID = CType(WLstCalls.Items(IdNum), ListItem).ListItemID
                         End Select
                     End If
@@ -164,11 +164,11 @@ LookAgain:
             CallMessage(2, 13, 4, "Found Formation", "")
             Immune = True
             For GrpID = 1 To WComGroup.Items.Count - 1
-                If CType(WComGroup.Items(GrpID), ListItem).ListItemID = GetFGroup(CType(FoundID, Integer), IsHex) Then WComGroup.SelectedIndex = GrpID
+                If CType(WComGroup.Items(GrpID), ListItem).ListItemID = GetFGroup(FoundID, IsHex) Then WComGroup.SelectedIndex = GrpID
             Next
             Immune = False
             For FormIDX = 0 To WComForm.Items.Count - 1
-                If CType(WComForm.Items(FormIDX), ListItem).ListItemID = CType(FoundID, Integer) Then WComForm.SelectedIndex = FormIDX
+                If CType(WComForm.Items(FormIDX), ListItem).ListItemID = FoundID Then WComForm.SelectedIndex = FormIDX
             Next
 
             ' The answer is checked only after both combos have been synced, so they change even
@@ -310,7 +310,7 @@ L11:
 L19:
 
         ' Only the manual path sets WName, so a call started from FromCall is never saved here.
-        If IsBeats = True And WName <> "" Then
+        If SaveIt = True And WName <> "" Then
             Msg = "Saving " + UCase(WName)
             Msg = Msg + vbCrLf + "Is this a gender specific call?"
             Msg = Msg + vbCrLf + vbCrLf + "(moving boys and girls differently, as in 'Star Thru')"
@@ -333,7 +333,7 @@ L19:
             Dim CRow As DataRow
             Dim NeRow As DataRow
 
-            If IsGender Then
+            If IsOverwrite Then
                 ' This takes the ID of the list item where the duplicate name was found.
                 CallSQL = "SELECT * FROM ManMoves WHERE ID = " & DupID & ";"
             Else
@@ -348,7 +348,7 @@ L19:
 
             ' The duplicate-overwrite path edits the first row returned for the duplicate list
             ' item. Otherwise a new row is appended.
-            If IsGender Then
+            If IsOverwrite Then
                 CRow = CallPick.Tables("Manual").Rows(0)
             Else
                 NeRow = CallPick.Tables("Manual").NewRow
@@ -367,7 +367,7 @@ L19:
             CRow(6) = CrtBeats
             CRow(7) = WCallStr
 
-            If IsGender = False Then
+            If IsOverwrite = False Then
                 CallPick.Tables("Manual").Rows.Add(CRow)
             End If
 
