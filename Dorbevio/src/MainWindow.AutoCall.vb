@@ -17,9 +17,9 @@ Partial Public Class MainWindow
     Private Sub AutoCall()
         'Call this method when a call is completed in autocall mode and the next random call is required.
         On Error Resume Next
-        Dim MCz, MCx, CX, SFx, SFy, FLx, FGx, N, l, fs, z, i As Integer
+        Dim MCz, MCx, CX, SFx, SFy, FLx, FGx, N, l, RejectedID, z, i As Integer
         Dim PrevForm, FirstForm As Integer
-        Dim _codeIndex, _stepIndex, _arrowIndex As Integer
+        Dim _codeIndex, StartForm, CurGroup As Integer
         Dim SQLx As String
         Dim DSQL As OleDb.OleDbDataAdapter
         If CPMode Then
@@ -55,8 +55,8 @@ Partial Public Class MainWindow
             BoxRoutine.Text = "Random Routine"
             If AutoMode = 1 Then AutoMode = 0 : SetAutoLabs(9) : VBeep(5) : Return
         End If
-        ' Static locals keep their values between calls. The Vizzy path on a later call reuses the
-        ' candidates, _lastText and _currentText built here.
+        ' Static locals keep their values between calls. The QueuePick path on a later call reuses
+        ' the candidates, _lastText and _currentText built here.
         Static _pendingItems As New List(Of MainModule.ListItem)
         Static _lastText As String = ""
         Static _currentText As String = ""
@@ -64,7 +64,7 @@ Partial Public Class MainWindow
         Static _pendingGroup As Integer = 0
         Static _pendingIndex As Integer = 0
         Dim NowFn As String = "00000000"
-        Dim ThisFn As String = ""
+        Dim RejectedStatus As String = ""
         Dim SendFn As String = ""
         Dim LiX As String = ""
         Dim rs As New DataSet
@@ -72,20 +72,20 @@ Partial Public Class MainWindow
         ' and the routine carries on.
         On Error GoTo Xit
         If HexMode <> -1 Or CrtMode > 0 Then VBeep(5) : Return
-        ' The second pass of a flow-checked call jumps straight to Vizzy and works on the
+        ' The second pass of a flow-checked call jumps straight to QueuePick and works on the
         ' candidate picked on the previous pass.
         If FlowCheck = True And AutoModFlow.IsChecked = True Then
-            FlowCheck = False : FGx = _pendingGroup : _codeIndex = _pendingIndex : GoTo Vizzy
+            FlowCheck = False : FGx = _pendingGroup : _codeIndex = _pendingIndex : GoTo QueuePick
         Else
             IsMod = False : FlowCheck = False
         End If
-XX:
+GatherMoves:
         _pendingItems.Clear()
-        _arrowIndex = GetFGroup(SquForm, False)
+        CurGroup = GetFGroup(SquForm, False)
 
         Select Case AutoMode
             Case 1, 2
-                If _arrowIndex > 5 Then AutoMode = 3 : MarkLab(AutoMode)
+                If CurGroup > 5 Then AutoMode = 3 : MarkLab(AutoMode)
             Case 3
                 If Autos < 1 And AutoEndLess = False Then AutoMode = 4 : MarkLab(AutoMode)
         End Select
@@ -95,7 +95,7 @@ XX:
             End If
         End If
         ' Kept so the move ID can be rebuilt as call * 1000 + formation when flow checking.
-        _stepIndex = SquForm
+        StartForm = SquForm
         SQLx = "SELECT * FROM Moves WHERE FormID = ? ORDER BY CallID ASC;"
         DSQL = New OleDb.OleDbDataAdapter(SQLx, Connection)
         DSQL.SelectCommand.Parameters.AddWithValue("FormID", SquForm)
@@ -123,7 +123,7 @@ XX:
                 If LastCall = CInt(Mid$(MCx, 7, 3)) Then
                     If Mid$(LiX, 6, 3) = Mid$(ActCode, 2, 3) Then
                         AddToStack(987998, "")
-                        GoTo X
+                        GoTo PickDone
                     End If
                 Else
                     Continue For
@@ -202,9 +202,9 @@ XX:
                                         AutoMode = 2
                                         MarkLab(AutoMode)
                                         ' Reaching group 1 in mode 1 switches to mode 2 and
-                                        ' restarts from XX, which discards every candidate
-                                        ' gathered so far.
-                                        GoTo XX
+                                        ' restarts from GatherMoves, which discards every
+                                        ' candidate gathered so far.
+                                        GoTo GatherMoves
                                     Case 2, 3, 4, 5
                                 End Select
                             Case 2, 3
@@ -233,14 +233,14 @@ XX:
                 End If
             Next
         Next
-        fs = 0
+        RejectedID = 0
         If AutoMode <> 0 And FlowOn > 0 Then
             If RollCode <> "" Then
                 NowFn = RollCode
             Else
                 NowFn = "00000000"
             End If
-            ' Layout is 8 + 4 + 4 + LastCode + 8. Vizzy reads it back assuming LastCode is 4
+            ' Layout is 8 + 4 + 4 + LastCode + 8. QueuePick reads it back assuming LastCode is 4
             ' characters.
             _lastText = Format$(LastMove, "00000000") & Format$(LastCall, "0000") & Format$(LastForm, "0000") & LastCode & NowFn
         End If
@@ -255,8 +255,8 @@ XX:
         Next
         ' Average use of the groups 6-18 that have been used. Counts 3 and 5 give 4.
         FlashLevel = z / i
-' Retry point. Each rejected pick comes back here with fs and ThisFn set.
-Thong:  If _pendingItems.Count = 0 Then
+' Retry point. Each rejected pick comes back here with RejectedID and RejectedStatus set.
+PickAgain:  If _pendingItems.Count = 0 Then
             If AutoMode = 0 Then Return
             SetAutoLabs(5)
             BoxRoutine.Text = "Random Routine"
@@ -265,11 +265,11 @@ Thong:  If _pendingItems.Count = 0 Then
         ' Removes every copy of the rejected move with the same status, weighted duplicates
         ' included. The upper bound is fixed when the loop starts, so the ii < Count guard and ii
         ' -= 1 keep the indexes valid after RemoveAt.
-        If fs > 0 Then
+        If RejectedID > 0 Then
             For ii As Integer = 0 To _pendingItems.Count - 1
                 If ii < _pendingItems.Count Then
-                    If _pendingItems.Item(ii).ListItemID = fs Then
-                        If _pendingItems.Item(ii).ListItemNme.ToString = ThisFn Then
+                    If _pendingItems.Item(ii).ListItemID = RejectedID Then
+                        If _pendingItems.Item(ii).ListItemNme.ToString = RejectedStatus Then
                             _pendingItems.RemoveAt(ii)
                             ii -= 1
                         End If
@@ -277,8 +277,8 @@ Thong:  If _pendingItems.Count = 0 Then
                 End If
             Next
         End If
-        fs = 0
-        If _pendingItems.Count = 0 Then GoTo Thong
+        RejectedID = 0
+        If _pendingItems.Count = 0 Then GoTo PickAgain
         Randomize()
         _codeIndex = CInt(Int(_pendingItems.Count * Rnd()))
         MCx = _pendingItems.Item(_codeIndex).ListItemID
@@ -289,32 +289,32 @@ Thong:  If _pendingItems.Count = 0 Then
         MCz = Int(MCx / 1000)
         If AutoMode = 0 Then GoTo KeyCall
         If AutoFormCheck(MCx, StatusText, SFy, FLx) = False Then
-            fs = MCx
-            ThisFn = StatusText
-            GoTo Thong
+            RejectedID = MCx
+            RejectedStatus = StatusText
+            GoTo PickAgain
         End If
         ' The later filters run only while the pool is large enough (more than 9, 5 or 12
         ' candidates). Below that, the pick is accepted.
         If _pendingItems.Count > 9 And AutoOptStandard.IsChecked = True Then
             If AutoCallCheck(MCz, SquForm, StatusText) = False Then
-                fs = MCx
-                ThisFn = StatusText
-                GoTo Thong
+                RejectedID = MCx
+                RejectedStatus = StatusText
+                GoTo PickAgain
             End If
         End If
         If AutoNoRepeat(MCz, False) Then
             If _pendingItems.Count > 5 Then
-                fs = MCx
-                ThisFn = StatusText
-                GoTo Thong
+                RejectedID = MCx
+                RejectedStatus = StatusText
+                GoTo PickAgain
             End If
         End If
         If AutoMode = 3 And Autos > 0 And _pendingItems.Count > 12 Then
             ' With an average of 4, a group already used more than 5 times is rejected.
             If FormList(FGx) > FlashLevel * 1.25 Then
-                fs = MCx
-                ThisFn = StatusText
-                GoTo Thong
+                RejectedID = MCx
+                RejectedStatus = StatusText
+                GoTo PickAgain
             End If
         End If
 
@@ -325,15 +325,15 @@ Thong:  If _pendingItems.Count = 0 Then
                 PrevForm = Mid$(SendFn, 1, 4)
                 FirstForm = Mid$(SendFn, 5, 4)
                 ' SendFn holds two 4-digit formation IDs. If both are zero, the move is rejected.
-                If PrevForm = 0 And FirstForm = 0 Then fs = MCx : ThisFn = StatusText : GoTo Thong
+                If PrevForm = 0 And FirstForm = 0 Then RejectedID = MCx : RejectedStatus = StatusText : GoTo PickAgain
                 If AutoMode > 0 And AutoMode < 5 Then
                     ' Sends the call now and returns. The next AutoCall, with FlowCheck set,
-                    ' resumes at Vizzy to queue it.
+                    ' resumes at QueuePick to queue it.
                     If FlowOn > 0 And AutoModFlow.IsChecked = True Then
                         FlowCheck = True
                         _pendingGroup = FGx
                         _pendingIndex = _codeIndex
-                        MCx = (MCz * 1000) + _stepIndex
+                        MCx = (MCz * 1000) + StartForm
                         ActCode = StatusText
                         _currentText = Format$(PrevForm, "0000") & Format$(FirstForm, "0000") & Format$(MCz, "0000")
                         StackOnOff(False)
@@ -344,7 +344,7 @@ Thong:  If _pendingItems.Count = 0 Then
                 End If
             Case Else : Return
         End Select
-Vizzy:  If AutoModFlow.IsChecked = True Then
+QueuePick:  If AutoModFlow.IsChecked = True Then
             If FlowOn <= 0 Then
                 Msg = "'Avoid Bad Flow' in AutoCaller will only work if Flow Monitor is active in general calling."
                 Msg = Msg & vbNewLine & vbNewLine & "Turn Flow Monitor on?"
@@ -366,7 +366,7 @@ Vizzy:  If AutoModFlow.IsChecked = True Then
                 If FlowCol > 2 And _pendingItems.Count > 1 Then
                     ' Removes only the candidate chosen on the previous pass, then picks again.
                     _pendingItems.RemoveAt(_codeIndex)
-                    GoTo Thong
+                    GoTo PickAgain
                 Else
                     PrevForm = Mid$(_currentText, 1, 4)
                     FirstForm = Mid$(_currentText, 5, 4)
@@ -381,7 +381,7 @@ Vizzy:  If AutoModFlow.IsChecked = True Then
         ' Per-group use count that feeds FlashLevel.
         FormList(FGx) += 1
         AddToStack(MCz * 1000, "")
-X:
+PickDone:
         CallBlock = False : StackOnOff(True)
 
         If AutoMode = 3 Then
