@@ -28,9 +28,9 @@ Partial Public Class MainWindow
         Dim NewLine2 As String
         Dim NewMode As Integer
         Dim NewFA, NewID As String
-        Dim CharCnt As Integer
+        Dim BlockCall As Integer
         Dim NewCaller As String
-        Dim NewCharCnt2, NewCharCnt As Integer
+        Dim NewFormID2, NewFormID As Integer
         Dim NewActNme As String
         Dim NewArrow As Integer
         Dim NewTmpName As String
@@ -69,8 +69,8 @@ Partial Public Class MainWindow
             da.Fill(ModSet, "Mods")
             Modul = ModSet.Tables("Mods").Rows(0).Item(1).ToString
         End If
-        NewCharCnt = CInt(Mid(Modul, 6, 3))
-        NewShort = GetFormName(NewCharCnt, True)
+        NewFormID = CInt(Mid(Modul, 6, 3))
+        NewShort = GetFormName(NewFormID, True)
         NewComment = (Trim(Mid(NewShort, 1, 20))) & Space(1) & Trim(Mid(NewShort, 21, 20))
         ModList.Add(New ListItem(0, "", NewComment))
 
@@ -87,20 +87,20 @@ Partial Public Class MainWindow
             If Mid(Modul, MCnt + 4, 1) = "Z" Then
                 CharBlock = Mid(Modul, MCnt + 1, 61)
                 NewArrow = CInt(Mid(CharBlock, 5, 1))
-                CharCnt = CInt(Mid(CharBlock, 1, 3))
+                BlockCall = CInt(Mid(CharBlock, 1, 3))
                 Select Case NewArrow
                     Case 4
-                        NewCharCnt = CInt(Mid(CharBlock, 11, 3))
+                        NewFormID = CInt(Mid(CharBlock, 11, 3))
                     Case 5
-                        NewCharCnt = CInt(Mid(CharBlock, 32, 3))
+                        NewFormID = CInt(Mid(CharBlock, 32, 3))
                 End Select
 
-                Select Case CharCnt
+                Select Case BlockCall
                     Case 991 To 997
                         ' Codes 991 to 997 read CallArray 981 to 987. For example, 995 reads
                         ' CallArray(985).
-                        NewCaller = CallArray(CInt(CharCnt) - 10).Fld4
-                        If CharCnt = 991 Then
+                        NewCaller = CallArray(BlockCall - 10).Fld4
+                        If BlockCall = 991 Then
                             NewID = "04"
                         Else
                             NewID = "02"
@@ -108,7 +108,7 @@ Partial Public Class MainWindow
                     Case Is > 900
                         NewCaller = "HOME"
                     Case Else
-                        NewCaller = CallArray(CInt(CharCnt)).Fld4
+                        NewCaller = CallArray(BlockCall).Fld4
                 End Select
 
                 NewShort = (HexGetFasrName(NewArrow, "HexSLab") & " ")
@@ -138,8 +138,8 @@ Partial Public Class MainWindow
                     Else
                         ' A blank rest of the module adds no row and leaves MCnt2 unchanged.
                         If Trim(Mid(Modul, MCnt + 62)) <> "" Then
-                            NewCharCnt2 = CInt(Mid(Modul, MCnt + 66, 3))
-                            NewShort = GetFormName(NewCharCnt2, True)
+                            NewFormID2 = CInt(Mid(Modul, MCnt + 66, 3))
+                            NewShort = GetFormName(NewFormID2, True)
                             NewShort = "  [TO] " & (Trim(Mid(NewShort, 1, 20))) & Space(1) & Trim(Mid(NewShort, 21, 20))
                         Else
                             GoTo Cont1
@@ -148,7 +148,7 @@ Partial Public Class MainWindow
 
                     ' Clearing NewTmpName makes the next call row print its full label again.
                     NewTmpName = ""
-                    CharCnt = 0
+                    BlockCall = 0
                 Else
                     NewShort = ""
                     NewFA = ""
@@ -159,30 +159,30 @@ Partial Public Class MainWindow
                     NewCaller = ""
                     NewID = ""
 
-                    CharCnt = CInt(Mid(Modul, MCnt + 1, 3))
+                    BlockCall = CInt(Mid(Modul, MCnt + 1, 3))
                     BlockType = CInt(Mid(Modul, MCnt + 11, 1))
                     BlockCode = CInt(Mid(Modul, MCnt + 12, 4))
                     Select Case BlockType
                         Case Is < 2
                             ' Types 0 and 1 take the formation from positions 5 to 7, and other
                             ' types take it from positions 8 to 10.
-                            NewCharCnt = CInt(Mid(Modul, MCnt + 5, 3))
+                            NewFormID = CInt(Mid(Modul, MCnt + 5, 3))
                         Case Else
-                            NewCharCnt = CInt(Mid(Modul, MCnt + 8, 3))
+                            NewFormID = CInt(Mid(Modul, MCnt + 8, 3))
                     End Select
 
-                    Select Case CharCnt
+                    Select Case BlockCall
                         Case 991 To 997
-                            NewCaller = CallArray(CInt(CharCnt) - 10).Fld4
+                            NewCaller = CallArray(BlockCall - 10).Fld4
                         Case Is > 900
                             NewCaller = "HOME"
                         Case Else
-                            NewCaller = CallArray(CInt(CharCnt)).Fld4
+                            NewCaller = CallArray(BlockCall).Fld4
                     End Select
 
                     Select Case BlockType
                         Case Is < 2
-                            NewActNme = GetFormName(NewCharCnt, True)
+                            NewActNme = GetFormName(NewFormID, True)
                             ' GetFormName's result is read as two 20-character name halves
                             ' followed by a number from position 41.
                             NewMode = CInt(Mid(NewActNme, 41))
@@ -244,13 +244,13 @@ Cont1:
         Select Case BlockType
 
             Case Is < 3
-                NewCharCnt2 = CInt(Mid(Modul, MCnt2 + 5, 3))
-                NewShort = GetFormName(NewCharCnt2, True)
+                NewFormID2 = CInt(Mid(Modul, MCnt2 + 5, 3))
+                NewShort = GetFormName(NewFormID2, True)
                 NewShort = Trim(Mid(NewShort, 1, 20)) & Space(1) & Trim(Mid(NewShort, 21, 20))
                 NewShort = "TO " & NewShort
             Case 3
-                NewCharCnt2 = CInt(Mid(Modul, MCnt2 + 8, 3))
-                NewShort = GetFormName(NewCharCnt2, False)
+                NewFormID2 = CInt(Mid(Modul, MCnt2 + 8, 3))
+                NewShort = GetFormName(NewFormID2, False)
                 NewShort = Trim(Mid(NewShort, 1, 20)) & Space(1) & Trim(Mid(NewShort, 21, 20))
                 NewShort = "TO CT8 " & NewShort
         End Select
@@ -424,24 +424,24 @@ Cont1:
 
         Dim FormSet As DataSet = New DataSet
         Dim i As Integer
-        Dim ActEdCombo, FormEdCombo As ComboBox
+        Dim FormsEdCombo, GroupEdCombo As ComboBox
 
         Dim Command As String = ""
         On Error Resume Next
         If ToEditor Then
-            FormEdCombo = CallEditor.FindName("LstCEGroups")
-            ActEdCombo = CallEditor.FindName("LstCEForms")
+            GroupEdCombo = CallEditor.FindName("LstCEGroups")
+            FormsEdCombo = CallEditor.FindName("LstCEForms")
         Else
-            FormEdCombo = GrdMain.FindName("LstCMGroups")
-            ActEdCombo = GrdMain.FindName("LstCMForms")
+            GroupEdCombo = GrdMain.FindName("LstCMGroups")
+            FormsEdCombo = GrdMain.FindName("LstCMForms")
         End If
 
-        If IsNothing(FormEdCombo) Or IsNothing(ActEdCombo) Then VBeep(1) : Exit Sub
+        If IsNothing(GroupEdCombo) Or IsNothing(FormsEdCombo) Then VBeep(1) : Exit Sub
         '-----Initial List Forms Groups ---
         If id = 0 Then
-            If FormEdCombo.Items.Count > 1 Then
+            If GroupEdCombo.Items.Count > 1 Then
                 WShowFrms(False, 0)
-                ActEdCombo.Items.Clear()
+                FormsEdCombo.Items.Clear()
             Else
                 ' Groups 15 and 17 and groups 20 and above are left out.
                 Command = "SELECT FGroup, Name FROM FormGroups WHERE FGroup < 20 AND NOT FGRoup = 15 AND NOT FGroup = 17 ORDER BY FGroup ASC;"
@@ -449,24 +449,24 @@ Cont1:
         Else
             Command = "SELECT FormID, Name FROM Formations WHERE FGroup = " & id & " ORDER BY Index ASC;"
         End If
-        ActEdCombo.Items.Clear()
+        FormsEdCombo.Items.Clear()
         Dim da As OleDbDataAdapter = New OleDbDataAdapter(Command, Connection)
         da.Fill(FormSet, "FGroups")
         Select Case id
             Case 0
                 ' The blank first entry has ID 0.
-                FormEdCombo.Items.Add(New ListItem(0, "", Space(12)))
+                GroupEdCombo.Items.Add(New ListItem(0, "", Space(12)))
                 For i = 0 To FormSet.Tables("FGroups").Rows.Count - 1
-                    FormEdCombo.Items.Add(New ListItem(CInt(FormSet.Tables("FGroups").Rows(i).Item(0)), "", FormSet.Tables("FGroups").Rows(i).Item(1).ToString))
+                    GroupEdCombo.Items.Add(New ListItem(CInt(FormSet.Tables("FGroups").Rows(i).Item(0)), "", FormSet.Tables("FGroups").Rows(i).Item(1).ToString))
                 Next i
-                FormEdCombo.SelectedIndex = -1
+                GroupEdCombo.SelectedIndex = -1
             Case Else
                 For i = 0 To FormSet.Tables("FGroups").Rows.Count - 1
-                    ActEdCombo.Items.Add(New ListItem(CInt(FormSet.Tables("FGroups").Rows(i).Item(0)), "", FormSet.Tables("FGroups").Rows(i).Item(1).ToString))
+                    FormsEdCombo.Items.Add(New ListItem(CInt(FormSet.Tables("FGroups").Rows(i).Item(0)), "", FormSet.Tables("FGroups").Rows(i).Item(1).ToString))
                 Next i
-                ActEdCombo.SelectedIndex = 0
+                FormsEdCombo.SelectedIndex = 0
                 WShowFrms(True, 0)
-                WShowFormation(CType(ActEdCombo.SelectedItem, ListItem).ListItemID, -2)
+                WShowFormation(CType(FormsEdCombo.SelectedItem, ListItem).ListItemID, -2)
         End Select
         CMLimit1.Focus()
     End Sub
