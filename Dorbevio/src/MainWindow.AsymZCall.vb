@@ -20,7 +20,7 @@ Partial Public Class MainWindow
     Inherits System.Windows.Window
 
     Function ZCall(ByVal MoveID As Integer) As Boolean
-        Dim AVals As Integer = 0
+        Dim PairPass As Integer = 0
         Dim PLane As Integer = 0
         Dim SquareView As Boolean = False
         Dim ZSide As Integer = 0
@@ -36,19 +36,19 @@ Partial Public Class MainWindow
         Dim V As Integer
         ' Any failing statement ends the call, which then reports failure.
         On Error GoTo S
-        Dim ZO As Integer = ZMode
+        Dim OldZMode As Integer = ZMode
         ' A paired call takes two passes. The first (CMCall = 0) runs only the Z side and returns
         ' early after saving its plane, length, end and flip. The second runs the M side and
         ' merges both.
-        If ZMode = 3 And YZMCheck.IsChecked Then
+        If ZMode = CallMode.CSpl And YZMCheck.IsChecked Then
             Select Case CMCall
                 Case 0
                     CMCall = MoveID
                     CMPLane = 0
                     Cnt = Int(MoveID / 1000)
                     CName = CallArray(Cnt).Fld4
-                    AVals = 1
-                    ZMode = 1
+                    PairPass = 1
+                    ZMode = CallMode.ZRot
                 Case Else
                     ' Takes the Z dancers' frames from ExFrames, which the first pass of the pair
                     ' filled and did not clear.
@@ -63,12 +63,12 @@ Partial Public Class MainWindow
                             Next L
                         End If
                     Next D
-                    AVals = 2
-                    ZMode = 2
+                    PairPass = 2
+                    ZMode = CallMode.MRot
             End Select
         End If
         If MLoad = False And RMode <= 0 Then
-            Select Case AVals
+            Select Case PairPass
                 Case 0
                     Dat = ZSetMod()
                 Case 1
@@ -78,16 +78,16 @@ Partial Public Class MainWindow
                     ' back to 2.
                     ZMode = 4
                     Dat = ZSetMod()
-                    ZMode = 2
+                    ZMode = CallMode.MRot
             End Select
         End If
         While True
             Select Case ZMode
-                Case 1
+                Case CallMode.ZRot
                     ZSide = 1
-                Case 2
+                Case CallMode.MRot
                     ZSide = 2
-                Case 3
+                Case CallMode.CSpl
                     Select Case SquareView
                         Case False
                             ZSide = 1
@@ -160,20 +160,20 @@ Partial Public Class MainWindow
                     ExDancer(D) = Mid(VTag(V), 1, 2)
                     ExFrames(0, D, 0) = VLeft(V)
                     ExFrames(0, D, 1) = VTop(V)
-                    Dim PTyp1 As Integer = Mid(VTag(V), 3, 2)
-                    ExFrames(0, D, 2) = PTyp1
+                    Dim DFacing As Integer = Mid(VTag(V), 3, 2)
+                    ExFrames(0, D, 2) = DFacing
                     ShAct(D) = V
                     ' Adds half the 32-step facing range and wraps it, e.g. facing 20 becomes 4,
                     ' which is the facing stored for the reflected dancer.
-                    PTyp1 += 16
-                    If PTyp1 > 31 Then PTyp1 -= 32
-                    Dim PTyp2 As Integer = D + 4
-                    If PTyp2 > 8 Then PTyp2 -= 8
+                    DFacing += 16
+                    If DFacing > 31 Then DFacing -= 32
+                    Dim OppD As Integer = D + 4
+                    If OppD > 8 Then OppD -= 8
                     ' Dancer D+4 (wrapping, so 6 pairs with 2) gets D's start point reflected
                     ' through (2200, 2200), e.g. (1000, 3000) becomes (3400, 1400).
-                    ExFrames(0, PTyp2, 0) = 4400 - VLeft(V)
-                    ExFrames(0, PTyp2, 1) = 4400 - VTop(V)
-                    ExFrames(0, PTyp2, 2) = PTyp1
+                    ExFrames(0, OppD, 0) = 4400 - VLeft(V)
+                    ExFrames(0, OppD, 1) = 4400 - VTop(V)
+                    ExFrames(0, OppD, 2) = DFacing
                 End If
             Next D
             Dim Code = GetCall(Pfx, MvID)
@@ -184,11 +184,11 @@ Partial Public Class MainWindow
             End If
             If SquareView = False Then LastZCode = LastCode
 
-            If MLoad = True And AVals = 0 Then
+            If MLoad = True And PairPass = 0 Then
                 ' Do nothing
             Else
                 PLane = ZPlneCheck(ZSide - 1)
-                Select Case AVals
+                Select Case PairPass
                     Case 0
                         If PLane <> 0 Then
                         End If
@@ -200,9 +200,9 @@ Partial Public Class MainWindow
                         CMFlip = ZFlip + PLane
                         ZModeLabel.Content = CName
                         ZModeLabel.Background = Brushes.Lavender
-                        ZMode = 2
+                        ZMode = CallMode.MRot
                         ListCalls(MForm)
-                        ZMode = ZO
+                        ZMode = OldZMode
                         CallBlock = False
                         Return True
                     Case 2
@@ -212,7 +212,7 @@ Partial Public Class MainWindow
                             Case CMPLane
                                 ZMode = 0
                             Case Else
-                                ZMode = ZO
+                                ZMode = OldZMode
                                 CMPLane = 0
                                 CMCall = 0
                                 ZModeLabel.Content = ""
@@ -242,11 +242,11 @@ Partial Public Class MainWindow
                     MFlip += PLane
                     ZEnd = CMEnd
                     ZFlip = CMFlip
-                    ZMode = 3
+                    ZMode = CallMode.CSpl
                     IsLoad = True
                     YZMCheck.IsChecked = False
                     IsLoad = False
-                Case 1
+                Case CallMode.ZRot
                     ZEnd = Int(Code / 10)
                     ZFlip += PLane
                     ' Slots that no Z dancer fills take a dancer from the other side, unused so
@@ -268,7 +268,7 @@ Partial Public Class MainWindow
                             Next S
                         End If
                     Next D
-                Case 2
+                Case CallMode.MRot
                     MEnd = Int(Code / 10)
                     MFlip += PLane
                     For D = 1 To 8
@@ -290,7 +290,7 @@ Partial Public Class MainWindow
                 ' In square view the loop runs twice. The Z pass stores its frames and length in
                 ' ZFrames and ZLen, then Continue While runs the M pass, which keeps the longer
                 ' length.
-                Case 3
+                Case CallMode.CSpl
                     Select Case SquareView
                         Case False
                             ZLen = CallLen
@@ -328,7 +328,7 @@ Partial Public Class MainWindow
             End Select
             Exit While
         End While
-        If ZMode = 3 Then
+        If ZMode = CallMode.CSpl Then
             For L = 1 To 8
                 ExDancer(L) = ZDancer(L)
                 For D = 0 To CallLen
@@ -357,7 +357,7 @@ Partial Public Class MainWindow
             ' Ret is the form part of MoveID, e.g. 12034 gives Cnt 12 and Ret 34.
             Dim Ret As Integer = MoveID - Cnt * 1000
             ' A merged paired call is named from Fld3, and every other call from Fld4.
-            If ZMode = 3 And CMCall > 0 Then
+            If ZMode = CallMode.CSpl And CMCall > 0 Then
                 CrtName = CallArray(Cnt).Fld3
             Else
                 CrtName = CallArray(Cnt).Fld4
@@ -373,8 +373,7 @@ Partial Public Class MainWindow
         ' In modes 1 and 2 only the dancers mapped through ShAct are written back, and the other
         ' side keeps its positions. In modes 0 and 3 all eight are written by index.
         For D = 1 To 8
-            Dim X As Integer = ZMode
-            Select Case X
+            Select Case ZMode
                 Case 1 To 2
                     V = ShAct(D)
                     If V = 0 Then Continue For
@@ -462,7 +461,7 @@ S:
                 End If
                 Select Case ZMode
                     Case 0
-                        ZMode = 1
+                        ZMode = CallMode.ZRot
                         ZPlane = ind
                         ZPlaneImage1.Visibility = Visibility.Visible
                         ZPlaneImage2.Visibility = Visibility.Visible
@@ -476,12 +475,12 @@ S:
                         ZShells(ZPlane)
                     Case Else
                         Select Case ZMode
-                            Case 1
-                                ZMode = 2
+                            Case CallMode.ZRot
+                                ZMode = CallMode.MRot
                                 MFormLabel.Background = GetColor(2)
                                 ZFormLabel.Background = Brushes.Lavender
-                            Case 2, 3
-                                ZMode = 1
+                            Case CallMode.MRot, CallMode.CSpl
+                                ZMode = CallMode.ZRot
                                 ZFormLabel.Background = GetColor(2)
                                 MFormLabel.Background = Brushes.Lavender
                         End Select
@@ -502,7 +501,7 @@ S:
                 Select Case ZMode
                     Case 1 To 4
                         ' Mode 3 works on both sides at once, so both form labels are highlighted.
-                        ZMode = 3
+                        ZMode = CallMode.CSpl
                         YZMCheck.Visibility = Visibility.Visible
                         If YZMCheck.IsChecked = True Then
                             ZModeLabel.Visibility = Visibility.Visible
