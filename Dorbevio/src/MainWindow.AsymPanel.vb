@@ -112,8 +112,8 @@ Partial Public Class MainWindow
                 ZModeLabel.Content = "Select Call [A]"
                 ' ZMode is 1 only while the calls are listed, then becomes 3 for selecting the
                 ' call.
-                ZMode = 1 : ListCalls(ZForm)
-                ZMode = 3
+                ZMode = CallMode.ZRot : ListCalls(ZForm)
+                ZMode = CallMode.CSpl
         End Select
     End Sub
 
@@ -137,7 +137,7 @@ Partial Public Class MainWindow
     Private Sub RegLabels(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim t1 As String, tagindex As Integer
         Dim lb As Label, relay As Boolean
-        Dim i, val, lbVal As Integer
+        Dim i, arrNum, lbVal As Integer
         Dim tg As String : tg = ""
         On Error GoTo L0
         lb = sender
@@ -166,11 +166,11 @@ Partial Public Class MainWindow
                 End Select
                 relay = True
             Case "YReg0"
-                val = CInt(YReg0.Content.ToString) + 1
+                arrNum = CInt(YReg0.Content.ToString) + 1
                 ' The arrangement number wraps from 6 back to 1.
-                If val > 6 Then val = 1
-                YReg0.Content = CStr(val)
-                tg = GetArrTag(val)
+                If arrNum > 6 Then arrNum = 1
+                YReg0.Content = CStr(arrNum)
+                tg = GetArrTag(arrNum)
                 YRegLab.Content = CStr(YRegNum(tg))
                 YRegLab.Tag = ""
                 relay = True
@@ -225,13 +225,13 @@ L0:
     End Sub
 
     Private Sub YScroll(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim btn As Button, regText As String, ind, val As Integer
+        Dim btn As Button, regText As String, ind, btnNo As Integer
         Dim lb As Label
         regText = ""
         On Error Resume Next
         btn = sender
-        val = CInt(Right(btn.Name, 1))
-        regText = YRegCt(val - 1)
+        btnNo = CInt(Right(btn.Name, 1))
+        regText = YRegCt(btnNo - 1)
         ' Nothing changes when the region text is empty or MsgCode is 0.
         If regText = "" Or MsgCode = 0 Then Exit Sub
         If RegionLabel1.Background Is GetColor(2) Then
@@ -447,15 +447,15 @@ L0:
         End If
     End Function
     Private Sub CMGetSlider(ByVal i As Integer)
-        Dim newval, h, maxval, val As Integer
+        Dim newval, h, maxval, slideVal As Integer
         h = CMLen(1)
-        val = CInt(DrawScroll.Value)
+        slideVal = CInt(DrawScroll.Value)
         maxval = CInt(DrawScroll.Maximum)
         ' Errors in the three lines above are not covered by this handler.
         On Error Resume Next
         ' The drawing slider value is scaled onto a 0-12 range. With Maximum 100 and CMLen(1) = 20
         ' the divisor is 180, so a value of 90 gives Int(90 / 180 * 12) = 6.
-        newval = Int(val / ((maxval - h) + maxval) * 12)
+        newval = Int(slideVal / ((maxval - h) + maxval) * 12)
         Select Case i
             Case 1
                 CMScroll1.Value = newval
