@@ -366,13 +366,13 @@ L0:
     Public Sub HexZInitRoutine(ByVal LInd As Integer)
         'LInd is the index of the LstRoutine item whose ListItemTag holds the formation orientation,
         ' center offset and active codes used to set up the formation routine.
-        Dim Zeef As String, A As String, HCode As String, Dancer As Integer
-        Dim Xob As Integer, Xot As Integer, DInd As Integer, ID As Integer
+        Dim RoutTag As String, A As String, HCode As String, Dancer As Integer
+        Dim TopOff As Integer, LeftOff As Integer, BlockFlip As Integer, ID As Integer
         Dim rzStr As String = "", p As Integer, m As Integer
         Dim SetCode As String = "", Facing As Integer, FormStr As String
         Dim dad As OleDbDataAdapter, dsZeeForms As DataSet, sSql As String
-        Dim ZForm As String
-        Zeef$ = "" : A$ = "" : HCode = "" : ZForm = "" : dsZeeForms = New DataSet : sSql = ""
+        Dim DcPairs As String
+        RoutTag = "" : A$ = "" : HCode = "" : DcPairs = "" : dsZeeForms = New DataSet : sSql = ""
 
         On Error GoTo L0  'Added since VBHexZeeClick was generating an error.
         ' This reads the item after LInd. An "H" or "W" in its 4th character marks the routine's
@@ -384,18 +384,18 @@ L0:
                 HexZEnds = False : HexZCol(0) = 2
         End Select
 
-        Zeef$ = CType(LstRoutine.Items.Item(LInd), ListItem).ListItemTag
+        RoutTag = CType(LstRoutine.Items.Item(LInd), ListItem).ListItemTag
         ' Character 5 of the routine tag is HexMode. The code below acts only on modes 4 and 5.
-        HexMode = CInt(Mid$(Zeef$, 5, 1))
-        'ZForm used for Listblock tag
-        ZForm = Mid$(Zeef$, 16, 16)
+        HexMode = CInt(Mid$(RoutTag, 5, 1))
+        'DcPairs used for Listblock tag
+        DcPairs = Mid$(RoutTag, 16, 16)
 
         'Tag for the first formation block
         SetCode = ""
         For p = 1 To 4
-            ' Even characters of ZForm are rotation codes. Only the first four pairs feed the
+            ' Even characters of DcPairs are rotation codes. Only the first four pairs feed the
             ' label colour code.
-            A$ = Mid$(ZForm, p * 2, 1)
+            A$ = Mid$(DcPairs, p * 2, 1)
             rzStr = HexGetRotName(A$)
 
             'This tag code is to set the color of the hex active label
@@ -404,22 +404,22 @@ L0:
         ' The tag is 21 characters from the routine tag plus 4 rotation letters. Characters 1-3
         ' are the form ID, 4 is CTArr, 5 is CTFlip and 6-21 are the 16-character dancer/rotation
         ' pairs.
-        rzStr = Mid$(Zeef$, 11, 21) & SetCode
+        rzStr = Mid$(RoutTag, 11, 21) & SetCode
         HexZFormLab4.Tag = rzStr
         'Set color code for the first position
         If CInt(Mid$(rzStr, 1, 3)) > 0 Then HexSCol(4) = 1 Else HexSCol(4) = 0
 
         'Tag for the second formation block
-        ZForm = Mid$(Zeef$, 37, 16)
+        DcPairs = Mid$(RoutTag, 37, 16)
         SetCode = ""
         For p = 1 To 4
-            A$ = Mid$(ZForm, p * 2, 1)
+            A$ = Mid$(DcPairs, p * 2, 1)
             rzStr = HexGetRotName(A$)
 
             'This tag code is to set the color of the hex active label
             SetCode = SetCode & Mid$(rzStr, 1, 1)
         Next
-        rzStr = Mid$(Zeef$, 32, 21) & SetCode
+        rzStr = Mid$(RoutTag, 32, 21) & SetCode
         HexZFormLab5.Tag = rzStr
         'Set color code for the first position
         If CInt(Mid$(rzStr, 1, 3)) > 0 Then HexSCol(5) = 1 Else HexSCol(5) = 0
@@ -433,16 +433,16 @@ L0:
                 Case 4
                     CTArr = CInt(Mid$(HexZFormLab4.Tag.ToString, 4, 1))
                     CTFlip = CInt(Mid$(HexZFormLab4.Tag.ToString, 5, 1))
-                    ZForm = Mid$(HexZFormLab4.Tag.ToString, 6, 16)
+                    DcPairs = Mid$(HexZFormLab4.Tag.ToString, 6, 16)
                 Case 5
                     CTArr = CInt(Mid$(HexZFormLab5.Tag.ToString, 4, 1))
                     CTFlip = CInt(Mid$(HexZFormLab5.Tag.ToString, 5, 1))
-                    ZForm = Mid$(HexZFormLab5.Tag.ToString, 6, 16)
+                    DcPairs = Mid$(HexZFormLab5.Tag.ToString, 6, 16)
             End Select
             For p = 1 To 8
                 CTIndices(p) = 0
                 ' Odd characters are dancer codes, and "0" leaves that CT slot at 0.
-                A$ = Mid$(ZForm, p * 2 - 1, 1)
+                A$ = Mid$(DcPairs, p * 2 - 1, 1)
                 If A$ <> "0" Then CTIndices(p) = HexGetDancer(A$)
             Next
         End If
@@ -463,25 +463,25 @@ L0:
                 Select Case m
                     Case 4
                         ID = CInt(Mid$(HexZFormLab4.Tag.ToString, 1, 3))
-                        DInd = CInt(Mid$(HexZFormLab4.Tag.ToString, 5, 1))
-                        ZForm = Mid$(HexZFormLab4.Tag.ToString, 6, 16)
+                        BlockFlip = CInt(Mid$(HexZFormLab4.Tag.ToString, 5, 1))
+                        DcPairs = Mid$(HexZFormLab4.Tag.ToString, 6, 16)
                     Case 5
                         ID = CInt(Mid$(HexZFormLab5.Tag.ToString, 1, 3))
-                        DInd = CInt(Mid$(HexZFormLab5.Tag.ToString, 5, 1))
-                        ZForm = Mid$(HexZFormLab5.Tag.ToString, 6, 16)
+                        BlockFlip = CInt(Mid$(HexZFormLab5.Tag.ToString, 5, 1))
+                        DcPairs = Mid$(HexZFormLab5.Tag.ToString, 6, 16)
                 End Select
-                Xot = 0 : Xob = 0
+                LeftOff = 0 : TopOff = 0
                 'Set center offsets for the first formation block
                 If m = 4 Then
                     ' Only the first block (m = 4) gets a centre offset, and the second block is
                     ' placed with zero offset. The two digits are hundreds, so "03" gives 300, and
                     ' a "-" sign reverses it.
-                    Xot = CInt(Mid$(Zeef$, 56, 2)) * 100
-                    Select Case Mid$(Zeef$, 54, 2)
-                        Case "L+" : Xot = Xot
-                        Case "L-" : Xot = Xot * -1
-                        Case "T+" : Xob = Xot : Xot = 0
-                        Case "T-" : Xob = Xot * -1 : Xot = 0
+                    LeftOff = CInt(Mid$(RoutTag, 56, 2)) * 100
+                    Select Case Mid$(RoutTag, 54, 2)
+                        Case "L+" : LeftOff = LeftOff
+                        Case "L-" : LeftOff = LeftOff * -1
+                        Case "T+" : TopOff = LeftOff : LeftOff = 0
+                        Case "T-" : TopOff = LeftOff * -1 : LeftOff = 0
                     End Select
                 End If
                 dsZeeForms = New DataSet
@@ -491,7 +491,7 @@ L0:
                 dad.Fill(dsZeeForms, "Forms")
                 For p = 1 To 8
                     If m = HexMode Then CTIndices(p) = 0
-                    A$ = Mid$(ZForm, p * 2 - 1, 1)
+                    A$ = Mid$(DcPairs, p * 2 - 1, 1)
                     If A$ <> "0" Then
                         Dancer = HexGetDancer(A$)
                         If m = HexMode Then CTIndices(p) = Dancer
@@ -500,38 +500,38 @@ L0:
                         ' coordinate.
                         FormStr = dsZeeForms.Tables("Forms").Rows(0).Item(p).ToString
                         Facing = CInt(Mid$(FormStr, 9, 2))
-                        Select Case DInd
+                        Select Case BlockFlip
                             Case 0, 2
                                 VLeft(Dancer) = CInt(Mid$(FormStr, 1, 4)) + 1000
                                 ' 3500 is treated as the centre line. A positive offset moves
                                 ' dancers on each side outward and a negative one moves them
                                 ' inward.
                                 If VLeft(Dancer) < 3500 Then
-                                    VLeft(Dancer) = VLeft(Dancer) - Xot
+                                    VLeft(Dancer) = VLeft(Dancer) - LeftOff
                                 Else
-                                    VLeft(Dancer) = VLeft(Dancer) + Xot
+                                    VLeft(Dancer) = VLeft(Dancer) + LeftOff
                                 End If
                                 VTop(Dancer) = CInt(Mid$(FormStr, 5, 4)) + 1000
                                 If VTop(Dancer) < 3500 Then
-                                    VTop(Dancer) = VTop(Dancer) - Xob
+                                    VTop(Dancer) = VTop(Dancer) - TopOff
                                 Else
-                                    VTop(Dancer) = VTop(Dancer) + Xob
+                                    VTop(Dancer) = VTop(Dancer) + TopOff
                                 End If
                             Case 1, 3
                                 VLeft(Dancer) = CInt(Mid$(FormStr, 5, 4)) + 1000
                                 If VLeft(Dancer) < 3500 Then
-                                    VLeft(Dancer) = VLeft(Dancer) - Xot
+                                    VLeft(Dancer) = VLeft(Dancer) - LeftOff
                                 Else
-                                    VLeft(Dancer) = VLeft(Dancer) + Xot
+                                    VLeft(Dancer) = VLeft(Dancer) + LeftOff
                                 End If
                                 ' CTFlip 1 or 3 turns the stored form a quarter turn: left takes
                                 ' the stored Y and top becomes 4400 minus the stored X. For
                                 ' example X=1200, Y=800 gives left 1800 and top 4200.
                                 VTop(Dancer) = 4400 - CInt(Mid$(FormStr, 1, 4)) + 1000
                                 If VTop(Dancer) < 3500 Then
-                                    VTop(Dancer) = VTop(Dancer) - Xob
+                                    VTop(Dancer) = VTop(Dancer) - TopOff
                                 Else
-                                    VTop(Dancer) = VTop(Dancer) + Xob
+                                    VTop(Dancer) = VTop(Dancer) + TopOff
                                 End If
                                 ' Facing is counted in 32 steps, so adding 8 is a quarter turn, in
                                 ' step with the position swap. For example, 28 becomes 36, which
@@ -539,7 +539,7 @@ L0:
                                 Facing = Facing + 8
                                 If Facing > 31 Then Facing = Facing - 32
                         End Select
-                        rzStr = HexGetRotName(Mid$(ZForm, p * 2, 1))
+                        rzStr = HexGetRotName(Mid$(DcPairs, p * 2, 1))
                         ' VTag is the two-character rotation name followed by a two-digit facing.
                         ' For example, "12" with facing 4 gives 1204.
                         VTag(Dancer) = CInt(Mid$(rzStr, 1, 2) & Format(Facing, "00"))
@@ -555,9 +555,9 @@ L0:
         HexArkySet(False)
 
         ' HexArkySet(False) runs a second time when character 6 of the tag is not "0".
-        If Mid$(Zeef$, 6, 1) <> "0" Then HexArkySet(False)
+        If Mid$(RoutTag, 6, 1) <> "0" Then HexArkySet(False)
 
-        HCode = HexGetBinary(CInt(Mid$(Zeef$, 7, 4)))
+        HCode = HexGetBinary(CInt(Mid$(RoutTag, 7, 4)))
         ' HexGetBinary's digits are spread out with zeros at positions 2, 3, 7 and 15, so the loop
         ' below never sets HexCCol(6) or HexCCol(14). This matches the indices 1, 2, 6 and 14 that
         ' the zone loops skip. HCode needs at least 12 characters, and its first digit is never
