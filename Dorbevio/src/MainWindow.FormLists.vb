@@ -149,9 +149,9 @@ Partial Public Class MainWindow
 
     Private Sub InitForm(ByVal FormID As Integer)
 
-        Dim straa As OleDbDataAdapter
-        Dim saa As DataSet
-        Dim KprA As Integer
+        Dim InitAdp As OleDbDataAdapter
+        Dim InitSet As DataSet
+        Dim TagPos As Integer
         Dim ColList, ShowStr, ArrTag As String
         Dim Arr As Boolean
         Dim ColCtr, Ctr As Integer
@@ -177,16 +177,16 @@ Partial Public Class MainWindow
                 SelArr = 1
                 ResetFasr()
 
-                saa = New DataSet
+                InitSet = New DataSet
                 ShowStr = ""
 
                 ShowStr = "SELECT * FROM HexForms WHERE FormID = " & HexForm & ";"
-                straa = New OleDb.OleDbDataAdapter(ShowStr, Connection)
-                straa.Fill(saa, "Forms")
+                InitAdp = New OleDb.OleDbDataAdapter(ShowStr, Connection)
+                InitAdp.Fill(InitSet, "Forms")
                 ' Only the first character of column 26 is used, and it must be a digit. A missing
                 ' row or a bad value raises an error that is skipped, and the steps after it still
                 ' run.
-                ColList = saa.Tables("Forms").Rows(0)(26).ToString
+                ColList = InitSet.Tables("Forms").Rows(0)(26).ToString
                 ArrTag = HexGetArrTag(CInt(Mid(ColList, 1, 1)))
                 ColCtr = -1
                 Ctr = 0
@@ -195,14 +195,14 @@ Partial Public Class MainWindow
                 ' Each "1" in the first six tag characters appends the next odd number and each
                 ' "2" the next even one; "121200" gives "1234". Six "1"s give "1357911", because
                 ' 11 adds two characters.
-                For KprA = 1 To 6
-                    Select Case Mid(ArrTag, KprA, 1)
+                For TagPos = 1 To 6
+                    Select Case Mid(ArrTag, TagPos, 1)
 
                         Case "1" : ColCtr += 2 : HexState += CStr(ColCtr)
                         Case "2" : Ctr += 2 : HexState += CStr(Ctr)
                     End Select
 
-                Next KprA
+                Next TagPos
                 HexShowState("", 3)
                 ListCalls(0)
                 CheckOuts(HexForm)
