@@ -16,7 +16,7 @@ Partial Public Class MainWindow
 
         Dim x As Integer, x1 As Integer, i As Integer, dadA As OleDb.OleDbDataAdapter, ds As New DataSet, SQL As String = ""
         Dim dadc As OleDb.OleDbDataAdapter, dsc As New DataSet
-        Dim stX As String, stY As String, dancer As Integer
+        Dim stX As String, stPartner As String, dancer As Integer
         Dim stLast As String = "", HandState As String
 
         ' Any error, including a missing formation row, leaves the sub silently with whatever has
@@ -45,7 +45,7 @@ Partial Public Class MainWindow
         ' 12, matching dancer slots x + 6.
         For x = 5 To 6
             stX = ds.Tables("HexForms").Rows(0).Item(x).ToString
-            stY = ds.Tables("HexForms").Rows(0).Item(x + 6).ToString
+            stPartner = ds.Tables("HexForms").Rows(0).Item(x + 6).ToString
             ' Characters 1-4 are X, 5-8 are Y and 9-10 the facing. Facings run in 32 steps per
             ' full turn, so each quarter turn of the floor adds 8.
             i = Mid(stX, 9, 2)
@@ -57,14 +57,14 @@ Partial Public Class MainWindow
                     ExFrames(0, x, 0) = Mid(stX, 1, 4)
                     ExFrames(0, x, 1) = Mid(stX, 5, 4)
 
-                    ExFrames(0, x + 6, 0) = Mid(stY, 1, 4)
-                    ExFrames(0, x + 6, 1) = Mid(stY, 5, 4)
+                    ExFrames(0, x + 6, 0) = Mid(stPartner, 1, 4)
+                    ExFrames(0, x + 6, 1) = Mid(stPartner, 5, 4)
                 Case 1
                     ExFrames(0, x, 0) = Mid(stX, 5, 4)
                     ExFrames(0, x, 1) = 6400 - Mid(stX, 1, 4)
 
-                    ExFrames(0, x + 6, 0) = Mid(stY, 5, 4)
-                    ExFrames(0, x + 6, 1) = 6400 - Mid(stY, 1, 4)
+                    ExFrames(0, x + 6, 0) = Mid(stPartner, 5, 4)
+                    ExFrames(0, x + 6, 1) = 6400 - Mid(stPartner, 1, 4)
 
                     i = i + 8
 
@@ -72,8 +72,8 @@ Partial Public Class MainWindow
                     ExFrames(0, x, 0) = 6400 - Mid(stX, 1, 4)
                     ExFrames(0, x, 1) = 6400 - Mid(stX, 5, 4)
 
-                    ExFrames(0, x + 6, 0) = 6400 - Mid(stY, 1, 4)
-                    ExFrames(0, x + 6, 1) = 6400 - Mid(stY, 5, 4)
+                    ExFrames(0, x + 6, 0) = 6400 - Mid(stPartner, 1, 4)
+                    ExFrames(0, x + 6, 1) = 6400 - Mid(stPartner, 5, 4)
 
                     i = i + 16
 
@@ -81,8 +81,8 @@ Partial Public Class MainWindow
                     ExFrames(0, x, 0) = 6400 - Mid(stX, 5, 4)
                     ExFrames(0, x, 1) = Mid(stX, 1, 4)
 
-                    ExFrames(0, x + 6, 0) = 6400 - Mid(stY, 5, 4)
-                    ExFrames(0, x + 6, 1) = Mid(stY, 1, 4)
+                    ExFrames(0, x + 6, 0) = 6400 - Mid(stPartner, 5, 4)
+                    ExFrames(0, x + 6, 1) = Mid(stPartner, 1, 4)
 
                     i = i + 24
 
