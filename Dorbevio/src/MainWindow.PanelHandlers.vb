@@ -401,18 +401,18 @@ Partial Public Class MainWindow
         If bt.Name = "BtModeHex" Then GrdAutoCall.Visibility = Visibility.Hidden
         ModeSet(Mid(bt.Name, 7))
     End Sub
-    Private Sub ModeSet(ByVal bt As String)
+    Private Sub ModeSet(ByVal ModeName As String)
         On Error Resume Next
         ' In two-couple mode only "Man" is accepted.
         If CPMode Then
-            If bt <> "Man" Then Exit Sub
+            If ModeName <> "Man" Then Exit Sub
         End If
         ' Switching the board type asks ReadyToQuit first; a refusal leaves the mode and the
         ' panels as they are.
-        If (bt = "Square") Or (bt = "Hex") Or (bt = "2CP") Then
+        If (ModeName = "Square") Or (ModeName = "Hex") Or (ModeName = "2CP") Then
             If Not ReadyToQuit() Then Exit Sub
         End If
-        Select Case bt
+        Select Case ModeName
             Case "Square"
                 ' The square switch runs ModeReset before asking Routines.EditCleared, so a
                 ' refusal there still leaves the modes reset; the hex switch asks first. Either
