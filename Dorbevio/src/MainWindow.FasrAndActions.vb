@@ -391,7 +391,7 @@ ENDIT:
         Dim CenMbr As Integer
         Dim OldMbr As Integer
         Dim NewMbr As Integer
-        Dim Val As Integer
+        Dim DancerIx As Integer
         Dim Adj As Integer
         Dim Fut As Integer
 
@@ -403,12 +403,12 @@ ENDIT:
                 ' Values 1 to 4 use CenMbr directly. PrevMbr is the lowest set Affiliation(1..4),
                 ' and stays 0 if none is set.
                 CenMbr = i
-                For Val = 1 To 4
-                    If Affiliation(Val) Then
-                        PrevMbr = Val
+                For DancerIx = 1 To 4
+                    If Affiliation(DancerIx) Then
+                        PrevMbr = DancerIx
                         Exit For
                     End If
-                Next Val
+                Next DancerIx
 
             Case Is > 4
 
@@ -418,40 +418,40 @@ ENDIT:
                 CenMbr = i + 1
                 If CenMbr > 4 Then CenMbr = CenMbr - 4
 
-                For Val = 1 To 4
+                For DancerIx = 1 To 4
 
-                    If Affiliation(Val + 4) Then
-                        PrevMbr = Val + 1
+                    If Affiliation(DancerIx + 4) Then
+                        PrevMbr = DancerIx + 1
                         If PrevMbr > 4 Then PrevMbr = PrevMbr - 4
                         Exit For
                     End If
 
-                Next Val
+                Next DancerIx
 
         End Select
 
         ' Defines New Affiliation
 
-        For Val = 1 To 8
+        For DancerIx = 1 To 8
 
             ' VTag packs a dancer as a four-digit code. The thousands digit 2 marks a member
             ' entry, the hundreds digit is the member 1 to 4, and the last two digits are kept as
             ' Adj. For 2317, Fut is 23, the member is 3 and Adj is 17.
-            Fut = Int(VTag(Val) / 100)
+            Fut = Int(VTag(DancerIx) / 100)
 
 
             ' Only the first dancer whose member digit equals PrevMbr is moved. With CenMbr 1,
             ' 2317 becomes 2117.
             If Int(Fut / 10) = 2 And Fut - Int(Fut / 10) * 10 = PrevMbr Then
 
-                ' Formula: VTag(Val) = 2000 + (100 * CenMbr) + (VTag(Val) - (Int(VTag(Val) / 100) * 100))
+                ' Formula: VTag(DancerIx) = 2000 + (100 * CenMbr) + (VTag(DancerIx) - (Int(VTag(DancerIx) / 100) * 100))
 
-                Adj = VTag(Val) - Int(VTag(Val) / 100) * 100
+                Adj = VTag(DancerIx) - Int(VTag(DancerIx) / 100) * 100
                 NewMbr = 2000 + (100 * CenMbr) + Adj
-                VTag(Val) = NewMbr
+                VTag(DancerIx) = NewMbr
                 ' The opposite dancer sits four places on, wrapping within 1 to 8, so dancer 6
                 ' pairs with 2. It takes the member two steps round, so CenMbr 3 gives MaxAff 1.
-                OldMbr = Val + 4
+                OldMbr = DancerIx + 4
                 If OldMbr > 8 Then OldMbr = OldMbr - 8
                 MaxAff = CenMbr + 2
                 If MaxAff > 4 Then MaxAff = MaxAff - 4
@@ -462,16 +462,16 @@ ENDIT:
 
             End If
 
-        Next Val
+        Next DancerIx
 
         ' Cleans Up Rest of Affiliation
 
-        For Val = OldMbr + 1 To OldMbr + 3
+        For DancerIx = OldMbr + 1 To OldMbr + 3
 
             ' Only the first of the three dancers after OldMbr that holds a member code is moved.
             ' RotG 1 gives it the member after MaxAff and RotG 2 the one before, wrapping within 1
             ' to 4. Its opposite dancer gets two steps further round.
-            Fut = Val
+            Fut = DancerIx
 
             If Fut > 8 Then Fut = Fut - 8
 
@@ -515,7 +515,7 @@ ENDIT:
 
             End If
 
-        Next Val
+        Next DancerIx
 
         ' Redefine Affiliation
 
@@ -743,7 +743,7 @@ ENDIT:
         Dim i As Integer
         Dim Flag As Boolean = False
         Dim Matches As Integer
-        Dim Val As Integer
+        Dim NameIx As Integer
         Dim X As Integer
         Dim Y As Integer
 
@@ -956,9 +956,9 @@ ENDIT:
 
                                                 Matches = 0
 
-                                                For Val = 5 To 6
+                                                For NameIx = 5 To 6
 
-                                                    If NameLab(Val) > 0 Then
+                                                    If NameLab(NameIx) > 0 Then
 
                                                         ' Check Boy
 
@@ -968,7 +968,7 @@ ENDIT:
 
                                                             For Y = 1 To 3
 
-                                                                If Mid(NameLab(Val), X, 1) = Mid(ActTag(i), Y, 1) Then
+                                                                If Mid(NameLab(NameIx), X, 1) = Mid(ActTag(i), Y, 1) Then
                                                                     Matches = Matches + 1
                                                                 End If
 
@@ -978,7 +978,7 @@ ENDIT:
 
                                                     End If
 
-                                                Next Val
+                                                Next NameIx
 
                                                 If Not Matches = 2 Then ActCol(13) = 1
 
