@@ -31,11 +31,11 @@ Partial Public Class MainWindow
 
         Dim Lab As Label
         Dim i0, i1, i2, i3, i4, in1, in0, im1, Y As Integer
-        Dim c(8), SymCt, VSetVal, VSetStr, VSetND, VSetMask As Integer
+        Dim c(8), SymCt, in2, CombVal, VSetND, MarkedLab As Integer
         Dim ccme(8) As Integer
         On Error Resume Next
         im1 = 1
-        ' The nested loops keep im1 < in0 < in1 < VSetVal, so each pass sets exactly four 1s in c.
+        ' The nested loops keep im1 < in0 < in1 < in2, so each pass sets exactly four 1s in c.
         ' Combinations come in the same order as in YRegCt.
         While im1 < 6
             c(im1) = 1
@@ -45,10 +45,10 @@ Partial Public Class MainWindow
                 in1 = in0 + 1
                 While in1 < 8
                     c(in1) = 1
-                    VSetVal = in1 + 1
-                    While VSetVal < 9
-                        c(VSetVal) = 1
-                        VSetStr = 0
+                    in2 = in1 + 1
+                    While in2 < 9
+                        c(in2) = 1
+                        CombVal = 0
                         Y = 8
                         Do
                             Select Case Y
@@ -59,7 +59,7 @@ Partial Public Class MainWindow
                             End Select
                             ' Position 8 has weight 1 and position 1 has weight 128, so c set at
                             ' positions 1 to 4 gives 128+64+32+16 = 240.
-                            VSetStr = VSetStr + c(Y) * VSetND
+                            CombVal = CombVal + c(Y) * VSetND
                             Y -= 1
                         Loop Until Y < 1
                         Y = 1
@@ -104,7 +104,7 @@ Partial Public Class MainWindow
                         ' Clears the innermost position before the next pass. Each outer loop
                         ' clears its own position on the way out, which keeps exactly four
                         ' positions set.
-                        c(VSetVal) = 0
+                        c(in2) = 0
                         ' i0 runs from 1 to 70, in step with the count used by YRegCt.
                         i0 += 1
                         VSetND = 0
@@ -113,14 +113,14 @@ Partial Public Class MainWindow
                             Lab = GrdAsym.FindName("YBLab" & Y)
                             If SymCt = CInt(Lab.Tag.ToString) Then
                                 If Lab.Background Is GetColor(2) Then
-                                    VSetMask = Y
+                                    MarkedLab = Y
                                 End If
-                                Lab.Content = CStr(VSetStr)
+                                Lab.Content = CStr(CombVal)
                                 Lab.Uid = i0
                             End If
                             Y += 1
                         Loop Until Y > 12
-                        VSetVal += 1
+                        in2 += 1
                     End While
                     c(in1) = 0
                     in1 += 1
@@ -131,7 +131,7 @@ Partial Public Class MainWindow
             c(im1) = 0
             im1 += 1
         End While
-        YBridgeSet = VSetMask
+        YBridgeSet = MarkedLab
     End Function
 
     ''' <summary>
@@ -188,82 +188,82 @@ Partial Public Class MainWindow
     ''' index within the group whose RegionLabel is highlighted.
     ''' </summary>
     Private Function YRegCt(ind As Integer) As String
-        Dim i, j, k, L, n, Ct, Val, ik1, Cnt As Integer
+        Dim i, j, k, L, n, Ct, Wt, HiGrp, Cnt As Integer
         Dim s As String
         Dim c(8) As Integer
         s = ""
         On Error Resume Next
         MsgCode = 0
         If ind <= 0 Then
-            ' Val here is the local Integer, and it is reused below as the bit weight.
-            Val = YRegLab.Tag.ToString
-            If RegionLabel0.Background Is GetColor(2) Then ik1 = 0
-            If RegionLabel1.Background Is GetColor(2) Then ik1 = 1
-            If RegionLabel2.Background Is GetColor(2) Then ik1 = 2
-            Select Case ik1
+            ' Wt first holds the current index, and it is reused below as the bit weight.
+            Wt = YRegLab.Tag.ToString
+            If RegionLabel0.Background Is GetColor(2) Then HiGrp = 0
+            If RegionLabel1.Background Is GetColor(2) Then HiGrp = 1
+            If RegionLabel2.Background Is GetColor(2) Then HiGrp = 2
+            Select Case HiGrp
                 Case 1
                     Select Case ind
                         Case 0
                             ' Each table gives, for an index of the highlighted group, the next
                             ' index in that group. Steps larger than 1 skip indexes of other
                             ' groups: 27 goes to 30 because 28 and 29 belong elsewhere.
-                            Select Case Val
+                            Select Case Wt
                                 Case 2, 3, 6, 11, 12, 13, 18, 19, 22, 25, 26, 30, 31, 32, 33
-                                    ind = Val + 1
+                                    ind = Wt + 1
                                 Case 37, 38, 39, 40, 44, 45, 48, 51, 52, 57, 58, 59, 64, 67, 68
-                                    ind = Val + 1
+                                    ind = Wt + 1
                                 Case 4, 7, 9, 14, 16, 20, 23, 46, 49, 53, 55, 60, 62, 65
-                                    ind = Val + 2
+                                    ind = Wt + 2
                                 Case 27, 34, 41
-                                    ind = Val + 3
+                                    ind = Wt + 3
                             End Select
                         Case -1
-                            Select Case Val
+                            Select Case Wt
                                 Case 38, 39, 40, 41, 45, 46, 49, 52, 53, 58, 59, 60, 65, 68, 69
-                                    ind = Val - 1
+                                    ind = Wt - 1
                                 Case 3, 4, 7, 12, 13, 14, 19, 20, 23, 26, 27, 31, 32, 33, 34
-                                    ind = Val - 1
+                                    ind = Wt - 1
                                 Case 6, 9, 11, 16, 18, 22, 25, 48, 51, 55, 57, 62, 64, 67
-                                    ind = Val - 2
+                                    ind = Wt - 2
                                 Case 30, 37, 44
-                                    ind = Val - 3
+                                    ind = Wt - 3
                             End Select
                     End Select
                 Case 2
                     Select Case ind
                         Case 0
-                            Select Case Val
+                            Select Case Wt
                                 Case 35
-                                    ind = Val + 1
+                                    ind = Wt + 1
                                 Case 15, 54
-                                    ind = Val + 2
+                                    ind = Wt + 2
                                 Case 5, 63
-                                    ind = Val + 3
+                                    ind = Wt + 3
                                 Case 1, 66
-                                    ind = Val + 4
+                                    ind = Wt + 4
                                 Case 24, 42
-                                    ind = Val + 5
+                                    ind = Wt + 5
                                 Case 29, 36
-                                    ind = Val + 6
+                                    ind = Wt + 6
                                 Case 8, 17, 47, 56
-                                    ind = Val + 7
+                                    ind = Wt + 7
                             End Select
                         Case -1
-                            Select Case Val
+                            Select Case Wt
                                 Case 36
-                                    ind = Val - 1
+                                    ind = Wt - 1
                                 Case 17, 56
-                                    ind = Val - 2
+                                    ind = Wt - 2
                                 Case 8, 66
-                                    ind = Val - 3
+                                    ind = Wt - 3
                                 Case 5, 70
-                                    ind = Val - 4
+                                    ind = Wt - 4
                                 Case 29, 47
-                                    ind = Val - 5
+                                    ind = Wt - 5
                                 Case 35, 42
-                                    ind = Val - 6
+                                    ind = Wt - 6
                                 Case 15, 24, 54, 63
-                                    ind = Val - 7
+                                    ind = Wt - 7
                             End Select
                     End Select
             End Select
@@ -289,13 +289,13 @@ Partial Public Class MainWindow
                         Do
                             Select Case j
                                 Case 8
-                                    Val = 1
+                                    Wt = 1
                                 Case Else
-                                    Val = Val * 2
+                                    Wt = Wt * 2
                             End Select
                             ' Prepending builds s as c(1) to c(8) from left to right, so s reads
                             ' as the binary form of Ct: 240 gives "11110000".
-                            Ct += c(j) * Val : s = c(j) & s
+                            Ct += c(j) * Wt : s = c(j) & s
                             j -= 1
                         Loop Until j < 1
                         c(i) = 0 : Cnt += 1
@@ -325,14 +325,14 @@ LL:     MsgCode = Ct
         Dim i As Integer
         Dim DA As OleDbDataAdapter
         Dim DS As New DataSet
-        Dim d(8) As Integer, s(8) As String, xp, val, xVal As Integer
+        Dim d(8) As Integer, s(8) As String, xp, Wt, xVal As Integer
         Dim TestReg As String
         Dim NewLeft As Integer
-        Dim VName As String
+        Dim SQL As String
         On Error Resume Next
         If Mode <> 3 Then
-            VName = "SELECT * FROM Formations WHERE FormID=" & FormID & ";"
-            DA = New OleDbDataAdapter(VName, Connection)
+            SQL = "SELECT * FROM Formations WHERE FormID=" & FormID & ";"
+            DA = New OleDbDataAdapter(SQL, Connection)
             DA.Fill(DS, "Forms")
             TestReg = DS.Tables("Forms").Rows(0).Item(21).ToString
             Select Case ZMode
@@ -368,13 +368,13 @@ LL:     MsgCode = Ct
             Do
                 Select Case xp
                     Case 8
-                        val = 1
+                        Wt = 1
                     Case Else
-                        val = val * 2
+                        Wt = Wt * 2
                 End Select
                 ' Only the first digit of each tag is used, read as 1 or 2 and weighted with d(1)
                 ' as 128.
-                xVal = xVal + (d(xp) - 1) * val
+                xVal = xVal + (d(xp) - 1) * Wt
                 xp -= 1
             Loop Until xp < 1
         End If
@@ -391,7 +391,7 @@ LL:     MsgCode = Ct
     Public Function YRegNme(RegNum As Integer, Mode As Integer) As String
         Dim Lab As Label
         Dim i0, xp As Integer
-        Dim ygrp, yreg, ix0, ik0 As Integer
+        Dim ygrp, yreg, ix0, CombIx As Integer
         YRegNme = ""
         Dim ReadN As String = ""
         On Error Resume Next
@@ -399,228 +399,228 @@ LL:     MsgCode = Ct
             Case 000
                 ygrp = 0
                 yreg = 0
-                ik0 = 0
+                CombIx = 0
             Case 085
                 ygrp = 0
                 yreg = 1
-                ik0 = 50
+                CombIx = 50
             Case 170
                 ygrp = 0
                 yreg = 2
-                ik0 = 21
+                CombIx = 21
             Case 051
                 ygrp = 0
                 yreg = 5
-                ik0 = 61
+                CombIx = 61
             Case 204
                 ygrp = 0
                 yreg = 6
-                ik0 = 10
+                CombIx = 10
             Case 102
                 ygrp = 0
                 yreg = 3
-                ik0 = 43
+                CombIx = 43
             Case 153
                 ygrp = 0
                 yreg = 4
-                ik0 = 28
+                CombIx = 28
             Case 149
                 ygrp = 1
-                ik0 = 30
+                CombIx = 30
             Case 101
                 ygrp = 1
-                ik0 = 44
+                CombIx = 44
             Case 089
                 ygrp = 1
-                ik0 = 48
+                CombIx = 48
             Case 086
                 ygrp = 1
-                ik0 = 49
+                CombIx = 49
             Case 169
                 ygrp = 1
-                ik0 = 22
+                CombIx = 22
             Case 106
                 ygrp = 1
-                ik0 = 41
+                CombIx = 41
             Case 154
                 ygrp = 1
-                ik0 = 27
+                CombIx = 27
             Case 166
                 ygrp = 1
-                ik0 = 23
+                CombIx = 23
             Case 165
                 ygrp = 2
-                ik0 = 24
+                CombIx = 24
             Case 105
                 ygrp = 2
-                ik0 = 42
+                CombIx = 42
             Case 090
                 ygrp = 2
-                ik0 = 47
+                CombIx = 47
             Case 150
                 ygrp = 2
-                ik0 = 29
+                CombIx = 29
             Case 232
                 ygrp = 1
-                ik0 = 2
+                CombIx = 2
             Case 228
                 ygrp = 1
-                ik0 = 3
+                CombIx = 3
             Case 226
                 ygrp = 1
-                ik0 = 4
+                CombIx = 4
             Case 216
                 ygrp = 1
-                ik0 = 6
+                CombIx = 6
             Case 212
                 ygrp = 1
-                ik0 = 7
+                CombIx = 7
             Case 209
                 ygrp = 1
-                ik0 = 9
+                CombIx = 9
             Case 202
                 ygrp = 1
-                ik0 = 11
+                CombIx = 11
             Case 201
                 ygrp = 1
-                ik0 = 12
+                CombIx = 12
             Case 198
                 ygrp = 1
-                ik0 = 13
+                CombIx = 13
             Case 197
                 ygrp = 1
-                ik0 = 14
+                CombIx = 14
             Case 184
                 ygrp = 1
-                ik0 = 16
+                CombIx = 16
             Case 178
                 ygrp = 1
-                ik0 = 18
+                CombIx = 18
             Case 177
                 ygrp = 1
-                ik0 = 19
+                CombIx = 19
             Case 172
                 ygrp = 1
-                ik0 = 20
+                CombIx = 20
             Case 163
                 ygrp = 1
-                ik0 = 25
+                CombIx = 25
             Case 156
                 ygrp = 1
-                ik0 = 26
+                CombIx = 26
             Case 147
                 ygrp = 1
-                ik0 = 31
+                CombIx = 31
             Case 142
                 ygrp = 1
-                ik0 = 32
+                CombIx = 32
             Case 141
                 ygrp = 1
-                ik0 = 33
+                CombIx = 33
             Case 139
                 ygrp = 1
-                ik0 = 34
+                CombIx = 34
             Case 116
                 ygrp = 1
-                ik0 = 37
+                CombIx = 37
             Case 114
                 ygrp = 1
-                ik0 = 38
+                CombIx = 38
             Case 113
                 ygrp = 1
-                ik0 = 39
+                CombIx = 39
             Case 108
                 ygrp = 1
-                ik0 = 40
+                CombIx = 40
             Case 099
                 ygrp = 1
-                ik0 = 45
+                CombIx = 45
             Case 092
                 ygrp = 1
-                ik0 = 46
+                CombIx = 46
             Case 083
                 ygrp = 1
-                ik0 = 51
+                CombIx = 51
             Case 078
                 ygrp = 1
-                ik0 = 52
+                CombIx = 52
             Case 077
                 ygrp = 1
-                ik0 = 53
+                CombIx = 53
             Case 071
                 ygrp = 1
-                ik0 = 55
+                CombIx = 55
             Case 058
                 ygrp = 1
-                ik0 = 57
+                CombIx = 57
             Case 057
                 ygrp = 1
-                ik0 = 58
+                CombIx = 58
             Case 054
                 ygrp = 1
-                ik0 = 59
+                CombIx = 59
             Case 053
                 ygrp = 1
-                ik0 = 60
+                CombIx = 60
             Case 046
                 ygrp = 1
-                ik0 = 62
+                CombIx = 62
             Case 043
                 ygrp = 1
-                ik0 = 64
+                CombIx = 64
             Case 039
                 ygrp = 1
-                ik0 = 65
+                CombIx = 65
             Case 029
                 ygrp = 1
-                ik0 = 67
+                CombIx = 67
             Case 027
                 ygrp = 1
-                ik0 = 68
+                CombIx = 68
             Case 023
                 ygrp = 1
-                ik0 = 69
+                CombIx = 69
             Case 240
                 ygrp = 2
-                ik0 = 1
+                CombIx = 1
             Case 225
                 ygrp = 2
-                ik0 = 5
+                CombIx = 5
             Case 210
                 ygrp = 2
-                ik0 = 8
+                CombIx = 8
             Case 195
                 ygrp = 2
-                ik0 = 15
+                CombIx = 15
             Case 180
                 ygrp = 2
-                ik0 = 17
+                CombIx = 17
             Case 135
                 ygrp = 2
-                ik0 = 35
+                CombIx = 35
             Case 120
                 ygrp = 2
-                ik0 = 36
+                CombIx = 36
             Case 75
                 ygrp = 2
-                ik0 = 54
+                CombIx = 54
             Case 60
                 ygrp = 2
-                ik0 = 56
+                CombIx = 56
             Case 45
                 ygrp = 2
-                ik0 = 63
+                CombIx = 63
             Case 30
                 ygrp = 2
-                ik0 = 66
+                CombIx = 66
             Case 15
                 ygrp = 2
-                ik0 = 70
+                CombIx = 70
         End Select
         Select Case Mode
             Case 2
                 YRegLab.Content = CStr(RegNum)
-                YRegLab.Tag = CStr(ik0)
+                YRegLab.Tag = CStr(CombIx)
                 YOpen(ygrp + 1)
                 Select Case ygrp
                     Case 0
@@ -868,11 +868,11 @@ LL:     MsgCode = Ct
         Dim Zat As String
         Dim zp As Integer
         Dim Msk As Integer
-        Dim TMask As Integer
+        Dim TotLen As Integer
         Dim Tst As Integer
         Dim MvId As Integer
-        Dim Zate As Integer
-        Dim OldZat As String
+        Dim MoveNo As Integer
+        Dim SetupCode As String
         Dim OMask As String = ""
         Dim MString As String = ""
         Dim AnzS As Integer
@@ -885,9 +885,9 @@ LL:     MsgCode = Ct
         Dim AnzR As Integer
         Dim i As Integer
         Dim StrID As Integer
-        Dim IDr As String = ""
+        Dim SQL As String = ""
         Dim Sstrat As String
-        OldZat = ""
+        SetupCode = ""
         On Error GoTo L1
         For i = 1 To 8
             PLeft(i) = VLeft(i)
@@ -917,33 +917,33 @@ LL:     MsgCode = Ct
                     ' (positions 5 to 8). Later entries keep the first character of the current
                     ' ActCode and take the other three from the entry itself.
                     If zp = 14 Then
-                        OldZat = Mid(CustStr, 5, 4)
+                        SetupCode = Mid(CustStr, 5, 4)
                     Else
-                        OldZat = Mid(ActCode, 1, 1) & Mid(CustStr, zp + 2, 3)
+                        SetupCode = Mid(ActCode, 1, 1) & Mid(CustStr, zp + 2, 3)
                     End If
-                    Zate = Mid(CustStr, zp + 5, 3)
-                    ActCode = OldZat
+                    MoveNo = Mid(CustStr, zp + 5, 3)
+                    ActCode = SetupCode
                     ' Move numbers 991 to 997 stand for a turn worked out by GetTurn. A result of
                     ' 0 aborts the whole call, a result below 10 adds the move without a database
                     ' lookup, and anything larger carries the real move number in its thousands.
-                    If Zate > 990 And Zate < 998 Then
+                    If MoveNo > 990 And MoveNo < 998 Then
                         SetActsFromCode(ActCode)
-                        OkCode = GetTurn(Zate - 990, SquForm)
+                        OkCode = GetTurn(MoveNo - 990, SquForm)
                         Select Case OkCode
                             Case 0
                                 Return ""
                             Case Is < 10
                                 GoTo SkipMove
                             Case Else
-                                Zate = Int(OkCode / 1000)
+                                MoveNo = Int(OkCode / 1000)
                         End Select
                     End If
                     ' The key packs the move above three digits of formation: move 123 in
                     ' formation 45 gives MvID 123045.
-                    MvId = Zate * 1000 + SquForm
-                    IDr = "SELECT Move FROM Moves WHERE MvID=" & MvId & ";"
+                    MvId = MoveNo * 1000 + SquForm
+                    SQL = "SELECT Move FROM Moves WHERE MvID=" & MvId & ";"
                     DS = New DataSet
-                    DA = New OleDbDataAdapter(IDr, Connection)
+                    DA = New OleDbDataAdapter(SQL, Connection)
                     DA.Fill(DS, "Move")
                     If DS.Tables("Move").Rows.Count = 0 Then Return ""
                     MString = DS.Tables("Move").Rows(0).Item(0).ToString
@@ -956,7 +956,7 @@ SkipMove:
             ' Every entry, a skipped turn included, appends an "M" block to the symbol string and
             ' its CallLen to the total length.
             SymString = SymString & "M" & CustMoves
-            TMask += CallLen
+            TotLen += CallLen
         Next
         ' The P arrays are copied back into the V arrays only after every entry has been
         ' processed.
@@ -967,7 +967,7 @@ SkipMove:
             ExDancer(i) = CDancer(i)
         Next
         MString = Mid(CustStr, 1, 13) & SymString
-        MString = CallEditor.CompileMove(SymString, TMask, Mid(CustStr, 1, 13))
+        MString = CallEditor.CompileMove(SymString, TotLen, Mid(CustStr, 1, 13))
         InitCustomCall = MString
         Exit Function
 L1:
