@@ -29,7 +29,7 @@ Partial Public Class MainWindow
         Dim DatFrm As String
         Dim z, arr, NewVal As Integer
         Dim Frm, Num, i As Integer
-        Dim ModSQL As String
+        Dim MoveCode As String
         Dim ZoneTxt As String
         Dim NewInd As Integer
         Dim WhichDance(8), SelDance(8) As Integer
@@ -315,10 +315,10 @@ NextArr:
         UpdateVTags()
         ' The move code must be built before ZMode is cleared below, because ZSetMod reads it.
         If MLoad = False And RMode = 0 Then
-            ModSQL = ZSetMod()
+            MoveCode = ZSetMod()
             CrtBeats = 0
             CrtName = "[X]"
-            WriteRoutine(999, ModSQL)
+            WriteRoutine(999, MoveCode)
         End If
         ZReset()
         ZEnd = 0
@@ -350,23 +350,23 @@ FallOut:
     ''' Builds the move code from the current zone state, one field after another.
     ''' </summary>
     Private Function ZSetMod() As String
-        Dim DatBase As String
+        Dim MoveCode As String
         Dim z, Num As Integer
         Dim TmpCount As Integer
         Dim TmpXY, TmpF As String
         TmpXY = ""
         TmpF = ""
-        DatBase = ""
+        MoveCode = ""
         On Error GoTo L1
         Select Case GSwap
             Case 0
-                DatBase = "Z" & ZMode & ZPlane & "F"
+                MoveCode = "Z" & ZMode & ZPlane & "F"
             Case 1
-                DatBase = "Z" & ZMode & ZPlane & "G"
+                MoveCode = "Z" & ZMode & ZPlane & "G"
         End Select
         Select Case ZMode
             Case 3, 4   'Backtrack, direct line
-                DatBase = DatBase & "0"
+                MoveCode = MoveCode & "0"
             Case 0 To 2 'In Line, Phantom, Column
                 TmpCount = 0
                 ' ZMode 0 gives -1 here, so nothing is counted and the shell letter becomes "0".
@@ -384,22 +384,22 @@ FallOut:
                 End Select
                 Select Case TmpCount
                     Case 4
-                        DatBase = DatBase & "B"
+                        MoveCode = MoveCode & "B"
                     Case 8
-                        DatBase = DatBase & "G"
+                        MoveCode = MoveCode & "G"
                     Case Else
-                        DatBase = DatBase & "0"
+                        MoveCode = MoveCode & "0"
                 End Select
         End Select
-        DatBase = DatBase & ActCode
+        MoveCode = MoveCode & ActCode
         Select Case ZMode
             Case 4
                 ' For example, CMCall 123456 adds "0123". A ZMode outside 0-4 adds no field here.
-                DatBase = DatBase & Format(Int(CMCall / 1000), "0000")
+                MoveCode = MoveCode & Format(Int(CMCall / 1000), "0000")
             Case 0 To 3
-                DatBase = DatBase & Format(SymCode, "0000")
+                MoveCode = MoveCode & Format(SymCode, "0000")
         End Select
-        DatBase = DatBase & Format(ZForm, "000") & ZFlip & Format(ZArr, "000")
+        MoveCode = MoveCode & Format(ZForm, "000") & ZFlip & Format(ZArr, "000")
         TmpF = ""
         TmpXY = ""
         For z = 1 To 8
@@ -410,16 +410,16 @@ FallOut:
         Next
         ' Flipped still holds its earlier value, since ZTransform assigns it only after the code
         ' is written.
-        DatBase = DatBase & TmpF & TmpXY & Flipped
-        DatBase = DatBase & Format(MForm, "000") & MFlip & Format(MArr, "000")
+        MoveCode = MoveCode & TmpF & TmpXY & Flipped
+        MoveCode = MoveCode & Format(MForm, "000") & MFlip & Format(MArr, "000")
         TmpF = ""
         TmpXY = ""
         For z = 1 To 8
             TmpF = TmpF & MPos(z)
             If MShell(z) > 0 Then TmpXY = TmpXY & Mid(MShell(z).ToString, 2, 1)
         Next
-        DatBase = DatBase & TmpF & TmpXY & "0"
-        Return (DatBase)
+        MoveCode = MoveCode & TmpF & TmpXY & "0"
+        Return (MoveCode)
 L1:
         Resume Next
     End Function
