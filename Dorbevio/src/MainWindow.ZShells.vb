@@ -21,7 +21,7 @@ Partial Public Class MainWindow
         If ZInd = LastPlne Then
         Else
             If LastPlne <> ZInd Then
-                Select Case Val(SquForm)
+                Select Case SquForm
                     Case 190
                         ZShadow(SquForm, ZInd)
                 End Select
@@ -153,7 +153,7 @@ ZIErr:
         Dim ZInd As String = ""
         Dim ZOff As String = ""
         Dim ZStr, ZSql As String
-        Dim ZPos As Integer
+        Dim MoveDigit As Integer
         Dim ZDat As String
 
 
@@ -226,8 +226,8 @@ ZIErr:
         ' Each of the eight digits stands for one dancer. A nonzero digit moves that dancer to the
         ' position in the same column of the looked-up formation.
         For ZC = 1 To 8
-            ZPos = Mid(ZInd, ZC, 1)
-            If ZPos > 0 Then
+            MoveDigit = Mid(ZInd, ZC, 1)
+            If MoveDigit > 0 Then
                 ZDat = ZDts.Tables("Forms").Rows(0).Item(ZC).ToString
                 ' Cnt turns the stored position in quarter turns about 4400. Left 1000, top 3000
                 ' gives 3000/3400 for Cnt 1, 3400/1400 for Cnt 2 and 1400/1000 for Cnt 3.
@@ -256,8 +256,8 @@ ZIErr:
             ZDts.Tables("Forms").Clear()
             ZAdp.Fill(ZDts, "Forms")
             For ZC = 1 To 8
-                ZPos = Mid(ZOff, ZC, 1)
-                If ZPos > 0 Then
+                MoveDigit = Mid(ZOff, ZC, 1)
+                If MoveDigit > 0 Then
                     ZDat = ZDts.Tables("Forms").Rows(0).Item(ZC).ToString
                     ' Offset formations are only paired with Cnt 0 or 1 in the table above.
                     Select Case Cnt
@@ -280,8 +280,8 @@ ZIErr:
 
     Private Function ZFindForm(MMode As Integer) As String
 
-        Dim IArr(8), IData(8) As Integer
-        Dim DArr(8), DData(8) As Integer
+        Dim IArr(8), SlotTop(8) As Integer
+        Dim DArr(8), SlotLeft(8) As Integer
         Dim FArr, FSts, FFlip, SArr, TArr, TPos, ZTmp As Integer
         Dim ZStr As String = ""
         Dim ZDat As String
@@ -329,14 +329,14 @@ ZIErr:
 
                     Select Case FFlip
                         Case 0
-                            DData(TArr) = Mid(ZDat, 1, 4)
-                            IData(TArr) = Mid(ZDat, 5, 4)
+                            SlotLeft(TArr) = Mid(ZDat, 1, 4)
+                            SlotTop(TArr) = Mid(ZDat, 5, 4)
                         Case 1
-                            DData(TArr) = Mid(ZDat, 5, 4)
+                            SlotLeft(TArr) = Mid(ZDat, 5, 4)
                             ' In the rotated pass, left takes the stored top and top becomes 4400
                             ' minus the stored left. Stored 1000/3000 gives 3000/3400, the same
                             ' turn as Cnt 1 in ZShadow.
-                            IData(TArr) = 5000 - CInt(Mid(ZDat, 1, 4)) - 600
+                            SlotTop(TArr) = 5000 - CInt(Mid(ZDat, 1, 4)) - 600
                             ' The two-digit code turns with the rotation by adding 8 modulo 32, so
                             ' 28 becomes 4.
                             DArr(TArr) = DArr(TArr) + 8
@@ -348,7 +348,7 @@ ZIErr:
                         Select Case MMode
                             Case 1
                                 If ZShell(SArr) > 0 Then
-                                    If DData(TArr) = VLeft(SArr) And IData(TArr) = VTop(SArr) Then
+                                    If SlotLeft(TArr) = VLeft(SArr) And SlotTop(TArr) = VTop(SArr) Then
                                         If DArr(TArr) = Right(VTag(SArr), 2) Then
                                             TPos = TPos + 1
                                             IArr(SArr) = TArr
@@ -363,7 +363,7 @@ ZIErr:
                                 End If
                             Case 2
                                 If MShell(SArr) > 0 Then
-                                    If DData(TArr) = VLeft(SArr) And IData(TArr) = VTop(SArr) Then
+                                    If SlotLeft(TArr) = VLeft(SArr) And SlotTop(TArr) = VTop(SArr) Then
                                         If DArr(TArr) = Right(VTag(SArr), 2) Then
                                             TPos = TPos + 1
                                             IArr(SArr) = TArr
@@ -481,8 +481,8 @@ ZFErr:
 
         ' ZMode 0 changes nothing here. ZMode 3 clears the region label and lists calls for 0.
         Select Case ZMode
-            Case 0
-            Case 1
+            Case CallMode.Main
+            Case CallMode.ZRot
                 ' Arrangements below 10 come from the formation row through ZActives. From 10 up
                 ' they are named through YRegNme.
                 Select Case ZArr
@@ -504,7 +504,7 @@ ZFErr:
                 ActCode = GetActCode(ZForm)
 
                 ListCalls(ZForm)
-            Case 2
+            Case CallMode.MRot
                 Select Case MArr
                     Case Is < 10
                         ZActives(True)
@@ -524,7 +524,7 @@ ZFErr:
                 ActCode = GetActCode(MForm)
 
                 ListCalls(MForm)
-            Case 3
+            Case CallMode.CSpl
                 YBlock = False
                 YOpen(6)
                 YRegLab.Content = ""
@@ -540,7 +540,7 @@ ZFErr:
         Dim ZDts As DataSet
         Dim ZAdp As OleDb.OleDbDataAdapter
         Dim ZSql As String
-        Dim ZFrm, ZArr, ZAct As Integer
+        Dim ZFrm, FrmArr, ZAct As Integer
 
         ZDts = New DataSet
 
@@ -548,11 +548,10 @@ ZFErr:
 
         If Mirror = False Then
             ZFrm = ZForm
-            ' The local ZArr hides the module field, so the module copy is named in full.
-            ZArr = MainModule.ZArr
+            FrmArr = ZArr
         Else
             ZFrm = MForm
-            ZArr = MArr
+            FrmArr = MArr
         End If
 
         ZSql = "SELECT * FROM Formations WHERE FormID=" & ZFrm & ";"
@@ -578,8 +577,8 @@ ZFErr:
         If Val(ZTmp) <> 0 Then NameLab(6) = ZTmp
 
         ' From 10 up, NameLab 1-4 keep their earlier values.
-        If ZArr < 10 Then
-            SelArr = ZArr
+        If FrmArr < 10 Then
+            SelArr = FrmArr
             SetFasrLabs("R")
 
             ZTmp = ZDts.Tables("Forms").Rows(0).Item(22).ToString
