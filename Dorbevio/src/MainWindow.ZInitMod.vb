@@ -25,10 +25,10 @@ Partial Public Class MainWindow
         Dim ConTmp(8) As Integer
         Dim TStr2 As String
         Dim IZCode, ViewPos As Integer
-        Dim ImgTag As String
+        Dim SQL As String
         Dim AItem As Image
         Dim ZV As Integer
-        Dim VidPos, W5, W6 As Integer
+        Dim FormPos, W5, W6 As Integer
         Dim CntlCode As String = ""
         On Error GoTo EndStop
 
@@ -107,13 +107,13 @@ Partial Public Class MainWindow
         For K = 1 To 8 : ZShell(K) = 0 : ZPos(K) = 0 : MShell(K) = 0 : MPos(K) = 0 : Next
         'This first block supercedes (old style control blocks?
         For IZCode = 1 To 8
-            VidPos = Mid(CntlCode, IZCode + 23, 1)       'This is probably not needed
+            FormPos = Mid(CntlCode, IZCode + 23, 1)      'This is probably not needed
             ' W5 counts active dancers, so facing digits are packed from char 32 in order of
             ' active dancers. For example, if only dancers 2 and 5 are active, WW(2) is char 32
             ' and WW(5) is char 33. The M block packs its digits from char 52 the same way.
-            If VidPos > 0 Then ZPos(IZCode) = VidPos : W5 = W5 + 1 : WW(IZCode) = Mid(CntlCode, 31 + W5, 1)
-            VidPos = Mid(CntlCode, IZCode + 43, 1)       'This is probably not needed
-            If VidPos > 0 Then MPos(IZCode) = VidPos : W6 = W6 + 1 : WX(IZCode) = Mid(CntlCode, 51 + W6, 1)
+            If FormPos > 0 Then ZPos(IZCode) = FormPos : W5 = W5 + 1 : WW(IZCode) = Mid(CntlCode, 31 + W5, 1)
+            FormPos = Mid(CntlCode, IZCode + 43, 1)      'This is probably not needed
+            If FormPos > 0 Then MPos(IZCode) = FormPos : W6 = W6 + 1 : WX(IZCode) = Mid(CntlCode, 51 + W6, 1)
         Next
         Select Case ZMode - 1
             Case 0, 2
@@ -132,8 +132,8 @@ Partial Public Class MainWindow
                 Case True : ZSt2 = MForm : ConXX = MArr : CntlFlip = MFlip
             End Select
             FRQ = New DataSet
-            ImgTag = "SELECT * FROM Formations WHERE FormID = " & (ZSt2) & ";"
-            FRS = New OleDbDataAdapter(ImgTag, Connection) : FRS.Fill(FRQ, "Form")
+            SQL = "SELECT * FROM Formations WHERE FormID = " & (ZSt2) & ";"
+            FRS = New OleDbDataAdapter(SQL, Connection) : FRS.Fill(FRQ, "Form")
             ' Column 22 holds the six base form digits and column 21 the banner group list.
             ' Columns 1 to 8 hold per-position data and are indexed by CntlPos below.
             Temp = FRQ.Tables("Form").Rows(0).Item(22).ToString
