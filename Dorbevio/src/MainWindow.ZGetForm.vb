@@ -12,8 +12,8 @@ Partial Public Class MainWindow
 
     Sub ZGetForm()
 
-        Dim ZVL(8) As Integer, ZVT(8) As Integer, ZVTh(8) As Integer, ZMd As Integer, ZFlp As Integer, ZMd0 As Integer
-        Dim sh(8) As String, cc As Integer, sCT As String, Active As Boolean = True, SecondPass As Boolean
+        Dim ZVL(8) As Integer, ZVT(8) As Integer, ZVTh(8) As Integer, SideEnd As Integer, ZFlp As Integer, ZMd0 As Integer
+        Dim sh(8) As String, cc As Integer, sCT As String, SecondPass As Boolean
         Dim x As Integer, y As Integer, d1 As OleDbDataAdapter, zz As String, cv As Integer, sq As Integer, zt As Integer
         Dim FVShell(8) As Integer, FVPiece(8) As Integer, bFormf(8) As Integer, bp(8) As Integer, zp As Integer
         Dim FormX As Integer, Str1$ = "", Fstr$
@@ -43,11 +43,11 @@ Partial Public Class MainWindow
         ' The combined GetFormation attempt is tried only when the end formation equals the other
         ' side's current one; otherwise the rotation search starts directly.
         Select Case ZMode
-            Case 1
+            Case CallMode.ZRot
                 If ZEnd <> MForm Then GoTo LXX
-            Case 2
+            Case CallMode.MRot
                 If MEnd <> ZForm Then GoTo LXX
-            Case 3
+            Case CallMode.CSpl
                 If ZEnd <> MEnd Then GoTo LXX
         End Select
 
@@ -60,17 +60,17 @@ Partial Public Class MainWindow
         ZMd0 = ZMode
 
         Select Case ZMode
-            Case 1, 3
-                ZMd = ZEnd
-            Case 2
-                ZMd = MEnd
+            Case CallMode.ZRot, CallMode.CSpl
+                SideEnd = ZEnd
+            Case CallMode.MRot
+                SideEnd = MEnd
         End Select
 
         Flipped = ZFlip
         SetFasrLabs("F")
         ZMode = 0
-        ' For example, ZMd 42 gives an EndForm of 1042.
-        EndForm = ZMd + 1000
+        ' For example, SideEnd 42 gives an EndForm of 1042.
+        EndForm = SideEnd + 1000
         If GetFormation() Then
             ZReset()
             Exit Sub
@@ -87,17 +87,16 @@ LXX:
         Do
             cc = 0
             Select Case ZMode
-                Case 1
+                Case CallMode.ZRot
                     cv = 1
-                Case 2
+                Case CallMode.MRot
                     cv = 2
-                Case 3
-                    ' Active is True, so mode 3 matches side 1 on the first pass and side 2 on the
-                    ' second.
+                Case CallMode.CSpl
+                    ' Mode 3 matches side 1 on the first pass and side 2 on the second.
                     Select Case SecondPass
                         Case False
                             cv = 1
-                        Case Active
+                        Case True
                             cv = 2
                     End Select
             End Select
@@ -210,7 +209,7 @@ LXX:
                 End If
             Loop
 
-            GoTo NXForm
+            GoTo NoMatch
 
 FoundForm:
             Select Case cv
@@ -243,7 +242,7 @@ FoundForm:
                         If FVShell(x) = 0 And sh(x) <> "" Then
                             FormX = x + 4
                             If FormX > 8 Then FormX = FormX - 8
-                            If sh(FormX) <> "" Then GoTo NXForm
+                            If sh(FormX) <> "" Then GoTo NoMatch
                             sh(FormX) = sh(x)
                             FVShell(FormX) = 1
                         End If
@@ -278,7 +277,7 @@ FoundForm:
                         If FVShell(x) = 0 And sh(x) <> "" Then
                             FormX = x + 4
                             If FormX > 8 Then FormX = FormX - 8
-                            If sh(FormX) <> "" Then GoTo NXForm
+                            If sh(FormX) <> "" Then GoTo NoMatch
 
                             ' Partners get complementary digits. "1" at position 1 gives
                             ' FVShell(1) = 1 and FVShell(5) = 2.
@@ -333,7 +332,7 @@ NW3:
         Loop
 
         Select Case ZMode
-            Case 1
+            Case CallMode.ZRot
                 ' Arrangements below 10 use view 4. Higher ones use view 5 and pass Fstr to YGet.
                 Select Case ZArr
                     Case Is < 10
@@ -348,7 +347,7 @@ NW3:
                 ActCode = GetActCode(ZForm)
                 SquForm = ZForm
                 ListCalls(ZForm)
-            Case 2
+            Case CallMode.MRot
                 Select Case MArr
                     Case Is < 10
                         ZActives(True)
@@ -362,7 +361,7 @@ NW3:
                 ActCode = GetActCode(MForm)
                 SquForm = MForm
                 ListCalls(MForm)
-            Case 3
+            Case CallMode.CSpl
                 YBlock = True
                 YOpen(6)
                 YRegLab.Content = ""
@@ -382,7 +381,7 @@ NW3:
         Immune = False
 
         Exit Sub
-NXForm:
+NoMatch:
         VBeep(1)
         Exit Sub
 ErrHan:
