@@ -53,7 +53,7 @@ Partial Public Class MainWindow
         Dim mst As Integer
 
         Dim fm As String
-        Dim FormSequenceFix As Integer
+        Dim ShellSide As Integer
 
         Dim GenCode As String
 
@@ -67,16 +67,16 @@ Partial Public Class MainWindow
         Dim zset As Boolean
 
         Dim GenForm As Integer
-        Dim MovesDs As DataSet
-        Dim MovesDa As OleDbDataAdapter
+        Dim FormsDs As DataSet
+        Dim FormsDa As OleDbDataAdapter
         Dim SqlS As String
         Dim end2 As Integer
 
         Dim pos As Integer
 
-        Dim AXS As Boolean
+        Dim IsRoll As Boolean
 
-        MovesDs = New DataSet
+        FormsDs = New DataSet
         SqlS = ""
 
         ' Any runtime error continues at the statement after the failing one, so a missing
@@ -99,13 +99,13 @@ Partial Public Class MainWindow
                     End If
                 End If
                 Select Case ZMode
-                    Case 1
+                    Case CallMode.ZRot
                         RMove = LastZMove
                         RCode = LastZCode
-                    Case 2
+                    Case CallMode.MRot
                         RMove = LastMove
                         RCode = LastCode
-                    Case 3
+                    Case CallMode.CSpl
                         GoTo L3
                 End Select
             End If
@@ -151,10 +151,10 @@ Partial Public Class MainWindow
                             ' shell's half, so Z stays in 1-8 and M in 9-16.
                             roll = roll & motion & motion
                             Select Case ZMode
-                                Case 1
+                                Case CallMode.ZRot
                                     roll = roll & "00000000"
                                     end2 = end1
-                                Case 2
+                                Case CallMode.MRot
                                     roll = "00000000" & roll
                                     mst = end1
                             End Select
@@ -172,9 +172,9 @@ L3:
             end2 = 0
             mst = 0
             Select Case ZMode
-                Case 0
+                Case CallMode.Main
                     roll = GetRoll()
-                Case 1, 2, 3
+                Case CallMode.ZRot, CallMode.MRot, CallMode.CSpl
                     Select Case OrientTolerance
                         Case False
                             end1 = CallLen
@@ -212,7 +212,7 @@ L3:
                         Next
                         If pm > 0 Then
                             Select Case ZMode
-                                Case 1, 3
+                                Case CallMode.ZRot, CallMode.CSpl
                                     For a = 1 To 8
                                         If ExDancer(ix) = ZShell(a) Then
                                             Mid(roll, ZPos(a), 1) = pm
@@ -221,7 +221,7 @@ L3:
                                     Next
                             End Select
                             Select Case ZMode
-                                Case 2, 3
+                                Case CallMode.MRot, CallMode.CSpl
                                     For a = 1 To 8
                                         If ExDancer(ix) = MShell(a) Then
                                             Mid(roll, MPos(a) + 8, 1) = pm
@@ -253,31 +253,31 @@ L7:
 
         Do
             Select Case ZMode
-                Case 1
-                    FormSequenceFix = 1
-                Case 2
-                    FormSequenceFix = 2
-                Case 3
+                Case CallMode.ZRot
+                    ShellSide = 1
+                Case CallMode.MRot
+                    ShellSide = 2
+                Case CallMode.CSpl
                     Select Case zset
                         Case False
-                            FormSequenceFix = 1
+                            ShellSide = 1
                         Case True
-                            FormSequenceFix = 2
+                            ShellSide = 2
                     End Select
             End Select
-            Select Case FormSequenceFix
+            Select Case ShellSide
                 Case 1
                     GenForm = ZForm
                 Case 2
                     GenForm = MForm
             End Select
             SqlS = "SELECT * FROM Formations WHERE FormID = ?;"
-            MovesDs = New DataSet
-            MovesDa = New OleDbDataAdapter(SqlS, Connection)
-            MovesDa.SelectCommand.Parameters.AddWithValue("FormID", GenForm)
-            MovesDa.Fill(MovesDs, "Form")
+            FormsDs = New DataSet
+            FormsDa = New OleDbDataAdapter(SqlS, Connection)
+            FormsDa.SelectCommand.Parameters.AddWithValue("FormID", GenForm)
+            FormsDa.Fill(FormsDs, "Form")
             ' A positive value in column 33 blocks turns from this formation.
-            If CInt(MovesDs.Tables("Form").Rows(0)(33)) > 0 Then
+            If CInt(FormsDs.Tables("Form").Rows(0)(33)) > 0 Then
                 VBeep(1)
                 Return 0
             End If
@@ -288,7 +288,7 @@ L7:
             For a = 1 To 8
                 CenterTurn(a) = 0
                 pos = 0
-                Select Case FormSequenceFix
+                Select Case ShellSide
                     Case 1
                         ' If several dancers share slot a, the last one found wins. A slot
                         ' with no dancer stays inactive, with CenterTurn 0.
@@ -359,11 +359,11 @@ L7:
                     code = AnalyzeTurnCT(True)
                 Case 7
                     CallLen = 4
-                    AXS = True
+                    IsRoll = True
                     For ix = 1 To 8
                         RAct(ix) = 0
                     Next
-                    Select Case FormSequenceFix
+                    Select Case ShellSide
                         Case 1
                             For fr = 1 To 8
                                 ' The roll digit for slot fr also goes to its opposite slot.
@@ -475,7 +475,7 @@ L7:
                 Case True
                     end1 = mst
             End Select
-            typ = FindForm(GenForm, AXS, end1, False, Index)
+            typ = FindForm(GenForm, IsRoll, end1, False, Index)
 
             Flip = False
             If FlipCode > -1 Then
@@ -519,7 +519,7 @@ L8:
                 End If
             Next
 
-            Select Case FormSequenceFix
+            Select Case ShellSide
                 Case 1
                     ZEnd = FlipRes
                     If Flip Then ZFlip = ZFlip + 1
@@ -537,16 +537,16 @@ L8:
             End Select
 
             SqlS = "SELECT * FROM Formations WHERE FormID = ?;"
-            MovesDs = New DataSet
-            MovesDa = New OleDbDataAdapter(SqlS, Connection)
-            MovesDa.SelectCommand.Parameters.AddWithValue("FormID", FlipRes)
-            MovesDa.Fill(MovesDs, "Form")
+            FormsDs = New DataSet
+            FormsDa = New OleDbDataAdapter(SqlS, Connection)
+            FormsDa.SelectCommand.Parameters.AddWithValue("FormID", FlipRes)
+            FormsDa.Fill(FormsDs, "Form")
 
             If CInt(GenCode) <> 0 Then
                 For ix = 1 To 8
                     ' Each formation column 1-8 is a string LLLLTTTTDD: a four-digit left, a
                     ' four-digit top and a two-digit facing.
-                    fm = MovesDs.Tables("Form").Rows(0)(ix).ToString()
+                    fm = FormsDs.Tables("Form").Rows(0)(ix).ToString()
                     FormDir(ix) = Mid(fm, 9, 2)
                     Select Case Flip
                         Case False
@@ -609,7 +609,7 @@ L8:
                 End Select
 
                 For ix = 1 To 8
-                    fm = MovesDs.Tables("Form").Rows(0)(ix).ToString()
+                    fm = FormsDs.Tables("Form").Rows(0)(ix).ToString()
                     vt = Mid(fm, 9, 2)
                     Select Case Flip
                         Case False
