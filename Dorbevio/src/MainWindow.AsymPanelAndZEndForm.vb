@@ -185,7 +185,7 @@ jmp1:
     End Function
     Private Function YOpen(Mode As Integer) As Boolean
         Dim i As Integer
-        Dim Label As Label
+        Dim Lab As Label
 
         On Error GoTo jmp1
         ' Mode maps to CrtMode as Mode+5, capped at 9. Example: Mode 3 gives 8, and Mode 5 or more
@@ -242,45 +242,45 @@ jmp1:
 
             ' Modes 1-3 highlight RegionLabel0-2. Mode 0 has already exited, so the name suffix is
             ' never negative.
-            Label = GrdAsym.FindName("RegionLabel" & Mode - 1)
-            Label.Background = GetColor(2)
+            Lab = GrdAsym.FindName("RegionLabel" & Mode - 1)
+            Lab.Background = GetColor(2)
             YActLab0.Background = GetColor(2)
 
             For i = 1 To 8
-                Label = GrdAsym.FindName("YActLab" & i)
-                Label.Background = GetColor(1)
+                Lab = GrdAsym.FindName("YActLab" & i)
+                Lab.Background = GetColor(1)
             Next i
         End If
 
         ' All twelve YBLab labels are reset first, then modes 2 and 3 recolour labels 1-8 or 9-12.
         For i = 1 To 12
-            Label = GrdAsym.FindName("YBLab" & i)
-            Label.Background = GetColor(0)
+            Lab = GrdAsym.FindName("YBLab" & i)
+            Lab.Background = GetColor(0)
         Next i
 
         Select Case Mode
             Case 2
                 For i = 1 To 6
-                    Label = GrdFasr.FindName("RowLabel" & i)
-                    Label.Background = GetColor(0)
+                    Lab = GrdFasr.FindName("RowLabel" & i)
+                    Lab.Background = GetColor(0)
                 Next i
                 For i = 1 To 8
-                    Label = GrdAsym.FindName("YBLab" & i)
-                    Label.Background = GetColor(1)
+                    Lab = GrdAsym.FindName("YBLab" & i)
+                    Lab.Background = GetColor(1)
                 Next i
             Case 3
                 For i = 1 To 6
-                    Label = GrdFasr.FindName("RowLabel" & i)
-                    Label.Background = GetColor(0)
+                    Lab = GrdFasr.FindName("RowLabel" & i)
+                    Lab.Background = GetColor(0)
                 Next i
                 For i = 9 To 12
-                    Label = GrdAsym.FindName("YBLab" & i)
-                    Label.Background = GetColor(1)
+                    Lab = GrdAsym.FindName("YBLab" & i)
+                    Lab.Background = GetColor(1)
                 Next i
             Case 4 To 6
                 For i = 0 To 2
-                    Label = GrdAsym.FindName("RegionLabel" & i)
-                    Label.Background = GetColor(0)
+                    Lab = GrdAsym.FindName("RegionLabel" & i)
+                    Lab.Background = GetColor(0)
                 Next i
         End Select
         Exit Function
@@ -291,7 +291,6 @@ jmp1:
     End Function
     Private Sub GenderOn(Mode As Boolean)
         On Error Resume Next
-        Dim x0 As Boolean = True
 
         Select Case Mode
             Case False
@@ -321,9 +320,8 @@ jmp1:
                 ActiveLabel15.Background = GetColor(1)
                 ActiveLabel16.Background = GetColor(1)
                 ActiveLabel17.Background = GetColor(1)
-            ' x0 is True. Showing does not restore ActCol values or backgrounds cleared by the
-            ' hide branch.
-            Case x0
+            ' Showing does not restore ActCol values or backgrounds cleared by the hide branch.
+            Case True
                 ActiveLabel11.Visibility = Visible
                 ActiveLabel12.Visibility = Visible
                 ActiveLabel17.Visibility = Visible
@@ -341,32 +339,32 @@ jmp1:
         End Select
     End Sub
     Private Function ZEndForm() As Boolean
-        Dim Ds As OleDb.OleDbDataAdapter, Dss As DataSet
+        Dim Da As OleDb.OleDbDataAdapter, Ds As DataSet
         Dim Pos, FirstPos, k, k2 As Integer
         Dim EndF As Integer, i As Integer, i2 As Integer, i3 As Integer
         Dim EndX(8) As Integer, EndY(8) As Integer, ActX() As Integer, ActY() As Integer
-        Dim CheckSet As Boolean, FmRot(8) As Integer, temp As String, Mssng As Integer, Got As Integer, VarPos(8) As Integer
-        Dim Prec As Integer, CheckStr As String, VarCode As String
+        Dim CheckSet As Boolean, FmRot(8) As Integer, temp As String, MatchCnt As Integer, Got As Integer, VarPos(8) As Integer
+        Dim Prec As Integer, CheckStr As String, SQL As String
 
         ActX = New Integer(8) {}
         ActY = New Integer(8) {}
-        Dss = New DataSet
+        Ds = New DataSet
         On Error GoTo jmp1
 
         ' Formations in group 50 are never candidates.
-        VarCode = "SELECT * FROM Formations WHERE FGroup <> 50"
-        Ds = New OleDbDataAdapter(VarCode, Connection)
-        Ds.Fill(Dss, "Forms")
+        SQL = "SELECT * FROM Formations WHERE FGroup <> 50"
+        Da = New OleDbDataAdapter(SQL, Connection)
+        Da.Fill(Ds, "Forms")
 
         For FirstPos = 0 To 3
-            For k = 0 To Dss.Tables("Forms").Rows.Count - 1
+            For k = 0 To Ds.Tables("Forms").Rows.Count - 1
                 ' Rows whose column 33 is 0 are tried only unturned and at one quarter turn.
-                If FirstPos > 1 And CInt(Dss.Tables("Forms").Rows(k).Item(33)) = 0 Then Continue For
+                If FirstPos > 1 And CInt(Ds.Tables("Forms").Rows(k).Item(33)) = 0 Then Continue For
 
-                EndF = Dss.Tables("Forms").Rows(k).Item(0)
-                Mssng = 0
+                EndF = Ds.Tables("Forms").Rows(k).Item(0)
+                MatchCnt = 0
                 For i = 1 To 8
-                    CheckStr = Dss.Tables("Forms").Rows(k).Item(i).ToString
+                    CheckStr = Ds.Tables("Forms").Rows(k).Item(i).ToString
                     ' Rotation uses 32 steps per full turn, so each FirstPos case is a quarter
                     ' turn of 8 steps. Coordinates are turned about 4400. Example for case 1: slot
                     ' (1000,3000) facing 30 becomes (3000,3400) facing 38-32=6.
@@ -400,19 +398,19 @@ jmp1:
                         If VLeft(i2) <= EndX(i) + Prec And VLeft(i2) >= EndX(i) - Prec Then
                             If VTop(i2) <= EndY(i) + Prec And VTop(i2) >= EndY(i) - Prec Then
                                 If FmRot(i) = CInt(Right(VTag(i2), 2)) Then
-                                    Mssng += 1
+                                    MatchCnt += 1
                                     VarPos(i) = i2
                                     Exit For
                                 End If
                             End If
                         End If
                     Next
-                    ' Mssng equals i only while every slot so far has matched, so the first
+                    ' MatchCnt equals i only while every slot so far has matched, so the first
                     ' unmatched slot abandons the row.
-                    If Mssng < i Then Exit For
+                    If MatchCnt < i Then Exit For
                 Next
                 ' All eight slots matched. VarPos maps each slot to its dancer index.
-                If Mssng = 8 Then GoTo jmp2
+                If MatchCnt = 8 Then GoTo jmp2
             Next k
         Next FirstPos
         Return False
