@@ -11,7 +11,7 @@ Partial Public Class MainWindow
     Private Function AutoResolve(ByVal FormGroup As Integer) As Boolean
         Dim CI As String = ""
         Dim CID As String
-        Dim ActCheck As String
+        Dim FrmName As String
         Dim DistUsed As Integer
         CID = ""
         ' A failing statement is skipped, so a branch still returns True even if pushing its
@@ -23,10 +23,10 @@ Partial Public Class MainWindow
         ' The Select Case keys below are four characters, so a match needs SelArr, RotB, RotG and
         ' the distance to be one character each. For example, 2, 1, 1 and 1 give "2111".
         CID = SelArr & RotB & RotG & CStr(DistUsed)
-        ActCheck = GetFormName(SquForm, False)
+        FrmName = GetFormName(SquForm, False)
         ' Only the first 20 characters of the formation name are kept, so every suffix test below
         ' looks at the end of that shortened text.
-        ActCheck = Trim(Mid(ActCheck, 1, 20))
+        FrmName = Trim(Mid(FrmName, 1, 20))
 
         Select Case FormGroup
             Case 18
@@ -88,19 +88,19 @@ Partial Public Class MainWindow
                 End Select
                 ' Tested before the "IN" prefix branch, so these names resolve here whatever they
                 ' start with.
-                If Right(ActCheck, 5) = "SF IN" Or Right(ActCheck, 6) = "SF OUT" Then
+                If Right(FrmName, 5) = "SF IN" Or Right(FrmName, 6) = "SF OUT" Then
                     CI = "1130-0985"
                     AutoAddToStack(CI)
                     Return True
                 End If
-                If Mid(ActCheck, 1, 2) = "IN" Then
-                    If Mid(ActCheck, 1, 2) = "IN" Then
-                        If Right(ActCheck, 3) = "RHI" Or Right(ActCheck, 3) = "LHI" Then
+                If Mid(FrmName, 1, 2) = "IN" Then
+                    If Mid(FrmName, 1, 2) = "IN" Then
+                        If Right(FrmName, 3) = "RHI" Or Right(FrmName, 3) = "LHI" Then
                             CI = "1130-0048-0024-1100-0088"
                             AutoAddToStack(CI)
                             Return True
                         End If
-                        If Right(ActCheck, 2) = "RH" Or Right(ActCheck, 2) = "LH" Then
+                        If Right(FrmName, 2) = "RH" Or Right(FrmName, 2) = "LH" Then
                             CI = "1130-0080-0024"
                             AutoAddToStack(CI)
                             Return True
@@ -115,17 +115,17 @@ Partial Public Class MainWindow
                 ' The prefix test runs first, so a name that starts and ends with RH or LH takes
                 ' this sequence. When nothing matches, group 14 returns False without the position
                 ' tests.
-                If Mid(ActCheck, 1, 2) = "RH" Or Mid(ActCheck, 1, 2) = "LH" Then
+                If Mid(FrmName, 1, 2) = "RH" Or Mid(FrmName, 1, 2) = "LH" Then
                     CI = "1140-0985"
                     AutoAddToStack(CI)
                     Return True
                 End If
-                If Right(ActCheck, 2) = "RH" Or Right(ActCheck, 2) = "LH" Then
+                If Right(FrmName, 2) = "RH" Or Right(FrmName, 2) = "LH" Then
                     CI = "1130-0156-0048"
                     AutoAddToStack(CI)
                     Return True
                 End If
-                If Right(ActCheck, 6) = "FACING" Then
+                If Right(FrmName, 6) = "FACING" Then
                     CI = "1130-0152-0080-0991"
                     AutoAddToStack(CI)
                     Return True
@@ -174,18 +174,18 @@ Partial Public Class MainWindow
                                 Return True
                         End Select
                 End Select
-                If Mid(ActCheck, 1, 2) = "IN" Then
-                    If Right(ActCheck, 3) = "RHI" Then
+                If Mid(FrmName, 1, 2) = "IN" Then
+                    If Right(FrmName, 3) = "RHI" Then
                         CI = "1130-0069-0120-0024"
                         AutoAddToStack(CI)
                         Return True
                     End If
-                    If Right(ActCheck, 3) = "LHI" Then
+                    If Right(FrmName, 3) = "LHI" Then
                         CI = "1130-0101-0120-0024"
                         AutoAddToStack(CI)
                         Return True
                     End If
-                    If Right(ActCheck, 2) = "RH" Or Right(ActCheck, 2) = "LH" Then
+                    If Right(FrmName, 2) = "RH" Or Right(FrmName, 2) = "LH" Then
                         CI = "1130-0120-0024"
                         AutoAddToStack(CI)
                         Return True
@@ -260,18 +260,18 @@ Partial Public Class MainWindow
                                 Return True
                         End Select
                 End Select
-                If Mid(ActCheck, 1, 2) = "IN" Then
-                    If Right(ActCheck, 2) = "IN" Then
+                If Mid(FrmName, 1, 2) = "IN" Then
+                    If Right(FrmName, 2) = "IN" Then
                         CI = "1130-0051-1100-0088"
                         AutoAddToStack(CI)
                         Return True
                     End If
-                    If Right(ActCheck, 3) = "OUT" Then
+                    If Right(FrmName, 3) = "OUT" Then
                         CI = "1130-0079-0051-1100-0088"
                         AutoAddToStack(CI)
                         Return True
                     End If
-                    If Right(ActCheck, 2) = "RH" Or Right(ActCheck, 2) = "LH" Then
+                    If Right(FrmName, 2) = "RH" Or Right(FrmName, 2) = "LH" Then
                         CI = "1130-0118-1150-0075-1130-0080-0024-1100-0088"
                         AutoAddToStack(CI)
                         Return True
@@ -280,7 +280,7 @@ Partial Public Class MainWindow
                     GoTo CheckPosition
                 End If
             Case Is = 9
-                If Right(ActCheck, 8) = "FACING Z" Then
+                If Right(FrmName, 8) = "FACING Z" Then
                     ' These three entries go onto the stack ahead of the sequence added below.
                     AddToStack(1100997, "")
                     AddToStack(545000, "")
@@ -289,14 +289,14 @@ Partial Public Class MainWindow
                     AutoAddToStack(CI)
                     Return True
                 End If
-                If Right(ActCheck, 7) = "SPLIT Z" Then
+                If Right(FrmName, 7) = "SPLIT Z" Then
                     CI = "1100-0081-1140-0079-1100-0088"
                     AutoAddToStack(CI)
                     Return True
                 End If
                 ' "FACING Z" and "SPLIT Z" also end in "Z", so those two tests must stay above
                 ' this one or their sequences are never reached.
-                If Right(ActCheck, 3) = "2+6" Or Right(ActCheck, 1) = "Z" Then
+                If Right(FrmName, 3) = "2+6" Or Right(FrmName, 1) = "Z" Then
                     CI = "1100-0141-0079-0088"
                     AutoAddToStack(CI)
                     Return True
@@ -419,24 +419,24 @@ Partial Public Class MainWindow
         Return False
 
 CheckPosition:
-        If Mid(ActCheck, 1, 3) = "OUT" Then
+        If Mid(FrmName, 1, 3) = "OUT" Then
             CI = "1140-0079"
             AutoAddToStack(CI)
             Return True
         End If
-        If Mid(ActCheck, 1, 4) = "FACE" Or Mid(ActCheck, 1, 4) = "BACK" Or Mid(ActCheck, 1, 3) = "RHT" Or Mid(ActCheck, 1, 3) = "LHT" Then
+        If Mid(FrmName, 1, 4) = "FACE" Or Mid(FrmName, 1, 4) = "BACK" Or Mid(FrmName, 1, 3) = "RHT" Or Mid(FrmName, 1, 3) = "LHT" Then
             CI = "1140-0985"
             AutoAddToStack(CI)
             Return True
         End If
         ' Must stay below the RHT/LHT test and above the plain RH/LH test, because all of these
         ' names share a two-letter prefix.
-        If Mid(ActCheck, 1, 3) = "RHI" Or Mid(ActCheck, 1, 3) = "LHI" Then
+        If Mid(FrmName, 1, 3) = "RHI" Or Mid(FrmName, 1, 3) = "LHI" Then
             CI = "1140-0118-1142-0075"
             AutoAddToStack(CI)
             Return True
         End If
-        If Mid(ActCheck, 1, 2) = "RH" Or Mid(ActCheck, 1, 2) = "LH" Then
+        If Mid(FrmName, 1, 2) = "RH" Or Mid(FrmName, 1, 2) = "LH" Then
             CI = "1142-0075"
             AutoAddToStack(CI)
             Return True
@@ -488,7 +488,7 @@ CheckPosition:
     ''' and reports whether one was added.
     ''' </summary>
     Private Function AutoMod(ByVal type As Integer) As Boolean
-        Dim Newest, Aerobic, CursorPos, ActOne, ActTwo, N As Integer
+        Dim ModID, PickIx, CallNo, ActOne, ActTwo, N As Integer
         Dim TestCode As String = ""
         Dim CT As String = ""
         Dim CID As String
@@ -511,15 +511,15 @@ CheckPosition:
             ' Rnd is below 1 and CInt rounds, so the index stays within 0 to Count-1. The first
             ' and last items get half the weight of the others: with 3 items, index 0 and index 2
             ' each come up a quarter of the time and index 1 half.
-            Aerobic = CInt((LstModules.Items.Count - 1) * Rnd())
-            Newest = CType(LstModules.Items(Aerobic), ListItem).ListItemID
+            PickIx = CInt((LstModules.Items.Count - 1) * Rnd())
+            ModID = CType(LstModules.Items(PickIx), ListItem).ListItemID
             ' An ID of 0 counts as no module, and nothing is pushed.
-            If Newest = 0 Then Return False
-            ListMod(Newest, False)
+            If ModID = 0 Then Return False
+            ListMod(ModID, False)
             LastSent = ""
             For N = 0 To LstModPreview.Items.Count - 1
                 CT = CType(LstModPreview.Items(N), ListItem).ListItemTag.ToString
-                BoxRoutine.Text = CType(LstModules.Items(Aerobic), ListItem).ListItemNme.ToString
+                BoxRoutine.Text = CType(LstModules.Items(PickIx), ListItem).ListItemNme.ToString
                 ' Tag layout used here: characters 1-3 hold the call number, 5-7 the variant, and
                 ' 8-11 the act code, which is looked up for two four-digit act values.
                 CID = Mid(CT, 8, 4)
@@ -532,19 +532,19 @@ CheckPosition:
                 If ActOne = 0 And ActTwo = 0 Then AddToStack(1100997, "")
                 If ActOne > 0 Then AddToStack((ActOne * 1000) + 997, "")
                 If ActTwo > 0 And ActTwo <> ActOne Then AddToStack((ActTwo * 1000) + 997, "")
-                CursorPos = CInt(Mid(CT, 1, 3))
+                CallNo = CInt(Mid(CT, 1, 3))
                 ' Calls 991 to 997 are pushed as a 998 entry ten numbers lower, so 995 becomes
                 ' 985998. Every other call is call times 1000 plus the three-digit variant, so
                 ' "120" and "005" give 120005.
-                If CursorPos > 990 And CursorPos < 998 Then
-                    AddToStack(((CursorPos - 10) * 1000) + 998, "")
+                If CallNo > 990 And CallNo < 998 Then
+                    AddToStack(((CallNo - 10) * 1000) + 998, "")
                 Else
-                    AddToStack((CursorPos * 1000) + CInt(Mid(CT, 5, 3)), "")
+                    AddToStack((CallNo * 1000) + CInt(Mid(CT, 5, 3)), "")
                 End If
 
                 ' Assigned rather than appended, so after the loop LastSent holds only the last
                 ' preview item's line: act values, call, tag characters 4-7 and the call's text.
-                LastSent = Format(ActOne, "0000") & Format(ActTwo, "0000") & Format(CursorPos, "000") & Mid(CT, 4, 4) & " " & CallArray(CursorPos).Fld3 & vbCrLf
+                LastSent = Format(ActOne, "0000") & Format(ActTwo, "0000") & Format(CallNo, "000") & Mid(CT, 4, 4) & " " & CallArray(CallNo).Fld3 & vbCrLf
             Next
 
             If type = 24 Then
