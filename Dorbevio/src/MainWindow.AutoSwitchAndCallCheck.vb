@@ -102,11 +102,11 @@ AutoSwitchStart:
         'For Polymorphic Form Data
         Dim TmpSt As String, TmpMacro As String, SqlSt As String
         Dim Temp As String
-        Dim dt As System.Data.OleDb.OleDbDataAdapter
+        Dim da As System.Data.OleDb.OleDbDataAdapter
         Dim FrForm As Integer, ArrID As Integer, FrAdd As Integer
-        Dim DancNow() As Integer, DancDest() As Integer
+        Dim SpotX() As Integer, SpotY() As Integer
         Dim Ans As String
-        Dim ArrAng() As Integer, ArrCall() As Integer
+        Dim ArrDancer() As Integer, ArrFacing() As Integer
         Dim CallWorked() As Boolean
         Dim LastID As Integer, PairID As Integer, OppID As Integer
         Dim Temp1 As String, DS As DataSet
@@ -312,9 +312,9 @@ AutoSwitchStart:
         Temp = ""  ' Breaks - Specifically The Expanded Call
         Temp1 = ""
         'Convert Up to the Requested
-        ReDim DancNow(8), DancDest(8)
-        Dim FmForm(8) As Integer
-        ReDim ArrAng(8), ArrCall(8)
+        ReDim SpotX(8), SpotY(8)
+        Dim SpotFacing(8) As Integer
+        ReDim ArrDancer(8), ArrFacing(8)
         Dim Arr0X(8) As Integer, Arr0Y(8) As Integer, Arr2ID(8) As String, Arr0A(8) As Integer
         Dim FmTag(8) As Integer, ArrTags(8) As String
         Dim n As Integer
@@ -324,10 +324,10 @@ AutoSwitchStart:
         DS = New DataSet()
         On Error GoTo AutoSilentCallErr
         SqlSt = "SELECT * FROM Formations WHERE FormID = " & FrForm & ";"
-        dt = New OleDbDataAdapter(SqlSt, Connection)
-        dt.Fill(DS, "Forms")
+        da = New OleDbDataAdapter(SqlSt, Connection)
+        da.Fill(DS, "Forms")
         ExRound(CallLen, 8)
-AutoSilentCall3:
+RetryRotation:
         For n = 1 To 8
             Arr0X(n) = ExFrames(CallLen, n, 0)
             Arr0Y(n) = ExFrames(CallLen, n, 1)
@@ -338,46 +338,46 @@ AutoSilentCall3:
             Temp = DS.Tables("Forms").Rows(0).Item(i).ToString
             ' Each Formations column 1 to 8 holds one spot: X in characters 1 to 4, Y in 5 to 8
             ' and facing in 9 and 10.
-            FmForm(i) = CInt(Mid(Temp, 9, 2))
+            SpotFacing(i) = CInt(Mid(Temp, 9, 2))
             'Code for Different Rotations = CC , RR, SS
             Select Case ArrID
                 Case 0
-                    DancNow(i) = CInt(Mid(Temp, 1, 4))
-                    DancDest(i) = CInt(Mid(Temp, 5, 4))
+                    SpotX(i) = CInt(Mid(Temp, 1, 4))
+                    SpotY(i) = CInt(Mid(Temp, 5, 4))
                 Case 1
-                    DancNow(i) = CInt(Mid(Temp, 5, 4))
+                    SpotX(i) = CInt(Mid(Temp, 5, 4))
                     ' Rotation 1 turns the stored spot a quarter: new X is the stored Y, new Y is
                     ' 4400 minus the stored X, and facing gains 8 of 32 steps. For example X 1200,
                     ' Y 2000 becomes X 2000, Y 3200.
-                    DancDest(i) = 5000 - CInt(Mid(Temp, 1, 4)) - 600
-                    FmForm(i) += 8
+                    SpotY(i) = 5000 - CInt(Mid(Temp, 1, 4)) - 600
+                    SpotFacing(i) += 8
                     ' Facing wraps modulo 32, so 28 plus 8 gives 4.
-                    If FmForm(i) > 31 Then FmForm(i) -= 32
+                    If SpotFacing(i) > 31 Then SpotFacing(i) -= 32
                 Case 2
                     ' Rotation 2 mirrors both coordinates about 2200 and turns facing by 16, a
                     ' half turn.
-                    DancNow(i) = 5000 - CInt(Mid(Temp, 1, 4)) - 600
-                    DancDest(i) = 5000 - CInt(Mid(Temp, 5, 4)) - 600
-                    FmForm(i) += 16
-                    If FmForm(i) > 31 Then FmForm(i) -= 32
+                    SpotX(i) = 5000 - CInt(Mid(Temp, 1, 4)) - 600
+                    SpotY(i) = 5000 - CInt(Mid(Temp, 5, 4)) - 600
+                    SpotFacing(i) += 16
+                    If SpotFacing(i) > 31 Then SpotFacing(i) -= 32
                 Case 3
                     ' Rotation 3 is the three-quarter turn, with facing plus 24.
-                    DancNow(i) = 5000 - CInt(Mid(Temp, 5, 4)) - 600
-                    DancDest(i) = CInt(Mid(Temp, 1, 4))
-                    FmForm(i) += 24
-                    If FmForm(i) > 31 Then FmForm(i) -= 32
+                    SpotX(i) = 5000 - CInt(Mid(Temp, 5, 4)) - 600
+                    SpotY(i) = CInt(Mid(Temp, 1, 4))
+                    SpotFacing(i) += 24
+                    If SpotFacing(i) > 31 Then SpotFacing(i) -= 32
             End Select
             FmTag(i) = 0
             For n = 1 To 8
                 ' A spot matches only on exact equality with a dancer's X and Y in the final
                 ' frame, with no tolerance.
-                If DancNow(i) = Arr0X(n) And DancNow(i) = Arr0X(n) Then
-                    If DancDest(i) = Arr0Y(n) And DancDest(i) = Arr0Y(n) Then
+                If SpotX(i) = Arr0X(n) And SpotX(i) = Arr0X(n) Then
+                    If SpotY(i) = Arr0Y(n) And SpotY(i) = Arr0Y(n) Then
                         FmTag(i) = n
                         ShapeIds(n) = i
-                        ArrAng(i) = CInt(Arr2ID(n))
-                        ArrCall(i) = FmForm(i)
-                        ArrTags(i) = CStr(Int(ArrAng(i) / 10))
+                        ArrDancer(i) = CInt(Arr2ID(n))
+                        ArrFacing(i) = SpotFacing(i)
+                        ArrTags(i) = CStr(Int(ArrDancer(i) / 10))
                         Exit For
                     End If
                 End If
@@ -388,7 +388,7 @@ AutoSilentCall3:
                 If ErrorCount < 3 Then
                     ' When any spot is unmatched, the whole match is retried with the next ArrID,
                     ' at most three more times, so starting from 0 all four rotations are tried.
-                    ErrorCount += 1 : ArrID = (ArrID + 1) Mod 4 : GoTo AutoSilentCall3
+                    ErrorCount += 1 : ArrID = (ArrID + 1) Mod 4 : GoTo RetryRotation
                 Else
                     Return -1
                 End If
