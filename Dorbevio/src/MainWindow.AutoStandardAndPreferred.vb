@@ -112,14 +112,14 @@ Partial Public Class MainWindow
 
     'Check on IF AUTO criteria
     Private Function AutoStandardParallel(ByVal MvID As Integer, ByVal Acts As String) As Boolean
-        Dim Animate As String = Mid(Acts, 2, 3)
+        Dim ActChars As String = Mid(Acts, 2, 3)
         Dim newmoveA As String = GetMove(MvID)
         Dim j As Integer
         On Error GoTo EH
         For j = 4 To Len(newmoveA)
             ' The digit after "X" is the arrangement plus one. The next three characters are
             ' compared with characters 2-4 of Acts.
-            If Mid(newmoveA, j, 1) = "X" And Mid(newmoveA, j + 2, 3) = Animate Then
+            If Mid(newmoveA, j, 1) = "X" And Mid(newmoveA, j + 2, 3) = ActChars Then
                 If CInt(Mid(newmoveA, j + 1, 1)) - 1 = SelArr Then
                     Return True
                 End If
@@ -135,44 +135,44 @@ EH:     VBeep(0)
         Dim NewCode As String = ""
         Dim mpar As String = ""
         Dim i As Integer, j As Integer, k As Integer
-        Dim newform As String
+        Dim NewActCode As String
         Dim car As String = ""
         Dim forced As Boolean = False
-        newform = "1300"
+        NewActCode = "1300"
         On Error Resume Next
         car = Mid(ActCode, 1, 1)
         Select Case SquForm
             ' These forms always get the 100 arrangement, with no random pick.
             Case 2, 4, 208, 226, 227
-                newform = car & "100"
+                NewActCode = car & "100"
             Case Else
                 Randomize()
                 ' CInt rounds, so j runs from 0 to 12. Values 1 to 6 pick the 300 arrangement and
-                ' 7 to 12 need their ActCol flag. Any other value, or an unset flag, keeps newform
-                ' at "1300".
+                ' 7 to 12 need their ActCol flag. Any other value, or an unset flag, keeps
+                ' NewActCode at "1300".
                 j = CInt(12 * Rnd)
                 Select Case j
                     Case 1, 2, 3, 4, 5, 6
-                        newform = car & "300"
+                        NewActCode = car & "300"
                     Case 7
-                        If ActCol(5) Then newform = car & "500"
+                        If ActCol(5) Then NewActCode = car & "500"
                     Case 8
-                        If ActCol(6) Then newform = car & "600"
+                        If ActCol(6) Then NewActCode = car & "600"
                     Case 9
-                        If ActCol(7) Then newform = car & "310"
+                        If ActCol(7) Then NewActCode = car & "310"
                     Case 10
-                        If ActCol(8) Then newform = car & "320"
+                        If ActCol(8) Then NewActCode = car & "320"
                     Case 11
-                        If ActCol(11) Then newform = car & "350"
+                        If ActCol(11) Then NewActCode = car & "350"
                     Case 12
-                        If ActCol(12) Then newform = car & "360"
+                        If ActCol(12) Then NewActCode = car & "360"
                     Case 13
-                        newform = car & "301"
+                        NewActCode = car & "301"
                 End Select
         End Select
         ' Only a four-character code that differs from ActCode is applied.
-        If Len(newform) = 4 And newform <> ActCode Then
-AC1:        ActCode = newform
+        If Len(NewActCode) = 4 And NewActCode <> ActCode Then
+AC1:        ActCode = NewActCode
             SetActsFromCode(ActCode)
             SyncALabs()
             ListCalls(0)
@@ -183,7 +183,7 @@ AC1:        ActCode = newform
         ' AC1, once only.
         If KeyList.Count < 11 AndAlso Not forced Then
             forced = True
-            newform = car & "300"
+            NewActCode = car & "300"
             GoTo AC1
         End If
         While True
@@ -239,7 +239,7 @@ ER1:    Msg = "Error with MvID=" & newmove & "at " & i & "in move string."
         Dim Acts As String
         Dim CID As Integer
         Dim FormID As Integer
-        Dim Numcalls As Integer
+        Dim FormGroup As Integer
         Dim j As Integer
         cmdtext = "SELECT * FROM Moves WHERE MvID = "
         For i = 0 To PrefList.Items.Count - 1
@@ -298,23 +298,23 @@ ER1:    Msg = "Error with MvID=" & newmove & "at " & i & "in move string."
                         FormID = CInt(Mid(Acts, j + 9, 1))
                         CName = Mid(Acts, j + 1, 4)   'CalName in full format ###
 
-                        Numcalls = GetFGroup(FGrp, False)
+                        FormGroup = GetFGroup(FGrp, False)
                         Select Case AutoMode
                             Case 1
-                                Select Case Numcalls
+                                Select Case FormGroup
                                     Case 2, 3, 4, 5
                                     Case 1
-                                        ' In mode 1, a group of a single call ends the whole
-                                        ' search with False, not just this entry.
+                                        ' In mode 1, form group 1 ends the whole search with
+                                        ' False, not just this entry.
                                         Return False
                                 End Select
                             Case 2, 3
-                                ' Modes 2 and 3 need a group of at least 6 calls.
-                                If Numcalls < 6 Then Continue For
+                                ' Modes 2 and 3 need form group 6 or above.
+                                If FormGroup < 6 Then Continue For
                         End Select
 
                         ' The text packs group, count and form: 23, 7 and 4 give "023074".
-                        PrefCalls.Add(New ListItem(listkey, Format(FGrp, "000") & Format(Numcalls, "00") & Format(FormID, "0"), CName))
+                        PrefCalls.Add(New ListItem(listkey, Format(FGrp, "000") & Format(FormGroup, "00") & Format(FormID, "0"), CName))
                     End If
                 End If
             Next
@@ -332,18 +332,18 @@ ER1:    Msg = "Error with MvID=" & newmove & "at " & i & "in move string."
             Return False
         End If
 
-        ' The returned code carries two four-digit IDs, call first and then form. Both being zero
-        ' means there is nothing to stack.
+        ' The returned code carries two four-digit act IDs. Both being zero means there is
+        ' nothing to stack.
         ACode = GetIDFromActCode(CName)
-        Dim CID1 As Integer
-        CID1 = CInt(Mid(ACode, 1, 4))
-        Dim FormID1 As Integer
-        FormID1 = CInt(Mid(ACode, 5, 4))
-        If CID1 = 0 And FormID1 = 0 Then Return False
-        ' The 997 entries are added before the call itself. The form entry is added only when it
-        ' differs from the call entry.
-        If CID1 > 0 Then AddToStack(CID1 * 1000 + 997, "")
-        If FormID1 > 0 And FormID1 <> CID1 Then AddToStack(FormID1 * 1000 + 997, "")
+        Dim ActOne As Integer
+        ActOne = CInt(Mid(ACode, 1, 4))
+        Dim ActTwo As Integer
+        ActTwo = CInt(Mid(ACode, 5, 4))
+        If ActOne = 0 And ActTwo = 0 Then Return False
+        ' The 997 entries are added before the call itself. The second act is added only when it
+        ' differs from the first.
+        If ActOne > 0 Then AddToStack(ActOne * 1000 + 997, "")
+        If ActTwo > 0 And ActTwo <> ActOne Then AddToStack(ActTwo * 1000 + 997, "")
         AddToStack((i * 1000), "")
         Return True
     End Function
