@@ -17,25 +17,25 @@ Partial Public Class MainWindow
 
         Dim adapter As OleDbDataAdapter
 
-        Dim DataTable As DataSet
+        Dim CallsDs As DataSet
 
         Dim x As Integer, Sql As String
 
-        DataTable = New DataSet
+        CallsDs = New DataSet
 
         On Error Resume Next
 
         Sql = "SELECT CallID, Index, Name FROM Calls WHERE CGroup < 5 AND Index > 0 AND NOT Hex=2 ORDER BY Index ASC;"
         adapter = New OleDbDataAdapter(Sql, Connection)
-        adapter.Fill(DataTable, "Calls")
+        adapter.Fill(CallsDs, "Calls")
 
         AutoMyList.Items.Clear()
 
-        For x = 0 To DataTable.Tables("Calls").Rows.Count - 1
-            CallNo = DataTable.Tables("Calls").Rows(x)(0)
+        For x = 0 To CallsDs.Tables("Calls").Rows.Count - 1
+            CallNo = CallsDs.Tables("Calls").Rows(x)(0)
             ' Character CallNo of the flag string marks the call as chosen. A CallNo past the end
             ' gives "" and the call is left out.
-            If Mid(Chk, CallNo, 1) = "1" Then AutoMyList.Items.Add(New ListItem(CallNo, "", DataTable.Tables("Calls").Rows(x)(2).ToString))
+            If Mid(Chk, CallNo, 1) = "1" Then AutoMyList.Items.Add(New ListItem(CallNo, "", CallsDs.Tables("Calls").Rows(x)(2).ToString))
         Next
 
     End Sub
@@ -339,7 +339,7 @@ Partial Public Class MainWindow
 
         Dim Act As Integer
         Dim i1 As Integer
-        Dim RollData As String = ""
+        Dim RollText As String = ""
 
         Dim MvID As Integer
         Dim RDD As New DataSet, RDS As String
@@ -379,13 +379,13 @@ Partial Public Class MainWindow
                 End If
             End If
 
-            RollData = ""
+            RollText = ""
             FormData = RDD.Tables("Moves").Rows(i)(3).ToString
 
             If IsNothing(RDD.Tables("Moves").Rows(i)(4)) = False Then
                 If RDD.Tables("Moves").Rows(i)(4).ToString <> "" Then
-                    RollData = RDD.Tables("Moves").Rows(i)(4).ToString
-                    If RollData = "X" Then
+                    RollText = RDD.Tables("Moves").Rows(i)(4).ToString
+                    If RollText = "X" Then
                         ' Stepping back one row makes the loop meet this move again with empty
                         ' acts, and the match branch then moves on to the row after it, so an
                         ' X-marked move is never played.
@@ -454,14 +454,14 @@ L1:
         Dim RollChecked As Boolean = False
         Dim RDD As New DataSet
 
-        Dim Mvid1 As Integer
+        Dim SaveMode As Integer
 
         Dim CodeError As String
 
         On Error GoTo L0
 
         If XCode <> "" Then
-            Mvid1 = 1 : XActs = Mid(XCode, 1, 5)
+            SaveMode = 1 : XActs = Mid(XCode, 1, 5)
         End If
 
         Dim RDS As String = "SELECT MvID, Roll FROM Moves WHERE MvID=" & MvID & ";"
@@ -482,10 +482,10 @@ L1:
             Case ""
                 ' When saving, an empty or X-only Roll leaves Rolls empty, so the new code is
                 ' stored alone.
-                If Mvid1 = 0 Then Return "0"
+                If SaveMode = 0 Then Return "0"
 
             Case "X"
-                If Mvid1 = 0 Then Return "X"
+                If SaveMode = 0 Then Return "X"
 
             Case Else
                 ' A trailing X closes the last entry, so "XaaaaXbbbb" splits into "Xaaaa" and
@@ -517,7 +517,7 @@ L1:
 
             If Mid(Rolls(Act), 1, 5) = XActs Then
                 RollChecked = True
-                If Mvid1 = 0 Then
+                If SaveMode = 0 Then
                     Return Rolls(Act)
                 Else
                     Rolls(Act) = XCode
@@ -530,7 +530,7 @@ L1:
         ' In lookup mode a missing key returns an empty string. When saving, the code is appended
         ' as a new entry.
         If RollChecked = False Then
-            If Mvid1 = 0 Then Return ""
+            If SaveMode = 0 Then Return ""
             Rolls.Add(XCode)
         End If
 
