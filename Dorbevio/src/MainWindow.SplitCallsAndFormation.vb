@@ -9,7 +9,7 @@ Partial Public Class MainWindow
     Inherits Window
 
     Private Function SPLListCalls(ByVal DefID As Integer, ByVal FormID As Integer, ByVal Mode As Integer) As String
-        Dim MoveID As Integer, CallLIst As String, CallGrp As Integer
+        Dim MoveID As Integer, CallLIst As String, MvID As Integer
         Dim ForFlags As String, StrCount As Integer, StrPos As Integer, CTIDL As String
         Dim Idx As Integer, Idc As Integer, NeedFrame As Boolean
         Dim PosID As Integer, NStr As String
@@ -32,27 +32,27 @@ Partial Public Class MainWindow
         Dim VA1 As New OleDb.OleDbDataAdapter(SQL, MainModule.Connection) : VA1.Fill(vds, "Moves")
         For Idx = 0 To vds.Tables("Moves").Rows.Count - 1
             MoveID = CInt(vds.Tables("Moves").Rows(Idx)(1))
-            If CallArray(MoveID).Fld2 = -1 Then GoTo Nah
+            If CallArray(MoveID).Fld2 = -1 Then GoTo SkipMoveRow
             Select Case MoveID 'Skip some touch calls
-                Case 7, 8, 168, 171, 190, 465 : GoTo Nah
+                Case 7, 8, 168, 171, 190, 465 : GoTo SkipMoveRow
             End Select
             Select Case CallArray(MoveID).Fld9 'Is call allowed for the selected mode?
-                Case "0" : GoTo Nah
-                Case "1" : If Not Mode = 2 Then GoTo Nah 'E/W Only
-                Case "2" : If Not Mode = 1 Then GoTo Nah 'N/S Only
+                Case "0" : GoTo SkipMoveRow
+                Case "1" : If Not Mode = 2 Then GoTo SkipMoveRow 'E/W Only
+                Case "2" : If Not Mode = 1 Then GoTo SkipMoveRow 'N/S Only
             End Select
             MoveGroup = CallArray(MoveID).Fld1
-            If Mid(MainModule.CallGroups, MoveGroup, 1) <> "1" Then GoTo Nah 'Skip if group not allowed
+            If Mid(MainModule.CallGroups, MoveGroup, 1) <> "1" Then GoTo SkipMoveRow 'Skip if group not allowed
 A1:         For Idc = 0 To KeyList.Count - 1
                 If UCase(Trim(Mid(KeyList.Item(Idc), 1, 12))) = CallArray(MoveID).Fld3 Then
                     ' Moves 981 to 986 consume every matching key entry and are still listed.
                     ' Other moves with a matching key are dropped. The scan restarts after
                     ' RemoveAt because the later items shift down.
                     If MoveID > 980 And MoveID < 987 Then KeyList.RemoveAt(Idc) : GoTo A1
-                    GoTo Nah
+                    GoTo SkipMoveRow
                 End If
             Next
-            CallGrp = MoveID * 1000 + DefID
+            MvID = MoveID * 1000 + DefID
             ForFlags = vds.Tables("Moves").Rows(Idx)(3).ToString : CtidFlag = False : NeedFrame = False
             For Idc = 2 To 4
                 If Mid(MainModule.CallGroups, Idc, 1) = "1" Then
@@ -132,8 +132,8 @@ NextForm:   Next
             ' A move is listed once, however many of its form records match, because CtidFlag is
             ' cleared per move. Each entry is MoveID * 1000 + DefID padded to six digits. For
             ' example, MoveID 12 and DefID 45 give "012045".
-            If CtidFlag = True Then CallLIst = CallLIst & Format(CallGrp, "000000")
-Nah:    Next
+            If CtidFlag = True Then CallLIst = CallLIst & Format(MvID, "000000")
+SkipMoveRow: Next
 
         Return CallLIst
 Err:
@@ -141,22 +141,22 @@ Err:
     End Function
 
     Private Function SPLGetFormation(ByVal Mode As Integer, ByVal UseExFrames As Boolean, ByVal ReturnID As Boolean) As Integer
-        Dim Display As Integer, DefID As Integer, DanceTime As String = "", Idc As Integer, Ids As Integer
-        Dim NeedFrameLeft(4) As Integer, NeedFrameTop(4) As Integer, FgIDX As Integer, FType As Integer
-        Dim FBuf As String = "", StayFrames(8) As Integer, StayTime(8) As Integer, BaseBuf As String = ""
-        Dim StayBase(8) As Integer, DclFrames(8) As String, ChkDir(8) As Integer, ChkTime(8) As Integer, ChkBase(8) As Integer
+        Dim CheckSide As Integer, DefID As Integer, DancerCol As String = "", Idc As Integer, Ids As Integer
+        Dim NeedFrameNS(4) As Integer, NeedFrameEW(4) As Integer, FgIDX As Integer, FType As Integer
+        Dim FBuf As String = "", StayX(8) As Integer, StayY(8) As Integer, BaseBuf As String = ""
+        Dim StayBase(8) As Integer, DclFrames(8) As String, ChkX(8) As Integer, ChkY(8) As Integer, ChkBase(8) As Integer
         Dim Formation(8) As String, OutX(8) As String, PosX(8) As String, BaseFormation As String = "", vds As New DataSet
         Dim SQL As String = "", Idx As Integer, Idy As Integer : On Error Resume Next
         MainModule.ExRound(MainModule.CallLen, 8) 'Sanity check
         If UseExFrames = True Then 'Collect active frame void
             For Idc = 1 To 8
-                StayFrames(Idc) = MainModule.ExFrames(MainModule.CallLen, Idc, 0) : StayTime(Idc) = MainModule.ExFrames(MainModule.CallLen, Idc, 1) : StayBase(Idc) = MainModule.ExFrames(MainModule.CallLen, Idc, 2) : DclFrames(Idc) = MainModule.ExDancer(Idc)
+                StayX(Idc) = MainModule.ExFrames(MainModule.CallLen, Idc, 0) : StayY(Idc) = MainModule.ExFrames(MainModule.CallLen, Idc, 1) : StayBase(Idc) = MainModule.ExFrames(MainModule.CallLen, Idc, 2) : DclFrames(Idc) = MainModule.ExDancer(Idc)
             Next
         Else
             For Idc = 1 To 8
                 ' VTag holds dancer number * 100 + base. For example, 305 splits into dancer "3"
                 ' and base 5.
-                StayFrames(Idc) = MainModule.VLeft(Idc) : StayTime(Idc) = MainModule.VTop(Idc) : DclFrames(Idc) = CInt(MainModule.VTag(Idc) / 100) : StayBase(Idc) = MainModule.VTag(Idc) - (CInt(DclFrames(Idc)) * 100)
+                StayX(Idc) = MainModule.VLeft(Idc) : StayY(Idc) = MainModule.VTop(Idc) : DclFrames(Idc) = CInt(MainModule.VTag(Idc) / 100) : StayBase(Idc) = MainModule.VTag(Idc) - (CInt(DclFrames(Idc)) * 100)
             Next
         End If
         SQL = "SELECT * FROM Formations WHERE NOT FGroup = 50 ORDER BY FormID ASC;"
@@ -164,87 +164,87 @@ Err:
         For Idx = 0 To vds.Tables("Form").Rows.Count - 1
             FBuf = vds.Tables("Form").Rows(Idx)(39).ToString : If FBuf = "" Then GoTo DontUse
             FType = 0
-385:        For Idc = 1 To 4 'Setup Restricted Frames
-                NeedFrameLeft(Idc) = 0 : NeedFrameTop(Idc) = 0
+RetryInverted: For Idc = 1 To 4 'Setup Restricted Frames
+                NeedFrameNS(Idc) = 0 : NeedFrameEW(Idc) = 0
             Next
             ' A -1 left by an earlier pass is cleared to 0. A found form id above 0 is kept, so an
             ' already matched side is skipped.
-            If NeedFrameLeft(0) <= 0 Then NeedFrameLeft(0) = 0
-            If NeedFrameTop(0) <= 0 Then NeedFrameTop(0) = 0
+            If NeedFrameNS(0) <= 0 Then NeedFrameNS(0) = 0
+            If NeedFrameEW(0) <= 0 Then NeedFrameEW(0) = 0
             For Idc = 1 To 8 : PosX(Idc) = "" : OutX(Idc) = "" : Formation(Idc) = "" : Next
             DefID = CInt(vds.Tables("Form").Rows(Idx)(0))
-            For Display = 1 To 2
+            For CheckSide = 1 To 2
                 ' Only the side other than Mode is checked. Mode 0 checks both.
-                If Not Display = Mode Then
-                    Select Case Display
+                If Not CheckSide = Mode Then
+                    Select Case CheckSide
                         Case 1 'Check N/S
-                            If NeedFrameLeft(0) > 0 Then GoTo Nah2
+                            If NeedFrameNS(0) > 0 Then GoTo NextSide
                             If Not Mid(FBuf, 4, 2) = "00" Then
-                                If NeedFrameLeft(0) <= 0 Then
+                                If NeedFrameNS(0) <= 0 Then
                                     ' Each named frame also needs its opposite, four frames on,
                                     ' wrapped into 1 to 8. For example, frame 6 gives 10, which
                                     ' wraps to 2.
-                                    NeedFrameLeft(0) = -1 : NeedFrameLeft(1) = CInt(Mid(FBuf, 4, 1)) : NeedFrameLeft(3) = NeedFrameLeft(1) + 4 : If NeedFrameLeft(3) > 8 Then NeedFrameLeft(3) = NeedFrameLeft(3) - 8
-                                    NeedFrameLeft(2) = CInt(Mid(FBuf, 5, 1)) : NeedFrameLeft(4) = NeedFrameLeft(2) + 4 : If NeedFrameLeft(4) > 8 Then NeedFrameLeft(4) = NeedFrameLeft(4) - 8
+                                    NeedFrameNS(0) = -1 : NeedFrameNS(1) = CInt(Mid(FBuf, 4, 1)) : NeedFrameNS(3) = NeedFrameNS(1) + 4 : If NeedFrameNS(3) > 8 Then NeedFrameNS(3) = NeedFrameNS(3) - 8
+                                    NeedFrameNS(2) = CInt(Mid(FBuf, 5, 1)) : NeedFrameNS(4) = NeedFrameNS(2) + 4 : If NeedFrameNS(4) > 8 Then NeedFrameNS(4) = NeedFrameNS(4) - 8
                                 End If
                             End If
                             ' With no N/S frames, only the E/W side is tried. With no E/W frames,
                             ' the whole formation is dropped.
-                            If Not NeedFrameLeft(0) = -1 Then GoTo Nah2
+                            If Not NeedFrameNS(0) = -1 Then GoTo NextSide
                         Case 2 'EW
-                            If NeedFrameTop(0) > 0 Then GoTo Nah2
+                            If NeedFrameEW(0) > 0 Then GoTo NextSide
                             If Not Mid(FBuf, 10, 2) = "00" Then
-                                If NeedFrameTop(0) <= 0 Then
-                                    NeedFrameTop(0) = -1 : NeedFrameTop(1) = CInt(Mid(FBuf, 10, 1)) : NeedFrameTop(3) = NeedFrameTop(1) + 4 : If NeedFrameTop(3) > 8 Then NeedFrameTop(3) = NeedFrameTop(3) - 8
-                                    NeedFrameTop(2) = CInt(Mid(FBuf, 11, 1)) : NeedFrameTop(4) = NeedFrameTop(2) + 4 : If NeedFrameTop(4) > 8 Then NeedFrameTop(4) = NeedFrameTop(4) - 8
+                                If NeedFrameEW(0) <= 0 Then
+                                    NeedFrameEW(0) = -1 : NeedFrameEW(1) = CInt(Mid(FBuf, 10, 1)) : NeedFrameEW(3) = NeedFrameEW(1) + 4 : If NeedFrameEW(3) > 8 Then NeedFrameEW(3) = NeedFrameEW(3) - 8
+                                    NeedFrameEW(2) = CInt(Mid(FBuf, 11, 1)) : NeedFrameEW(4) = NeedFrameEW(2) + 4 : If NeedFrameEW(4) > 8 Then NeedFrameEW(4) = NeedFrameEW(4) - 8
                                 End If
                             End If
-                            If Not NeedFrameTop(0) = -1 Then GoTo DontUse
+                            If Not NeedFrameEW(0) = -1 Then GoTo DontUse
                     End Select
                     Idy = 0 'Scan for valid dancers
                     For Idc = 1 To 8
-                        ChkDir(Idc) = 0 : ChkTime(Idc) = 0 : ChkBase(Idc) = -1
+                        ChkX(Idc) = 0 : ChkY(Idc) = 0 : ChkBase(Idc) = -1
                     Next
                     For Idc = 1 To 8
-                        Select Case Display
+                        Select Case CheckSide
                             Case 1 'N/S
                                 Select Case Idc 'Only check needed frames
-                                    Case NeedFrameLeft(1), NeedFrameLeft(2), NeedFrameLeft(3), NeedFrameLeft(4)
-                                    Case Else : GoTo Nah3
+                                    Case NeedFrameNS(1), NeedFrameNS(2), NeedFrameNS(3), NeedFrameNS(4)
+                                    Case Else : GoTo NextSlot
                                 End Select
                             Case 2 'EW
                                 Select Case Idc 'Only check needed frames
-                                    Case NeedFrameTop(1), NeedFrameTop(2), NeedFrameTop(3), NeedFrameTop(4)
-                                    Case Else : GoTo Nah3
+                                    Case NeedFrameEW(1), NeedFrameEW(2), NeedFrameEW(3), NeedFrameEW(4)
+                                    Case Else : GoTo NextSlot
                                 End Select
                         End Select
-                        DanceTime = vds.Tables("Form").Rows(Idx)(Idc).ToString
+                        DancerCol = vds.Tables("Form").Rows(Idx)(Idc).ToString
                         ' Each dancer column holds two 4-digit coordinates and a 2-digit base. A
                         ' base of -1 marks a frame that is not needed.
-                        ChkBase(Idc) = CInt(Mid(DanceTime, 9, 2))
+                        ChkBase(Idc) = CInt(Mid(DancerCol, 9, 2))
                         Select Case FType
                             Case 0
-                                ChkDir(Idc) = CInt(Mid(DanceTime, 1, 4))
-                                ChkTime(Idc) = CInt(Mid(DanceTime, 5, 4))
+                                ChkX(Idc) = CInt(Mid(DancerCol, 1, 4))
+                                ChkY(Idc) = CInt(Mid(DancerCol, 5, 4))
                             Case 1 'Invert
-                                ChkDir(Idc) = CInt(Mid(DanceTime, 5, 4))
+                                ChkX(Idc) = CInt(Mid(DancerCol, 5, 4))
                                 ' Inversion swaps the two coordinates and mirrors the first as
                                 ' 4400 minus it. It turns the base 8 of 32 steps. For example,
                                 ' base 28 becomes 36 - 32 = 4.
-                                ChkTime(Idc) = 5000 - CInt(Mid(DanceTime, 1, 4)) - 600
+                                ChkY(Idc) = 5000 - CInt(Mid(DancerCol, 1, 4)) - 600
                                 ChkBase(Idc) = ChkBase(Idc) + 8 : If ChkBase(Idc) > 31 Then ChkBase(Idc) = ChkBase(Idc) - 32
                         End Select
 
-Nah3:               Next
+NextSlot:           Next
                     For Idc = 1 To 8 'Match Frames
                         For Ids = 1 To 8
                             If Not ChkBase(Ids) = -1 Then
                                 ' Each current dancer fills at most one slot. The side matches
                                 ' only when exactly four slots are filled.
-                                If StayFrames(Idc) = ChkDir(Ids) And StayTime(Idc) = ChkTime(Ids) And StayBase(Idc) = ChkBase(Ids) Then
+                                If StayX(Idc) = ChkX(Ids) And StayY(Idc) = ChkY(Ids) And StayBase(Idc) = ChkBase(Ids) Then
                                     Idy = Idy + 1
                                     Formation(Ids) = Mid(DclFrames(Idc), 1, 1)
-                                    Select Case Display
+                                    Select Case CheckSide
                                         Case 1 'N/S
                                             PosX(Ids) = CInt(Ids) & DclFrames(Idc)
                                         Case 2 'E/W
@@ -268,44 +268,44 @@ Nah3:               Next
                                 ' In the slot map, "0" acts as a wildcard. The first arrangement
                                 ' tag that agrees with every filled slot gives the base, which is
                                 ' its position in field 22.
-                                If Not (Mid(Formation(0), Ids, 1) = "0") And Not (Mid(Formation(0), Ids, 1) = Mid(BaseBuf, Ids, 1)) Then GoTo Nah4
+                                If Not (Mid(Formation(0), Ids, 1) = "0") And Not (Mid(Formation(0), Ids, 1) = Mid(BaseBuf, Ids, 1)) Then GoTo NextArrTag
                             Next
                             For Ids = 1 To 6 'Match user formation to default map id
-                                If CInt(Mid(BaseFormation, Ids, 1)) = Idc Then BaseBuf = CInt(Ids) : GoTo Oki
+                                If CInt(Mid(BaseFormation, Ids, 1)) = Idc Then BaseBuf = CInt(Ids) : GoTo BaseFound
                             Next
-Nah4:                   Next
+NextArrTag:             Next
                         BaseBuf = "0" 'Not sure if this ever pops
 ' With ReturnID, the first side that matches returns its form id without checking the other side.
-Oki:                    If ReturnID = True Then Return FgIDX 'Just Return the found formation id
-                        Select Case Display
+BaseFound:              If ReturnID = True Then Return FgIDX 'Just Return the found formation id
+                        Select Case CheckSide
                             Case 1 'N/S
                                 ' The code is the 3-digit form id, base + 1, "000", the type and
                                 ' "00", followed by slot-and-dancer pairs. For example, id 42,
                                 ' base "2" and type 0 give "0423000000".
-                                NeedFrameLeft(0) = FgIDX : SplitCodeStart = Format(FgIDX, "000") & CInt(BaseBuf) + 1 & "000" & FType & "00"
+                                NeedFrameNS(0) = FgIDX : SplitCodeStart = Format(FgIDX, "000") & CInt(BaseBuf) + 1 & "000" & FType & "00"
                                 For Ids = 1 To 8
                                     If Not PosX(Ids) = "" Then SplitCodeStart = SplitCodeStart & PosX(Ids)
                                 Next
                             Case 2 'E/W
-                                NeedFrameTop(0) = FgIDX : SPLEnds = Format(FgIDX, "000") & CInt(BaseBuf) + 1 & "000" & FType & "00"
+                                NeedFrameEW(0) = FgIDX : SPLEnds = Format(FgIDX, "000") & CInt(BaseBuf) + 1 & "000" & FType & "00"
                                 For Ids = 1 To 8
                                     If Not OutX(Ids) = "" Then SPLEnds = SPLEnds & OutX(Ids)
                                 Next
                         End Select
                         Select Case Mode 'Exit if we have found our formations
-                            Case 0 : If NeedFrameLeft(0) > 0 And NeedFrameTop(0) > 0 Then GoTo DROut
-                            Case 1 : If NeedFrameTop(0) > 0 Then GoTo DROut
-                            Case 2 : If NeedFrameLeft(0) > 0 Then GoTo DROut
+                            Case 0 : If NeedFrameNS(0) > 0 And NeedFrameEW(0) > 0 Then GoTo DROut
+                            Case 1 : If NeedFrameEW(0) > 0 Then GoTo DROut
+                            Case 2 : If NeedFrameNS(0) > 0 Then GoTo DROut
                         End Select
                     End If
-                    Select Case Display
+                    Select Case CheckSide
                         ' If a side is not matched as stored, the same formation row is tried once
                         ' more with the dancer coordinates inverted.
-                        Case 1 : If NeedFrameLeft(0) <= 0 And FType = 0 And Not (Mode = 0 And NeedFrameTop(0) <= 0) Then FType = 1 : GoTo 385
-                        Case 2 : If (NeedFrameTop(0) <= 0 Or NeedFrameLeft(0) <= 0) And FType = 0 Then FType = 1 : GoTo 385
+                        Case 1 : If NeedFrameNS(0) <= 0 And FType = 0 And Not (Mode = 0 And NeedFrameEW(0) <= 0) Then FType = 1 : GoTo RetryInverted
+                        Case 2 : If (NeedFrameEW(0) <= 0 Or NeedFrameNS(0) <= 0) And FType = 0 Then FType = 1 : GoTo RetryInverted
                     End Select
                 End If
-Nah2:       Next
+NextSide:   Next
 DontUse: Next
         Return -1 'FormID not found
 ' Once the needed sides are found, the result depends on SPLShowState: 0 when it returns True,
