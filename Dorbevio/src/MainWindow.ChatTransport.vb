@@ -406,7 +406,7 @@ L0:
 
         Dim FCode As String
         Dim chk As String
-        Dim Msg As String = ""
+        Dim ChatNote As String = ""
 
         On Error Resume Next
 
@@ -416,21 +416,21 @@ L0:
             Select Case Permission                                  ' Client check permission
                 Case 0
                     VBeep(5)
-                    Msg = "Command not permitted"
+                    ChatNote = "Command not permitted"
                     GoTo L0
                 Case 1
                     Select Case FCode                               ' User Permission List
                         Case "AA", "LL", "CC", "II", "RR", "FF"
                         Case Else
                             VBeep(5)
-                            Msg = "Command not permitted"
+                            ChatNote = "Command not permitted"
                             GoTo L0
                     End Select
                 Case 2                                              ' Confirmation List
                     Select Case FCode
                         Case "AA", "LL", "CC", "II", "RR", "FF"
                             VBeep(4)
-                            Msg = "Waiting for Confirmation by Host"
+                            ChatNote = "Waiting for Confirmation by Host"
                     End Select
                     VBeep(4)
             End Select
@@ -476,8 +476,8 @@ L0:
         ChatPost()
 
 L0:
-        If Msg <> "" Then
-            ChatTxt.Text = Msg
+        If ChatNote <> "" Then
+            ChatTxt.Text = ChatNote
             ChatTxt.Background = GetColor(19)                        ' Error Msg Color
             ChatShow = 7
             ChatTxt.Visibility = Windows.Visibility.Visible
@@ -487,7 +487,6 @@ L0:
 
     Public Sub ChatAddToList(ByVal txt As String)
 
-        Dim temp As String = ""
         Dim ent As String
         Dim i As Integer
 
@@ -496,8 +495,7 @@ L0:
 
         ChatLab.Background = GetColor(5)
         For i = 1 To Len(txt) - 29 Step 30
-            temp = Mid(txt, i, 30)
-            ChatList.Add(temp)
+            ChatList.Add(Mid(txt, i, 30))
         Next i
 
         ChatList = ChatList.Distinct.ToList
