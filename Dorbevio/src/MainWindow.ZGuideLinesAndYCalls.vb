@@ -422,7 +422,7 @@ Partial Public Class MainWindow
         Dim da As OleDbDataAdapter
         Dim ds As DataSet
         Dim Found As Boolean
-        Dim [Call] As String
+        Dim ListPrefix As String
         Dim ID As Integer
         Dim BaseMove As String
         Dim Inst As New List(Of String)
@@ -444,7 +444,7 @@ Partial Public Class MainWindow
 
         For Rw = 0 To ds.Tables("Moves").Rows.Count - 1
             ID = CInt(ds.Tables("Moves").Rows(Rw).Item(0))
-            [Call] = "..."
+            ListPrefix = "..."
             Cond = ds.Tables("Moves").Rows(Rw).Item(3).ToString
             Found = False
             ' Codes are read only from the 4th character on. Each "#" is followed by a 4-character
@@ -459,9 +459,9 @@ Partial Public Class MainWindow
                         ' A code starting "100" matches any SymCode with the same last digit. Any
                         ' other code must equal SymCode exactly.
                         If Mid(Search, 1, 3) = "100" Then
-                            If Right(Search, 1) = Right(SymCode, 1) Then [Call] = ""
+                            If Right(Search, 1) = Right(SymCode, 1) Then ListPrefix = ""
                         Else
-                            If CInt(Search) = SymCode Then [Call] = ""
+                            If CInt(Search) = SymCode Then ListPrefix = ""
                         End If
                     End If
                 End If
@@ -470,7 +470,7 @@ Partial Public Class MainWindow
                 Ind = CInt(ds.Tables("Moves").Rows(Rw).Item(1))
                 BaseMove = CallArray(Ind).Fld4
                 If Mid(BaseMove, 1, 1) <> "#" Then BaseMove = "#" & BaseMove
-                BaseMove = [Call] & BaseMove
+                BaseMove = ListPrefix & BaseMove
                 Inst.Add(BaseMove.PadRight(24) & vbTab & ID)
             End If
         Next
@@ -492,7 +492,7 @@ Bypass:
 
     Sub ZYCalls()
         Dim Cond As String
-        Dim Frm As Integer
+        Dim MoveNo As Integer
         Dim Nme As String
         Dim da As OleDbDataAdapter
         Dim ds As DataSet
@@ -505,14 +505,14 @@ Bypass:
             ' Entries already indented are skipped. Both "#" and "..." entries pass this test.
             If Trim(Mid(Nme, 1, 2)) <> "" Then
                 id = CType(YList.Items(Rw), ListItem).ListItemID
-                Frm = Int(id / 1000)
+                MoveNo = Int(id / 1000)
                 ' MvID holds the move number in the thousands and the form below them. For
-                ' example, id 12034 gives Frm 12 and, with MForm 5, looks up MvID 12005: the same
-                ' move in form MForm. This assumes form numbers stay below 1000.
-                ID2 = (Frm * 1000) + MForm
+                ' example, id 12034 gives MoveNo 12 and, with MForm 5, looks up MvID 12005: the
+                ' same move in form MForm. This assumes form numbers stay below 1000.
+                ID2 = (MoveNo * 1000) + MForm
                 ds = New DataSet
-                Dim ZBaseMove As String = "SELECT * FROM Moves WHERE MvID = " & ID2 & ";"
-                da = New OleDbDataAdapter(ZBaseMove, Connection)
+                Dim SQL As String = "SELECT * FROM Moves WHERE MvID = " & ID2 & ";"
+                da = New OleDbDataAdapter(SQL, Connection)
                 da.Fill(ds, "Moves")
                 If ds.Tables("Moves").Rows.Count = 0 Then
                     ' A move with no row for MForm is indented with three spaces, and
