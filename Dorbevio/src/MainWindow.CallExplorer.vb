@@ -15,7 +15,7 @@ Partial Public Class MainWindow
     Private Sub InitCustomCombi(ByVal CMStr As String, ByVal CInd As Integer)
 
         Dim DancCode As String = ""                                         'Call code used to set the current activities
-        Dim CMTStr As Integer                                               'Limit call code, cleared when matched in the limit list
+        Dim LimitCode As Integer                                            'Limit call code, cleared when matched in the limit list
         Dim CMLCt As Integer                                                'Combi lead-in call ID
         Dim AVar As Integer                                                 'Call variable value
         Dim LInd As Integer                                                 'List index value
@@ -69,17 +69,17 @@ Partial Public Class MainWindow
 
             ' The matching loop clears this to 0 on a match. A stored limit code of 00 therefore
             ' passes the check even when no item matches.
-            CMTStr = CInt(Mid(CMStr, 20, 2))
+            LimitCode = CInt(Mid(CMStr, 20, 2))
 
             For LInd = 0 To CMLimit1.Items.Count - 1                        'Match the limit call code to the library call list, and pass to the limit item drop list 1
-                If CType(CMLimit1.Items(LInd), ListItem).ListItemID = CMTStr Then
+                If CType(CMLimit1.Items(LInd), ListItem).ListItemID = LimitCode Then
                     CMLimit1.SelectedIndex = LInd
-                    CMTStr = 0
+                    LimitCode = 0
                     Exit For
                 End If
             Next LInd
             ' The load stops here, so the second lead-in and CMInitCall are not reached.
-            If CMTStr <> 0 Then CustFailed = True : Exit Sub                'For some reason the limit code was not found so the custom call load has failed.
+            If LimitCode <> 0 Then CustFailed = True : Exit Sub             'For some reason the limit code was not found so the custom call load has failed.
             LiT = Mid(CMStr, 31, 1)                                         'Get the lead-in duration code
             ' A digit code is replaced by the value from CMGetFraction before it is mapped to the
             ' slider.
@@ -98,15 +98,15 @@ Partial Public Class MainWindow
             End If
             CombiLabel2.Tag = Format(CMLCt * 1000 + AVar, "000000") &
                          Mid(CMStr, 25, 4) & AltActs & AltStr               'Package the call code, apply limit code, alt variants, and alt call name
-            CMTStr = CInt(Mid(CMStr, 29, 2))
+            LimitCode = CInt(Mid(CMStr, 29, 2))
             For LInd = 0 To CMLimit1.Items.Count - 1
-                If CType(CMLimit2.Items(LInd), ListItem).ListItemID = CMTStr Then
+                If CType(CMLimit2.Items(LInd), ListItem).ListItemID = LimitCode Then
                     CMLimit2.SelectedIndex = LInd
-                    CMTStr = 0
+                    LimitCode = 0
                     Exit For
                 End If
             Next LInd
-            If CMTStr <> 0 Then CustFailed = True : Exit Sub                'For some reason the limit code was not found so the custom call load has failed.
+            If LimitCode <> 0 Then CustFailed = True : Exit Sub             'For some reason the limit code was not found so the custom call load has failed.
             LiT = Mid(CMStr, 32, 1)                                         'Get the lead-in duration code
             If IsNumeric(LiT) Then LiT = CMGetFraction(LiT)                 'If we have a fraction value insert it
             CMScroll2.Value = Asc(LiT) - 96                                 'Pack value to the call duration slider
@@ -407,7 +407,7 @@ LCExcept:
 
     Public Sub ExplSelectCall(ByVal CallID As Integer, ByVal ToCustom As Boolean)
 
-        Dim c As Integer                                                    'Call index value
+        Dim FormID As Integer                                               'FormID of the current Moves row
         Dim i As Integer                                                    'Reference counter for working through a for loop count
         Dim j As Integer                                                    'Reference counter for inner loops
         Dim tc As String = ""                                               'Formation draw record
@@ -416,7 +416,7 @@ LCExcept:
         Dim ctn As String                                                   'Call trace name contents
         Dim FG As Integer                                                   'Formation group value
         Dim FR As Integer                                                   'Formation record value
-        Dim CID As Integer                                                  'Call ID
+        Dim MvID As Integer                                                 'Call ID * 1000 + formation record
         Dim LD As Integer                                                   'Used to test for a change in formation record
         Dim TAry As New List(Of String)                                     'A sortable array for Explorer activities
         Dim DRec As String = ""                                             'Program record
@@ -449,9 +449,9 @@ LCExcept:
         da.Fill(ris, "Moves")
         For i = 0 To ris.Tables("Moves").Rows.Count - 1
             DRec = ris.Tables("Moves").Rows(i)(3).ToString()
-            c = CInt(ris.Tables("Moves").Rows(i)(2))                             'FormID value (from 'Moves' table)
-            If ExFRM And Mid(MyFormsList, c, 1) = "0" Then Continue For     'We are excluding this form
-            FG = GetFGroup(c, HX)                                           'Get the formation group from the current FormID value 
+            FormID = CInt(ris.Tables("Moves").Rows(i)(2))                        'FormID value (from 'Moves' table)
+            If ExFRM And Mid(MyFormsList, FormID, 1) = "0" Then Continue For 'We are excluding this form
+            FG = GetFGroup(FormID, HX)                                      'Get the formation group from the current FormID value 
             ' Each "X" in DRec starts a record. The next four characters are the activity code and
             ' the three after that are the formation record.
             For j = 1 To Len(DRec)                                          'Extract each single formation record from the program string, DRec
@@ -463,7 +463,7 @@ LCExcept:
                     ' This is a fixed-width key of form group, FormID and activity code. For
                     ' example, FG 3, FormID 12 and code "2107" give "030122107", so the string
                     ' sort orders entries by group and then by form.
-                    FT = Format(FG, "00") & Format(c, "000") & Mid(DRec, j + 1, 4)      'Re-format the formation record,  FormID, Code
+                    FT = Format(FG, "00") & Format(FormID, "000") & Mid(DRec, j + 1, 4) 'Re-format the formation record,  FormID, Code
                     TAry.Add(FT)
                 End If
             Next j
@@ -495,7 +495,7 @@ LCExcept:
             LD = FR                                                     'Record the formation record as previously added
             ' Combines the call and the formation into one ID, for example CallID 45 and FR 12
             ' give 45012. FR must stay below 1000 for this to hold.
-            CID = CallID * 1000 + FR                                    'Add the call ID plus the formation record in case a direct call to DB is needed 
+            MvID = CallID * 1000 + FR                                   'Add the call ID plus the formation record in case a direct call to DB is needed 
             AC = Mid(TAry(i), 6, 4)                                     'Extract the activity name to be pre-fixed to the formation name
             ' The first character of the activity code is the dancer, counted from 1. A value of 1
             ' gives ai = 0, which means all dancers.
@@ -537,9 +537,9 @@ LCExcept:
 
             DC = DC & Space(1) & sFNme & " active"
             If ToCustom Then
-                CallEditor.LstApplied.Items.Add(New ListItem(CID, AC, DC))          'Add any activities for this call in explore mode
+                CallEditor.LstApplied.Items.Add(New ListItem(MvID, AC, DC))         'Add any activities for this call in explore mode
             Else
-                LstExploreForms.Items.Add(New ListItem(CID, AC, DC))        'Add any activities for this call in explore mode
+                LstExploreForms.Items.Add(New ListItem(MvID, AC, DC))       'Add any activities for this call in explore mode
             End If
 
         Next
