@@ -13,7 +13,7 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Sub ExplShow()
         Dim Acts As String = ""
-        Dim DanCount, OldForm, ID, GenIndex, Form As Integer
+        Dim CallIx, OldForm, ID, GenIndex, Form As Integer
         Dim SubForm As String = ""
         Dim HexFld As Boolean = False
         On Error Resume Next
@@ -28,9 +28,9 @@ Partial Public Class MainWindow
             Case ""
                 Acts = CType(LstExploreForms.Items(LstExploreForms.SelectedIndex), ListItem).ListItemTag
                 ' The call ID packs the CallArray index and the formation. For example, 12045
-                ' gives DanCount 12 and OldForm 45.
-                DanCount = Int(ID / 1000)
-                OldForm = ID - (DanCount * 1000)
+                ' gives CallIx 12 and OldForm 45.
+                CallIx = Int(ID / 1000)
+                OldForm = ID - (CallIx * 1000)
                 Select Case HexFld
                     Case False
                         SquForm = OldForm
@@ -54,8 +54,8 @@ Partial Public Class MainWindow
                 End Select
                 FasrClick("R", GenIndex, True)
                 ActCode = Acts
-                NextCall(ID, CallArray(DanCount).Fld4)
-                If Admin = 1 Then LbExploreID.Content = "C " & DanCount & " F " & OldForm
+                NextCall(ID, CallArray(CallIx).Fld4)
+                If Admin = 1 Then LbExploreID.Content = "C " & CallIx & " F " & OldForm
             Case Else
                 Form = ID
                 ExClear()
@@ -387,15 +387,15 @@ L0:
     ''' </summary>
     Private Sub CPCheckOuts(FormID As Integer)
         Dim co As Integer
-        Dim Rot As Integer = 5
+        Dim OutCol As Integer = 5
         On Error Resume Next
         Select Case FormID
             Case 2, 280, 48, 22, 32, 58
                 ' Colour 6 instead of 5 marks RotB and RotG differing.
-                If RotB <> RotG Then Rot = 6
-                If ControlLabel168.Tag.ToString <> "" And ControlLabel168.Tag.ToString <> "0" Then ControlLabel168.Background = GetColor(Rot)
-                If ControlLabel5.Tag.ToString <> "" And ControlLabel5.Tag.ToString <> "0" Then ControlLabel5.Background = GetColor(Rot)
-                If ControlLabel171.Tag.ToString <> "" And ControlLabel171.Tag.ToString <> "0" Then ControlLabel171.Background = GetColor(Rot)
+                If RotB <> RotG Then OutCol = 6
+                If ControlLabel168.Tag.ToString <> "" And ControlLabel168.Tag.ToString <> "0" Then ControlLabel168.Background = GetColor(OutCol)
+                If ControlLabel5.Tag.ToString <> "" And ControlLabel5.Tag.ToString <> "0" Then ControlLabel5.Background = GetColor(OutCol)
+                If ControlLabel171.Tag.ToString <> "" And ControlLabel171.Tag.ToString <> "0" Then ControlLabel171.Background = GetColor(OutCol)
         End Select
         Select Case FormID
             Case 48
