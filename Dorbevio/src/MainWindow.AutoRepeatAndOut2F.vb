@@ -112,14 +112,14 @@ Partial Public Class MainWindow
             Return 1
         End If
         If SquForm = 11 Or SquForm = 12 Then
-            Dim i As String
+            Dim StepCode As String
             ' An empty result means no pending step, so the later checks still run.
-            i = AutoGetPRH(SquForm)
-            Select Case i
+            StepCode = AutoGetPRH(SquForm)
+            Select Case StepCode
                 Case ""
                 Case Else
                     AddToStack(1100997, "")
-                    AddToStack(CInt(i), "")                 ' The other step to complete the 3/1/3
+                    AddToStack(CInt(StepCode), "")          ' The other step to complete the 3/1/3
                     Return 2                           ' Done
             End Select
         End If
@@ -325,10 +325,10 @@ Partial Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' Str holds 4-digit tokens joined by single dashes, and each token becomes one stack code,
-    ''' e.g. "1100-0088" queues 1100997 then 88000.
+    ''' CodeList holds 4-digit tokens joined by single dashes, and each token becomes one stack
+    ''' code, e.g. "1100-0088" queues 1100997 then 88000.
     ''' </summary>
-    Private Sub AutoAddToStack(ByVal Str As String)
+    Private Sub AutoAddToStack(ByVal CodeList As String)
         'The only purpose of this is that if an auto (or imported script) is requested
         'the results are not visible.
         On Error Resume Next
@@ -336,8 +336,8 @@ Partial Public Class MainWindow
         Dim i As Integer
         ' Step 5 covers one token plus its dash, and Len - 3 stops at the last full token, so
         ' every token must be exactly four digits.
-        For i = 1 To Len(Str) - 3 Step 5
-            Dim A As Integer = CInt(Mid(Str, i, 4))
+        For i = 1 To Len(CodeList) - 3 Step 5
+            Dim A As Integer = CInt(Mid(CodeList, i, 4))
             Select Case A
                 ' Tokens above 1000 get the suffix 997, tokens from 981 to 1000 get 998, and all
                 ' others are only multiplied by 1000.
