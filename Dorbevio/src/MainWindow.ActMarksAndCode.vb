@@ -183,7 +183,7 @@ Partial Public Class MainWindow
 
         Dim CrtTag As Integer, TargAltTag As Integer, TagIdx As Integer, Alt2Done As Boolean = False, AltTag As Integer = 1
         Dim SplName As Boolean, AltTagSet As Boolean, AutoTag As Integer, DefTag As Integer, CrtPos As Integer, TagCnt As Integer, TagNum As Integer
-        Dim ValTag(17) As Integer, TagName(12) As String, CtAct As String = "", AltValid(17) As String, SnrName As Boolean
+        Dim WorkCol(17) As Integer, TagName(12) As String, CtAct As String = "", WorkTag(17) As String, SnrName As Boolean
 
         On Error Resume Next
 
@@ -197,27 +197,27 @@ Partial Public Class MainWindow
         ' Work is done on copies, so ActCol and ActTag stay unchanged except for the ActTag(1)/(2)
         ' update at the end.
         For CrtTag = 0 To 17
-            ValTag(CrtTag) = ActCol(CrtTag)
+            WorkCol(CrtTag) = ActCol(CrtTag)
         Next CrtTag
 
         For CrtTag = 0 To 16
-            AltValid(CrtTag) = ActTag(CrtTag)
+            WorkTag(CrtTag) = ActTag(CrtTag)
         Next CrtTag
 
         ' The alternative head or side column replaces column 1 or 2. AltTag 3 makes the later
         ' name loop skip columns 1 and 2.
-        If ValTag(1) = 2 And AltHdTag > 0 Then
-            ValTag(1) = 1
-            AltValid(1) = ""
-            ValTag(AltHdTag) = 2
+        If WorkCol(1) = 2 And AltHdTag > 0 Then
+            WorkCol(1) = 1
+            WorkTag(1) = ""
+            WorkCol(AltHdTag) = 2
             TargAltTag = 1
             AltActs = 1
             AltTag = 3
         End If
-        If ValTag(2) = 2 And AltSdTag > 0 Then
-            ValTag(2) = 1
-            AltValid(2) = ""
-            ValTag(AltSdTag) = 2
+        If WorkCol(2) = 2 And AltSdTag > 0 Then
+            WorkCol(2) = 1
+            WorkTag(2) = ""
+            WorkCol(AltSdTag) = 2
             TargAltTag = 2
             AltActs = 2
             AltTag = 3
@@ -225,8 +225,8 @@ Partial Public Class MainWindow
         ' The name matching below runs only when an alternative replaced heads/sides, TRLS is in
         ' use, or column 11 or 12 is active.
         If TargAltTag = 0 And Not ActShort(5) = "TRLS" _
-        And Not ValTag(11) = 2 And Not ValTag(12) = 2 Then GoTo SnDone
-        If ValTag(9) = 2 Or ValTag(10) = 2 Then GoTo SnDone
+        And Not WorkCol(11) = 2 And Not WorkCol(12) = 2 Then GoTo SnDone
+        If WorkCol(9) = 2 Or WorkCol(10) = 2 Then GoTo SnDone
         If SPLMode = True Then GoTo SnDone
         If SelArr > 4 Then
             Select Case FormID
@@ -234,25 +234,25 @@ Partial Public Class MainWindow
                     GoTo SnDone
             End Select
         End If
-        If ValTag(3) = 2 Then
+        If WorkCol(3) = 2 Then
             ' From character 13 on, GetCtEnds gives the ends' arrangement name; for these
             ' arrangements columns 7 and 8 are dropped.
             Select Case Mid$(GetCtEnds(FormID, 3), 13)
                 Case "CPL FACE", "CPL BACK", "RH BOX", "LH BOX"
-                    ValTag(7) = 0
-                    ValTag(8) = 0
+                    WorkCol(7) = 0
+                    WorkCol(8) = 0
             End Select
         End If
-        If ValTag(4) = 2 Then
+        If WorkCol(4) = 2 Then
             Select Case Mid$(GetCtEnds(FormID, 4), 13)
                 Case "SGL FACE", "SGL BACK", "CPL FACE", "CPL BACK"
-                    ValTag(7) = 0
-                    ValTag(8) = 0
+                    WorkCol(7) = 0
+                    WorkCol(8) = 0
             End Select
         End If
 
         For CrtTag = 11 To 12
-            If ValTag(CrtTag) = 2 Then
+            If WorkCol(CrtTag) = 2 Then
                 TagIdx = CrtTag - 10
                 Exit For
             End If
@@ -261,14 +261,14 @@ Partial Public Class MainWindow
             TagName(CrtTag) = "0000"
         Next CrtTag
         For CrtTag = 1 To 8
-            If ValTag(CrtTag) = 2 Then
+            If WorkCol(CrtTag) = 2 Then
                 AutoTag = CrtTag
                 Exit For
             End If
         Next CrtTag
         For CrtTag = 11 To 12
-            If ValTag(CrtTag) = 2 And AutoTag = 0 Then
-                ValTag(0) = 1
+            If WorkCol(CrtTag) = 2 And AutoTag = 0 Then
+                WorkCol(0) = 1
                 AutoTag = CrtTag
                 SplName = True
             End If
@@ -277,12 +277,12 @@ Partial Public Class MainWindow
             TagCnt = 0
             ' A tag string of more than two dancers cannot be narrowed by name, so TagIdx is
             ' cleared and matching is skipped.
-            If Len(AltValid(AutoTag)) > 2 Then
+            If Len(WorkTag(AutoTag)) > 2 Then
                 TagIdx = 0
                 GoTo SnDone
             End If
-            For CrtPos = 1 To Len(AltValid(AutoTag))
-                TagNum = Mid$(AltValid(AutoTag), CrtPos, 1)
+            For CrtPos = 1 To Len(WorkTag(AutoTag))
+                TagNum = Mid$(WorkTag(AutoTag), CrtPos, 1)
                 If TagNum > 4 Then TagNum = TagNum - 4
                 ' Only dancers whose NameLab equals TagIdx (1 or 2, from column 11 or 12) are
                 ' recorded in TagName.
@@ -294,8 +294,8 @@ Partial Public Class MainWindow
             ' More than one matching dancer cancels the 11/12 selection.
             If TagCnt > 1 Then
                 If Not AutoTag = 11 And Not AutoTag = 12 Then
-                    ValTag(11) = 1
-                    ValTag(12) = 1
+                    WorkCol(11) = 1
+                    WorkCol(12) = 1
                     Alt2Done = True
                     GoTo SnDone
                 End If
@@ -312,12 +312,12 @@ Partial Public Class MainWindow
         End If
 
         For CrtTag = AltTag To 8
-            If Not ValTag(CrtTag) = 0 And Not CrtTag = AutoTag Then
-                If Len(AltValid(CrtTag)) > 2 Then
+            If Not WorkCol(CrtTag) = 0 And Not CrtTag = AutoTag Then
+                If Len(WorkTag(CrtTag)) > 2 Then
                     TagIdx = 0
                 Else
-                    For CrtPos = 1 To Len(AltValid(CrtTag))
-                        TagNum = Mid$(AltValid(CrtTag), CrtPos, 1)
+                    For CrtPos = 1 To Len(WorkTag(CrtTag))
+                        TagNum = Mid$(WorkTag(CrtTag), CrtPos, 1)
                         If TagNum > 4 Then TagNum = TagNum - 4
                         If TagNum = DefTag Or SplName = True Then
                             If NameLab(TagNum) = TagIdx Then Mid$(TagName(CrtTag), TagNum, 1) = NameLab(TagNum)
@@ -337,8 +337,8 @@ Partial Public Class MainWindow
                         If AutoTag = 1 Or AutoTag = 2 Then
                             Select Case FormID
                                 Case 5, 25, 64, 65
-                                    ValTag(AutoTag) = 1
-                                    ValTag(CrtTag) = 2
+                                    WorkCol(AutoTag) = 1
+                                    WorkCol(CrtTag) = 2
                                     TagIdx = 0
                                     Alt2Done = True
                                     GoTo SnDone
@@ -346,24 +346,24 @@ Partial Public Class MainWindow
                         End If
                         If CrtTag = 3 Or CrtTag = 4 Then
                             If SnrName = True Then
-                                ValTag(CrtTag) = 2
-                                ValTag(11) = 1
-                                ValTag(12) = 1
+                                WorkCol(CrtTag) = 2
+                                WorkCol(11) = 1
+                                WorkCol(12) = 1
                                 Alt2Done = True
                                 GoTo SnDone
                             End If
                             If AltTagSet = True Then
                                 TagIdx = 0
-                                ValTag(AutoTag) = 1
-                                ValTag(CrtTag) = 2
+                                WorkCol(AutoTag) = 1
+                                WorkCol(CrtTag) = 2
                                 Alt2Done = True
                                 GoTo SnDone
                             End If
                         End If
-                        ValTag(AutoTag) = 1
-                        ValTag(CrtTag) = 2
-                        ValTag(11) = 1
-                        ValTag(12) = 1
+                        WorkCol(AutoTag) = 1
+                        WorkCol(CrtTag) = 2
+                        WorkCol(11) = 1
+                        WorkCol(12) = 1
                         Alt2Done = True
                         GoTo SnDone
                     End If
@@ -383,7 +383,7 @@ SnDone:
         ' The second digit comes from the first active column of 1-6; heads and sides swap digits
         ' when HdSwap is nonzero.
         For CrtPos = 1 To 6
-            If ValTag(CrtPos) = 2 Then
+            If WorkCol(CrtPos) = 2 Then
                 Select Case CrtPos
                     Case 1
                         If HdSwap = 0 Then
@@ -407,17 +407,17 @@ SnDone:
         ' Third digit: columns 7,8 give 1,2, and columns 9,10 later give 7,8 and override them.
         ' For example, SelArr 2 with columns 3, 8 and 13 active gives "3321".
         For CrtTag = 7 To 8
-            If ValTag(CrtTag) = 2 Then Mid$(GetActCode, 3, 1) = CrtTag - 6
+            If WorkCol(CrtTag) = 2 Then Mid$(GetActCode, 3, 1) = CrtTag - 6
         Next CrtTag
         For CrtTag = 9 To 10
-            If ValTag(CrtTag) = 2 Then Mid$(GetActCode, 3, 1) = CrtTag - 2
+            If WorkCol(CrtTag) = 2 Then Mid$(GetActCode, 3, 1) = CrtTag - 2
         Next CrtTag
 
         ' Columns 11/12 (third digit 5/6) count only when name matching left TagIdx at 0, and then
         ' they take precedence over 15/16.
         If TagIdx = 0 Then
             For CrtTag = 11 To 12
-                If ValTag(CrtTag) = 2 Then
+                If WorkCol(CrtTag) = 2 Then
                     Mid$(GetActCode, 3, 1) = CrtTag - 6
                     GoTo DirDone
                 End If
@@ -425,14 +425,14 @@ SnDone:
         End If
 
         For CrtTag = 15 To 16
-            If ValTag(CrtTag) = 2 Then
+            If WorkCol(CrtTag) = 2 Then
                 Mid$(GetActCode, 3, 1) = CrtTag - 12
                 Exit For
             End If
         Next CrtTag
 DirDone:
         For CrtTag = 13 To 14
-            If ValTag(CrtTag) = 2 Then
+            If WorkCol(CrtTag) = 2 Then
                 Mid$(GetActCode, 4, 1) = CrtTag - 12
                 Exit For
             End If
