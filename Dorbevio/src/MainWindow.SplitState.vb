@@ -22,7 +22,7 @@ Partial Public Class MainWindow
 
     Private Function SPLShowState(Running As Boolean, SetExFrames As Boolean) As Boolean
         'return false if condition is beyond scope of currently built progs.
-        Dim Ourself As String = ""
+        Dim SlotData As String = ""
         Dim CtReg As String = ""
         Dim EndReg As String = ""
         Dim SwAct As String = ""
@@ -56,10 +56,10 @@ Partial Public Class MainWindow
             ' The position digit names the slot this dancer takes, so these four land in their own
             ' slots and the other four stay at 0.
             TestD = Mid(CtReg, 11 + (FreePos - 1) * 3, 1)
-            Ourself = GetFormData(Mid(CtReg, 1, 3), TestD)
-            VLeft(TestD) = Mid(Ourself, 1, 4)
-            VTop(TestD) = Mid(Ourself, 5, 4)
-            VTag(TestD) = Mid(CtReg, 12 + (FreePos - 1) * 3, 2) & Mid(Ourself, 9, 2)
+            SlotData = GetFormData(Mid(CtReg, 1, 3), TestD)
+            VLeft(TestD) = Mid(SlotData, 1, 4)
+            VTop(TestD) = Mid(SlotData, 5, 4)
+            VTag(TestD) = Mid(CtReg, 12 + (FreePos - 1) * 3, 2) & Mid(SlotData, 9, 2)
         Next
 
         'Fill in the final 4 positions with whoever is left...
@@ -70,10 +70,10 @@ Partial Public Class MainWindow
                 ' every tag written above is nonzero.
                 If VTag(TestF) = 0 Then
                     TestD = Mid(EndReg, 11 + (FreePos - 1) * 3, 1)
-                    Ourself = GetFormData(Mid(EndReg, 1, 3), TestD)
-                    VLeft(TestF) = Mid(Ourself, 1, 4)
-                    VTop(TestF) = Mid(Ourself, 5, 4)
-                    VTag(TestF) = Mid(EndReg, 12 + (FreePos - 1) * 3, 2) & Mid(Ourself, 9, 2)
+                    SlotData = GetFormData(Mid(EndReg, 1, 3), TestD)
+                    VLeft(TestF) = Mid(SlotData, 1, 4)
+                    VTop(TestF) = Mid(SlotData, 5, 4)
+                    VTag(TestF) = Mid(EndReg, 12 + (FreePos - 1) * 3, 2) & Mid(SlotData, 9, 2)
                     Exit For
                 End If
             Next
@@ -158,7 +158,7 @@ Partial Public Class MainWindow
         Dim TreeQry As Boolean
 
         Dim GctForm As Integer
-        Dim GetForm As Integer
+        Dim FormCol As Integer
         Dim SchForm As Integer
         Dim Inp As Integer
         Dim SchCol As Integer
@@ -178,10 +178,10 @@ Partial Public Class MainWindow
         Dim SchTolTag(8) As Integer
         Dim SchDancer(8) As String
 
-        Dim StartArray(8) As Integer
+        Dim SchLeft(8) As Integer
         Dim SchTol2(8) As Integer
 
-        Dim SchDData As String = ""
+        Dim SchSql As String = ""
         Dim SchSort As Integer
 
         Dim SchFData As String = ""
@@ -208,7 +208,7 @@ Partial Public Class MainWindow
         Select Case Mid(ActCode, 2, 1)
             Case "3"
                 ' Case "3" looks up rows by CtFormName from formation 2 and EndFormName from
-                ' formation 1. Case "4" swaps halves and columns, and GetForm (11 or 12) picks the
+                ' formation 1. Case "4" swaps halves and columns, and FormCol (11 or 12) picks the
                 ' column read for the exact-match positions.
                 SchForm = SPLGetFormation(2, True, True)
                 GctForm = SPLGetFormation(1, True, True)
@@ -216,7 +216,7 @@ Partial Public Class MainWindow
                     Return "failed"
                 End If
 
-                GetForm = 11
+                FormCol = 11
                 SchFData = GetFormData(SchForm, 41)
 
                 SchStr = GetFormData(GctForm, 42)
@@ -225,7 +225,7 @@ Partial Public Class MainWindow
                     Return "failed"
                 End If
 
-                SchDData = "SELECT * FROM Formations " & _
+                SchSql = "SELECT * FROM Formations " & _
                             "WHERE CtFormName = ? " & _
                             "AND EndFormName = ? " & _
                             "ORDER BY FGroup;"
@@ -239,7 +239,7 @@ Partial Public Class MainWindow
                     Return "failed"
                 End If
 
-                GetForm = 12
+                FormCol = 12
                 SchFData = GetFormData(SchForm, 42)
 
                 SchStr = GetFormData(GctForm, 41)
@@ -248,7 +248,7 @@ Partial Public Class MainWindow
                     Return "failed"
                 End If
 
-                SchDData = "SELECT * FROM Formations " & _
+                SchSql = "SELECT * FROM Formations " & _
                             "WHERE EndFormName = ? " & _
                             "AND CtFormName = ? " & _
                             "ORDER BY FGroup;"
@@ -258,14 +258,14 @@ Partial Public Class MainWindow
         ' The search runs on the last frame of the call, rounded by ExRound and copied into local
         ' arrays.
         For Inp = 1 To 8
-            StartArray(Inp) = ExFrames(CallLen, Inp, 0)
+            SchLeft(Inp) = ExFrames(CallLen, Inp, 0)
             SchTop(Inp) = ExFrames(CallLen, Inp, 1)
             SchState(Inp) = ExFrames(CallLen, Inp, 2)
             SchDancer(Inp) = ExDancer(Inp)
         Next
 
 LoopBack:
-        Dim CTab As OleDbDataAdapter = New OleDbDataAdapter(SchDData, Connection)
+        Dim CTab As OleDbDataAdapter = New OleDbDataAdapter(SchSql, Connection)
         If Not TreeQry Then
             ' OLE DB binds "?" markers by the order the parameters are added, not by name. In case
             ' "4" the query lists EndFormName first, so SchFData still goes to the first marker.
@@ -300,7 +300,7 @@ TolLoop:
             ' The first two digits are floor positions; adding 4 and wrapping into 1..8 gives the
             ' opposite position, so "27" becomes "2763". Outside the tree query these four
             ' positions are matched with zero tolerance.
-            SchFData = GetFormData(SchForm, GetForm)
+            SchFData = GetFormData(SchForm, FormCol)
 
             'Find the mirrored members of the first two positions.
 
@@ -374,14 +374,14 @@ FlipBack:
                             ' Each stored slot takes the first floor dancer inside a square of
                             ' plus or minus SchTolVal around it that also has an equal facing tag.
                             ' SchTolTag keeps that dancer's floor index, and 0 means no match.
-                            If SchDX(SchSort) <= StartArray(Inp) + SchTolVal And SchDX(SchSort) >= StartArray(Inp) - SchTolVal Then
+                            If SchDX(SchSort) <= SchLeft(Inp) + SchTolVal And SchDX(SchSort) >= SchLeft(Inp) - SchTolVal Then
                                 If SchDY(SchSort) <= SchTop(Inp) + SchTolVal And SchDY(SchSort) >= SchTop(Inp) - SchTolVal Then
                                     If SchArrTag(SchSort) = SchState(Inp) Then
 
                                         'A Match!  Do Everything
 
                                         If SchTolVal > 0 Then
-                                            SchTol(SchSort) = StartArray(Inp) - SchDX(SchSort)
+                                            SchTol(SchSort) = SchLeft(Inp) - SchDX(SchSort)
                                             SchTol2(SchSort) = SchTop(Inp) - SchDY(SchSort)
                                         Else
                                             ' -1 in both offsets marks an exact match; otherwise
@@ -437,7 +437,7 @@ FlipBack:
         End If
 
         If Not TreeQry Then
-            SchDData = "SELECT * FROM Formations WHERE NOT FGroup = 50 ORDER BY FormID;"
+            SchSql = "SELECT * FROM Formations WHERE NOT FGroup = 50 ORDER BY FormID;"
             Diff = 700
             TreeQry = True
             GoTo LoopBack
@@ -628,7 +628,7 @@ SchAbort:
         Dim CSet As Integer
         Dim CallID As Integer
         Dim CGroup As Integer
-        Dim VarType As Integer
+        Dim CallVar As Integer
 
         Dim CData As DataSet = New DataSet
 
@@ -636,22 +636,22 @@ SchAbort:
 
         On Error Resume Next
 
-        Dim ChkCalls As String = "SELECT CallID, CGroup, Var, Hex FROM Calls " & _
+        Dim SQL As String = "SELECT CallID, CGroup, Var, Hex FROM Calls " & _
                     "Where CGroup < 5 " & _
                     "ORDER BY CallID ASC;"
 
-        Dim CTab As OleDbDataAdapter = New OleDbDataAdapter(ChkCalls, Connection)
+        Dim CTab As OleDbDataAdapter = New OleDbDataAdapter(SQL, Connection)
         CTab.Fill(CData, "Calls")
 
         For CSet = 0 To (CData.Tables("Calls").Rows.Count - 1)
             CallID = CData.Tables("Calls").Rows(CSet).Item(0)
             CGroup = CData.Tables("Calls").Rows(CSet).Item(1)
-            VarType = CData.Tables("Calls").Rows(CSet).Item(2)
+            CallVar = CData.Tables("Calls").Rows(CSet).Item(2)
             ' CLab is reset on each row because a failed cast is skipped under On Error Resume
             ' Next, and a stale label would hide a missing one.
             CLab = Nothing
 
-            Select Case VarType
+            Select Case CallVar
 
                 Case Is < -1
                     VBeep(0)
@@ -665,7 +665,7 @@ SchAbort:
                     End If
 
                 Case Is > 0
-                    CLab = CType(GrdMain.FindName("CLab" & VarType), System.Windows.Controls.Label)
+                    CLab = CType(GrdMain.FindName("CLab" & CallVar), System.Windows.Controls.Label)
                     If IsNothing(CLab) Then
                         VBeep(6)
                     End If
