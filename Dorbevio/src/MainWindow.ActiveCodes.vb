@@ -16,9 +16,9 @@ Partial Public Class MainWindow
 
         'Returns a 4 digit active code.
 
-        Dim AcCol, AcX1, AcX2, CodeX, LabX, ActNo As Integer
+        Dim AcCol, AcX1, MovedSlot, HdMoved, LabX, ActNo As Integer
         Dim YCode, YCode1, YCode2, YCode3 As String
-        Dim CoE145 As Integer
+        Dim FixedPrimary As Integer
         YCode = ""
         YCode1 = ""
 
@@ -26,7 +26,7 @@ Partial Public Class MainWindow
         ' Build an address active code
         Dim TempCode As String = "0000"
         CrtActName = ""
-        CoE145 = 0
+        FixedPrimary = 0
         AltActs = 0
         ' The active flag moves from slot 1 to slot AltHdTag only while the code is built, so
         ' digit 2 carries the alternate slot number. The block after the name is built puts it
@@ -34,20 +34,20 @@ Partial Public Class MainWindow
         If ActCol(1) = 2 And AltHdTag > 0 Then
             ActCol(1) = 0
             ActCol(AltHdTag) = 2
-            AcX2 = 1
-            CodeX = 1
+            MovedSlot = 1
+            HdMoved = 1
             AltActs = 1
         End If
         If ActCol(2) = 2 And AltSdTag > 0 Then
             ActCol(2) = 0
             ActCol(AltSdTag) = 2
-            AcX2 = 2
+            MovedSlot = 2
             AltActs = 2
         End If
         If SelArr > 0 Then Mid$(TempCode, 1, 1) = SelArr + 1 Else TempCode = "1000"
 
         'Primary addresses
-        Select Case CoE145
+        Select Case FixedPrimary
             Case 0  'actives and stage addresses
                 For AcX1 = 1 To 6
                     If ActCol(AcX1) = 2 Then
@@ -137,10 +137,10 @@ Partial Public Class MainWindow
                     End If
                 Next
             Case > 0
-                Mid$(TempCode, 2, 1) = CStr(CoE145)
+                Mid$(TempCode, 2, 1) = CStr(FixedPrimary)
                 Select Case AltActs
                     Case 0 ' Treat as normal.
-                        CrtActName = CrtActName & ActShort(CoE145) & " "
+                        CrtActName = CrtActName & ActShort(FixedPrimary) & " "
                     Case 1
                         CrtActName = CrtActName & ActShort(1) & " "
                     Case 2
@@ -166,15 +166,15 @@ Partial Public Class MainWindow
 
         ' Restores the slots moved above. Slot 1 or 2 is active again, the alternate slot drops to
         ' 1, and its tag is copied into slot 1 or 2.
-        If AcX2 > 0 Then
-            ActCol(AcX2) = 2
-            If AcX2 = 1 Then
+        If MovedSlot > 0 Then
+            ActCol(MovedSlot) = 2
+            If MovedSlot = 1 Then
                 ActCol(AltHdTag) = 1 : ActTag(1) = ActTag(AltHdTag)
             Else
                 ActCol(AltSdTag) = 1 : ActTag(2) = ActTag(AltSdTag)
             End If
         End If
-        If CodeX = 1 And AcX2 = 2 Then
+        If HdMoved = 1 And MovedSlot = 2 Then
             ActCol(1) = 2 : ActCol(AltHdTag) = 1 : ActTag(1) = ActTag(AltHdTag)
         End If
 
@@ -464,10 +464,10 @@ MyErr:
                 If id = 6 Then Return "LDS"
         End Select
 
-        Dim LabID As Label = GrdActives.FindName("ALab" & CStr(id))
+        Dim ActLabel As Label = GrdActives.FindName("ALab" & CStr(id))
         ' A missing label gives "".
-        If Not IsNothing(LabID) Then
-            LabTemp = LabID.Content.ToString
+        If Not IsNothing(ActLabel) Then
+            LabTemp = ActLabel.Content.ToString
             Return LabTemp
         Else
             LabTemp = ""
@@ -588,8 +588,8 @@ MyErr:
     Public Function GetAsymName(id As Integer) As String
         On Error Resume Next
         ' A missing label or tag makes the function return Nothing under On Error Resume Next.
-        Dim LabID As Label = GrdFasr.FindName("YActLab" & CStr(id))
-        Return LabID.Tag.ToString
+        Dim AsymLabel As Label = GrdFasr.FindName("YActLab" & CStr(id))
+        Return AsymLabel.Tag.ToString
     End Function
 
     ''' <summary>
