@@ -258,7 +258,7 @@ Public Class PlayerWindow
     Sub CShow(ByVal CNum As Integer)
         On Error Resume Next
         Dim SelCode As Integer
-        Dim Member As String = ""
+        Dim Sel As String = ""
         Dim CText As String = ""
         Dim MDAT As OleDbDataAdapter
         Dim MDAM As OleDbDataAdapter
@@ -269,11 +269,11 @@ Public Class PlayerWindow
         ' final SelectedIndex so that the handler runs once.
         IsBlocked = True
         CList.Items.Clear()
-        Member = "SELECT * FROM PlayMods WHERE MNum = 0;"
-        MDAT = New OleDbDataAdapter(Member, Connection)
+        Sel = "SELECT * FROM PlayMods WHERE MNum = 0;"
+        MDAT = New OleDbDataAdapter(Sel, Connection)
         MDAT.Fill(MDST, "Text")
-        Member = "SELECT * FROM PlayMods WHERE CNum < 99 AND VNum = 0 ORDER BY ModID;"
-        MDAM = New OleDbDataAdapter(Member, Connection)
+        Sel = "SELECT * FROM PlayMods WHERE CNum < 99 AND VNum = 0 ORDER BY ModID;"
+        MDAM = New OleDbDataAdapter(Sel, Connection)
         MDAM.Fill(MDSM, "Mods")
         For ix As Integer = 0 To MDSM.Tables("Mods").Rows.Count - 1
             Dim MCode As Integer = CType(MDSM.Tables("Mods").Rows(ix).Item(1), Integer)
@@ -398,7 +398,7 @@ Public Class PlayerWindow
         On Error Resume Next
         Dim ModName As String = ""
         Dim ModStr As String = ""
-        Dim HiseqThis As Boolean = False
+        Dim IsHexRoutine As Boolean = False
         Dim Sel As String = ""
         Dim MDAM As OleDbDataAdapter
         Dim MDSM As New DataSet
@@ -428,7 +428,7 @@ Public Class PlayerWindow
         ' layouts when Chat > 0, any "Z" or any "M" not followed by "." at +4 rejects the routine,
         ' and that includes hex routines.
         For ix As Integer = 1 To Len(ModStr)
-            If Mid(ModStr, ix, 1) = "M" And Mid(ModStr, ix + 4, 1) = "H" Then HiseqThis = True
+            If Mid(ModStr, ix, 1) = "M" And Mid(ModStr, ix + 4, 1) = "H" Then IsHexRoutine = True
             Select Case LayoutMode
                 Case 0, 3
                     If Mid(ModStr, ix, 1) = "Z" Then GoTo GetOut
@@ -443,12 +443,12 @@ Public Class PlayerWindow
         ' HexMode -1 accepts only non-hex routines. Any other value accepts only hex ones.
         Select Case HexMode
             Case -1
-                If HiseqThis Then
+                If IsHexRoutine Then
                     DemOK = 2
                     Exit Sub
                 End If
             Case Else
-                If Not HiseqThis Then
+                If Not IsHexRoutine Then
                     DemOK = 2
                     Exit Sub
                 End If
