@@ -180,13 +180,12 @@ Partial Public Class MainWindow2
     ''' </summary>
     Private Function SavePatter(IsNew As Boolean, Confirm As Boolean) As Integer
         Dim OldName As String = ""
-        Dim IsNameCh As Boolean = True
         Dim NName As String = ""
         Dim Gen As OleDbDataAdapter
-        Dim Dstrn As OleDbDataAdapter
+        Dim ModDA As OleDbDataAdapter
         Dim Calls As OleDbDataAdapter
         Dim Generic As DataSet
-        Dim Dstrno As DataSet
+        Dim ModDS As DataSet
         Dim CallsDS As DataSet
         Dim ID As Integer
         Dim ElemID As Integer
@@ -199,7 +198,7 @@ Partial Public Class MainWindow2
         Dim row As DataRow
 
         Generic = New DataSet
-        Dstrno = New DataSet
+        ModDS = New DataSet
         CallsDS = New DataSet
 
         If PtrChanged = False Then Exit Function 'nothing to do
@@ -222,7 +221,7 @@ Partial Public Class MainWindow2
             Select Case IsNew
                 Case False
                     Main.CallMessage(2, 13, 4, "Voice Save Patter", "")
-                Case IsNameCh
+                Case True
                     Main.CallMessage(2, 12, 4, "Voice Save Patter", "")
             End Select
             If MsgCode = 3 Then Return 0
@@ -257,12 +256,12 @@ Partial Public Class MainWindow2
 
         ' test if phrase is in module list
         Test = "SELECT * FROM Patter WHERE ID > 1500 ORDER BY ID;"
-        Dstrn = New OleDbDataAdapter(Test, Connection)
-        Dstrn.MissingSchemaAction = MissingSchemaAction.AddWithKey
-        Dstrn.Fill(Dstrno, "Patter")
+        ModDA = New OleDbDataAdapter(Test, Connection)
+        ModDA.MissingSchemaAction = MissingSchemaAction.AddWithKey
+        ModDA.Fill(ModDS, "Patter")
 
-        For ID = 0 To Dstrno.Tables("Patter").Rows.Count - 1
-            If Dstrno.Tables("Patter").Rows(ID)(1).ToString.ToLower = NName.ToLower Then
+        For ID = 0 To ModDS.Tables("Patter").Rows.Count - 1
+            If ModDS.Tables("Patter").Rows(ID)(1).ToString.ToLower = NName.ToLower Then
                 Msg = "This phrase already exists as a module."
                 Main.CallMessage(1, 2, 2, "Voice Save Patter", "")
                 Return 1
@@ -295,7 +294,7 @@ Partial Public Class MainWindow2
                     ' this will update the database to match the dataset
                     dbta = New OleDbCommandBuilder(Gen)
                     Gen.Update(Generic, "Patter")
-                Case IsNameCh
+                Case True
                     If Generic.Tables("Patter").Rows.Count > 0 Then
                         ' Rows are ordered by ID, so the last row has the highest ID and the new
                         ' row takes that plus one.
@@ -478,8 +477,8 @@ Partial Public Class MainWindow2
 
         Dim Cmd As OleDbDataAdapter
         Dim Commands As DataSet
-        Dim RecID As Integer = 0
-        Dim Gp As Integer = 0
+        Dim CmdGroup As Integer = 0
+        Dim CmdCode As Integer = 0
         Dim CmdName As String = ""
         Dim i As Integer
         Dim s2 As String
@@ -507,28 +506,28 @@ Partial Public Class MainWindow2
         SetCmdQuery(0)
         Cmd = New OleDbDataAdapter(CmdQuery, Connection)
         Cmd.Fill(Commands, "Calls")
-        ' Position RecID of s2 (1-based) holds "1" when that group is offered. The appended
+        ' Position CmdGroup of s2 (1-based) holds "1" when that group is offered. The appended
         ' "001000" covers groups past the end of CallGroups: with CallGroups of length 5, group 8
         ' reads the third appended character, "1".
         s2 = CallGroups & "001000"
         For i = 0 To Commands.Tables("Calls").Rows.Count - 1
-            Gp = CInt(Commands.Tables("Calls").Rows(i).Item(0)) ' Code value
-            RecID = CInt(Commands.Tables("Calls").Rows(i).Item(1)) ' Group ID
-            Select Case RecID
+            CmdCode = CInt(Commands.Tables("Calls").Rows(i).Item(0)) ' Code value
+            CmdGroup = CInt(Commands.Tables("Calls").Rows(i).Item(1)) ' Group ID
+            Select Case CmdGroup
                 ' Group 12 rows go to the action list; every other enabled group goes to the call
                 ' list.
                 Case 12
                     If IsDBNull(Commands.Tables("Calls").Rows(i).Item(2).ToString) Or Commands.Tables("Calls").Rows(i).Item(2).ToString = "" Then Continue For
                     CmdName = Commands.Tables("Calls").Rows(i).Item(2).ToString
-                    ComModActs.Items.Add(New ListItem(Gp, "", CmdName))
+                    ComModActs.Items.Add(New ListItem(CmdCode, "", CmdName))
                     Continue For
                 Case Else
-                    If s2.Substring(RecID - 1, 1) = "1" Then ' filters TWO (2) to CSL
+                    If s2.Substring(CmdGroup - 1, 1) = "1" Then ' filters TWO (2) to CSL
                         ' Code 111 is kept out of the call list.
-                        If Gp = 111 Then Continue For
+                        If CmdCode = 111 Then Continue For
                         If IsDBNull(Commands.Tables("Calls").Rows(i).Item(2).ToString) Or Commands.Tables("Calls").Rows(i).Item(2).ToString = "" Then Continue For
                         CmdName = Commands.Tables("Calls").Rows(i).Item(2).ToString
-                        ComModCalls.Items.Add(New ListItem(Gp, "", CmdName))
+                        ComModCalls.Items.Add(New ListItem(CmdCode, "", CmdName))
                         Continue For
                     End If
             End Select
