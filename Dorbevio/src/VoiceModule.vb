@@ -157,7 +157,7 @@ err_InitVoice:
         Dim ActID As Integer = 0
         Dim ID As Integer = 1
         Dim ErrAtID As String = "0"
-        Dim ErrID As Integer
+        Dim PrevCmdID As Integer
         Dim Mode As String = ""
         Dim Cult As CultureInfo = Thread.CurrentThread.CurrentCulture
 
@@ -203,13 +203,13 @@ err_InitVoice:
             Mode = CType(VoiceWindow.LstCommands.Items(i), ListItem).ListItemTag
 
             ' --- NEED TO CHECK ALIAS & NORMAL -- TO AVOID SAME NO CREATED ID
-            If ActID <> ErrID Then
+            If ActID <> PrevCmdID Then
                 ' Only the first name seen for an ID is kept. A following item with the same ID,
                 ' such as an alias, does not overwrite it, so the shown name and the name sent to
                 ' the main window stay the normal name. The check only compares with the previous
                 ' item, so entries sharing an ID must be next to each other in the list.
                 CmdNames(ActID) = ActName
-                ErrID = ActID
+                PrevCmdID = ActID
             End If
 
             ' --- CHECK FOR COMMAND !!!
@@ -267,94 +267,94 @@ err_InitVoice:
 
         ' --- CREATE RULES ---
         ID = 6
-        Dim after_ruleDef As New SrgsGrammar.SrgsRule("groupcalls")
-        after_ruleDef.Add(callfull)
-        Dim after_ruleRef = New SrgsGrammar.SrgsRuleRef(after_ruleDef)
+        Dim groupCallsRule As New SrgsGrammar.SrgsRule("groupcalls")
+        groupCallsRule.Add(callfull)
+        Dim groupCallsRef = New SrgsGrammar.SrgsRuleRef(groupCallsRule)
 
-        Dim fullcallrule As New SrgsGrammar.SrgsRule("groupactives")
-        fullcallrule.Add(actfull)
-        Dim callfullfullrule = New SrgsGrammar.SrgsRuleRef(fullcallrule)
+        Dim groupActivesRule As New SrgsGrammar.SrgsRule("groupactives")
+        groupActivesRule.Add(actfull)
+        Dim groupActivesRef = New SrgsGrammar.SrgsRuleRef(groupActivesRule)
 
-        Dim rulecallexceptfullcallrule As New SrgsGrammar.SrgsRule("groupafter")
-        rulecallexceptfullcallrule.Add(after)
-        Dim rulecallexceptfullcallrule_ref = New SrgsGrammar.SrgsRuleRef(rulecallexceptfullcallrule)
+        Dim groupAfterRule As New SrgsGrammar.SrgsRule("groupafter")
+        groupAfterRule.Add(after)
+        Dim groupAfterRef = New SrgsGrammar.SrgsRuleRef(groupAfterRule)
 
         ' ---- CREATE FULL CALL RULES---
         If actfull.Items.Count > 0 Then
             ' Rule one allows one active, one call and one patter phrase. Rule two allows two
             ' active/call pairs and rule three allows three. The act/ca keys are numbered by
             ' position so the handler can read them back in spoken order.
-            rulefullcallrule1.Add(callfullfullrule)
+            rulefullcallrule1.Add(groupActivesRef)
             rulefullcallrule1.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.act1=rules.groupactives"))
         End If
 
         If callfull.Items.Count > 0 Then
-            rulefullcallrule1.Add(after_ruleRef)
+            rulefullcallrule1.Add(groupCallsRef)
             rulefullcallrule1.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.ca1=rules.groupcalls"))
         End If
 
         If after.Items.Count > 0 Then
-            rulefullcallrule1.Add(rulecallexceptfullcallrule_ref)
+            rulefullcallrule1.Add(groupAfterRef)
             rulefullcallrule1.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.af1=rules.groupafter"))
         End If
 
         If actfull.Items.Count > 0 Then
-            rulefullcallrule2.Add(callfullfullrule)
+            rulefullcallrule2.Add(groupActivesRef)
             rulefullcallrule2.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.act1=rules.groupactives"))
         End If
 
         If callfull.Items.Count > 0 Then
-            rulefullcallrule2.Add(after_ruleRef)
+            rulefullcallrule2.Add(groupCallsRef)
             rulefullcallrule2.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.ca1=rules.groupcalls"))
         End If
 
         If actfull.Items.Count > 0 Then
-            rulefullcallrule2.Add(callfullfullrule)
+            rulefullcallrule2.Add(groupActivesRef)
             rulefullcallrule2.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.act2=rules.groupactives"))
         End If
 
         If callfull.Items.Count > 0 Then
-            rulefullcallrule2.Add(after_ruleRef)
+            rulefullcallrule2.Add(groupCallsRef)
             rulefullcallrule2.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.ca2=rules.groupcalls"))
         End If
 
         If after.Items.Count > 0 Then
-            rulefullcallrule2.Add(rulecallexceptfullcallrule_ref)
+            rulefullcallrule2.Add(groupAfterRef)
             rulefullcallrule2.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.af1=rules.groupafter"))
         End If
 
         If actfull.Items.Count > 0 Then
-            rulefullcallrule3.Add(callfullfullrule)
+            rulefullcallrule3.Add(groupActivesRef)
             rulefullcallrule3.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.act1=rules.groupactives"))
         End If
 
         If callfull.Items.Count > 0 Then
-            rulefullcallrule3.Add(after_ruleRef)
+            rulefullcallrule3.Add(groupCallsRef)
             rulefullcallrule3.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.ca1=rules.groupcalls"))
         End If
 
         If actfull.Items.Count > 0 Then
-            rulefullcallrule3.Add(callfullfullrule)
+            rulefullcallrule3.Add(groupActivesRef)
             rulefullcallrule3.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.act2=rules.groupactives"))
         End If
 
         If callfull.Items.Count > 0 Then
-            rulefullcallrule3.Add(after_ruleRef)
+            rulefullcallrule3.Add(groupCallsRef)
             rulefullcallrule3.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.ca2=rules.groupcalls"))
         End If
 
         If actfull.Items.Count > 0 Then
-            rulefullcallrule3.Add(callfullfullrule)
+            rulefullcallrule3.Add(groupActivesRef)
             rulefullcallrule3.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.act3=rules.groupactives"))
         End If
 
         If callfull.Items.Count > 0 Then
-            rulefullcallrule3.Add(after_ruleRef)
+            rulefullcallrule3.Add(groupCallsRef)
             rulefullcallrule3.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.ca3=rules.groupcalls"))
         End If
 
         If after.Items.Count > 0 Then
-            rulefullcallrule3.Add(rulecallexceptfullcallrule_ref)
+            rulefullcallrule3.Add(groupAfterRef)
             rulefullcallrule3.Add(New SrgsGrammar.SrgsSemanticInterpretationTag("out.af1=rules.groupafter"))
         End If
 
@@ -365,19 +365,19 @@ err_InitVoice:
             ID = 7
 
             ' --- DEFINE FULL CALL RULE
-            If actfull.Items.Count > 0 Then fullcalldoc.Rules.Add(fullcallrule)
-            If callfull.Items.Count > 0 Then fullcalldoc.Rules.Add(after_ruleDef)
-            If after.Items.Count > 0 Then fullcalldoc.Rules.Add(rulecallexceptfullcallrule)
+            If actfull.Items.Count > 0 Then fullcalldoc.Rules.Add(groupActivesRule)
+            If callfull.Items.Count > 0 Then fullcalldoc.Rules.Add(groupCallsRule)
+            If after.Items.Count > 0 Then fullcalldoc.Rules.Add(groupAfterRule)
             Dim fullcallgrammar As New Grammar(fullcalldoc)
 
-            If actfull.Items.Count > 0 Then fullcalldoc2.Rules.Add(fullcallrule)
-            If callfull.Items.Count > 0 Then fullcalldoc2.Rules.Add(after_ruleDef)
-            If after.Items.Count > 0 Then fullcalldoc2.Rules.Add(rulecallexceptfullcallrule)
+            If actfull.Items.Count > 0 Then fullcalldoc2.Rules.Add(groupActivesRule)
+            If callfull.Items.Count > 0 Then fullcalldoc2.Rules.Add(groupCallsRule)
+            If after.Items.Count > 0 Then fullcalldoc2.Rules.Add(groupAfterRule)
             Dim fullcallgrammar2 As New Grammar(fullcalldoc2)
 
-            If actfull.Items.Count > 0 Then fullcalldoc3.Rules.Add(fullcallrule)
-            If callfull.Items.Count > 0 Then fullcalldoc3.Rules.Add(after_ruleDef)
-            If after.Items.Count > 0 Then fullcalldoc3.Rules.Add(rulecallexceptfullcallrule)
+            If actfull.Items.Count > 0 Then fullcalldoc3.Rules.Add(groupActivesRule)
+            If callfull.Items.Count > 0 Then fullcalldoc3.Rules.Add(groupCallsRule)
+            If after.Items.Count > 0 Then fullcalldoc3.Rules.Add(groupAfterRule)
             Dim fullcallgrammar3 As New Grammar(fullcalldoc3)
 
             ' All three documents share the same three choice rules. They are loaded from the
@@ -448,67 +448,67 @@ Err_LoadCommands:
 
         If VoiceWindow.ChkAudio.IsChecked = False Then Exit Sub
         Dim i As Integer
-        Dim rreg(10050) As Byte
+        Dim WaveBuf(10050) As Byte
         Dim fl As Boolean
         Dim setpitch As Byte = 0
-        rreg(0) = 82
-        rreg(1) = 73
-        rreg(2) = 70
-        rreg(3) = 70
-        rreg(4) = 36
-        rreg(5) = 8
-        rreg(6) = 0
-        rreg(7) = 0
-        rreg(8) = 87
-        rreg(9) = 65
-        rreg(10) = 86
-        rreg(11) = 69
-        rreg(12) = 102
-        rreg(13) = 109
-        rreg(14) = 116
-        rreg(15) = 32
-        rreg(16) = 16
-        rreg(17) = 0
-        rreg(18) = 0
-        rreg(19) = 0
-        rreg(20) = 1
-        rreg(21) = 0
-        rreg(22) = 2
-        rreg(23) = 0
-        rreg(24) = 34
-        rreg(25) = 86
-        rreg(26) = 0
-        rreg(27) = 0
-        rreg(28) = 136
-        rreg(29) = 88
-        rreg(30) = 1
-        rreg(31) = 0
-        rreg(32) = 4
-        rreg(33) = 0
-        rreg(34) = 16
-        rreg(35) = 0
-        rreg(36) = 100
-        rreg(37) = 97
-        rreg(38) = 116
-        rreg(39) = 97
+        WaveBuf(0) = 82
+        WaveBuf(1) = 73
+        WaveBuf(2) = 70
+        WaveBuf(3) = 70
+        WaveBuf(4) = 36
+        WaveBuf(5) = 8
+        WaveBuf(6) = 0
+        WaveBuf(7) = 0
+        WaveBuf(8) = 87
+        WaveBuf(9) = 65
+        WaveBuf(10) = 86
+        WaveBuf(11) = 69
+        WaveBuf(12) = 102
+        WaveBuf(13) = 109
+        WaveBuf(14) = 116
+        WaveBuf(15) = 32
+        WaveBuf(16) = 16
+        WaveBuf(17) = 0
+        WaveBuf(18) = 0
+        WaveBuf(19) = 0
+        WaveBuf(20) = 1
+        WaveBuf(21) = 0
+        WaveBuf(22) = 2
+        WaveBuf(23) = 0
+        WaveBuf(24) = 34
+        WaveBuf(25) = 86
+        WaveBuf(26) = 0
+        WaveBuf(27) = 0
+        WaveBuf(28) = 136
+        WaveBuf(29) = 88
+        WaveBuf(30) = 1
+        WaveBuf(31) = 0
+        WaveBuf(32) = 4
+        WaveBuf(33) = 0
+        WaveBuf(34) = 16
+        WaveBuf(35) = 0
+        WaveBuf(36) = 100
+        WaveBuf(37) = 97
+        WaveBuf(38) = 116
+        WaveBuf(39) = 97
         ' Only 10000 and 5000 are taken as given. Any other value falls back to 2500, and the loop
         ' below writes dur + 1 bytes from index 44. With dur = 10000 that ends at index 10044,
         ' inside the 10051-byte buffer.
         If dur = 10000 Then
-            rreg(40) = 16
-            rreg(41) = 39
-            rreg(42) = 0
-            rreg(43) = 0
+            WaveBuf(40) = 16
+            WaveBuf(41) = 39
+            WaveBuf(42) = 0
+            WaveBuf(43) = 0
         ElseIf dur = 5000 Then
-            rreg(40) = 136
-            rreg(41) = 19
-            rreg(42) = 0
-            rreg(43) = 0
+            WaveBuf(40) = 136
+            WaveBuf(41) = 19
+            WaveBuf(42) = 0
+            WaveBuf(43) = 0
         Else
-            rreg(40) = 196
-            rreg(41) = 9
-            rreg(42) = 0
-            rreg(43) = 0
+            WaveBuf(40) = 196
+            WaveBuf(41) = 9
+            WaveBuf(42) = 0
+            WaveBuf(43) = 0
             dur = 2500
         End If
         ' Capping at 254 keeps the Byte level from stepping past 254, because the rise stops at
@@ -530,9 +530,9 @@ Err_LoadCommands:
             If setpitch < 1 Then fl = True
             ' The level starts at 0 and always moves in steps of 2, so it stays even and never
             ' goes below 0.
-            rreg(i) = setpitch
+            WaveBuf(i) = setpitch
         Next i
-        My.Computer.Audio.Play(rreg, AudioPlayMode.WaitToComplete)
+        My.Computer.Audio.Play(WaveBuf, AudioPlayMode.WaitToComplete)
 
     End Sub
 
