@@ -335,21 +335,21 @@ Errorhandler:
 
         ' Delete a voice module
 
-        Dim ItmIndex As Integer
+        Dim DelModID As Integer
         Dim daPatter As OleDbDataAdapter
         Dim dsPatter As DataSet
-        Dim CmdQuery As String
+        Dim DelQuery As String
         Dim CmdBuild As OleDbCommandBuilder
 
         dsPatter = New DataSet()
 
         ' BtTestMod.Tag holds the ID of the module selected for deletion.
-        ItmIndex = CInt(BtTestMod.Tag.ToString)
+        DelModID = CInt(BtTestMod.Tag.ToString)
 
-        CmdQuery = "SELECT * FROM Patter " + _
-                    "WHERE ID=" + CStr(ItmIndex) + ";"
+        DelQuery = "SELECT * FROM Patter " + _
+                    "WHERE ID=" + CStr(DelModID) + ";"
 
-        daPatter = New OleDbDataAdapter(CmdQuery, Connection)
+        daPatter = New OleDbDataAdapter(DelQuery, Connection)
         daPatter.MissingSchemaAction = MissingSchemaAction.AddWithKey
         daPatter.Fill(dsPatter, "Patter")
 
