@@ -48,7 +48,7 @@ Partial Public Class MessengerWindow
   ''' <summary>
   ''' The window is hidden and reused, never closed, unless the program is shutting down.
   ''' </summary>
-  Private Sub Window2_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+  Private Sub MessengerWindow_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
     On Error Resume Next
     If ShutDown = False Then
       e.Cancel = True
@@ -66,7 +66,7 @@ Partial Public Class MessengerWindow
     End Select
   End Sub
 
-  Private Sub Window2_SizeChanged(sender As Object, e As SizeChangedEventArgs) Handles Me.SizeChanged
+  Private Sub MessengerWindow_SizeChanged(sender As Object, e As SizeChangedEventArgs) Handles Me.SizeChanged
     On Error Resume Next
   End Sub
 
@@ -125,7 +125,7 @@ Partial Public Class MessengerWindow
     BtMIgnore.Background = Brushes.LightGray
   End Sub
 
-  Private Sub Window2_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Me.KeyDown
+  Private Sub MessengerWindow_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Me.KeyDown
     On Error Resume Next
     Select Case e.Key
       Case Input.Key.Escape
