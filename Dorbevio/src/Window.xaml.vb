@@ -46,7 +46,7 @@ Partial Public Class MainWindow
         Dim dancer As Integer
         Dim match(8) As Integer
         Dim curX(8), curY(8), curFacing(8) As Integer
-        Dim curIds(8) As String
+        Dim curIds(8) As Integer
         Dim rollVal As Integer
         Dim shadowForm As Boolean
         Dim arrFound As Boolean
@@ -137,7 +137,7 @@ Partial Public Class MainWindow
                 curX(dancer) = ExFrames(CallLen, dancer, 0)
                 curY(dancer) = ExFrames(CallLen, dancer, 1)
                 curFacing(dancer) = ExFrames(CallLen, dancer, 2)
-                curIds(dancer) = CStr(ExDancer(dancer))
+                curIds(dancer) = ExDancer(dancer)
             Next
             rollStr = "00000000"
             For slot = 1 To 8
@@ -184,7 +184,7 @@ Partial Public Class MainWindow
                             If Math.Abs(angleDiff) <= angleTol Or Math.Abs(angleDiff) >= 32 - angleTol Then
                                 match(slot) = dancer
                                 ShapeIds(dancer) = slot
-                                dancerIds(slot) = CInt(curIds(dancer))
+                                dancerIds(slot) = curIds(dancer)
                                 newFacing(slot) = facing(slot)
                                 coupleNums(slot) = CStr(Int(dancerIds(slot) / 10))
                                 If rollMode Then
@@ -377,13 +377,13 @@ Partial Public Class MainWindow
 ErrHandler:
         Resume Next
     End Function
-    Public Sub ExMessage(ByVal sender As Integer)
+    Public Sub ExMessage(ByVal MsgNum As Integer)
         On Error Resume Next
         If MAppIns > 0 Then
             Msg = "An error occurred in Append/Insert. Check routine list at "
             Msg &= CType(LstRoutine.Items(LstRoutine.Items.Count - 1), MainModule.ListItem).ListItemNme
             Msg &= vbCrLf & vbCrLf & "Click cancel to restore the routine now."
-            CallMessage(3, 17, 1, CStr(sender), "")
+            CallMessage(3, 17, 1, CStr(MsgNum), "")
             If MsgCode = 1 Then
                 RoutRestore()
             End If
@@ -391,7 +391,7 @@ ErrHandler:
             Exit Sub
         End If
         ' Code 3 returns before the timer and run state are reset. Codes 0 and 1 stop playback.
-        Select Case sender
+        Select Case MsgNum
             Case 0
                 Msg = "Ending Formation for last Call is not defined."
                 CallMessage(3, 2, 2, "Get Formation", "")
