@@ -46,9 +46,6 @@ Partial Public Class MainWindow
     Dim HexMRun As Boolean
     Dim CTEnd As Integer
     Dim HexForm As Integer
-    ''' <summary>
-    ''' All three are Integer because the single As clause covers the whole list.
-    ''' </summary>
     Dim CTShad As Integer
     Dim CTFlip As Integer
     Dim HexShad As Integer
@@ -59,10 +56,6 @@ Partial Public Class MainWindow
     Dim CMCtFlip As Integer
     Dim CMEndForm As Integer
     Dim CMEndFlip As Integer
-    ''' <summary>
-    ''' This holds a reference to OpenGLEventArgs after the event that created it has returned. It
-    ''' stays Nothing until assigned.
-    ''' </summary>
     Dim glargs As SharpGL.SceneGraph.OpenGLEventArgs
     Dim VScroll As Integer
     Dim HScroll As Integer
@@ -92,23 +85,12 @@ Partial Public Class MainWindow
     Dim LastRoll As Integer
     Dim LastRollActs As String
 
-    ''' <summary>
-    ''' A WPF Slider raises ValueChanged whenever Value changes, including when its starting value
-    ''' is applied as the window is built. A handler can therefore run before later controls and
-    ''' fields in this class are set. The same holds for the Checked events of the check boxes and
-    ''' radio buttons below.
-    ''' </summary>
     Friend WithEvents Border1 As Border
     Friend WithEvents Border5 As Border
     Friend WithEvents Border8 As Border
     Friend WithEvents Border9 As Border
     Friend WithEvents Border10 As Border
     Friend WithEvents Border6 As Border
-    ''' <summary>
-    ''' Through the System.Windows.Shapes import, Rectangle, Line and Ellipse here are WPF shape
-    ''' elements, not drawing structures. They can be placed on a Canvas and positioned with its
-    ''' attached properties.
-    ''' </summary>
     Friend WithEvents BoyBorderOne As Border
     Friend WithEvents BoyBorderTwo As Border
     Friend WithEvents BoyBorderThree As Border
@@ -385,11 +367,6 @@ Partial Public Class MainWindow
     ''' imported. The field also has the same name as its type.
     ''' </summary>
     Friend WithEvents Popup As System.Windows.Controls.Primitives.Popup
-    ''' <summary>
-    ''' VB.NET has no control arrays, so these 180 labels are separate fields. Looping over them by
-    ''' number needs an array built from the fields or a lookup by name. If one is renamed or
-    ''' removed, any list of them that is built by hand must change too.
-    ''' </summary>
     Friend WithEvents Label57 As Label
     Friend WithEvents GrdImages As Grid
     Friend WithEvents ImgCombi As Image
@@ -468,10 +445,6 @@ Partial Public Class MainWindow
     Friend WithEvents Label67 As Label
     Friend WithEvents Label63 As Label
     Friend WithEvents StkVar As StackPanel
-    ''' <summary>
-    ''' These twelve labels are separate fields, like the LLab labels above. Indexed access needs a
-    ''' lookup built from them.
-    ''' </summary>
     Friend WithEvents ToolBarTray1 As ToolBarTray
     Friend WithEvents Label51 As Label
     Friend WithEvents Label71 As Label
