@@ -188,7 +188,7 @@ Partial Public Class RoutinesWindow
     Private Sub PreviewRows(ByVal Code As String)
         Dim Recs As New List(Of String)
         Dim Pos, Nxt, CallID, Form As Integer
-        Dim Rec, Acts, PrevActs, Name As String
+        Dim Rec, Acts, PrevActs, RowText As String
         On Error Resume Next
         Pos = 1
         Do While Pos < Len(Code)
@@ -207,22 +207,22 @@ Partial Public Class RoutinesWindow
             Rec = Recs(I)
             MsgCode = 0
             If Mid(Rec, 4, 1) = "W" Then
-                Name = "MN " & Trim(Mid(Rec, 30, 18))
+                RowText = "MN " & Trim(Mid(Rec, 30, 18))
             Else
                 CallID = CInt(Mid(Rec, 1, 3))
                 Form = CInt(Mid(Rec, 5, 3))
                 If HexMode = -1 Then
                     ' GetBeatsAndName gives the beats through MsgCode. The actives are written only
                     ' when they change, as ListMod does.
-                    Name = Main.GetBeatsAndName(CallID, Form, False)
+                    RowText = Main.GetBeatsAndName(CallID, Form, False)
                     Acts = Main.GetActNameFromCode(Mid(Rec, 9, 3), Form, False)
-                    If Acts = PrevActs Then Name = Space(3) & Name Else Name = Acts & " " & Name
+                    If Acts = PrevActs Then RowText = Space(3) & RowText Else RowText = Acts & " " & RowText
                     PrevActs = Acts
                 Else
-                    Name = Main.GetBeatsAndName(CallID, 998, False)
+                    RowText = Main.GetBeatsAndName(CallID, 998, False)
                 End If
             End If
-            LstRoutPreview.Items.Add(New ListItem(MsgCode, Recs(I + 1), Name))
+            LstRoutPreview.Items.Add(New ListItem(MsgCode, Recs(I + 1), RowText))
         Next
         Rec = Recs(Recs.Count - 1)
         LstRoutPreview.Items.Add(New ListItem(0, "", "TO " & FormText(Rec)))
