@@ -138,10 +138,10 @@ Partial Public Class MainWindow2
             Exit Sub
         End If
 
-        Dim Ptr1 As String
-        Dim Ptr2 As Integer
-        Dim Ptr3 As Integer
-        Dim Ptr4 As String
+        Dim CmdNme As String
+        Dim CmdItemID As Integer
+        Dim CmdIndx As Integer
+        Dim CmdTag As String
         LstSearch.Items.Clear()
         GrdSearch.Visibility = Visibility.Hidden
         Dim F1 As String = TxtSearch.Text.ToLower
@@ -154,15 +154,15 @@ Partial Public Class MainWindow2
         ' -1 means no prefix match has been recorded. It leaves the command list without a
         ' selection.
         Dim FirstIndx = -1
-        For Ptr3 = 0 To LstCommands.Items.Count - 1
-            Ptr1 = CType(LstCommands.Items(Ptr3), MainModule.ListItem).ListItemNme
+        For CmdIndx = 0 To LstCommands.Items.Count - 1
+            CmdNme = CType(LstCommands.Items(CmdIndx), MainModule.ListItem).ListItemNme
             ' Process any similar words first
-            If Len(Trim$(Ptr1)) >= Len(F1) Then         ' Search entry must be length available
-                If Trim$(Ptr1).Substring(0, Len(F1)).ToLower = F1 Then
-                    If FirstIndx = -1 Then FirstIndx = Ptr3
-                    Ptr2 = CType(LstCommands.Items(Ptr3), MainModule.ListItem).ListItemID
-                    Ptr4 = CType(LstCommands.Items(Ptr3), MainModule.ListItem).ListItemTag
-                    LstSearch.Items.Add(New MainModule.ListItem(Ptr2, Ptr4, Ptr1))
+            If Len(Trim$(CmdNme)) >= Len(F1) Then         ' Search entry must be length available
+                If Trim$(CmdNme).Substring(0, Len(F1)).ToLower = F1 Then
+                    If FirstIndx = -1 Then FirstIndx = CmdIndx
+                    CmdItemID = CType(LstCommands.Items(CmdIndx), MainModule.ListItem).ListItemID
+                    CmdTag = CType(LstCommands.Items(CmdIndx), MainModule.ListItem).ListItemTag
+                    LstSearch.Items.Add(New MainModule.ListItem(CmdItemID, CmdTag, CmdNme))
                 End If
             End If
 
@@ -170,13 +170,13 @@ Partial Public Class MainWindow2
             If Len(F1) > 2 Then
                 Dim StrLoc As Integer
 
-                StrLoc = Trim$(Ptr1).ToLower.IndexOf(F1)
+                StrLoc = Trim$(CmdNme).ToLower.IndexOf(F1)
                 ' Index 0 is a start match that the prefix test has already listed. Only hits
                 ' further in are added, so a name is not listed twice.
-                If StrLoc > 0 And Len(Trim$(Ptr1)) > 2 Then
-                    Ptr2 = CType(LstCommands.Items(Ptr3), MainModule.ListItem).ListItemID
-                    Ptr4 = CType(LstCommands.Items(Ptr3), MainModule.ListItem).ListItemTag
-                    LstSearch.Items.Add(New MainModule.ListItem(Ptr2, Ptr4, Ptr1))
+                If StrLoc > 0 And Len(Trim$(CmdNme)) > 2 Then
+                    CmdItemID = CType(LstCommands.Items(CmdIndx), MainModule.ListItem).ListItemID
+                    CmdTag = CType(LstCommands.Items(CmdIndx), MainModule.ListItem).ListItemTag
+                    LstSearch.Items.Add(New MainModule.ListItem(CmdItemID, CmdTag, CmdNme))
                 End If
 
             End If
