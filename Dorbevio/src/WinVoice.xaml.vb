@@ -93,7 +93,7 @@ Partial Public Class MainWindow2
         LbCommand.Width = 250 * VScl
         Scaling = False
     End Sub
-    Public Sub ShowWinVoice(Show As Boolean)
+    Public Sub ShowWinVoice(ShowWindow As Boolean)
         On Error Resume Next
         VScl = Scale
         Me.Height = 420 * VScl
@@ -133,11 +133,11 @@ Partial Public Class MainWindow2
         ' From here, errors are logged through Err_ShowWin and execution continues at the
         ' following statement.
         On Error GoTo Err_ShowWin
-        If Show Then
+        If ShowWindow Then
             Me.Show()
         Else
-            ' With Show False the load still happens, so listening can start without the window
-            ' appearing.
+            ' With ShowWindow False the load still happens, so listening can start without the
+            ' window appearing.
             Me.Visibility = Visibility.Hidden
         End If
         Exit Sub
