@@ -346,8 +346,8 @@ Public Class PlayerWindow
         On Error Resume Next
         Dim SelCode As Integer
         Dim Sel As String = ""
-        Dim Member As String = ""
-        Dim Title As String = ""
+        Dim RoutName As String = ""
+        Dim RoutText As String = ""
         Dim MDAM As OleDbDataAdapter
         Dim MDSM As New DataSet
         IsBlocked = True
@@ -359,9 +359,9 @@ Public Class PlayerWindow
         MDAM.Fill(MDSM, "Mods")
         For ix As Integer = 0 To MDSM.Tables("Mods").Rows.Count - 1
             Dim Code As Integer = CType(MDSM.Tables("Mods").Rows(ix).Item(0), Integer)
-            Member = MDSM.Tables("Mods").Rows(ix).Item(4).ToString
-            Title = MDSM.Tables("Mods").Rows(ix).Item(7).ToString
-            MList.Items.Add(New ListItem(Code, Title, Member))
+            RoutName = MDSM.Tables("Mods").Rows(ix).Item(4).ToString
+            RoutText = MDSM.Tables("Mods").Rows(ix).Item(7).ToString
+            MList.Items.Add(New ListItem(Code, RoutText, RoutName))
             If Code = SelID Then SelCode = ix
         Next
         IsBlocked = False
