@@ -737,12 +737,12 @@ L0:
                     If Call2 > 990 Then
                         Call2 -= 10
                     End If
-                    CallList += MainWindow.CallArray(Call1).Fld4
+                    CallList += MainWindow.CallArray(Call1).FullName
                     If Call2 = 0 Then
-                        CallList += MainWindow.CallArray(Call1).Fld4
+                        CallList += MainWindow.CallArray(Call1).FullName
                     Else
-                        CallList += MainWindow.CallArray(Call1).Fld3 & "/"
-                        CallList += MainWindow.CallArray(Call2).Fld3
+                        CallList += MainWindow.CallArray(Call1).ShortName & "/"
+                        CallList += MainWindow.CallArray(Call2).ShortName
                     End If
                     i += 27
                 Case "%"
@@ -752,7 +752,7 @@ L0:
                     CallList += Main.GetActNameFromCode(StepCode, 0, False) & " "
                     CallNum = CInt(Mid(calls, i + 5, 3))
                     If CallNum > 990 Then CallNum -= 10
-                    CallList += MainWindow.CallArray(CallNum).Fld4
+                    CallList += MainWindow.CallArray(CallNum).FullName
             End Select
         Next
         ' Drops the leading " - " that precedes the first entry.
@@ -1348,14 +1348,14 @@ L3:
                     End If
                 End If
                 sCall = CInt(Mid(sData, 1, 3))
-                ' GenSpecific = 1 marks the routine as gender-specific: a call with Fld10 > 0, or char
+                ' GenSpecific = 1 marks the routine as gender-specific: a call with Gen > 0, or char
                 ' 10 equal to "5" or "6" (char 27 for the second call of a combi).
-                If MainWindow.CallArray(sCall).Fld10 > 0 Then GenSpecific = 1
+                If MainWindow.CallArray(sCall).Gen > 0 Then GenSpecific = 1
                 'Check BoyStep and GirlStep separately for Arrangements
                 If Mid(sData, 10, 1) = "5" Or Mid(sData, 10, 1) = "6" Then GenSpecific = 1
                 If Mid(sData, 19, 1) = "C" Then
                     sCall = CInt(Mid(sData, 22, 3))
-                    If MainWindow.CallArray(sCall).Fld10 > 0 Then GenSpecific = 1
+                    If MainWindow.CallArray(sCall).Gen > 0 Then GenSpecific = 1
                     If Mid(sData, 27, 1) = "5" Or Mid(sData, 27, 1) = "6" Then GenSpecific = 1
                 End If
             Next RoutRow
@@ -1619,11 +1619,11 @@ L2:
                         'SKIP ANIMATION IF ACTION IS NOT IN FORM
                         MoveStr = MoveData.Tables("Move").Rows(0).Item(1).ToString
                         ' A plain call is kept only if the source move has a segment "X" + ArrStr.
-                        ' When Fld10 of the source call is 0, a segment "X1000" also qualifies.
+                        ' When Gen of the source call is 0, a segment "X1000" also qualifies.
                         DoAlt = False
                         For j = 1 To Len(MoveStr)
                             If Mid(MoveStr, j, 1) = "X" Then
-                                If MainWindow.CallArray(SourceCall).Fld10 = 0 Then
+                                If MainWindow.CallArray(SourceCall).Gen = 0 Then
                                     'Only for normal calls that don't affect only active
                                     If Mid(MoveStr, j + 1, 4) = "1000" _
                                         Or Mid(MoveStr, j + 1, 4) = ArrStr Then
@@ -1851,7 +1851,7 @@ L1:
         Flipped = 0
         Main.FasrClick("R", k, True)
         ActCode = Act
-        BeatStr = MainWindow.CallArray(AnimCall).Fld5
+        BeatStr = MainWindow.CallArray(AnimCall).Beats
         ' An empty beat field defaults to 6 beats, and a two-character field is read as the
         ' number. Any other length leaves CrtBeats as it was.
         Select Case Len(BeatStr)
@@ -1861,7 +1861,7 @@ L1:
                 CrtBeats = CInt(BeatStr)
             Case Else
         End Select
-        CrtName = MainWindow.CallArray(AnimCall).Fld4
+        CrtName = MainWindow.CallArray(AnimCall).FullName
         Main.WriteRoutine(MvID, "")
         OkCode = Main.GetCall(ClStr, MvID)
         ' An IsCustom value of 99 after GetCall is treated as a failed run.
@@ -2103,7 +2103,7 @@ L0:
         StartID = CInt(BtStart.Tag.ToString)
         MveID = StartID * 1000 + FormID
         FormName = Main.GetFormName(FormID, False)
-        FormStr = MainWindow.CallArray(StartID).Fld4 & " from " _
+        FormStr = MainWindow.CallArray(StartID).FullName & " from " _
             & Trim(Mid(FormName, 1, 20)) & " " _
             & Trim(Mid(FormName, 21, 20))
         SqlStr = "SELECT * FROM Moves WHERE MvID = " & MveID & ";"

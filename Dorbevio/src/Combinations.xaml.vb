@@ -263,7 +263,7 @@ Err:
         P1 = Mid(CombiLabel1.Tag.ToString, 1, 3)
         L1 = Mid(CombiLabel1.Tag.ToString, 4, 3)
         A1 = Trim(CMGetActName(1) + " " + ScrollLab1.Content.ToString)
-        C = CallArray(P1).Fld5
+        C = CallArray(P1).Beats
         DStr = GetFormName(L1, False)
         L1 = GetBeatsByForm(C, L1, Mid(DStr, 41))
         ' Beats scale by the fraction in twelfths and round to whole beats, so 8 beats at 6/12
@@ -274,7 +274,7 @@ Err:
         P2 = Mid(CombiLabel2.Tag.ToString, 1, 3)
         L2 = Mid(CombiLabel2.Tag.ToString, 4, 3)
         A2 = Trim(CMGetActName(2) + " " + ScrollLab2.Content.ToString)
-        C = CallArray(P2).Fld5
+        C = CallArray(P2).Beats
         DStr = GetFormName(L2, False)
         L2 = GetBeatsByForm(C, L2, Mid(DStr, 41))
         L2 = L2 * CInt(CMScroll2.Value) / 12

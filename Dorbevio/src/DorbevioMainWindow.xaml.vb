@@ -51,7 +51,7 @@ Partial Public Class MainWindow
                 CallMessage(1, 2, 2, "Client Quit", "")
 
             Case "WW"                                          'VOICE-CALL BUTTON CLICKED
-                If ClientPermission("Command from " & Trim(Mid(txt, 10, 15)) & vbNewLine & vbNewLine & UCase(CallArray(CInt(Mid(txt, 6, 4))).Fld6)) = False Then Exit Sub
+                If ClientPermission("Command from " & Trim(Mid(txt, 10, 15)) & vbNewLine & vbNewLine & UCase(CallArray(CInt(Mid(txt, 6, 4))).Spoken)) = False Then Exit Sub
                 UserName = Trim(Mid(txt, 10, 15))
 
                 Select Case Mid(txt, 6, 4)
@@ -70,7 +70,7 @@ Partial Public Class MainWindow
                     Case Else
                         If Mid(txt, 3, 3) <> "000" And Mid(txt, 3, 3) <> ChatGetLInd Then Exit Sub
                         Cod = Mid(txt, 6, 4) : UserName = Trim(Mid(txt, 10, 15))
-                        t = "Command from " & Trim(Mid(txt, 10, 15)) & vbNewLine & UCase(CallArray(CInt(Mid(txt, 6, 4))).Fld6)
+                        t = "Command from " & Trim(Mid(txt, 10, 15)) & vbNewLine & UCase(CallArray(CInt(Mid(txt, 6, 4))).Spoken)
                         VoiceCmdReceived(CInt(Cod), "")
 
                 End Select : UserName = "HOST"
@@ -158,7 +158,7 @@ Partial Public Class MainWindow
                 LstRoutine.SelectedIndex = CInt(Mid(txt, 3, 3))
 
             Case "WW"            'VOICE-CALL BUTTON CLICKED
-                t = "Command from " & Trim(Mid(txt, 10, 15)) & vbNewLine & UCase(CallArray(CInt(Mid(txt, 6, 4))).Fld6)
+                t = "Command from " & Trim(Mid(txt, 10, 15)) & vbNewLine & UCase(CallArray(CInt(Mid(txt, 6, 4))).Spoken)
                 VoiceButtons(CInt(Mid(txt, 6, 4)))
 
             Case "LL"            'LOAD ROUTINE

@@ -517,13 +517,13 @@ MyErr:
             ' Case order matters here. IDs 981 to 987 read their own entry and must come before
             ' the > 920 case, which reads the entry 10 further on.
             Case 981 To 987
-                CallText &= CallArray(CallID).Fld6
+                CallText &= CallArray(CallID).Spoken
             Case < 900
-                CallText &= CallArray(CallID).Fld6
+                CallText &= CallArray(CallID).Spoken
             Case 913
                 CallText &= "Square Your Set"
             Case > 920
-                CallText &= CallArray(CallID + 10).Fld6
+                CallText &= CallArray(CallID + 10).Spoken
             ' The remaining IDs 900 to 920, except 913, speak a home phrase picked by form group.
             Case Else
                 Select Case HexMode
@@ -566,9 +566,9 @@ MyErr:
                             ' decodes, and digit 4 maps to 1191 or 1192. Example: "0520" speaks
                             ' the text of entry 1152.
                             AID = 1100 + CInt(Mid$(Acts, 2, 2))
-                            If AID <> 1100 Then YActs &= CallArray(AID).Fld6 & " "
+                            If AID <> 1100 Then YActs &= CallArray(AID).Spoken & " "
                             AID = 1190 + CInt(Mid$(Acts, 4, 1))
-                            If AID <> 1190 Then YActs = YActs & CallArray(AID).Fld6 & " "
+                            If AID <> 1190 Then YActs = YActs & CallArray(AID).Spoken & " "
                             If YActs = "" Then YActs = "ALL "
                         End If
                         ' Actives already spoken last time are dropped, so they are announced only

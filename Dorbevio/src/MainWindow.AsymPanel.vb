@@ -340,9 +340,9 @@ L0:
         If n > 0 Then
             actName = GetActNameFromCode(Mid(RStr, 9, 3), arr, False) & " "
             If actName = "ALL " Then
-                CombiLabel1.Content = CallArray(n).Fld3
+                CombiLabel1.Content = CallArray(n).ShortName
             Else
-                CombiLabel1.Content = actName & CallArray(n).Fld3
+                CombiLabel1.Content = actName & CallArray(n).ShortName
             End If
             ' The tag starts with six digits, call number times 1000 plus arrangement, so call 42
             ' in arrangement 3 gives "042003". CMSetTags builds the same layout, so keep both in
@@ -370,9 +370,9 @@ L0:
             ' The second call reuses the arrangement read for the first one.
             actName = GetActNameFromCode(Mid(RStr, 26, 3), arr, False) & " "
             If actName = "ALL " Then
-                CombiLabel2.Content = CallArray(n).Fld3
+                CombiLabel2.Content = CallArray(n).ShortName
             Else
-                CombiLabel2.Content = actName & CallArray(n).Fld3
+                CombiLabel2.Content = actName & CallArray(n).ShortName
             End If
             CombiLabel2.Tag = Format(n * 1000 + arr, "000000") & Mid(RStr, 25, 4) & AltActs & actName
             index = CInt(Mid(RStr, 29, 2))
@@ -404,18 +404,18 @@ L0:
             Case "1"
 
                 If CrtActName = "ALL " Then
-                    CombiLabel1.Content = CallArray(CallID).Fld3
+                    CombiLabel1.Content = CallArray(CallID).ShortName
                 Else
-                    CombiLabel1.Content = CrtActName & CallArray(CallID).Fld3
+                    CombiLabel1.Content = CrtActName & CallArray(CallID).ShortName
                 End If
                 CombiLabel1.Tag = Format(CallID * 1000 + FormID, "000000") & ActCode & AltActs & CrtActName
                 CMSelectLab(2)
             Case "2"
 
                 If CrtActName = "ALL " Then
-                    CombiLabel2.Content = CallArray(CallID).Fld3
+                    CombiLabel2.Content = CallArray(CallID).ShortName
                 Else
-                    CombiLabel2.Content = CrtActName & CallArray(CallID).Fld3
+                    CombiLabel2.Content = CrtActName & CallArray(CallID).ShortName
                 End If
                 CombiLabel2.Tag = Format(CallID * 1000 + FormID, "000000") & ActCode & AltActs & CrtActName
                 CMSelectLab(1)

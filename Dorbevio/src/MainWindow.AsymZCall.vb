@@ -46,7 +46,7 @@ Partial Public Class MainWindow
                     CMCall = MoveID
                     CMPLane = 0
                     Cnt = Int(MoveID / 1000)
-                    CName = CallArray(Cnt).Fld4
+                    CName = CallArray(Cnt).FullName
                     PairPass = 1
                     ZMode = CallMode.ZRot
                 Case Else
@@ -356,13 +356,13 @@ Partial Public Class MainWindow
             Cnt = Int(MoveID / 1000)
             ' Ret is the form part of MoveID, e.g. 12034 gives Cnt 12 and Ret 34.
             Dim Ret As Integer = MoveID - Cnt * 1000
-            ' A merged paired call is named from Fld3, and every other call from Fld4.
+            ' A merged paired call is named from ShortName, and every other call from FullName.
             If ZMode = CallMode.CSpl And CMCall > 0 Then
-                CrtName = CallArray(Cnt).Fld3
+                CrtName = CallArray(Cnt).ShortName
             Else
-                CrtName = CallArray(Cnt).Fld4
+                CrtName = CallArray(Cnt).FullName
             End If
-            Dim CrtM = CallArray(Cnt).Fld5
+            Dim CrtM = CallArray(Cnt).Beats
             CrtBeats = GetBeatsByForm(CrtM, Ret, GetFGroup(Ret, False))
             ' The routine is not written while loading, while running or in RMode 1.
             If MLoad = True Or MRun = True Or RMode = 1 Then

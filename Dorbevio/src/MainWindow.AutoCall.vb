@@ -129,7 +129,7 @@ GatherMoves:
                     Continue For
                 End If
             End If
-            CX = CallArray(MCz).Fld1
+            CX = CallArray(MCz).CGroup
             'If the call is one of the control actions or its call group is switched off, continue to the next call.
             If CX = 6 Or CX = 9 Or Mid$(CallGroups, CX, 1) <> "1" Then Continue For
             'Ignore the autocaller's common calls...
@@ -393,12 +393,12 @@ PickDone:
 
         ' Layout is prev(4) first(4) call(4) formation(3), a space, the call text, then CRLF.
         Me.LastSent = Format$(PrevForm, "0000") & Format$(FirstForm, "0000") & Format$(MCz, "0000") _
-                      & Format$(SquForm, "000") & " " & CallArray(MCz).Fld3 & vbCrLf
+                      & Format$(SquForm, "000") & " " & CallArray(MCz).ShortName & vbCrLf
 
         Return
 KeyCall:
         ClearKeyFields(1)
-        LbKeyCmd.Content = Trim(CallArray(MCz).Fld4)
+        LbKeyCmd.Content = Trim(CallArray(MCz).FullName)
         LbKeyCmd.Tag = CStr(MCx)
         SendFn = GetActNameFromCode(Mid$(StatusText, 2, 3), SquForm, False)
         LbKeyAct.Content = SendFn

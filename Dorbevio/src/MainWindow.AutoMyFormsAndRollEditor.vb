@@ -285,9 +285,9 @@ Partial Public Class MainWindow
 
         ActCode = Acts
 
-        AddToStack(CallIndex * 1000 + FormSeq, CallArray(CallIndex).Fld4)
+        AddToStack(CallIndex * 1000 + FormSeq, CallArray(CallIndex).FullName)
 
-        AddToStack(987, CallArray(CallIndex).Fld4)
+        AddToStack(987, CallArray(CallIndex).FullName)
 
         TxtRollCode.Text = SetCode
 

@@ -20,12 +20,12 @@ Partial Public Class MainWindow
     Private Function AutoNoRepeat(ByVal CallID As Integer, ByVal Pref As Boolean) As Boolean
         AutoNoRepeat = True                         'Will roll the new call if no repeat issues
         Dim backcall As Integer
-        Dim backsub As Integer = CallArray(CallID).Fld2
+        Dim backsub As Integer = CallArray(CallID).Program
         Dim backfld As Integer = LstRoutine.Items.Count - 1
         Dim backid, backtag As Integer
         Dim calltag As String
         Dim NSrch As Integer = 2
-        backtag = CallArray(CallID).Fld1
+        backtag = CallArray(CallID).CGroup
         calltag = ""
         If backfld < 2 Then                     'No history to examine, so no repeat issue
             AutoNoRepeat = False
@@ -47,26 +47,26 @@ Partial Public Class MainWindow
                     AutoNoRepeat = True
                     Exit Function
                 End If
-                ' A Fld2 of zero means no group, so only calls sharing a nonzero Fld2 block each
+                ' A Program of zero means no group, so only calls sharing a nonzero Program block each
                 ' other.
-                If backsub > 0 And CallArray(backcall).Fld2 = backsub Then  'Block calls with the same number
+                If backsub > 0 And CallArray(backcall).Program = backsub Then  'Block calls with the same number
                     AutoNoRepeat = True
                     Exit Function
                 End If
             End If
             If Pref = False And calltag <> "" Then                'As these next two checks are against " preferences", skip if rolled before
                 ' Count - 2 - backid below 3 covers the newest four lines, e.g. indexes 16 to 19
-                ' of 20. A Plus call (Fld1 = 2) is blocked if another call of the same level is
+                ' of 20. A Plus call (CGroup = 2) is blocked if another call of the same level is
                 ' that close. Calls 138 and 390 are exempt.
                 If AutoLessPlus.IsChecked And backtag = 2 And LstRoutine.Items.Count - 2 - backid < 3 Then     'Check  + calls against recent action and move on
                     If CallID <> 138 And CallID <> 390 Then
-                        If CallArray(backcall).Fld1 = backtag Then Return True
+                        If CallArray(backcall).CGroup = backtag Then Return True
                     End If
                 End If
-                ' This is the same rule for Fld1 3 or 4, with a six-line window (below 5), e.g.
+                ' This is the same rule for CGroup 3 or 4, with a six-line window (below 5), e.g.
                 ' indexes 14 to 19 of 20.
                 If AutoLessA.IsChecked And (backtag > 2 And backtag < 5) And LstRoutine.Items.Count - 2 - backid < 5 Then        'Check A calls against recent action and move on
-                    If CallArray(backcall).Fld1 = backtag Then Return True
+                    If CallArray(backcall).CGroup = backtag Then Return True
                 End If
             End If
         Next

@@ -544,7 +544,7 @@ CheckPosition:
 
                 ' Assigned rather than appended, so after the loop LastSent holds only the last
                 ' preview item's line: act values, call, tag characters 4-7 and the call's text.
-                LastSent = Format(ActOne, "0000") & Format(ActTwo, "0000") & Format(CallNo, "000") & Mid(CT, 4, 4) & " " & CallArray(CallNo).Fld3 & vbCrLf
+                LastSent = Format(ActOne, "0000") & Format(ActTwo, "0000") & Format(CallNo, "000") & Mid(CT, 4, 4) & " " & CallArray(CallNo).ShortName & vbCrLf
             Next
 
             If type = 24 Then

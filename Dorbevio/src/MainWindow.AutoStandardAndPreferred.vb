@@ -199,7 +199,7 @@ AC1:        ActCode = NewActCode
         If k > 999 Then k -= CInt(Int(k / 1000)) * 1000
         NewCode = ActCode       'Calls also alter actcode
         ClearKeyFields(1)       'so fix actcode
-        LbKeyCmd.Content = Trim(CallArray(k).Fld4)
+        LbKeyCmd.Content = Trim(CallArray(k).FullName)
         LbKeyCmd.Tag = CStr(i)
         mpar = GetActNameFromCode(Mid(NewCode, 2, 3), SquForm, False)
         LbKeyAct.Content = mpar
@@ -409,10 +409,10 @@ ER1:    Msg = "Error with MvID=" & newmove & "at " & i & "in move string."
                 If CType(PrefList.Items(i), ListItem).ListItemNme.ToString = c Then VBeep(5) : Exit Sub
             Next
             For i = 0 To CallArray.Count - 1
-                If CallArray(i).Fld3 = c Then
-                    ' The stored ID is Fld0, which AutoPreferred multiplies by 1000 before adding
+                If CallArray(i).ShortName = c Then
+                    ' The stored ID is CallID, which AutoPreferred multiplies by 1000 before adding
                     ' SquForm.
-                    PrefList.Items.Add(New ListItem(CallArray(i).Fld0, "", c))
+                    PrefList.Items.Add(New ListItem(CallArray(i).CallID, "", c))
                     PrefEnter.Text = ""
                     Exit Sub
                 End If

@@ -430,12 +430,12 @@ AutoSilentCallErr:  'Wild Thing.....
         ' Without the standard option every call is allowed.
         If AutoOptStandard.IsChecked = False Then Return True
         GrID = FGroupList(FormID)
-        Temp = CallArray(CallID).Fld13
+        Temp = CallArray(CallID).Standard
 
-        ' A three-digit numeric Fld13 points to another call whose Fld13 is used instead. Only one
+        ' A three-digit numeric Standard points to another call whose Standard is used instead. Only one
         ' level is followed.
         If Len(Temp) = 3 And IsNumeric(Mid(Temp, 1, 3)) Then
-            Temp = CallArray(CInt(Temp)).Fld13
+            Temp = CallArray(CInt(Temp)).Standard
         End If
 
         Select Case Temp

@@ -54,7 +54,7 @@ Partial Public Class MainWindow
                 End Select
                 FasrClick("R", GenIndex, True)
                 ActCode = Acts
-                NextCall(ID, CallArray(CallIx).Fld4)
+                NextCall(ID, CallArray(CallIx).FullName)
                 If Admin = 1 Then LbExploreID.Content = "C " & CallIx & " F " & OldForm
             Case Else
                 Form = ID

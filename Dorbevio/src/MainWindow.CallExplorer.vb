@@ -58,9 +58,9 @@ Partial Public Class MainWindow
             ' A name of "ALL " means there is no alternate variant, so only the call label is
             ' shown.
             If AltStr = "ALL " Then                                         'If call has no alt variants get the call label from the calls database
-                CombiLabel1.Content = CallArray(CMLCt).Fld3
+                CombiLabel1.Content = CallArray(CMLCt).ShortName
             Else
-                CombiLabel1.Content = AltStr & CallArray(CMLCt).Fld3        'Else just get the call label from the activities database
+                CombiLabel1.Content = AltStr & CallArray(CMLCt).ShortName        'Else just get the call label from the activities database
             End If
             ' The tag starts with a six-digit call code, for example CMLCt 12 and AVar 3 give
             ' "012003", followed by the four-character apply code, AltActs and AltStr.
@@ -92,9 +92,9 @@ Partial Public Class MainWindow
         If CMLCt > 0 Then                                                   'If we have a 2nd lead-in call
             AltStr = GetActNameFromCode(Mid(CMStr, 26, 3), AVar, False) & " "   'Get any alt variants or names
             If AltStr = "ALL " Then                                         'If call has no alt variants get the call label from the calls database
-                CombiLabel2.Content = CallArray(CMLCt).Fld3
+                CombiLabel2.Content = CallArray(CMLCt).ShortName
             Else
-                CombiLabel2.Content = AltStr & CallArray(CMLCt).Fld3        'Else just get the call label from the activities database
+                CombiLabel2.Content = AltStr & CallArray(CMLCt).ShortName        'Else just get the call label from the activities database
             End If
             CombiLabel2.Tag = Format(CMLCt * 1000 + AVar, "000000") &
                          Mid(CMStr, 25, 4) & AltActs & AltStr               'Package the call code, apply limit code, alt variants, and alt call name
@@ -377,12 +377,12 @@ SCError:
                 End If
             End If
             ci = CInt(ris.Tables("Calls").Rows(i)(0))                       'CallID
-            ' With the user list active, only calls flagged in Fld11 are listed.
-            If QuikExclude And Not CallArray(ci).Fld11 Then Continue For    'If only user preferences for calls are displayed and 'ci' is not
+            ' With the user list active, only calls flagged in InMyCalls are listed.
+            If QuikExclude And Not CallArray(ci).InMyCalls Then Continue For    'If only user preferences for calls are displayed and 'ci' is not
             TCN = ris.Tables("Calls").Rows(i)(3).ToString()                   'a member of this list then we exit to next call name id
 
             ' When the Spk column is empty, the name from CallArray is used instead.
-            If TCN = "" Then TCN = CallArray(ci).Fld4                       'Add any call that has been through the call dumping routine in explore mode
+            If TCN = "" Then TCN = CallArray(ci).FullName                       'Add any call that has been through the call dumping routine in explore mode
             If ToCustom Then
                 CallEditor.LstCustom.Items.Add(New ListItem(ci, "", TCN))   'Fill the passed list box with the selected call group records
             Else

@@ -41,7 +41,7 @@ Partial Public Class MainWindow
         End Select
 
         ' MyCalls are allways ok
-        If ChkMyCalls.IsChecked And Not CallArray(CallID).Fld11 And OptMyHide.IsChecked Then
+        If ChkMyCalls.IsChecked And Not CallArray(CallID).InMyCalls And OptMyHide.IsChecked Then
             Return True
         End If
 
@@ -72,15 +72,15 @@ Partial Public Class MainWindow
                     Return CPCallFiltered(CallID)
                 End If
 
-                If YBlock And CallArray(CallID).Fld10 > 0 Then Return True
+                If YBlock And CallArray(CallID).Gen > 0 Then Return True
 
-                ' Fld7 = 1 hides a call in modes 0-1, and Fld7 = 2 hides it in modes 2-4.
+                ' Hex = 1 hides a call in modes 0-1, and Hex = 2 hides it in modes 2-4.
                 Select Case HexMode
                     Case 0, 1
-                        If CallArray(CallID).Fld7 = 1 Then Return True
+                        If CallArray(CallID).Hex = 1 Then Return True
 
                     Case Else   '   2, 3, 4
-                        If CallArray(CallID).Fld7 = 2 Then Return True
+                        If CallArray(CallID).Hex = 2 Then Return True
 
                         If HexMode > 1 Then
                             Select Case CallID
@@ -97,9 +97,9 @@ Partial Public Class MainWindow
                                     End If
 
                             End Select
-                            ' These checks use the call's Fld2 value, not CallID. 341 and 342 are
+                            ' These checks use the call's Program value, not CallID. 341 and 342 are
                             ' allowed only in formation 21, and 339 only in 25.
-                            Select Case CallArray(CallID).Fld2
+                            Select Case CallArray(CallID).Program
                                 Case 340, 343, 345, 348, 349, 379, 408
                                     Return True
                                 Case 341, 342
@@ -112,8 +112,8 @@ Partial Public Class MainWindow
                                     End If
                             End Select
 
-                            ' Mode 4 also requires Fld8.
-                            If HexMode > 3 And Not CallArray(CallID).Fld8 Then Return True
+                            ' Mode 4 also requires HexZ.
+                            If HexMode > 3 And Not CallArray(CallID).HexZ Then Return True
 
                         Else
                             Select Case CallID
@@ -232,7 +232,7 @@ Partial Public Class MainWindow
                 ' MyFlag is a field reset for each act, so after return it reflects the last act
                 ' examined.
                 MyFlag = False
-                If ChkMyCalls.IsChecked And Not CallArray(CallID).Fld11 Then
+                If ChkMyCalls.IsChecked And Not CallArray(CallID).InMyCalls Then
                     MyFlag = True
                     If OptMyHide.IsChecked Then Continue For
                 End If

@@ -115,7 +115,7 @@ Partial Public Class MainWindow
                         ' An entry ending 997 is not spoken on its own. Its actives text is held
                         ' in ActsAdd and spoken in front of the next call.
                         Case Is = "997"
-                            At = CallArray.Item(Mid(L, 1, 4)).Fld6
+                            At = CallArray.Item(Mid(L, 1, 4)).Spoken
                             ActsAdd = ActsAdd & " " & At
                         Case Else
                             ID = Mid(L, 1, Len(L) - 3)
@@ -619,7 +619,7 @@ Lbl:
         Else
 
             If Id1 < 900 Or Id1 > 920 Then
-                CrtName = CallArray.Item(Id1).Fld4
+                CrtName = CallArray.Item(Id1).FullName
             Else
                 If ID = 11 Then
                     CrtName = "PROMENADE HOME"
@@ -628,7 +628,7 @@ Lbl:
                 End If
             End If
 
-            BeatText = CallArray.Item(Id1).Fld5
+            BeatText = CallArray.Item(Id1).Beats
             ' An empty value gives 0 beats, a two-character value is the beat count itself, and
             ' anything longer is resolved per formation.
             Select Case Len(BeatText)

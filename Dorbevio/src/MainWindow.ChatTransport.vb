@@ -374,10 +374,10 @@ L0:
 
             Case "CC"
                 If Mid$(chk, 10, 3) = "997" Then
-                    EName = CallArray(Mid$(chk, 6, 4)).Fld4
+                    EName = CallArray(Mid$(chk, 6, 4)).FullName
                     Forward = "designates " & EName
                 Else
-                    EName = CallArray(Mid$(chk, 7, 3)).Fld4
+                    EName = CallArray(Mid$(chk, 7, 3)).FullName
                     Forward = "calls " & EName
                 End If
                 AddToStack(Mid$(chk, 6, 7), EName)                            'Add Inserted Call / Call Index to the current Action Stack

@@ -570,9 +570,9 @@ DrawAgain:
             ' index, 3-digit form, 1-digit flag. Stepping to Len-8 reads only complete records.
             For j = 1 To Len(RecordStr) - 8 Step 9
                 kk = CInt(Mid(RecordStr, j + 2, 3))
-                TipText = CallArray(kk).Fld3
-                ' Sort key is Fld3 padded to 20 characters, so the list sorts by name. Mid(…, 21)
-                ' gets the record back only while Fld3 is at most 20 characters.
+                TipText = CallArray(kk).ShortName
+                ' Sort key is ShortName padded to 20 characters, so the list sorts by name. Mid(…, 21)
+                ' gets the record back only while ShortName is at most 20 characters.
                 ClAlt.Add(TipText.PadRight(20) & Mid(RecordStr, j, 9))
 
             Next
@@ -584,7 +584,7 @@ DrawAgain:
 
                 kk = CInt(Mid(RecordStr, 3, 3))
                 gx = CInt(Mid(RecordStr, 6, 3))
-                TipText = CallArray(kk).Fld4
+                TipText = CallArray(kk).FullName
 
                 Cnt = CInt(Mid(RecordStr, 1, 2))
                 Select Case Cnt
@@ -603,7 +603,7 @@ DrawAgain:
                     Lab.Tag = CStr(CInt(Mid(RecordStr, 1, 8)))
                     Lab.ToolTip = TipText
                     If Not IsNothing(Lab) Then
-                        Lab.Content = CallArray(kk).Fld3 & Space(1)
+                        Lab.Content = CallArray(kk).ShortName & Space(1)
                         Lab.ToolTip = TipText
                         If Cnt = 0 Then
                             ' White means the variant's form matches the current view, light

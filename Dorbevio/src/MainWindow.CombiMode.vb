@@ -99,7 +99,7 @@ Partial Public Class MainWindow
                     Case 991 To 997
                         ' Codes 991 to 997 read CallArray 981 to 987. For example, 995 reads
                         ' CallArray(985).
-                        NewCaller = CallArray(BlockCall - 10).Fld4
+                        NewCaller = CallArray(BlockCall - 10).FullName
                         If BlockCall = 991 Then
                             NewID = "04"
                         Else
@@ -108,7 +108,7 @@ Partial Public Class MainWindow
                     Case Is > 900
                         NewCaller = "HOME"
                     Case Else
-                        NewCaller = CallArray(BlockCall).Fld4
+                        NewCaller = CallArray(BlockCall).FullName
                 End Select
 
                 NewShort = (HexGetFasrName(NewArrow, "HexSLab") & " ")
@@ -173,11 +173,11 @@ Partial Public Class MainWindow
 
                     Select Case BlockCall
                         Case 991 To 997
-                            NewCaller = CallArray(BlockCall - 10).Fld4
+                            NewCaller = CallArray(BlockCall - 10).FullName
                         Case Is > 900
                             NewCaller = "HOME"
                         Case Else
-                            NewCaller = CallArray(BlockCall).Fld4
+                            NewCaller = CallArray(BlockCall).FullName
                     End Select
 
                     Select Case BlockType

@@ -220,9 +220,9 @@ NameExists:
                 If QxLead > 0 Then
                     ' The two-space indent sets QxLead calls apart under their header in the
                     ' pasted text.
-                    FormSort.Add("  " & CallArray(CallID).Fld6)
+                    FormSort.Add("  " & CallArray(CallID).Spoken)
                 Else
-                    FormSort.Add(CallArray(CallID).Fld6)
+                    FormSort.Add(CallArray(CallID).Spoken)
                 End If
             Next
 
@@ -283,21 +283,21 @@ NameExists:
             If SubFilter <> "" Then FilterText = FilterText & " FILTERED BY" & vbCrLf & SubFilter
             'Add calls to list and Sort
             For Index = 0 To CallArray.Count - 1
-                ' Fld1 is the call's group and is prefixed to the text so the group can be
+                ' CGroup is the call's group and is prefixed to the text so the group can be
                 ' recovered after sorting.
-                CGroup = CallArray(Index).Fld1
-                CallID = CallArray(Index).Fld0
-                ' Entries with Fld2 = -1 or an empty Fld6 never appear in any list.
-                If CallArray(Index).Fld2 = -1 Or CallArray(Index).Fld6 = "" Then
+                CGroup = CallArray(Index).CGroup
+                CallID = CallArray(Index).CallID
+                ' Entries with Program = -1 or an empty Spoken never appear in any list.
+                If CallArray(Index).Program = -1 Or CallArray(Index).Spoken = "" Then
                     Continue For
                 End If
                 If CopyFiltered(CallID, CGroup, MyOnly) = True Then Continue For
                 If ShortFill = True Then
-                    ' PadRight pads Fld3 to 14 columns so the Fld6 names line up. A Fld3 longer
+                    ' PadRight pads ShortName to 14 columns so the Spoken names line up. A ShortName longer
                     ' than 14 is not cut, and that line's name shifts right.
-                    CopyText = CallArray(Index).Fld3.PadRight(14) & CallArray(Index).Fld6
+                    CopyText = CallArray(Index).ShortName.PadRight(14) & CallArray(Index).Spoken
                 Else
-                    CopyText = CallArray(Index).Fld6
+                    CopyText = CallArray(Index).Spoken
                 End If
                 If AllOnly = True Then TempList.Add(CGroup & CopyText)
             Next
@@ -360,7 +360,7 @@ NameExists:
             KTempAdapter.Fill(QDS, "Moves")
             For Index = 0 To QDS.Tables("Moves").Rows.Count - 1
                 CallID = CInt(QDS.Tables("Moves").Rows(Index).Item(0))
-                CGroup = CallArray(CallID).Fld1
+                CGroup = CallArray(CallID).CGroup
                 If CopyFiltered(CallID, CGroup, MyOnly) = True Then Continue For
                 CurrentForm = CInt(QDS.Tables("Moves").Rows(Index).Item(1))
                 SquCurrentGroup = GetFGroup(CurrentForm, False)
@@ -395,9 +395,9 @@ NameExists:
 
                 If KeepCall = True Then
                     If ShortFill = True Then
-                        CopyText = CallArray(CallID).Fld3.PadRight(14) & CallArray(CallID).Fld6
+                        CopyText = CallArray(CallID).ShortName.PadRight(14) & CallArray(CallID).Spoken
                     Else
-                        CopyText = CallArray(CallID).Fld6
+                        CopyText = CallArray(CallID).Spoken
                     End If
                     If AllOnly = True Then
                         TempList.Add(CopyText)
@@ -433,14 +433,14 @@ NameExists:
                 CallID = CInt(Mid$(KeyList(Index), 85, 3))
                 If CallID = 0 Then Continue For
                 If MyOnly = True Then
-                    ' Fld11 is the same flag CopyFiltered checks for MyOnly. This branch does not
+                    ' InMyCalls is the same flag CopyFiltered checks for MyOnly. This branch does not
                     ' call CopyFiltered, so the level and call ID exclusions there do not apply.
-                    If CallArray(CallID).Fld11 = False Then Continue For
+                    If CallArray(CallID).InMyCalls = False Then Continue For
                 End If
                 If ShortFill = True Then
-                    CopyText = CallArray(CallID).Fld3.PadRight(14) & CallArray(CallID).Fld6
+                    CopyText = CallArray(CallID).ShortName.PadRight(14) & CallArray(CallID).Spoken
                 Else
-                    CopyText = CallArray(CallID).Fld6
+                    CopyText = CallArray(CallID).Spoken
                 End If
                 If AllOnly = True Then
                     TempList.Add(CopyText)
@@ -487,7 +487,7 @@ NameExists:
         'Don't report calls beyond current chosen level
         If Mid$(CallGroups, CGroup, 1) <> "1" Then Return True
 
-        If MyOnly And Not CallArray(CallID).Fld11 Then Return True
+        If MyOnly And Not CallArray(CallID).InMyCalls Then Return True
 
         'Don't report CHOOSE ANY, CHANGE DIRECTION, etc. if asked
         Select Case CallID

@@ -84,7 +84,7 @@ Partial Class MainWindow
             bt = Mov.Tables("Moves").Rows(j).Item(1)
             ' Both passes apply the same filter, so an entry is only chained to moves that pass it
             ' too.
-            If CallArray(bt).Fld1 < 3 Then
+            If CallArray(bt).CGroup < 3 Then
                 ct = Mov.Tables("Moves").Rows(j).Item(2)
                 w = GetFGroup(ct, False)
                 If w = 15 Or w = 17 Or w = 50 Then Continue For
@@ -112,7 +112,7 @@ Partial Class MainWindow
         FlowRoutines.Clear()
         For j = 0 To Mov.Tables("Moves").Rows.Count - 1
             rb = Mov.Tables("Moves").Rows(j).Item(1)
-            If CallArray(rb).Fld1 < 3 Then
+            If CallArray(rb).CGroup < 3 Then
                 rc = Mov.Tables("Moves").Rows(j).Item(2)
                 w = GetFGroup(rc, False)
                 If w = 15 Or w = 17 Or w = 50 Then Continue For

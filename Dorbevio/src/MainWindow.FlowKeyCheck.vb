@@ -217,7 +217,7 @@ CheckRules:
 
         ' Field 12 of the current call is taken from its ninth character onward, then the next
         ' call's number is added, as in "07F+08F+" with "088".
-        Select Case Mid(CallArray(FlowCall1).Fld12, 9) & Format(FlowCall2, "000")
+        Select Case Mid(CallArray(FlowCall1).Flow, 9) & Format(FlowCall2, "000")
             Case "07F+08F+088", "07F-08F-089", "07F+08F+026", "07F+08F+027", "07F-08F-536"
                 TxtMsg = "reversal of body flow"
                 Return -4

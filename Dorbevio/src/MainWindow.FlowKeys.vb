@@ -121,7 +121,7 @@ Partial Public Class MainWindow
             Next
         Next
         FlowHands1 = hands
-        FlowHands2 = FlowGetHands(Mid(CallArray(FlowCall2).Fld12, 1, 2), SquForm)
+        FlowHands2 = FlowGetHands(Mid(CallArray(FlowCall2).Flow, 1, 2), SquForm)
         ' Snapshot first, because the remap writes into FlowMacs1 itself. Reading it in place
         ' could pick up an entry already overwritten for another dancer.
         For idx = 0 To 4
@@ -141,7 +141,7 @@ Partial Public Class MainWindow
                 End If
             Next
         Next
-        ' An empty RStr derives the start keys (md 0) from the call's Fld12. Any other RStr is
+        ' An empty RStr derives the start keys (md 0) from the call's Flow. Any other RStr is
         ' used verbatim as the eight-char key string.
         Select Case RStr
             Case ""
@@ -253,12 +253,12 @@ Partial Public Class MainWindow
         FlowActs = ActCode
         SetActMark(1)
         ' This is the end-of-call state for the next transition: md 4 takes the end half of the
-        ' key codes and chars 3-4 of Fld12 give the hands. A supplied RStr carries no hand codes,
+        ' key codes and chars 3-4 of Flow give the hands. A supplied RStr carries no hand codes,
         ' so hands reset to "0000".
         Select Case RStr
             Case ""
                 FlowCode2 = FlowGetKeys(FlowCall2, 4)
-                FlowHands1 = FlowGetHands(Mid(CallArray(FlowCall2).Fld12, 3, 2), SquForm)
+                FlowHands1 = FlowGetHands(Mid(CallArray(FlowCall2).Flow, 3, 2), SquForm)
             Case Else
                 FlowCode2 = RStr
                 FlowHands1 = "0000"
@@ -283,8 +283,8 @@ Partial Public Class MainWindow
         Dim keyCodes, handCode, key1, key2 As String
         FlowGetKeys = ""
         spare = ""
-        handCode = Mid(CallArray(CallID).Fld12, 1, 2)
-        keyCodes = Mid(CallArray(CallID).Fld12, 6)
+        handCode = Mid(CallArray(CallID).Flow, 1, 2)
+        keyCodes = Mid(CallArray(CallID).Flow, 6)
         acts1 = ""
         acts2 = ""
         key1 = ""

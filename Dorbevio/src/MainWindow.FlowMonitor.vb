@@ -288,8 +288,8 @@ Partial Public Class MainWindow
                 FlowLab1.Content = T1
                 FlowLab2.Content = T2
 
-                FlowCallLab1.Content = CallArray(FlowCall1).Fld3
-                FlowCallLab2.Content = CallArray(FlowCall2).Fld3
+                FlowCallLab1.Content = CallArray(FlowCall1).ShortName
+                FlowCallLab2.Content = CallArray(FlowCall2).ShortName
 
                 If Mid(Msg, 1, 1) = "F" Then
                     FlowLab3.Content = ""

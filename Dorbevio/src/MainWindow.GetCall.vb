@@ -76,18 +76,18 @@ Partial Public Class MainWindow
             ' Calls 991 to 997 take their name from the call ten below and get fixed beats: 4 for
             ' 991, 2 for the rest.
             Case 991 To 997
-                MOV = CallArray(CallID - 10).Fld4
+                MOV = CallArray(CallID - 10).FullName
                 If CallID = 991 Then
                     BStr = "04"
                 Else
                     BStr = "02"
                 End If
             Case Else
-                BStr = CallArray(CallID).Fld5
+                BStr = CallArray(CallID).Beats
                 If OptRoutineKey.IsChecked = True Or Combi = True Then
-                    MOV = CallArray(CallID).Fld3
+                    MOV = CallArray(CallID).ShortName
                 Else
-                    MOV = CallArray(CallID).Fld4
+                    MOV = CallArray(CallID).FullName
                 End If
                 If CallID > 900 And CallID < 920 Then
                     If CallID = 901 Or FGroup = 2 Then
@@ -131,9 +131,9 @@ L0:
         CallID = Int(MvID / 1000)
         MvInOut = MvID Mod 1000
         FlowCall2 = CallID
-        ' Calls not flagged in Fld11 only beep; they still run.
+        ' Calls not flagged in InMyCalls only beep; they still run.
         If ChkMyCalls.IsChecked Then
-            If CallArray(CallID).Fld11 = False Then
+            If CallArray(CallID).InMyCalls = False Then
                 VBeep(6)
             End If
         End If
@@ -243,7 +243,7 @@ L0:
                             If ZMode > 0 Then GetCall = EndForm * 10 + FlipCode
                         End If
                     End If
-                    If Admin = 2 Then Routines.Txt10.Text = Routines.Txt10.Text & vbCrLf & vbCrLf & CallArray(CallID).Fld3
+                    If Admin = 2 Then Routines.Txt10.Text = Routines.Txt10.Text & vbCrLf & vbCrLf & CallArray(CallID).ShortName
                     ' Clear all 8 slots so that entries from the previous call do not survive a
                     ' block listing fewer dancers.
                     For x = 1 To 8

@@ -111,25 +111,25 @@ Partial Public Class MainWindow
                     rtn = 1
                 Else
                     HexSetToAll()
-                    rtn = HexCmdActClick(CallArray(CmdID).Fld4, 2)
+                    rtn = HexCmdActClick(CallArray(CmdID).FullName, 2)
                 End If
             ' Applies with 1 first. The call with 2 follows only if that returned more than 0.
             Case 1191, 1193, 1194
-                rtn = HexCmdActClick(CallArray(CmdID).Fld4, 1)
+                rtn = HexCmdActClick(CallArray(CmdID).FullName, 1)
                 If rtn > 0 Then
-                    rtn = HexCmdActClick(CallArray(CmdID).Fld4, 2)
+                    rtn = HexCmdActClick(CallArray(CmdID).FullName, 2)
                 End If
             ' Only a first result of exactly 1 resets to all and repeats the click with 2.
             Case 1105, 1106, 1107, 1108
-                rtn = HexCmdActClick(CallArray(CmdID).Fld4, 0)
+                rtn = HexCmdActClick(CallArray(CmdID).FullName, 0)
                 If rtn = 1 Then
                     HexSetToAll()
-                    HexCmdActClick(CallArray(CmdID).Fld4, 2)
+                    HexCmdActClick(CallArray(CmdID).FullName, 2)
                 End If
             Case 1218, 1219, 1220, 1221
                 ' These need an action code whose first character is not "0".
                 If Mid(ActCode, 1, 1) = "0" Then Return False
-                rtn = HexCmdActClick(CallArray(CmdID).Fld4, 2)
+                rtn = HexCmdActClick(CallArray(CmdID).FullName, 2)
             Case 1111, 1112, 1113, 1114, 1115, 1116, 1117, 1118, 1121, 1122, 1123, 1124, 1125, 1126, 1127, 1128, 1131, 1132, 1133, 1134, 1135, 1136, 1137, 1138, 1141, 1142, 1143, 1144, 1145, 1146, 1147, 1148
                 HexSetToAll()
                 ' Digit three picks a tens group and digit four a unit. For 1123, CCnt is 1123 - 3
@@ -137,10 +137,10 @@ Partial Public Class MainWindow
                 ' something. Modes 0 and 1 refuse these above, so this branch runs only in higher
                 ' modes.
                 CCnt = CmdID - CInt(Mid(CmdID, 4, 1))
-                rtn = HexCmdActClick(CallArray(CCnt).Fld4, 2)
+                rtn = HexCmdActClick(CallArray(CCnt).FullName, 2)
                 If rtn > 0 Then
                     CCnt = CmdID - (CInt(Mid(CmdID, 3, 1)) * 10)
-                    rtn = HexCmdActClick(CallArray(CCnt).Fld4, 2)
+                    rtn = HexCmdActClick(CallArray(CCnt).FullName, 2)
                 End If
         End Select
         If rtn = 0 Then

@@ -138,17 +138,17 @@ Skip:
                         ' 12045.
                         callmvid = callno * 1000 + CInt(Mid(nts, 5, 3))
                         ActCode = Mid(nts, 12, 4)
-                        NextCall(callmvid, CallArray(callno).Fld6)
+                        NextCall(callmvid, CallArray(callno).Spoken)
                     Case 2, 3
                         GrdCTActives.Visibility = Visibility.Visible
                         HexMode = hmode
                         callmvid = callno * 1000 + CInt(Mid(nts, 8, 3))
                         CTCode = Mid(nts, 12, 4)
-                        NextCall(callmvid, CallArray(callno).Fld6)
+                        NextCall(callmvid, CallArray(callno).Spoken)
 
                     Case Is > 3
                         callmvid = callno * 1000 + CTForm
-                        NextCall(callmvid, CallArray(callno).Fld6)
+                        NextCall(callmvid, CallArray(callno).Spoken)
 
                 End Select
             Case Is > 990
@@ -247,7 +247,7 @@ RunError:
         Dim fm As Integer = MvID - fnum * 1000
 
         If fnum < 900 Or fnum > 920 Then
-            CrtName = CallArray(fnum).Fld4
+            CrtName = CallArray(fnum).FullName
         Else
             If fm = 11 Then
                 CrtName = "PROMENADE HOME"
@@ -259,8 +259,8 @@ RunError:
 
         [set] = GetFGroup(fm, False)
 
-        formst = CallArray(fnum).Fld5
-        ' Fld5 is either empty (0 beats), a two-character beat count, or a formation list that is
+        formst = CallArray(fnum).Beats
+        ' Beats is either empty (0 beats), a two-character beat count, or a formation list that is
         ' looked up.
         Select Case Len(formst)
             Case 0

@@ -495,7 +495,7 @@ Ops:
         ' Fetch command name from array
         '---------------------------------------
         On Error Resume Next
-        Return CallArray(CmdID).Fld6
+        Return CallArray(CmdID).Spoken
 
     End Function
 

@@ -182,7 +182,7 @@ Ext:
                 ' Each LongList entry holds the name in columns 1 to 50 and the CallArray index in
                 ' columns 51 to 54.
                 i = Mid(LongList(inx), 51, 4)
-                TxtKey.Text = CallArray(i).Fld3
+                TxtKey.Text = CallArray(i).ShortName
                 KeyChanged()
                 ' When the text came from a split entry, its match is submitted at once, so one
                 ' Enter sends both calls.
@@ -569,7 +569,7 @@ On Error Resume Next
                                     ' start-routine branch.
                                     LbKeyCmd.Background = GetColor(7) : LbKeyCmd.Focusable = True
                                     If ChkSpeakEnter.IsChecked = True Then
-                                        SpkTxt = CallArray(InxC).Fld6
+                                        SpkTxt = CallArray(InxC).Spoken
                                         SpkTimer.Start()
                                     End If
                                     Exit Sub
@@ -602,7 +602,7 @@ On Error Resume Next
                             If ChkSpeakEnter.IsChecked = True Then
                                 ' Dividing the stored code by 1000 gives the CallArray index back,
                                 ' so 57997 gives 57.
-                                SpkTxt = CallArray(Int(C / 1000)).Fld6
+                                SpkTxt = CallArray(Int(C / 1000)).Spoken
                                 SpkTimer.Start()
                             End If
                             Exit For
@@ -615,13 +615,13 @@ On Error Resume Next
                             If Mid(ShortList(InxS), 1, L) = S Then
                                 I = Mid(ShortList(InxS), 16)
                                 If ChkSpeakEnter.IsChecked = True Then
-                                    SpkTxt = CallArray(I).Fld6
+                                    SpkTxt = CallArray(I).Spoken
                                     SpkTimer.Start()
                                 End If
                                 ' A shortcut match is stored as its index times 1000 with no
                                 ' suffix, so index 57 gives 57000.
                                 C = I * 1000
-                                LbKeyCmd.Content = Trim(CallArray(I).Fld4)
+                                LbKeyCmd.Content = Trim(CallArray(I).FullName)
                                 LbKeyCmd.Tag = CStr(C)
                                 LbKeyCmd.Background = Brushes.LightYellow : LbKeyCmd.Focusable = False
                                 Exit For

@@ -111,17 +111,17 @@ Partial Public Class MainWindow
         Else
             SetGenLabels(FormID, False)
         End If
-        If CLabGen1.Uid <> "0" Then AddToKeyList(981, "U", CallArray(981).Fld4, CallArray(1001).Fld6, CallArray(981).Fld4)
-        If CLabGen2.Uid <> "0" Then AddToKeyList(982, "FCPT", CallArray(982).Fld4, CallArray(1002).Fld6, CallArray(982).Fld4)
-        If CLabGen3.Uid <> "0" Then AddToKeyList(983, "FCR", CallArray(983).Fld4, CallArray(1003).Fld6, CallArray(983).Fld4)
-        If CLabGen4.Uid <> "0" Then AddToKeyList(984, "FCL", CallArray(984).Fld4, CallArray(1004).Fld6, CallArray(984).Fld4)
-        If CLabGen5.Uid <> "0" Then AddToKeyList(985, "FCIN", CallArray(985).Fld4, CallArray(1005).Fld6, CallArray(985).Fld4)
-        If CLabGen6.Uid <> "0" Then AddToKeyList(986, "FCOUT", CallArray(986).Fld4, CallArray(1006).Fld6, CallArray(986).Fld4)
-        AddToKeyList(987, "ROLL", CallArray(987).Fld4, CallArray(1007).Fld6, CallArray(987).Fld4)
-        AddToKeyList(991, "SWEEP", "SWEEP A QUARTER", CallArray(1011).Fld6, "SWEEP A QUARTER")
+        If CLabGen1.Uid <> "0" Then AddToKeyList(981, "U", CallArray(981).FullName, CallArray(1001).Spoken, CallArray(981).FullName)
+        If CLabGen2.Uid <> "0" Then AddToKeyList(982, "FCPT", CallArray(982).FullName, CallArray(1002).Spoken, CallArray(982).FullName)
+        If CLabGen3.Uid <> "0" Then AddToKeyList(983, "FCR", CallArray(983).FullName, CallArray(1003).Spoken, CallArray(983).FullName)
+        If CLabGen4.Uid <> "0" Then AddToKeyList(984, "FCL", CallArray(984).FullName, CallArray(1004).Spoken, CallArray(984).FullName)
+        If CLabGen5.Uid <> "0" Then AddToKeyList(985, "FCIN", CallArray(985).FullName, CallArray(1005).Spoken, CallArray(985).FullName)
+        If CLabGen6.Uid <> "0" Then AddToKeyList(986, "FCOUT", CallArray(986).FullName, CallArray(1006).Spoken, CallArray(986).FullName)
+        AddToKeyList(987, "ROLL", CallArray(987).FullName, CallArray(1007).Spoken, CallArray(987).FullName)
+        AddToKeyList(991, "SWEEP", "SWEEP A QUARTER", CallArray(1011).Spoken, "SWEEP A QUARTER")
         If HexMode < 2 And Not SplitOn Then
-            AddToKeyList(992, "HOME", "HOME", CallArray(1012).Fld6, "")
-            If FormID = 11 Or FormID = 12 Then AddToKeyList(993, "PRH", "PROMENADE HOME", CallArray(1013).Fld6, "")
+            AddToKeyList(992, "HOME", "HOME", CallArray(1012).Spoken, "")
+            If FormID = 11 Or FormID = 12 Then AddToKeyList(993, "PRH", "PROMENADE HOME", CallArray(1013).Spoken, "")
         End If
         Select Case HexMode
             ' HexMode 0 and 1 read the HexMoves table; all other modes read Moves. Column 1 is the
@@ -134,9 +134,9 @@ Partial Public Class MainWindow
         GrdVar.Visibility = Windows.Visibility.Hidden
         For i = 0 To dsMoves.Tables("Moves").Rows.Count - 1
             CallID = CInt(dsMoves.Tables("Moves").Rows(i).Item(1))
-            CatID = CallArray(CallID).Fld1
+            CatID = CallArray(CallID).CGroup
             If CallFiltered(CallID, FormID, CatID) Then Continue For
-            If CallArray(CallID).Fld2 = -1 Then Continue For
+            If CallArray(CallID).Program = -1 Then Continue For
             ' The formation ID fills the low three digits. For example, CallID 43 in FormID 12
             ' gives 43012.
             CombID = CallID * 1000 + FormID
@@ -237,8 +237,8 @@ ErrorHandler:
         Dim GLab As Label = Nothing
 
         CombID = CallID * 1000 + FormID
-        CatID = CallArray(CallID).Fld1
-        AltID = CallArray(CallID).Fld2
+        CatID = CallArray(CallID).CGroup
+        AltID = CallArray(CallID).Program
         If AltID > 0 Then NumAlts = 2 Else NumAlts = 1
         If YZMCheck.IsChecked = False Then ZCheck = True Else ZCheck = False 'if ZMode = 3 then all calls are at least possible in Plus but may not be in a Zcall
 
@@ -274,7 +274,7 @@ ErrorHandler:
                 If MyFlag Then CombID = 97000000 + CombID
         End Select
 
-        If Not CallName = "" Then CallName &= Space(1) & CallArray(CallID).Fld4 Else CallName = CallArray(CallID).Fld4
+        If Not CallName = "" Then CallName &= Space(1) & CallArray(CallID).FullName Else CallName = CallArray(CallID).FullName
 
         ' Call 575 shares the label of call 518.
         If CallID = 575 Then LabID = 518 Else LabID = CallID
@@ -298,7 +298,7 @@ ErrorHandler:
                     Case 2 '3x3 mode
                         If Not Result = 0 Then 'family call
                             GLab = GrdMain.FindName("CLab" & AltID)
-                            GLab.ToolTip = CallArray(AltID).Fld4 & Space(1) & "FAMILY"
+                            GLab.ToolTip = CallArray(AltID).FullName & Space(1) & "FAMILY"
                             ' Each family result appends an 8-digit CombID and a flag digit, so
                             ' this Uid grows with every matching call. CombIDs of 9 digits or more
                             ' would not fit this field.
@@ -386,12 +386,12 @@ ErrorHandler:
 
         ' A long-line result still colours its label but is kept out of every list.
         If Result = 0 Then Exit Sub 'don't add a call to any list if it's located in a long line
-        AddToKeyList(CombID, CallArray(CallID).Fld3, CallArray(CallID).Fld4, CallArray(CallID).Fld6, CallName)
+        AddToKeyList(CombID, CallArray(CallID).ShortName, CallArray(CallID).FullName, CallArray(CallID).Spoken, CallName)
 
         If LayoutMode = 2 Then ' add call to extra or customize list (LayoutMode = 2)
             Select Case CatID
-                Case 7 : ExList.Add(CallArray(CallID).Fld4.PadRight(20) & CallArray(CallID).Fld3.PadRight(15) & CombID & "")
-                Case 8 : CustList.Add(CallArray(CallID).Fld4.PadRight(20) & CallArray(CallID).Fld3.PadRight(15) & CombID & "")
+                Case 7 : ExList.Add(CallArray(CallID).FullName.PadRight(20) & CallArray(CallID).ShortName.PadRight(15) & CombID & "")
+                Case 8 : CustList.Add(CallArray(CallID).FullName.PadRight(20) & CallArray(CallID).ShortName.PadRight(15) & CombID & "")
             End Select
         End If
 

@@ -116,18 +116,18 @@ Partial Public Class MainWindow
                         Ti = 3
                 End Select
             End If
-            CallArray(Crow).Fld0 = Crow 'CallID
-            CallArray(Crow).Fld1 = Ti '   CGroup - Initialise with stored call grouping - zero is uninitialised
-            CallArray(Crow).Fld2 = CType(ds.Tables("Calls").Rows(L).Item(4), Integer) '   Program
-            CallArray(Crow).Fld3 = ds.Tables("Calls").Rows(L).Item(2).ToString '        Short form
-            CallArray(Crow).Fld4 = ds.Tables("Calls").Rows(L).Item(3).ToString '        Full form
-            CallArray(Crow).Fld5 = ds.Tables("Calls").Rows(L).Item(5).ToString '        Beats
+            CallArray(Crow).CallID = Crow 'CallID
+            CallArray(Crow).CGroup = Ti '   CGroup - Initialise with stored call grouping - zero is uninitialised
+            CallArray(Crow).Program = CType(ds.Tables("Calls").Rows(L).Item(4), Integer) '   Program
+            CallArray(Crow).ShortName = ds.Tables("Calls").Rows(L).Item(2).ToString '        Short form
+            CallArray(Crow).FullName = ds.Tables("Calls").Rows(L).Item(3).ToString '        Full form
+            CallArray(Crow).Beats = ds.Tables("Calls").Rows(L).Item(5).ToString '        Beats
 
             ' SpkCheck chooses between the Spk text and Voice1 for the spoken form.
             If CBool(ds.Tables("Calls").Rows(L).Item(7)) Then
-                CallArray(Crow).Fld6 = ds.Tables("Calls").Rows(L).Item(6).ToString
+                CallArray(Crow).Spoken = ds.Tables("Calls").Rows(L).Item(6).ToString
             Else
-                CallArray(Crow).Fld6 = ds.Tables("Calls").Rows(L).Item(8).ToString
+                CallArray(Crow).Spoken = ds.Tables("Calls").Rows(L).Item(8).ToString
             End If
             Select Case Ti
                 Case 12 '       hex mode
@@ -141,28 +141,28 @@ Partial Public Class MainWindow
                             Case 1201
                                 LstActs.Items.Add(New ListItem(0, "", "RECTANGLE:"))
                             Case Is > 1217
-                                ' Continue For also skips setting Fld7 to Fld13 and adding to the
+                                ' Continue For also skips setting Hex to Standard and adding to the
                                 ' long list for these rows, not just the LstActs entry.
                                 Continue For
                         End Select
                     End If
-                    selstr = SizeText(CallArray(Crow).Fld3 & Space(3))
+                    selstr = SizeText(CallArray(Crow).ShortName & Space(3))
                     tstr = selstr & ds.Tables("Calls").Rows(L).Item(6).ToString
-                    LstActs.Items.Add(New ListItem(Crow, CallArray(Crow).Fld6, tstr))
+                    LstActs.Items.Add(New ListItem(Crow, CallArray(Crow).Spoken, tstr))
                 Case 13
                     If Crow < 1325 Then
-                        LstWinCmds.Items.Add(New ListItem(Crow, "", CallArray(Crow).Fld6))
+                        LstWinCmds.Items.Add(New ListItem(Crow, "", CallArray(Crow).Spoken))
                     End If
             End Select
 
-            CallArray(Crow).Fld7 = CType(ds.Tables("Calls").Rows(L).Item(9), Integer)
-            CallArray(Crow).Fld8 = CType(ds.Tables("Calls").Rows(L).Item(10), Boolean)
-            CallArray(Crow).Fld9 = ds.Tables("Calls").Rows(L).Item(11).ToString
-            CallArray(Crow).Fld10 = CType(ds.Tables("Calls").Rows(L).Item(12), Integer)
+            CallArray(Crow).Hex = CType(ds.Tables("Calls").Rows(L).Item(9), Integer)
+            CallArray(Crow).HexZ = CType(ds.Tables("Calls").Rows(L).Item(10), Boolean)
+            CallArray(Crow).Key = ds.Tables("Calls").Rows(L).Item(11).ToString
+            CallArray(Crow).Gen = CType(ds.Tables("Calls").Rows(L).Item(12), Integer)
             ' MyClear later sets this back to True for every slot.
-            CallArray(Crow).Fld11 = True
-            CallArray(Crow).Fld12 = ds.Tables("Calls").Rows(L).Item(13).ToString
-            CallArray(Crow).Fld13 = ds.Tables("Calls").Rows(L).Item(19).ToString
+            CallArray(Crow).InMyCalls = True
+            CallArray(Crow).Flow = ds.Tables("Calls").Rows(L).Item(13).ToString
+            CallArray(Crow).Standard = ds.Tables("Calls").Rows(L).Item(19).ToString
             Select Case Ti
                 ' Group 9 contributes only CallIDs 981 to 993. Calls with Var -1 are never added
                 ' to the long list.
@@ -220,16 +220,16 @@ E0:
         Dim Spt As Integer, L As Integer, C As Integer, Lab As Label
 
         For L = 0 To CallArray.Count - 1
-            If CallArray(L).Fld0 = 0 Or CallArray(L).Fld1 > 4 Then Continue For
-            C = CallArray(L).Fld2
+            If CallArray(L).CallID = 0 Or CallArray(L).CGroup > 4 Then Continue For
+            C = CallArray(L).Program
             ' Only Var 0 and -1 reach the labels. Labels are named "CLab" plus the CallID, and -1
             ' gets a black border.
             If C > 0 Then Continue For
-            Spt = CallArray(L).Fld0
+            Spt = CallArray(L).CallID
             Lab = GrdMain.FindName("CLab" & Spt)
             If Not IsNothing(Lab) Then
-                Lab.Content = CallArray(L).Fld3
-                Lab.ToolTip = CallArray(L).Fld4
+                Lab.Content = CallArray(L).ShortName
+                Lab.ToolTip = CallArray(L).FullName
                 Lab.Background = Brushes.Transparent
                 Select Case C
                     Case 0
@@ -240,17 +240,17 @@ E0:
             End If
         Next
         'rem version strings on generic hexboxes
-        CLabGen1.ToolTip = CallArray(981).Fld4
-        CLabGen2.ToolTip = CallArray(982).Fld4
-        CLabGen3.ToolTip = CallArray(983).Fld4
-        CLabGen4.ToolTip = CallArray(984).Fld4
-        CLabGen5.ToolTip = CallArray(985).Fld4
-        CLabGen6.ToolTip = CallArray(986).Fld4
-        CLabGen7.ToolTip = CallArray(987).Fld4
-        CLabGen11.ToolTip = CallArray(1011).Fld4
-        CLabGen12.ToolTip = CallArray(1012).Fld4
+        CLabGen1.ToolTip = CallArray(981).FullName
+        CLabGen2.ToolTip = CallArray(982).FullName
+        CLabGen3.ToolTip = CallArray(983).FullName
+        CLabGen4.ToolTip = CallArray(984).FullName
+        CLabGen5.ToolTip = CallArray(985).FullName
+        CLabGen6.ToolTip = CallArray(986).FullName
+        CLabGen7.ToolTip = CallArray(987).FullName
+        CLabGen11.ToolTip = CallArray(1011).FullName
+        CLabGen12.ToolTip = CallArray(1012).FullName
         CLabGen12.BorderBrush = Brushes.Transparent
-        CLabGen13.ToolTip = CallArray(1013).Fld4
+        CLabGen13.ToolTip = CallArray(1013).FullName
         CLabGen13.BorderBrush = Brushes.Transparent
 
         Exit Sub
@@ -265,14 +265,14 @@ E0:
 
         ShortList.Clear()
         For L = 1 To CallArray.Count - 1
-            C = CallArray(L).Fld1
+            C = CallArray(L).CGroup
             If C > 0 Then
                 ' Mid is 1-based, so group C is listed only when the C-th character of CallGroups
                 ' is "1". With CallGroups "1101", group 3 is left out.
                 If C < 10 And Mid(CallGroups, C, 1) = "1" Then
                     ' Unlike the long list, the CallID is appended unpadded after a 15-character
                     ' short form, so its width varies.
-                    ShortList.Add(CallArray(L).Fld3.PadRight(15) & CallArray(L).Fld0)
+                    ShortList.Add(CallArray(L).ShortName.PadRight(15) & CallArray(L).CallID)
                 End If
             End If
         Next
@@ -289,15 +289,15 @@ E0:
         Dim L As Integer, Lab As Label, C As Integer, Spt As Integer
 
         For L = 0 To CallArray.Count - 1
-            If CallArray(L).Fld0 = 0 Or CallArray(L).Fld1 > 4 Then Continue For
-            Spt = CallArray(L).Fld0
-            C = CallArray(L).Fld2
+            If CallArray(L).CallID = 0 Or CallArray(L).CGroup > 4 Then Continue For
+            Spt = CallArray(L).CallID
+            C = CallArray(L).Program
             ' Var 0 labels get their tooltip back; Var -1 labels keep theirs. Both lose their Uid.
             Select Case C
                 Case 0
                     Lab = GrdMain.FindName("CLab" & Spt)
                     If Not IsNothing(Lab) Then
-                        Lab.ToolTip = CallArray(L).Fld4
+                        Lab.ToolTip = CallArray(L).FullName
                         Lab.Uid = ""
                     End If
                 Case -1
@@ -505,7 +505,7 @@ E0:
             Case 1 ' My calls
                 Dim L As Integer
                 For L = 0 To CallArray.Count - 1
-                    CallArray(L).Fld11 = True
+                    CallArray(L).InMyCalls = True
                 Next L
                 ChkMyCalls.IsChecked = False
                 ChkMyCalls.Background = Brushes.White

@@ -469,7 +469,7 @@ L1:     Resume Next
         LoopA9 = CInt(Mid(LoopActCode, 8, 1)) 'first char
         LastA9 = Mid(LoopActCode, 9, 3) 'next 3 chars
         ' e lets the call fit regardless of the action check below.
-        If Mid(LoopActCode, 18,1)="1" Or CallArray(ActCallID).Fld10 = 0 Then e = True
+        If Mid(LoopActCode, 18,1)="1" Or CallArray(ActCallID).Gen = 0 Then e = True
 
         ' AppForm is 0 except after mode 4; then the cut point's formation is used, and the action
         ' comes from the last routine row, or from MState when that row has no tag.
@@ -622,7 +622,7 @@ L2:     Resume Next
 
     ''' <summary>
     ''' Resets highlighting, Tag and Uid on the call labels: in layout 2 on each label named "CLab"
-    ''' plus Fld0 for CallArray entries with Fld0 above 0 and Fld1 below 5, otherwise on three fixed
+    ''' plus CallID for CallArray entries with CallID above 0 and CGroup below 5, otherwise on three fixed
     ''' labels.
     ''' </summary>
     Private Sub ResetCallLabels ()
@@ -641,10 +641,10 @@ L2:     Resume Next
 
                 For L = 0 To CallArray.Count - 1
 
-                    If CallArray(L).Fld0 > 0 _
-                        And CallArray(L).Fld1 < 5 Then
+                    If CallArray(L).CallID > 0 _
+                        And CallArray(L).CGroup < 5 Then
 
-                        mCLab = CType (GrdMain.FindName ("CLab" & CallArray(L).Fld0), Label)
+                        mCLab = CType (GrdMain.FindName ("CLab" & CallArray(L).CallID), Label)
 
                         ' Entries with no matching label are skipped.
                         If Not IsNothing (mCLab) Then

@@ -202,14 +202,14 @@ Partial Public Class MainWindow
                     If Not Mid(ModCode, SubStr + 4, 1) = "W" Then
                         CallID = CInt(Mid(ModCode, SubStr + 1, 3))
 
-                        If CallArray(CallID).Fld1 > TempNum Then
-                            TempNum = CallArray(CallID).Fld1
+                        If CallArray(CallID).CGroup > TempNum Then
+                            TempNum = CallArray(CallID).CGroup
                         End If
                     End If
                 End If
             Next
 
-            ' CallGroups holds one flag per group level, and the highest Fld1 among the
+            ' CallGroups holds one flag per group level, and the highest CGroup among the
             ' module's calls picks the flag. A level past the end of the string reads as empty
             ' and rejects the module.
             If Not Mid(CallGroups, TempNum, 1) = "1" Then
@@ -262,8 +262,8 @@ Partial Public Class MainWindow
 
                             If Yes = False Then
                                 ' A "5" or "6" ten characters after the marker, or a call
-                                ' whose Fld10 is above 0, marks the module as layered out.
-                                ' Markers numbered 900 or more skip the Fld10 test.
+                                ' whose Gen is above 0, marks the module as layered out.
+                                ' Markers numbered 900 or more skip the Gen test.
                                 If Mid(ModCode, SubStr + 10, 1) = "5" Or Mid(ModCode, SubStr + 10, 1) = "6" Then
                                     Yes = True
                                 End If
@@ -272,7 +272,7 @@ Partial Public Class MainWindow
 
                                 ' MOs do not set a particular array value
                                 If CallID < 900 Then
-                                    If CallArray(CallID).Fld10 > 0 Then
+                                    If CallArray(CallID).Gen > 0 Then
                                         Yes = True
                                     End If
                                 End If

@@ -497,10 +497,10 @@ Partial Public Class MainWindow
                     If k > 0 Then
                         If ChkBx.IsChecked Then
                             ' Only CallIDs present in the list are written. Other CallArray
-                            ' entries keep their Fld11 value.
-                            CallArray(k).Fld11 = True
+                            ' entries keep their InMyCalls value.
+                            CallArray(k).InMyCalls = True
                         Else
-                            CallArray(k).Fld11 = False
+                            CallArray(k).InMyCalls = False
                         End If
                     End If
                 Next

@@ -57,12 +57,12 @@ Partial Public Class MainWindow
 
                             'found our form
                             Acode = ds.Tables("Moves").Rows(k).Item(1)
-                            Cde = CallArray(Acode).Fld1
+                            Cde = CallArray(Acode).CGroup
                             ' Calls whose group is switched off in CallGroups are skipped.
                             If Mid(CallGroups, Cde, 1) = "0" Then GoTo SkipCall
                             Code = ds.Tables("Moves").Rows(k).Item(0)
                             MvForm = ds.Tables("Moves").Rows(k).Item(2)
-                            HldNme = CallArray(Acode).Fld4.PadRight(20)
+                            HldNme = CallArray(Acode).FullName.PadRight(20)
                             sAct = GetActNameFromCode(Mid(Ky1, lk + 2, 3), MvForm, False)
                             Rtn = GetFormName(MvForm, False)
                             sMove = Trim(Mid(Rtn, 1, 20)) & " " & Trim(Mid(Rtn, 21, 20))
@@ -410,7 +410,7 @@ SkipCall:
             StartForm = MvID - RevCallID * 1000
             Tmid = (CType(LstRevCalls.Items.Item(LstRevCalls.SelectedIndex), ListItem).ListItemTag)
             Tmid = Mid(Tmid, 1, 4)
-            PrevCall = CallArray(RevCallID).Fld4
+            PrevCall = CallArray(RevCallID).FullName
             TC = GetFormName(StartForm, False)
             Tmf = Trim(Mid(TC, 1, 20)) & " " & Trim(Mid(TC, 21, 20))
             SQL = "SELECT MvID, Move FROM Moves" & " WHERE MvID = " & CStr(MvID) & ";"

@@ -252,11 +252,11 @@ L1:
             LstRoutine.Items.RemoveAt(BB)
         Next
         If OptRoutineKey.IsChecked = True Then
-            LstRoutine.Items.Item(ind + 1).ListItemNme = "ALL " & CallArray(AA).Fld3
+            LstRoutine.Items.Item(ind + 1).ListItemNme = "ALL " & CallArray(AA).ShortName
         Else
-            LstRoutine.Items.Item(ind + 1).ListItemNme = "ALL " & CallArray(AA).Fld4
+            LstRoutine.Items.Item(ind + 1).ListItemNme = "ALL " & CallArray(AA).FullName
         End If
-        LstRoutine.Items.Item(ind + 1).ListItemID = CInt(Mid(CallArray(AA).Fld5, 1, 2))
+        LstRoutine.Items.Item(ind + 1).ListItemID = CInt(Mid(CallArray(AA).Beats, 1, 2))
         CC = LstRoutine.Items.Item(ind).ListItemTag
         ' Format pads to three digits, so 7 becomes "007". Mid replaces only chars 1-3 and keeps
         ' the rest of the state.

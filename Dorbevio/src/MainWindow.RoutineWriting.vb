@@ -54,12 +54,12 @@ Partial Public Class MainWindow
                 ' Code "X" gives "012X".
                 MvTag = Format(CInt(Int(MvID / 1000)), "000") & Code
                 ExCrt = Int(CMCall / 1000)
-                MvName = CallArray(ExCrt).Fld3 & " / " & CrtName
+                MvName = CallArray(ExCrt).ShortName & " / " & CrtName
             Else
                 ExCrt = Int(MvID / 1000)
-                ' YBlock, or a "#" at the start of the call's Fld3, makes the ZMode 0 tag come
+                ' YBlock, or a "#" at the start of the call's ShortName, makes the ZMode 0 tag come
                 ' from SetRoutine(MvID, 1).
-                ctrl = YBlock Or Mid(CallArray(ExCrt).Fld3, 1, 1) = "#"
+                ctrl = YBlock Or Mid(CallArray(ExCrt).ShortName, 1, 1) = "#"
                 If ctrl Then
                     UseAsymTag = True
                 End If

@@ -32,19 +32,19 @@ Partial Public Class MainWindow
         Dim VA1 As New OleDb.OleDbDataAdapter(SQL, MainModule.Connection) : VA1.Fill(vds, "Moves")
         For Idx = 0 To vds.Tables("Moves").Rows.Count - 1
             MoveID = CInt(vds.Tables("Moves").Rows(Idx)(1))
-            If CallArray(MoveID).Fld2 = -1 Then GoTo SkipMoveRow
+            If CallArray(MoveID).Program = -1 Then GoTo SkipMoveRow
             Select Case MoveID 'Skip some touch calls
                 Case 7, 8, 168, 171, 190, 465 : GoTo SkipMoveRow
             End Select
-            Select Case CallArray(MoveID).Fld9 'Is call allowed for the selected mode?
+            Select Case CallArray(MoveID).Key 'Is call allowed for the selected mode?
                 Case "0" : GoTo SkipMoveRow
                 Case "1" : If Not Mode = 2 Then GoTo SkipMoveRow 'E/W Only
                 Case "2" : If Not Mode = 1 Then GoTo SkipMoveRow 'N/S Only
             End Select
-            MoveGroup = CallArray(MoveID).Fld1
+            MoveGroup = CallArray(MoveID).CGroup
             If Mid(MainModule.CallGroups, MoveGroup, 1) <> "1" Then GoTo SkipMoveRow 'Skip if group not allowed
 A1:         For Idc = 0 To KeyList.Count - 1
-                If UCase(Trim(Mid(KeyList.Item(Idc), 1, 12))) = CallArray(MoveID).Fld3 Then
+                If UCase(Trim(Mid(KeyList.Item(Idc), 1, 12))) = CallArray(MoveID).ShortName Then
                     ' Moves 981 to 986 consume every matching key entry and are still listed.
                     ' Other moves with a matching key are dropped. The scan restarts after
                     ' RemoveAt because the later items shift down.
@@ -79,8 +79,8 @@ A1:         For Idc = 0 To KeyList.Count - 1
                     ' kept.
                     If DefID = FormID And MainModule.EndForm > 0 And MainModule.EndForm < 999 Then GoTo NextForm 'Skip our self
                     MyFlag = False
-                    ' Calls with Fld11 set ignore the user's own-calls setting.
-                    ChkCalls = ChkMyCalls.IsChecked : If CallArray(MoveID).Fld11 = True Then MySetting = False Else MySetting = ChkCalls
+                    ' Calls with InMyCalls set ignore the user's own-calls setting.
+                    ChkCalls = ChkMyCalls.IsChecked : If CallArray(MoveID).InMyCalls = True Then MySetting = False Else MySetting = ChkCalls
                     If MySetting = True Then
                         MyFlag = True
                         If OptMyHide.IsChecked = True Then GoTo NextForm
@@ -96,7 +96,7 @@ A1:         For Idc = 0 To KeyList.Count - 1
                             If Mid(MyFormsList, MainModule.EndForm, 1) = "0" Then MyFlag = True
                         End If
                     End If
-                    If CallArray(MoveID).Fld9 = "9" Then
+                    If CallArray(MoveID).Key = "9" Then
                         For StrPos = Idc + 10 To Len(ForFlags)
                             Select Case Mid(ForFlags, StrPos, 1)
                                 Case "X" : GoTo A4

@@ -104,7 +104,7 @@ Partial Public Class MainWindow
             ' "001 002 ". This matches the format written on save.
             For N2 = 1 To Len(TX) - 3 Step 4 'each call is three numbers + a space
                 Dd = Mid(TX, N2, 3)
-                PrefList.Items.Add(New ListItem(Dd, "", CallArray(Dd).Fld3))
+                PrefList.Items.Add(New ListItem(Dd, "", CallArray(Dd).ShortName))
             Next
 
         End If

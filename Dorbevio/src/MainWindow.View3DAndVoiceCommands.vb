@@ -476,7 +476,7 @@ Partial Public Class MainWindow
                 If Mid(PatText, 21, 1) = "#" Then 'Moves are encoded
                     For i = 1 To 17 Step 4
                         Dn = CInt(Mid(PatText, i, 4))
-                        VCmd = CallArray(Dn).Fld4
+                        VCmd = CallArray(Dn).FullName
                         If Dn > 0 Then AddToStack(SetMvIDFromVoice(Dn), VCmd)
                     Next
                 End If
@@ -512,7 +512,7 @@ Partial Public Class MainWindow
             Case Else 'Direct Moves
                 ' The move text is taken before the id is replaced, so 1196 and 1197 keep
                 ' their own text but are queued as 1150 and 1160.
-                VCmd = CallArray(CmdID).Fld4
+                VCmd = CallArray(CmdID).FullName
 
                 Select Case CmdID 'Replace
                     Case 1196

@@ -468,7 +468,7 @@ Partial Public Class MainWindow
             Next
             If Found = True Then
                 Ind = CInt(ds.Tables("Moves").Rows(Rw).Item(1))
-                BaseMove = CallArray(Ind).Fld4
+                BaseMove = CallArray(Ind).FullName
                 If Mid(BaseMove, 1, 1) <> "#" Then BaseMove = "#" & BaseMove
                 BaseMove = ListPrefix & BaseMove
                 Inst.Add(BaseMove.PadRight(24) & vbTab & ID)
