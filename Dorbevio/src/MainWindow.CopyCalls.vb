@@ -530,7 +530,7 @@ NameExists:
         LstRevCalls.Tag = ""
         BtRevCall.Tag = "0"
 
-        ComMyLists.Uid = "0" 'Disable Form
+        ComMyLists.Uid = "" 'Disable Form
         ComMyLists.Tag = ""
         BtMySave.Tag = ""
 
