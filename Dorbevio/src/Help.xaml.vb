@@ -61,28 +61,28 @@ Partial Public Class HelpWindow
 				Help.ChkShowHelp.IsChecked = False
 				Exit Sub
 			End If
-
-			' The file's existence is checked before XpsDocument is constructed, so a missing
-			' manual gets its own message instead of going to the general error handler.
-			Dim flexists As Boolean = My.Computer.FileSystem.FileExists(crtdir & source)
-			If flexists Then
-				Document = New XpsDocument(crtdir & source, System.IO.FileAccess.Read)
-			Else
-				Msg = "Cannot find the Help.xps file. Run the upgrade from http://www.downloads.example/download.html "
-				Msg = Msg & "to refresh your installation (personal data will not be affected)."
-				Call Main.CallMessage(1, 2, 2, "Save Routine", "")
-				Exit Sub
-			End If
-
-			HelpView.Document = Document.GetFixedDocumentSequence()
-			' FitToWidth is called after the document has been assigned, so it applies to the
-			' newly loaded pages.
-			HelpView.FitToWidth()
-
-			' ListChapters sets EndMark and refills the list. It must run before the entry lookups
-			' below, which search LstLinks.
-			ListChapters(source)
 		End If
+
+		' The file's existence is checked before XpsDocument is constructed, so a missing
+		' manual gets its own message instead of going to the general error handler.
+		Dim flexists As Boolean = My.Computer.FileSystem.FileExists(crtdir & source)
+		If flexists Then
+			Document = New XpsDocument(crtdir & source, System.IO.FileAccess.Read)
+		Else
+			Msg = "Cannot find the " & source & " file. Run the upgrade from http://www.downloads.example/download.html "
+			Msg = Msg & "to refresh your installation (personal data will not be affected)."
+			Call Main.CallMessage(1, 2, 2, "Save Routine", "")
+			Exit Sub
+		End If
+
+		HelpView.Document = Document.GetFixedDocumentSequence()
+		' FitToWidth is called after the document has been assigned, so it applies to the
+		' newly loaded pages.
+		HelpView.FitToWidth()
+
+		' ListChapters sets EndMark and refills the list. It must run before the entry lookups
+		' below, which search LstLinks.
+		ListChapters(source)
 		' Makes the window visible and restores it from the minimized state, since HideHelp only
 		' hides it and the user may have minimized it.
 		Help.Visibility = Visibility.Visible
@@ -123,8 +123,8 @@ Err_:
 	End Sub
 	Public Sub HideHelp()
 		On Error Resume Next
-		' The viewer's document is dropped when the window hides. It is loaded again only when
-		' ShowHelp goes through its loading branch.
+		' The viewer's document is dropped when the window hides. The next ShowHelp loads it
+		' again.
 		HelpView.Document = Nothing
 		Help.Visibility = Visibility.Hidden
 	End Sub
