@@ -120,8 +120,9 @@ Partial Public Class MainWindow
         If CPMode = True Then FName1 = "TO 2-COUPLE FORMATION"
         Temp = FName1
         LstRoutine.Items.Add(New MainModule.ListItem(0, "", Temp))
-        ' BackTrack is set only in the HexMode fallback. There the arrangement comes from the
-        ' registry entry at chars 7-9 minus 100, e.g. "103" gives 3.
+        ' BackTrack is set only in the HexMode fallback. There YRegNme reads the registry entry at
+        ' chars 7-9 minus 100 ("103" gives 3): an asymmetric region gives its name, and a
+        ' symmetric one gives its arrangement number in MsgCode, which is looked up in S2.
         Select Case BackTrack
             Case False
                 Select Case CPMode
@@ -141,6 +142,7 @@ Partial Public Class MainWindow
                     Case 0
                         Temp = Space(3) & Msg
                     Case Else
+                        Sp = MsgCode
                         For i = 1 To 6
                             If Mid(S2, i, 1) = Sp Then
                                 Temp = Space(3) & GetArrName(i) & "  ARR."
