@@ -539,7 +539,7 @@ Partial Public Class MainWindow
                 If AutoOptOnly.IsChecked Then Mid(TX, 7, 1) = "1"
                 If AutoOptSel.IsChecked Then Mid(TX, 8, 1) = "1"
                 If AutoModFlow.IsChecked Then Mid(TX, 9, 1) = "1"
-                Mid(TX, 10, 2) = AutoNumLab.Content.ToString
+                Mid(TX, 10, 2) = Format(CInt(AutoNumLab.Content), "00")
                 If AutoModCust.IsChecked Then Mid(TX, 12, 1) = "1"
                 If AutoOptStandard.IsChecked Then Mid(TX, 13, 1) = "1"
                 If AutoLessPlus.IsChecked Then Mid(TX, 14, 1) = "1"
