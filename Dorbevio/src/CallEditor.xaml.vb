@@ -229,6 +229,9 @@ Public Class CallEditorWindow
                 ' Expects exactly one Calls row for the CallID.
                 MoveData.Tables("Call").Rows(0).Delete()
                 Cb = New OleDb.OleDbCommandBuilder(MoveAdapter)
+                ' Quoting lets the generated delete use column names such as Short and Name.
+                Cb.QuotePrefix = "["
+                Cb.QuoteSuffix = "]"
                 MoveAdapter.Update(MoveData, "Call")
                 Main.LoadCallArray()
                 LoadCalls()
