@@ -1110,7 +1110,9 @@ L3:
                         If ActList(Key).ListItemID = FormID Then
                             MvIndex = CInt(ActList(Key).ListItemNme)
                             FoundID = True
-                            tStr = ActList(Key).ListItemTag
+                            ' The row itself is read, not ActList's copy, so a second result for
+                            ' the same formation builds on what the first one wrote.
+                            tStr = MoveData.Tables("Move").Rows(MvIndex).Item(3).ToString
                             For j = 1 To Len(tStr)
                                 If Mid(tStr, j, 1) = "X" And Mid(tStr, j + 1, 4) = Act1 Then
                                     'Add or replace only in DoSave mode
