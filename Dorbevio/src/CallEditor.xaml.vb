@@ -985,12 +985,12 @@ L0:
             CallDataSet.Tables("Calls").Rows(UpdateRow).Item(3) = UCase(Trim(TxtShort.Text))
             CallDataSet.Tables("Calls").Rows(UpdateRow).Item(4) = UCase(Trim(TxtName.Text))
             zStr = CallDataSet.Tables("Calls").Rows(UpdateRow).Item(5).ToString
-            ' An update keeps any "%" step string, which runs up to the first "#", and replaces
-            ' only the text.
+            ' An update keeps any "%" step string, which runs up to the last "#" (a combi step
+            ' starts with "#" too, and the text holds none), and replaces only the text.
             If zStr = "" Or Mid(zStr, 1, 1) = "#" Then
                 CallDataSet.Tables("Calls").Rows(UpdateRow).Item(5) = "#" & Trim(TxtDefinition.Text)
             ElseIf Mid(zStr, 1, 1) = "%" Then
-                For i = 1 To Len(zStr)
+                For i = Len(zStr) To 1 Step -1
                     If Mid(zStr, i, 1) = "#" Then
                         zStr = Mid(zStr, 1, i - 1)
                         CallDataSet.Tables("Calls").Rows(UpdateRow).Item(5) = zStr & "#" & Trim(TxtDefinition.Text)
@@ -1250,8 +1250,9 @@ L0:
                 ElseIf Mid(Definition, 1, 1) = "#" Then
                     CallSet.Tables("Calls").Rows(0).Item(2) = setting & Definition
                 ElseIf Mid(Definition, 1, 1) = "%" Then
-                    For i = 1 To Len(Definition)
-                        ' The split here is at the first "#".
+                    For i = Len(Definition) To 1 Step -1
+                        ' The split here is at the last "#", as in LstCustom_SelectionChanged,
+                        ' since a combi step also starts with "#".
                         If Mid(Definition, i, 1) = "#" Then
                             DestrStr = Mid(Definition, i)
                             Definition = Mid(Definition, 1, i - 1)
