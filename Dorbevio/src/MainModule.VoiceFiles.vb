@@ -13,7 +13,7 @@ Partial Module MainModule
         ' Imports Voice Commands from a .cvf file.
         Dim Sx As String = ""
         Dim CX As Integer
-        Dim TT As Integer
+        Dim TT As Integer = 1500
         Dim AC As Integer
         Dim OB As Integer
         Dim VX As Integer
@@ -142,8 +142,9 @@ SS:
                     TT = AC
             End Select
         Next
-        ' In add mode new IDs follow the last ID read in each range, since rows are read in ID
-        ' order; replace mode restarts at 1 and 1501.
+        ' In add mode new IDs follow the last ID read in each range, or start at 1 and 1501 when
+        ' the range holds none, since rows are read in ID order; replace mode restarts at 1 and
+        ' 1501.
         If Not PA Then
             CX = 0 : TT = 1500
         End If
