@@ -296,9 +296,10 @@ FF:
             Next VV
         End If
 
-        If EX Then
-            ' Delete only marks fetched rows, so the row count and indexes stay valid during the
-            ' loop; the rows leave the database at PP.Update.
+        If EX And Not PA Then
+            ' Only replace mode removes the modules. Delete only marks fetched rows, so the row
+            ' count and indexes stay valid during the loop; the rows leave the database at
+            ' PP.Update.
             For VV = 0 To CP.Tables("Patter").Rows.Count - 1
                 AC = CP.Tables("Patter").Rows(VV).Item(0)
                 If AC > 1500 Then
