@@ -173,9 +173,11 @@ SS:
                         DP = 16 : PT = 23
                         For A = VV + 5 To Len(Sx)
                             Select Case Mid(Sx, A, 1)
-                                Case "#"
+                                Case "#", "%", "$"
                                     ' Setting VV to one before the next # makes Next VV land on
                                     ' that #, so the next call entry is parsed from its start.
+                                    ' The last call entry ends where the patter (%) or module
+                                    ' ($) section begins.
                                     VV = A - 1 : Exit For
                                 Case "<", "}", "]", "[", "{"
                                     Select Case Mid(Sx, A, 1)
