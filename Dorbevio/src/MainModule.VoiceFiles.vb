@@ -112,8 +112,11 @@ SS:
         EE = "SELECT * FROM Calls WHERE CGroup <> 9 AND Gen < 2 AND Var > -1 ORDER BY CallID;"
         CA = New OleDbDataAdapter(EE, Connection)
         CA.Fill(PX, "Calls")
-        ' The builder supplies the commands CA.Update uses to write the edited rows back.
+        ' The builder supplies the commands CA.Update uses to write the edited rows back. Quoting
+        ' lets them use column names such as Index and Short.
         CB = New OleDbCommandBuilder(CA)
+        CB.QuotePrefix = "["
+        CB.QuoteSuffix = "]"
         EE = "SELECT * FROM Patter WHERE ID > 0 ORDER BY ID;"
         PP = New OleDbDataAdapter(EE, Connection)
         PP.Fill(CP, "Patter")
